@@ -1,0 +1,109 @@
+Imports System.Data.SqlClient
+Imports Csla
+Imports Csla.Data
+
+Imports velvatix.BO.DataAccess
+Imports velvatix.Helper
+Imports velvatix.BO.ContextManagerData
+Namespace RE
+    ''' <summary>
+    ''' Feature lines owned by a PRO parent, loaded and saved through it.
+    ''' </summary>
+    <Serializable()> _
+    Public Class PRFs
+        Inherits BusinessListBase(Of PRFs, PRF)
+
+#Region "Internal and base modifications"
+        Friend _parent As PRO = Nothing
+        Protected Overrides Function AddNewCore() As Object
+            If _parent IsNot Nothing Then
+                Dim LA As PRF = PRF.NewPRF(_parent.PropertyId)
+                ' New lines go through AddNewLine, which ignores Nothing.
+                AddNewLine(LA)
+                Return LA
+            Else
+                Return MyBase.AddNewCore
+            End If
+        End Function
+        Friend Sub AddNewLine(ByVal _line As PRF)
+            If _line Is Nothing Then Return
+            Add(_line)
+        End Sub
+#End Region
+
+#Region " Factory Methods "
+
+        Friend Shared Function NewPRFs(ByVal parent As PRO) As PRFs
+            Return New PRFs(parent)
+        End Function
+        Friend Shared Function GetPRFs(ByVal ctx As ContextManagerData.ContextManager(Of REDataContext), ByVal parent As PRO) As PRFs
+            Return New PRFs(ctx, parent)
+        End Function
+
+        Private Sub New(ByVal parent As PRO)
+            ' Require use of factory methods
+            _parent = parent
+            MarkAsChild()
+        End Sub
+
+        Private Sub New(ByVal ctx As ContextManagerData.ContextManager(Of REDataContext), ByVal parent As PRO)
+            ' Require use of factory methods
+            _parent = parent
+            MarkAsChild()
+            Fetch(ctx)
+        End Sub
+
+        Private Sub Fetch(ByVal ctx As ContextManagerData.ContextManager(Of REDataContext))
+            ' List events are off while loading so bound views are not refreshed for each row.
+            RaiseListChangedEvents = False
+
+            ' Only features of the parent's DTB, SITE and PropertyId are loaded.
+            Dim BK = From _PRO In ctx.DataContext.velvatix_REM_PROPERTY_FEATUREs
+                      Where _PRO.DTB = _parent.DTB AndAlso _PRO.SITE = _parent.SITE AndAlso _
+                      _PRO.PROPERTY_ID = _parent.PropertyId
+
+            For Each lDbDetl As velvatix_REM_PROPERTY_FEATURE In BK
+                Dim line As PRF = PRF.GetPRF(lDbDetl)
+                Add(line)
+            Next
+
+            RaiseListChangedEvents = True
+        End Sub
+
+
+        Friend Sub Update(ByVal cn As SqlConnection, ByVal parent As PRO)
+            RaiseListChangedEvents = False
+
+            ' delete records
+            For Each item In DeletedList
+                item.DeleteSelf(cn)
+            Next
+            ' Cleared so the next save does not delete again.
+            DeletedList.Clear()
+
+            ' add/update any current child objects
+            For Each item As PRF In Me
+                ' Lines take the parent's current id, which may only have been set when the parent
+                ' saved.
+                item._propertyId = parent.PropertyId
+                If item.IsNew Then
+                    ' AutoId is the hash of text such as "P100.POOL.<type name>". {2} formats the
+                    ' enum by name, so equal property, feature and type give equal AutoIds.
+                    item._autoId = String.Format("{0}.{1}.{2}", item.PropertyId, item.FeatureId, item.FeatureType).GetHashCode
+                    item.Insert(cn)
+                Else
+                    ' Existing lines also re-derive AutoId, so editing FeatureId or FeatureType
+                    ' changes the key sent.
+                    item._autoId = String.Format("{0}.{1}.{2}", item.PropertyId, item.FeatureId, item.FeatureType).GetHashCode
+                    item.Update(cn)
+                End If
+            Next
+
+            RaiseListChangedEvents = True
+        End Sub
+
+#End Region
+
+    End Class
+
+End Namespace

@@ -1,0 +1,20 @@
+Imports velvatix.Data
+Imports EkTableAdapters
+
+Public Class Read_EN_rtf
+    Inherits RtfUDF
+
+    Protected Overrides Function Evaluate(ByVal parameters() As EkRtfBase.EkReportVariable) As Object
+        Try
+            ' Exactly three values: number, currency name, sub-currency name. Any failure,
+            ' including a wrong count, returns its message as text.
+            If parameters Is Nothing OrElse parameters.Length <> 3 Then Throw New ArgumentException("Read_EN tag accept 3 parameter.Number, Currency, sub currency")
+            Dim number = New Helper.SmartFloat(parameters(0).Value)
+            Dim currency As String = parameters(1).Value
+            Dim sub_currency As String = parameters(2).Value
+            Return Helper.Number2Word.ToWord_EN(number.Float.RoundBV, currency, sub_currency)
+        Catch ex As Exception
+            Return ex.Message
+        End Try
+    End Function
+End Class
