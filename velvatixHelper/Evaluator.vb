@@ -230,6 +230,7 @@ Public Class Evaluator
         Next
         If Not found Then
             If parts(0).Equals("Nothing", StringComparison.OrdinalIgnoreCase) OrElse parts(0).Equals("null", StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            If parts.Length = 1 AndAlso Regex.IsMatch(name, "^(Today|Now)$", RegexOptions.IgnoreCase) Then Return CallFunction(name, {})
             Throw New MissingMemberException(String.Format("Unknown name '{0}'", parts(0)))
         End If
         For i As Integer = 1 To parts.Length - 1
@@ -314,4 +315,20 @@ Public Class Evaluator
         Return New SmartDate(v).Date
     End Function
 
+End Class
+
+''' <summary>What the expression builder shows as help.</summary>
+Public NotInheritable Class EvalFunctions
+    Private Sub New()
+    End Sub
+
+    Public Shared Function GetHelpText() As String
+        Return String.Join(Environment.NewLine, {
+            SatResourceProxy.ResStr("Expressions combine fields, numbers and ""text"" with:"),
+            "  + - * / \ Mod ^   &   = <> < <= > >=   And Or Not   ( )",
+            SatResourceProxy.ResStr("Functions:"),
+            "  IIf(test, a, b)  Left(s, n)  Right(s, n)  Mid(s, start[, n])  Len(s)  Trim(s)  UCase(s)  LCase(s)",
+            "  Abs(x)  Round(x[, n])  Int(x)  Min(x, ...)  Max(x, ...)  Val(s)  CStr(x)  CDec(x)  CInt(x)",
+            "  Year(d)  Month(d)  Day(d)  Today()  Now()  Format(x, ""format"")"})
+    End Function
 End Class

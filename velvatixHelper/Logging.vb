@@ -18,6 +18,10 @@ Public NotInheritable Class TextLogger
         If ex IsNot Nothing Then Write(ex.ToString)
     End Sub
 
+    Public Shared Sub Log(dt As DataTable)
+        Write(dt.Dump)
+    End Sub
+
     ''' <summary>The message, formatted with args when there are any.</summary>
     Public Shared Sub Log(format As String, ParamArray args() As Object)
         Write(Compose(format, args))

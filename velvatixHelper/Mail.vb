@@ -52,7 +52,7 @@ Namespace Mail
                 Next
                 m.Subject = subject
                 m.Body = body
-                m.Headers("Message-ID") = "<" & messageId & ">"
+                m.Headers("Message-ID") = "<" & messageId & "@" & Environment.MachineName & ">"
                 Return Send(m)
             End Using
         End Function

@@ -215,6 +215,10 @@ Public Structure SmartInt32
         End Try
     End Function
 
+    Public Shared Narrowing Operator CType(text As String) As SmartInt32
+        Return Parse(text)
+    End Operator
+
     Public Shared Operator >(a As SmartInt32, b As Integer) As Boolean
         Return a._value > b
     End Operator

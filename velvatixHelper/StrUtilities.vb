@@ -9,17 +9,23 @@ Public Module StrUtilities
     Public ConvertVNI2Unicode As Boolean
 
     ''' <summary>The value as text; Nothing, DBNull or empty text give the fallback.</summary>
-    <Extension>
     Public Function Nz(value As Object, Optional ifEmpty As Object = "") As String
         If value Is Nothing OrElse Convert.IsDBNull(value) OrElse value.ToString = "" Then Return If(ifEmpty Is Nothing, "", ifEmpty.ToString)
         Return value.ToString
     End Function
+    <Extension>
+    Public Function Nz(value As String, Optional ifEmpty As Object = "") As String
+        Return Nz(CObj(value), ifEmpty)
+    End Function
 
     ''' <summary>The value as text; Nothing or DBNull (a NULL column, a missing attribute) give the fallback.</summary>
-    <Extension>
     Public Function DNz(value As Object, Optional ifNull As Object = "") As String
         If value Is Nothing OrElse Convert.IsDBNull(value) Then Return If(ifNull Is Nothing, "", ifNull.ToString)
         Return value.ToString
+    End Function
+    <Extension>
+    Public Function DNz(value As String, Optional ifNull As Object = "") As String
+        Return DNz(CObj(value), ifNull)
     End Function
 
     ''' <summary>Left-aligned in a field of the given width: padded on the right, cut to the width.</summary>

@@ -197,9 +197,12 @@ Public Module spcExtensions
     End Function
 
     ''' <summary>Deep copy through serialization.</summary>
-    <Extension>
     Public Function CloneObject(Of T)(o As T) As T
         Return CType(Base64DeSerializer(Base64Serializer(o)), T)
+    End Function
+    <Extension>
+    Public Function CloneObject(Of T)(list As List(Of T)) As List(Of T)
+        Return New List(Of T)(list)
     End Function
 
     ''' <summary>The value under key, else the fallback (Nothing by default).</summary>
@@ -229,6 +232,7 @@ Public Module spcExtensions
     End Function
 
     ''' <summary>Adds b's entries to a (replacing a's values only with overwrite) and returns a.</summary>
+    <Extension>
     Public Function Merge(a As Dictionary(Of String, String), b As Dictionary(Of String, String), Optional overwrite As Boolean = False) As Dictionary(Of String, String)
         If a Is Nothing Then a = New Dictionary(Of String, String)
         If b IsNot Nothing Then
@@ -307,22 +311,37 @@ Public Module spcExtensions
         End Try
     End Function
 
+    ''' <summary>A font as invariant text ("" for none); toFont reads it back.</summary>
+    <Extension>
+    Public Function ToText(f As Font) As String
+        Return If(f Is Nothing, "", New FontConverter().ConvertToInvariantString(f))
+    End Function
+
+    <Extension>
+    Public Function toFont(s As String) As Font
+        Return If(String.IsNullOrEmpty(s), Nothing, CType(New FontConverter().ConvertFromInvariantString(s), Font))
+    End Function
+
     <Extension>
     Public Function MakeSureGreaterThan(n As Integer, minimum As Integer) As Integer
         Return Math.Max(n, minimum)
     End Function
 
-    ''' <summary>Short schema name of a class: the full name without "velvatix." / "velvatix.BO.",
-    ''' upper case ("velvatix.BO.LA.J" gives "LA.J").</summary>
+    ''' <summary>Schema name of a class: its full name without a trailing "Info", upper case
+    ''' (velvatix.BO.X.CustomerInfo gives VELVATIX.BO.X.CUSTOMER), as the field permissions key it.</summary>
     <Extension>
     Public Function ToClassSchemaName(t As Type) As String
-        Return Regex.Replace(t.FullName, "^velvatix\.(BO\.)?", "", RegexOptions.IgnoreCase).ToUpperInvariant
+        Return Regex.Replace(t.FullName, "Info$", "", RegexOptions.IgnoreCase).ToUpperInvariant
     End Function
 
-    ''' <summary>Amount with the given number of decimals.</summary>
+    ''' <summary>Amount with the given number of decimals (the entity's by default).</summary>
     <Extension>
     Public Function ToFormatedStr(value As Decimal, decimals As Integer) As String
         Return value.ToString("N" & decimals)
+    End Function
+    <Extension>
+    Public Function ToFormatedStr(value As Decimal) As String
+        Return value.ToString("N" & Context.velvatixContext.DecimalPlaces)
     End Function
 
     <Extension>
