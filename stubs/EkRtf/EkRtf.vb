@@ -30,6 +30,9 @@ Namespace EkRtfBase
                 Value = v
             End Set
         End Property
+        Public Overrides Function ToString() As String
+            Return Value
+        End Function
     End Class
 
     Public Class EkVarList
