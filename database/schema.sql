@@ -669,6 +669,17 @@ CREATE TABLE [dbo].[velvatix_EAM_JOBTOOL] (
   PRIMARY KEY (DTB, JP_NUM, JP_TASK, TOOL_NUM)
 )
 GO
+CREATE TABLE [dbo].[velvatix_EAM_JOBTASK] (
+  [DTB] char(3) NOT NULL,
+  [JP_NUM] nvarchar(60) NOT NULL,
+  [JP_TASK] nvarchar(60) NOT NULL,
+  [DESCRIPTN] nvarchar(255) NULL,
+  [TASK_DURATION] decimal(18,3) NULL,
+  [POINT_NAME] nvarchar(255) NULL,
+  [TASK_SEQUENCE] int NULL,
+  PRIMARY KEY (DTB, JP_NUM, JP_TASK)
+)
+GO
 CREATE TABLE [dbo].[velvatix_EAM_NORM] (
   [DTB] char(3) NOT NULL,
   [LINE_NO] int NOT NULL,
@@ -2039,7 +2050,7 @@ GO
 CREATE TABLE [dbo].[velvatix_REM_PROPERTY_EVENT] (
   [DTB] char(3) NOT NULL,
   [SITE] char(3) NOT NULL,
-  [AUTO_ID] int IDENTITY(1,1) NOT NULL,
+  [AUTO_ID] int NOT NULL,
   [PROPERTY_ID] nvarchar(60) NULL,
   [EVENT_TYPE] int NULL,
   [EVENT_NO] int NULL,

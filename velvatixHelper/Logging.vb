@@ -85,6 +85,11 @@ Public Module Compressor
         Return GZip.Compress(Encoding.UTF8.GetBytes(If(s, "")))
     End Function
 
+    ''' <summary>File or image bytes compressed to Base64 text (Decompress2Bytes reverses it).</summary>
+    Public Function Compress(data As Byte()) As String
+        Return GZip.Compress(data)
+    End Function
+
     Public Function Decompress(s As String) As String
         Return Encoding.UTF8.GetString(Decompress2Bytes(s))
     End Function

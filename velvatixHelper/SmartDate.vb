@@ -145,6 +145,9 @@ Public Structure SmartDate
     Public Shared Function Parse(text As String) As SmartDate
         Return New SmartDate(text)
     End Function
+    Public Shared Function Parse(text As String, emptyIsMin As Boolean) As SmartDate
+        Return New SmartDate(text, emptyIsMin)
+    End Function
 
     Public Shared Function StringToDate(text As String) As Date
         Return New SmartDate(text).Date

@@ -40,10 +40,13 @@ Public Class SmartPeriod
         End Get
     End Property
 
-    Public ReadOnly Property Period As Integer
+    Public Property Period As Integer
         Get
             Return _period
         End Get
+        Set(value As Integer)
+            _period = value
+        End Set
     End Property
 
     Public ReadOnly Property IsEmpty As Boolean

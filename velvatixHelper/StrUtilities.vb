@@ -125,7 +125,7 @@ Public Module StrUtilities
         Return If(ConvertVNI2Unicode, Vni2Uni(s), s)
     End Function
 
-    Friend Function Vni2Uni(s As String) As String
+    Public Function Vni2Uni(s As String) As String
         Return Convert2(s, _uni, 2)
     End Function
 

@@ -65,6 +65,11 @@ End Interface
 Public Interface IRepository
     Function LoadFromRepository(key As String, Optional decrypt As Boolean = False) As String
     Sub SaveToRepository(key As String, value As String, Optional encrypt As Boolean = False)
+    Property ProductCode As String
+    Sub SaveToRepositoryWithLookup(key As String, value As String, Optional encrypt As Boolean = False, Optional lookup As String = "")
+    Sub DeleteItem(key As String)
+    Function DataExists(key As String) As Boolean
+    Function ReadLookup(key As String) As String
 End Interface
 
 Public Interface ITreeNode(Of T)

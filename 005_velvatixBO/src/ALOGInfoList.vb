@@ -19,7 +19,7 @@ Public Class ALOGInfoList
     ''' </summary>
     Private Shared _DTB As String = String.Empty
 
-    Public Function GetReportDatasetOf(ByVal pClassName As String, Optional ByVal tableName As String = "") As Data.DataTable
+    Public Function GetReportDatasetOf(ByVal pClassName As String, Optional ByVal tableName As String = "") As System.Data.DataTable
 
         ' Only entries whose Source equals pClassName exactly are reported.
         Dim infoList As List(Of ALOGInfo) = Me.Where(Function(subinfo) subinfo.Source = pClassName).ToList
@@ -211,7 +211,7 @@ Public Class ALOGInfoList
         ' added, then both are restored.
         Me.RaiseListChangedEvents = False
         IsReadOnly = False
-        Using cn As New Data.SqlClient.SqlConnection(Database.LanletecConnection)
+        Using cn As New System.Data.SqlClient.SqlConnection(Database.LanletecConnection)
             cn.Open()
             Me.ExecuteFetch(cn, criteria)
         End Using

@@ -123,32 +123,32 @@ Public Class CATEGORYInfo : Inherits ReadOnlyBase(Of CATEGORYInfo) : Implements 
   Private _infoDescriptn1 As String = String.Empty
   Private _infoStatus As String = String.Empty
 
-  Public ReadOnly Property InfoQdID() As String Implements IInfo.InfoQdID
+  Public ReadOnly Property InfoQdID() As String
     Get
       Return _infoQdId
     End Get
   End Property
-  Public ReadOnly Property InfoCode() As String Implements IInfo.InfoCode
+  Public ReadOnly Property InfoCode() As String
     Get
       Return _infoCode
     End Get
   End Property
-  Public ReadOnly Property InfoLookupAlt() As String Implements IInfo.InfoLookupAlt
+  Public ReadOnly Property InfoLookupAlt() As String
     Get
       Return _infoLookupAlt
     End Get
   End Property
-  Public ReadOnly Property InfoDescriptn() As String Implements IInfo.InfoDescriptn
+  Public ReadOnly Property InfoDescriptn() As String
     Get
       Return _infoDescriptn
     End Get
   End Property
-  Public ReadOnly Property InfoDescriptn1() As String Implements IInfo.InfoDescriptn1
+  Public ReadOnly Property InfoDescriptn1() As String
     Get
       Return _infoDescriptn1
     End Get
   End Property
-  Public ReadOnly Property InfoStatus() As String Implements IInfo.InfoStatus
+  Public ReadOnly Property InfoStatus() As String
     Get
       Return _infoStatus
     End Get

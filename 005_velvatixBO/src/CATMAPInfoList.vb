@@ -48,7 +48,7 @@ Public Class CATMAPInfoList
     Private Const _VELVATIX_TB As String = "CAM"
     Private Shared _list As CATMAPInfoList
     Private Shared _DTB As String = String.Empty
-    Private Sub New()
+    Protected Sub New()
         _DTB = velvatixContext.CurrentBECode()
     End Sub
 

@@ -73,7 +73,7 @@ Public Class CLSInfo : Inherits ReadOnlyBase(Of CLSInfo) : Implements IComparabl
     ''' <summary>
     ''' Nothing is cached per item, so there is nothing to clear.
     ''' </summary>
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
 
     End Sub
     ''' <summary>

@@ -1258,7 +1258,7 @@ Public Class CMD
     Protected Overrides Sub DataPortal_Insert()
         Using cn As ConnectionManager = ConnectionManager.GetManager
 
-            Using cm As SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
+            Using cm As System.Data.SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
                 cm.CommandType = CommandType.StoredProcedure
                 ' Insert and Update send the same procedure with the same parameters. Whether a
                 ' row is added or replaced is decided by the procedure, and IsNew only decides
@@ -1270,7 +1270,7 @@ Public Class CMD
         End Using
     End Sub
 
-    Private Sub AddInsertParameters(ByVal cm As SqlClient.SqlCommand)
+    Private Sub AddInsertParameters(ByVal cm As System.Data.SqlClient.SqlCommand)
         cm.Parameters.AddWithValue("@VELVATIX_DB", _DTB)
         cm.Parameters.AddWithValue("@VELVATIX_TB", STR_CMD)
 
@@ -1363,7 +1363,7 @@ Public Class CMD
     Protected Overrides Sub DataPortal_Update()
         Using cn As ConnectionManager = ConnectionManager.GetManager
 
-            Using cm As SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
+            Using cm As System.Data.SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
                 cm.CommandType = CommandType.StoredProcedure
                 cm.CommandText = "velvatix_RFMSC_InsertUpdate"
                 ' Identical to DataPortal_Insert. Both paths must stay in step when parameters
@@ -1383,7 +1383,7 @@ Public Class CMD
 
         Using cn As ConnectionManager = ConnectionManager.GetManager
 
-            Using cm As SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
+            Using cm As System.Data.SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
                 ' Matches on the same three columns as the fetch. If no row matches, nothing is
                 ' raised.
                 cm.CommandText = "DELETE velvatix_RFMSC WHERE VELVATIX_DB=@VELVATIX_DB AND VELVATIX_TB=@VELVATIX_TB AND KEY_FIELDS=@KEY_FIELDS"

@@ -669,7 +669,7 @@ Public Class CMDInfo
     End Get
   End Property
 
-  Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+  Public Sub InvalidateCache()
     ' Invalidation is delegated to the list-level cache rather than to this single entry.
     CMDInfoList.InvalidateCache()
   End Sub

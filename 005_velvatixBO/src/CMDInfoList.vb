@@ -188,7 +188,7 @@ Public Class CMDInfoList
             Dim lst = From _CMD In ctx.DataContext.velvatix_RFMSCs _
                 Where _CMD.VELVATIX_DB = _DTB AndAlso _CMD.VELVATIX_TB = _SUNTB _
                 Order By _CMD.KEY_FIELDS
-            For Each data In lst
+            For Each data As velvatix_RFMSC In lst
                 Dim itm As CMDInfo = CMDInfo.GetCMDInfo(data)
                 Me.Add(itm)
             Next

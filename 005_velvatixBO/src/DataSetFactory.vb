@@ -330,7 +330,7 @@ FROM SA]]></s>.Value.ToString & _
         ' Rows come back as ALVAS lines and are merged by ShrinkList. A counterpart account on
         ' several journal lines with the same key is therefore matched once, with its summed
         ' amount.
-        Dim LAList = velvatix.BO.DataTableExtensions.Build_ALVAS_Lines(velvatix.BO.SQLCommander.Extract(paramStr, "", 0))
+        Dim LAList = velvatix.BO.DataTableExtensions.Build_ALVAS_Lines(velvatix.Helper.SQLCommander.Extract(paramStr, "", 0))
         LAList = DataSetFactory.ShrinkList(LAList)
 
         ' TKDUList was materialised with ToList before this loop, so the lines appended to pList

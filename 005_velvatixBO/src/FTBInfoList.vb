@@ -196,7 +196,7 @@ Public Class FTBInfoList
   Public Shared Function GetFTBDic() As Dictionary(Of String, FTBInfo)
     If _ftbDic Is Nothing Then
       _ftbDic = New Dictionary(Of String, FTBInfo)
-      For Each item In GetFTBInfoList()
+      For Each item As FTBInfo In GetFTBInfoList()
         _ftbDic.Add(item.Code, item)
       Next
     End If

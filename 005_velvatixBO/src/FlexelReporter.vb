@@ -1433,9 +1433,9 @@ Partial Public Class FlexelReporter
                 Dim shredder As New ObjectShredder(Of LDInfo)()
                 theDataTable = shredder.ShredSingle(theLDInfo, Nothing, LoadOption.OverwriteChanges)
             Case "ICBD", "BDIC"
-                BDInfo.InvalidateCache()
-                Dim theBDInfo As BDInfo = BDInfo.GetBDInfo
-                Dim shredder As New ObjectShredder(Of BDInfo)()
+                PI.BDInfo.InvalidateCache()
+                Dim theBDInfo As PI.BDInfo = PI.BDInfo.GetBDInfo
+                Dim shredder As New ObjectShredder(Of PI.BDInfo)()
                 theDataTable = shredder.ShredSingle(theBDInfo, Nothing, LoadOption.OverwriteChanges)
             Case "HRBD"
                 HRBDInfo.InvalidateCache()
@@ -1494,8 +1494,8 @@ Partial Public Class FlexelReporter
                 theDataTable = shredder.Shred(theCAInfoList, Nothing, LoadOption.OverwriteChanges)
             Case "JD"
                 LA.JDInfoList.InvalidateCache()
-                Dim theJDInfoList As JDInfoList = LA.JDInfoList.GetJDInfoList
-                Dim shredder As New ObjectShredder(Of JDInfo)()
+                Dim theJDInfoList As LA.JDInfoList = LA.JDInfoList.GetJDInfoList
+                Dim shredder As New ObjectShredder(Of LA.JDInfo)()
                 theDataTable = shredder.Shred(theJDInfoList, Nothing, LoadOption.OverwriteChanges)
             Case "NA"
                 LA.NAInfoList.InvalidateCache()
@@ -1633,8 +1633,8 @@ Partial Public Class FlexelReporter
 
             Case "WOT"
 
-                Dim theWOTInfoList As WOTInfoList = WOTInfoList.GetWOTInfoList
-                Dim shredder As New ObjectShredder(Of WOTInfo)()
+                Dim theWOTInfoList As CSM.WOTInfoList = CSM.WOTInfoList.GetWOTInfoList
+                Dim shredder As New ObjectShredder(Of CSM.WOTInfo)()
                 theDataTable = shredder.Shred(theWOTInfoList, Nothing, LoadOption.OverwriteChanges)
 
             Case Else

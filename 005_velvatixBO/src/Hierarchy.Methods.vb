@@ -46,7 +46,7 @@ Partial Public Class Hierarchy
     Return boCopy
   End Function
 
-      Public Function CloneBO(ByVal newId As String) As Object
+      Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.CloneBO
           Return CloneHierarchy(0)
       End Function
 

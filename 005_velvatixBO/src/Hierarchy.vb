@@ -431,11 +431,10 @@ Imports velvatix.Helper
           Return 0
       End Function
 
-      Public Function GetDictionary() As Generic.Dictionary(Of String, String) _
-      Implements Helper.IGenPartObject.GetDictionary
+      Public Function GetDictionary() As Generic.Dictionary(Of String, String)
           ' A linked data item is exposed instead of this node's own fields.
-          If _dataItem IsNot Nothing Then Return Obj2Dictionary(_dataItem)
-    Return Obj2Dictionary(Me)
+          If _dataItem IsNot Nothing Then Return BOFactory.Obj2Dictionary(_dataItem)
+    Return BOFactory.Obj2Dictionary(Me)
   End Function
 
 #Region " Validation "
@@ -532,7 +531,7 @@ Imports velvatix.Helper
 #End Region
 
 #Region "Fetch"
-  Public Shared Function GetHierarchy(ByVal pHId As String) As Hierarchy
+  Public Shared Overloads Function GetHierarchy(ByVal pHId As String) As Hierarchy
 
     Return DataPortal.Fetch(Of Hierarchy)(New Criteria(pHId))
 

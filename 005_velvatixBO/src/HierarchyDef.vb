@@ -71,7 +71,7 @@ Public Class HierarchyDef
     ''' Marks cym as the primary key, and not an identity column, for designer data binding.
     ''' </summary>
     <ComponentModel.DataObjectField(True, False)> _
-    Public ReadOnly Property cym() As String Implements velvatix.Helper.IGenPartObject.cym, IDocLink.cym
+    Public ReadOnly Property cym() As String
       Get
         Return _hierarchyDef
       End Get
@@ -890,7 +890,7 @@ Public Class HierarchyDef
         ' ExecutionLocation is Server only when the portal runs in a separate server process. With
         ' a local portal the call in Save has already cleared the cache. This runs after every
         ' portal operation, fetch and create included.
-        If ApplicationContext.ExecutionLocation = ApplicationContext.ExecutionLocations.Server Then _
+        If Csla.ApplicationContext.ExecutionLocation = Csla.ApplicationContext.ExecutionLocations.Server Then _
             HierarchyDefInfoList.InvalidateCache()
     End Sub
 
@@ -916,19 +916,19 @@ Public Class HierarchyDef
         Return HierarchyDef.GetBO(id)
     End Function
 
-    Public Function myCommands() As String()
+    Public Function myCommands() As String() Implements velvatix.Helper.IGenPartObject.myCommands
         Return velvatix.Helper.Action.StandardReferenceCommands
     End Function
 
-    Public Function myFullName() As String
+    Public Function myFullName() As String Implements velvatix.Helper.IGenPartObject.myFullName
         Return GetType(HierarchyDef).ToString
     End Function
 
-    Public Function myName() As String
+    Public Function myName() As String Implements velvatix.Helper.IGenPartObject.myName
         Return GetType(HierarchyDef).ToString.Leaf
     End Function
 
-    Public Function myQueryList() As IList
+    Public Function myQueryList() As IList Implements velvatix.Helper.IGenPartObject.myQueryList
         Return HierarchyDefInfoList.GetHierarchyDefInfoList()
     End Function
 

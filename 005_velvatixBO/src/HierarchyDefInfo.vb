@@ -499,7 +499,7 @@ Public Class HierarchyDefInfoList
             ' The range is inclusive at both ends and compared as text, so "10" falls between "1"
             ' and "2". It filters on the Code read from the XML, not on the row key.
             If item.Code >= Code_From AndAlso item.Code <= Code_To Then
-                adp.Fill(Hierarchydef, HierarchyDef.GetBO(item.ToString))
+                adp.Fill(Hierarchydef, BO.HierarchyDef.GetBO(item.ToString))
             End If
         Next
 
@@ -662,7 +662,7 @@ Public Class HierarchyDefInfoList
         ' match the stored text after its trailing spaces were trimmed.
         If _hierarchydefDic Is Nothing OrElse Not _DTB = velvatixContext.CurrentBECode Then
             _hierarchydefDic = New Dictionary(Of String, HierarchyDefInfo)
-            For Each item In GetHierarchyDefInfoList()
+            For Each item As HierarchyDefInfo In GetHierarchyDefInfoList()
                 _hierarchydefDic.Add(CType(item, Helper.IInfo).Code, item)
             Next
         End If

@@ -65,7 +65,7 @@ Partial Public Class HierarchyInfo
             Return _hCode
         End Get
     End Property
-    Public ReadOnly Property Description() As String
+    Public ReadOnly Property Description() As String Implements velvatix.Helper.IInfo.Description
         Get
             Return _descriptn
         End Get
@@ -230,7 +230,7 @@ Partial Public Class HierarchyInfo
     End Function
 
 
-    Public ReadOnly Property LookUp() As String
+    Public ReadOnly Property LookUp() As String Implements velvatix.Helper.IInfo.LookUp
         Get
             Return _hCode
         End Get
@@ -273,13 +273,13 @@ Partial Public Class HierarchyInfo
 #End Region
 
 #Region "IDocLink"
-    Public Function Get_DOL_Reference() As String Implements Helper.IDocLink.Get_DOL_Reference
+    Public Function Get_DOL_Reference() As String Implements IDocLink.Get_DOL_Reference
         ' The reference has the form "<trans type>#<id>" and uses the internal id rather than
         ' HCode.
         Return String.Format("{0}#{1}", Get_TransType, _hId)
     End Function
 
-    Public Function Get_TransType() As String Implements Helper.IDocLink.Get_TransType
+    Public Function Get_TransType() As String Implements IDocLink.Get_TransType
         ' Built from the runtime type name, so renaming or subclassing the class changes every
         ' reference made from it.
         Return String.Format(Leaf(Me.GetType.ToString))
@@ -288,7 +288,7 @@ Partial Public Class HierarchyInfo
     ''' <summary>
     ''' Read-only lookup items never report a lock.
     ''' </summary>
-    Public Function Locked() As Boolean Implements Helper.IDocLink.Locked
+    Public Function Locked() As Boolean
         Return False
     End Function
 #End Region

@@ -101,7 +101,7 @@ Public Class ICONInfo
     End Get
   End Property
 
-  Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+  Public Sub InvalidateCache()
     ICONInfoList.InvalidateCache()
   End Sub
 

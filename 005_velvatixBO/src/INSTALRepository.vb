@@ -30,7 +30,7 @@ END
 </Script>.Value
         SQLCommander.RunInsertUpdate(sqlstr, "", 0)
     End Sub
-    Public Function DataExists(ByVal key As String) As Boolean
+    Public Function DataExists(ByVal key As String) As Boolean Implements velvatix.Helper.IRepository.DataExists
         Dim sqlstr As String = <Script>
 SELECT count(*) FROM [dbo].SSINSTAL WHERE [INS_TB] = '<%= _TBL %>' AND [INS_KEY] = '<%= Replace(key, "'", "''") %>'
 </Script>.Value

@@ -19,7 +19,7 @@ Public Class LOOKUPInfo
 
     Private _code As String = String.Empty
 
-    Public ReadOnly Property Code() As String
+    Public ReadOnly Property Code() As String Implements velvatix.Helper.IInfo.Code
         Get
             Return _code
         End Get
@@ -51,7 +51,7 @@ Public Class LOOKUPInfo
 
     Private _status As String = String.Empty
 
-    Public ReadOnly Property Status As Byte
+    Public ReadOnly Property Status As Byte Implements velvatix.Helper.IInfoStatus.Status
         Get
             ' Trimmed and case-insensitive, so " c" counts as current. Any other value, including
             ' empty, gives 0.

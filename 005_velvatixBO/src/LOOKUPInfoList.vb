@@ -125,7 +125,7 @@ Imports System.ComponentModel
     ''' <summary>
     ''' Every new instance, including each result list built below, writes the shared _DTB.
     ''' </summary>
-    Private Sub New()
+    Protected Sub New()
         _DTB = velvatixContext.CurrentBECode
     End Sub
 
@@ -602,7 +602,7 @@ Imports System.ComponentModel
     ''' Categories with a query definition are served from the query cache; the others are built
     ''' once per category from the full list.
     ''' </summary>
-    Private Shared Function GetLUDicByCategory(ByVal pCategory As String) As Dictionary(Of String, LOOKUPInfo)
+    Protected Shared Function GetLUDicByCategory(ByVal pCategory As String) As Dictionary(Of String, LOOKUPInfo)
         Dim row As CATEGORYInfo = CATEGORYInfoList.GetCATEGORYInfo(pCategory)
         Dim qdId As String = row.InfoQdID
 

@@ -301,7 +301,7 @@ Partial Public Class NonUIActionRunner
             If dic.ContainsKey("rough") AndAlso dic("rough").MatchesRegExp("y|1", True) Then action = "PostRough"
             Dim shrink As Boolean = False
             If dic.ContainsKey("shrink") AndAlso dic("shrink").MatchesRegExp("y|1", True) Then shrink = True
-            Dim wk As JI = JI.Import(data, shrinkWhenPossible:=shrink)
+            Dim wk As JI = JI.Import(data, shrink)
 
             If action <> "Hold" AndAlso dic.ContainsKey("ledger") AndAlso Not String.IsNullOrEmpty(dic("ledger").Trim) AndAlso dic("ledger").Trim.ToUpper <> wk.LDG Then
                 BusinessRuleStop(ResStr("Journal is targeted for Ledger {0}. You can not post it to current ledger {1}"), dic("ledger"), wk.LDG)

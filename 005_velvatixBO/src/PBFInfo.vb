@@ -62,7 +62,7 @@ Public Class PBFInfo
     End Property
 
     Private _formGroup As String = String.Empty
-    Public ReadOnly Property Group() As String
+    Public ReadOnly Property Group() As String Implements INavigatorItem.Group
         Get
             Return _formGroup
         End Get
@@ -71,7 +71,7 @@ Public Class PBFInfo
     ''' <summary>
     ''' Resolves the group code through the FORM_GROUP lookup category on every read.
     ''' </summary>
-    Public ReadOnly Property GroupName() As String
+    Public ReadOnly Property GroupName() As String Implements INavigatorItem.GroupName
         Get
             Return LOOKUPInfoList.GetLOOKUPInfoList_ByCategory("FORM_GROUP", False).GetDescription(_formGroup)
         End Get
@@ -79,7 +79,7 @@ Public Class PBFInfo
 
 
     Private _dag As String = String.Empty
-    Public ReadOnly Property DAG() As String
+    Public ReadOnly Property DAG() As String Implements INavigatorItem.DAG
         Get
             Return _dag
         End Get
@@ -272,7 +272,7 @@ Public Class PBFInfo
     ''' <summary>
     ''' Returns the parent code, the same value as ParentPbfCode.
     ''' </summary>
-    Public ReadOnly Property LookUp() As String Implements INavigatorItem.LookUp
+    Public ReadOnly Property LookUp() As String Implements IInfo.LookUp
         Get
             Return _pbfType
         End Get
@@ -1278,7 +1278,7 @@ Public Class PBFInfo
         Return _toolbars.ToArray
     End Function
 
-    Public Property URLCommand As String Implements velvatix.Helper.ITreeNode(Of PBFInfo).URLCommand
+    Public Property URLCommand As String Implements INavigatorItem.URLCommand
 
         Get
             ' Built from the form code alone; v45=1 is sent for every form, whatever

@@ -38,7 +38,7 @@ Public Class PFAInfo
       Return _actionCode
     End Get
   End Property
-  Public ReadOnly Property Description() As String
+  Public ReadOnly Property Description() As String Implements velvatix.Helper.IInfo.Description
     Get
       Return _descriptn
     End Get

@@ -33,7 +33,7 @@ Partial Public Class PFDInfo
       Return _version
     End Get
   End Property
-  Public ReadOnly Property Description() As String
+  Public ReadOnly Property Description() As String Implements IInfo.Description
     Get
       Return _descriptn
     End Get
@@ -244,7 +244,7 @@ Partial Public Class PFDInfo
     End Get
   End Property
 
-  Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+  Public Sub InvalidateCache()
     PFDInfoList.InvalidateCache()
   End Sub
 

@@ -9,11 +9,11 @@ Imports velvatix.Helper
 Public Class RFMSCRepository
     Implements velvatix.Helper.IRepository
 
-    Private _DTB As String = String.Empty
+    Protected _DTB As String = String.Empty
 
     Private _PRT As String = "PRT"
 
-    Public Property ProductCode() As String
+    Public Property ProductCode() As String Implements velvatix.Helper.IRepository.ProductCode
         Get
             Return _DTB
         End Get

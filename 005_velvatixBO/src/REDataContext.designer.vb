@@ -180,7 +180,7 @@ End Class
 Partial Public Class velvatix_REM_PROPERTY_EVENT
     <Column(DbType:="Char(3) NOT NULL", IsPrimaryKey:=True)> Public Property DTB As String
     <Column(DbType:="Char(3) NOT NULL", IsPrimaryKey:=True)> Public Property SITE As String
-    <Column(DbType:="Int NOT NULL IDENTITY", IsPrimaryKey:=True, IsDbGenerated:=True)> Public Property AUTO_ID As Integer
+    <Column(DbType:="Int NOT NULL", IsPrimaryKey:=True)> Public Property AUTO_ID As Integer
     <Column(DbType:="NVarChar(60)")> Public Property PROPERTY_ID As String
     <Column(DbType:="Int")> Public Property EVENT_TYPE As Nullable(Of Integer)
     <Column(DbType:="Int")> Public Property EVENT_NO As Nullable(Of Integer)

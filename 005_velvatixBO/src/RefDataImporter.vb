@@ -163,7 +163,7 @@ Partial Public Class RefDataImporter
             If Not pClassName.EndsWith("Info") Then pClassName = pClassName & "Info"
             Dim o As Object = BOFactory.CreateSampleInfoObj(pClassName)
             If o Is Nothing Then Return
-            If TypeOf (o) Is IInfo Then DirectCast(o, IInfo).InvalidateCache()
+            If TypeOf (o) Is IInfo Then o.InvalidateCache()
         Catch ex As Exception
             TextLogger.Log(ex)
         End Try

@@ -75,6 +75,6 @@ Public Class SimpleInfo
         Return _Code
     End Function
 
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
     End Sub
 End Class

@@ -78,7 +78,7 @@ Public Class TBCInfo
         End Get
     End Property
 
-    Public ReadOnly Property LookUp() As String
+    Public ReadOnly Property LookUp() As String Implements IInfo.LookUp
         Get
             Return _lookUp
         End Get
@@ -126,7 +126,7 @@ Public Class TBCInfo
             Return _colName
         End Get
     End Property
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         TBCInfoList.InvalidateCache()
     End Sub
 
@@ -218,7 +218,7 @@ Public Class TBCInfo
     Public Function Validate(row As DataRow, ByRef msg As String, rowId As Integer) As Boolean
         If msg Is Nothing Then msg = String.Empty
         If row Is Nothing Then Return True
-        Dim val = DNz(Of String)(row.Item(ColName), String.Empty)
+        Dim val = DNz(row.Item(ColName), String.Empty)
         ' A pattern takes precedence. The lookup list is consulted only when no pattern is set,
         ' and a column with neither accepts any value.
         If Not String.IsNullOrEmpty(Regex) Then

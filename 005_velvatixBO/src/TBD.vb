@@ -315,7 +315,7 @@ Imports velvatix.Helper.Context
         Return GetBO(id)
     End Function
 
-    Public Function myCommands() As String()
+    Public Function myCommands() As String() Implements IGenPartObject.myCommands
         Dim lst = StandardReferenceCommands().ToList
         lst.Add("Seperator")
         lst.Add("BuildTable")

@@ -228,7 +228,7 @@ Public Class TPL
   End Function
   Public Shared Function NewTPLFromSample(sample As Object) As TPL
     Dim templ As New TPL
-    templ._sampleData = Base64Serializer(sample)
+    templ._sampleData = spcExtensions.Base64Serializer(sample)
     ' The type is the hash code of the sample's full type name, written as text. That is why
     ' CompareTo can read it as an integer.
     templ._tplType = sample.GetType.ToString.GetHashCode.ToString

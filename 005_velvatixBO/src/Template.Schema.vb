@@ -2,6 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Text.RegularExpressions
 Imports velvatix.Helper
 
+Namespace BusinessRules
 ''' <summary>
 ''' One &lt;field&gt; element of a fixed-width layout. Missing attributes become empty strings, or 0
 ''' for start and len.
@@ -227,3 +228,4 @@ Friend Class ClassSchema(Of T)
         Return New ReadOnlyCollection(Of ClassField)(fieldList)
     End Function
 End Class
+End Namespace

@@ -91,7 +91,7 @@ Public Class TMPLInfo
     ''' <summary>
     ''' Clears the shared cache for the whole list, not just this record.
     ''' </summary>
-    Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Sub InvalidateCache()
         TMPLInfoList.InvalidateCache()
     End Sub
 #End Region
@@ -159,7 +159,7 @@ Public Class TMPLInfo
             xElement.Add("_%'")
             _sql = xElement.Value.Trim
         End If
-        _dtb = velvatix.BO.SQLCommander.Extract(_sql, "", 0)
+        _dtb = velvatix.Helper.SQLCommander.Extract(_sql, "", 0)
         For Each _row As DataRow In _dtb.Rows
             Dim _info As New SimpleInfo
             _info._Code = _row(0).ToString.Trim

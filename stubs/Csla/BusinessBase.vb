@@ -72,6 +72,11 @@ Namespace Csla
 
         Protected MustOverride Function GetIdValue() As Object
 
+        ''' <summary>A deep copy (binary serialization).</summary>
+        Public Overridable Function Clone() As T
+            Return DeepCopy(DirectCast(Me, T))
+        End Function
+
         ''' <summary>No authorization rules are defined, so every property may be read.</summary>
         Public Function CanReadProperty(propertyName As String, throwOnFalse As Boolean) As Boolean
             Return True

@@ -11,6 +11,28 @@ Imports velvatix.Helper
 Namespace BarCode
 
     Public Class BarCodeDecorator
+        ''' <summary>
+        ''' For each column named after a barcode profile, adds a column "&lt;name&gt;_IMG" holding
+        ''' each row's value encoded by that profile as PNG bytes (DBNull for an empty value), so a
+        ''' report template can show it as an image.
+        ''' </summary>
+        Public Shared Sub AddBarcode(ByVal dt As DataTable)
+            If dt Is Nothing Then Return
+            For Each col As DataColumn In dt.Columns.Cast(Of DataColumn).ToList
+                Dim profile As BARInfo = Nothing
+                If Not BARInfoList.ContainsCode(col.ColumnName, profile) OrElse dt.Columns.Contains(col.ColumnName & "_IMG") Then Continue For
+                Dim img As DataColumn = dt.Columns.Add(col.ColumnName & "_IMG", GetType(Byte()))
+                For Each row As DataRow In dt.Rows
+                    Using pic As Image = profile.Encode(DNz(row(col)), True)
+                        If pic Is Nothing Then Continue For
+                        Using ms As New IO.MemoryStream
+                            pic.Save(ms, ImageFormat.Png)
+                            row(img) = ms.ToArray
+                        End Using
+                    End Using
+                Next
+            Next
+        End Sub
     End Class
 
     <Serializable()> Public Class BARInfo

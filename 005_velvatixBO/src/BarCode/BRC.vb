@@ -19,7 +19,7 @@ Namespace BarCode
 Public Class BRC
     Inherits BusinessBase(Of BRC)
     Implements Helper.IGenPartObject, IComparable
-    Implements Interfaces.ILockable
+    Implements ILockable
 
     ''' <summary>
     ''' Shared by all instances, so inserts from one process run one at a time. Other processes are
@@ -510,26 +510,26 @@ Public Class BRC
     ''' <summary>
     ''' Exact, case-sensitive match on CLOSED.
     ''' </summary>
-    Public Function isLocked() As Boolean Implements Interfaces.ILockable.isLocked
+    Public Function isLocked() As Boolean Implements ILockable.isLocked
         Return _status.Equals("CLOSED")
     End Function
 
-    Public Function isLockedBy() As String Implements Interfaces.ILockable.isLockedBy
+    Public Function isLockedBy() As String Implements ILockable.isLockedBy
         Return "SYSTEM"
     End Function
 
-    Public Function isLockedsomeWhereInFamily() As Boolean Implements Interfaces.ILockable.isLockedsomeWhereInFamily
+    Public Function isLockedsomeWhereInFamily() As Boolean Implements ILockable.isLockedsomeWhereInFamily
         Return False
     End Function
 
-    Public Function LockingMessage() As String Implements Interfaces.ILockable.LockingMessage
+    Public Function LockingMessage() As String Implements ILockable.LockingMessage
         Return SatResourceProxy.ResStr("This barcode is closed")
     End Function
 
     ''' <summary>
     ''' The in-memory status changes before the database update runs, whatever its result.
     ''' </summary>
-    Public Function LockMe() As Boolean Implements Interfaces.ILockable.LockMe
+    Public Function LockMe() As Boolean Implements ILockable.LockMe
         Me._status = "CLOSED"
         Dim cSQL As String
         Dim xsqlString As New XElement("SqlText")
@@ -544,7 +544,7 @@ Public Class BRC
         Return velvatix.Helper.SQLCommander.GetScalarInteger(cSQL, "") > 0
     End Function
 
-    Public Function LockMyFamily() As Boolean Implements Interfaces.ILockable.LockMyFamily
+    Public Function LockMyFamily() As Boolean Implements ILockable.LockMyFamily
     End Function
 
 #End Region

@@ -15,7 +15,7 @@ Public Class BRCInfo
     Inherits ReadOnlyBase(Of BRCInfo)
     Implements IComparable
     Implements Helper.IInfo
-    Implements Interfaces.ILockable
+    Implements ILockable
 
 #Region " Business Methods "
     ''' <summary>
@@ -184,29 +184,29 @@ Public Class BRCInfo
     ''' True for printed as well as closed records, while isClosed below is true only for closed
     ''' ones.
     ''' </summary>
-    Public Function isLocked() As Boolean Implements Interfaces.ILockable.isLocked
+    Public Function isLocked() As Boolean Implements ILockable.isLocked
         Return _status.MatchesRegExp("Closed|Printed", True)
     End Function
     Public Function isClosed() As Boolean
         Return _status.MatchesRegExp("Closed", True)
     End Function
 
-    Public Function isLockedBy() As String Implements Interfaces.ILockable.isLockedBy
+    Public Function isLockedBy() As String Implements ILockable.isLockedBy
         Return "SYSTEM"
     End Function
 
-    Public Function isLockedsomeWhereInFamily() As Boolean Implements Interfaces.ILockable.isLockedsomeWhereInFamily
+    Public Function isLockedsomeWhereInFamily() As Boolean Implements ILockable.isLockedsomeWhereInFamily
         Return False
     End Function
 
-    Public Function LockingMessage() As String Implements Interfaces.ILockable.LockingMessage
+    Public Function LockingMessage() As String Implements ILockable.LockingMessage
         Return SatResourceProxy.ResStr("This barcode is closed")
     End Function
 
     ''' <summary>
     ''' Writes "Closed" in this casing, and the in-memory status changes even if no row is updated.
     ''' </summary>
-    Public Function LockMe() As Boolean Implements Interfaces.ILockable.LockMe
+    Public Function LockMe() As Boolean Implements ILockable.LockMe
         Me._status = "Closed"
         Dim cSQL As String
         Dim xsqlString As New XElement("SqlText")
@@ -252,7 +252,7 @@ Public Class BRCInfo
         velvatix.Helper.SQLCommander.RunInsertUpdate(cSQL, "", 0)
     End Sub
 
-    Public Function LockMyFamily() As Boolean Implements Interfaces.ILockable.LockMyFamily
+    Public Function LockMyFamily() As Boolean Implements ILockable.LockMyFamily
     End Function
 
 #End Region

@@ -86,7 +86,7 @@ Namespace BarCode
         Public Shared Function TransferOut(Code_From As String, Code_To As String, FileName As String) As Integer
             Dim dt As New DataTable(GetType(BRC).ToString)
             Dim oad As New ObjectAdapter
-            For Each Item In GetBRCInfoList()
+            For Each Item As BRCInfo In GetBRCInfoList()
                 If Item.Code >= Code_From And Item.Code <= Code_To Then
                     oad.Fill(dt, BRC.GetBO(Item.ToString))
                 End If

@@ -337,7 +337,7 @@ Namespace CO
                     New Csla.Validation.CommonRules.RegExRuleArgs(abf.FieldName, abf.RegexPattern), 1)
                 End If
 
-                If CATMAPInfoList.ContainsCode(abf) Then ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, abf.FieldName, 2)
+                If CATMAPInfoList.ContainsCode(abf.FieldName) Then ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, abf.FieldName, 2)
 
             Next
             MyBase.AddBusinessRules()

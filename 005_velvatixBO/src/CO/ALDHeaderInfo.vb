@@ -24,7 +24,7 @@ Public Class ALDHeaderInfo
         End Get
     End Property
 
-    Public Shadows Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Shadows Sub InvalidateCache()
         ' Unload the cache so it will be refetched
         ALDInfoList.InvalidateCache()
     End Sub

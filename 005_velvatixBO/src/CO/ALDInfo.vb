@@ -165,7 +165,7 @@ Namespace CO
             End Get
         End Property
 
-        Public Shadows Sub InvalidateCache() Implements IInfo.InvalidateCache
+        Public Shadows Sub InvalidateCache()
             ' Unload the cache so it will be refetched
             ALDInfoList.InvalidateCache()
         End Sub

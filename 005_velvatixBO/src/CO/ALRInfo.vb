@@ -6,7 +6,7 @@ Imports velvatix.Helper
 Imports Csla
 
 Namespace CO
-<Serializable()> Public Class ALRInfo : Inherits ReadOnlyBase(Of ALRInfo) : Implements IComparable, velvatix.Helper.IInfo
+<Serializable()> Partial Public Class ALRInfo : Inherits ReadOnlyBase(Of ALRInfo) : Implements IComparable, velvatix.Helper.IInfo
 
 
 #Region " Business Methods "
@@ -507,7 +507,7 @@ Namespace CO
         ' matched against each entry.
         Dim _result = From info In GetALRInfoList Where info.CompareTo(bsc) = 0
 
-        For Each Item In _result
+        For Each Item As ALRInfo In _result
             RetInfo = Item
             Return True
         Next

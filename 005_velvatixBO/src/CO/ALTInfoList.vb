@@ -85,7 +85,7 @@ Public Class ALTInfoList
         Dim Default_Info As ALTInfo = ALTInfo.EmptyALTInfo(pAltCode)
         ' The first match is returned. With no match, RetInfo receives an empty ALTInfo.
         Dim tmp = From bo In GetALTInfoList() Where bo.CompareTo(pAltCode) = 0
-        For Each bo In tmp
+        For Each bo As ALTInfo In tmp
             RetInfo = bo
             Return True
         Next
@@ -115,7 +115,7 @@ Public Class ALTInfoList
         Me.RaiseListChangedEvents = False
         IsReadOnly = False
         Using ctx As ContextManager(Of REF_DATADataContext) = ContextManager(Of REF_DATADataContext).GetDataContext
-            For Each bo In (From _ALT In ctx.DataContext.velvatix_RFMSCs _
+            For Each bo As velvatix_RFMSC In (From _ALT In ctx.DataContext.velvatix_RFMSCs _
                                         Where _ALT.VELVATIX_DB = _DTB AndAlso _ALT.VELVATIX_TB = _SUNTB)
                 Me.Add(ALTInfo.GetALTInfo(bo))
             Next

@@ -249,7 +249,7 @@ Namespace CO
       End Get
     End Property
 
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
       ALSInfoList.InvalidateCache()
     End Sub
 

@@ -371,7 +371,7 @@ Namespace CSM
             End Get
         End Property
 
-        Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+        Public Sub InvalidateCache()
             ' This clears the shared caches, so every user of the list reloads on the next access.
             WOTPInfoList.InvalidateCache()
         End Sub

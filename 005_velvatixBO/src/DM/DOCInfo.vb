@@ -197,7 +197,7 @@ Public Class DOCInfo
     ''' <summary>
     ''' This clears the shared DOCInfoList cache for every record, not only this one.
     ''' </summary>
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         DOCInfoList.InvalidateCache()
     End Sub
 

@@ -17,11 +17,11 @@ Namespace DM
         ''' Both bounds are inclusive and compare Code as text, so "10" falls between "1" and "2".
         ''' </summary>
         Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
-            Dim dt As New DataTable(GetType(velvatix.BO.Scanner).ToString)
+            Dim dt As New DataTable(GetType(velvatix.BO.DM.Scanner).ToString)
             Dim adp As New Data.ObjectAdapter
             For Each deci As ScannerInfo In GetScannerInfoList()
                 If deci.Code >= Code_From AndAlso deci.Code <= Code_To Then
-                    adp.Fill(dt, velvatix.BO.Scanner.GetBO(deci.ToString))
+                    adp.Fill(dt, velvatix.BO.DM.Scanner.GetBO(deci.ToString))
                 End If
             Next
             ' These are CSLA state properties, not scanner data. The first missing column ends the

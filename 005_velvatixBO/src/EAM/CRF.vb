@@ -24,7 +24,7 @@ Namespace EAM
 	''' REC_TYPE is _recType.
 	''' </summary>
 	<Serializable()> _
-	Public Class CRF : Inherits BusinessBase(Of CRF) : Implements IComparable, IGenPartObject
+	Partial Public Class CRF : Inherits BusinessBase(Of CRF) : Implements IComparable, IGenPartObject
 		Implements IDocLink
 #Region " Business Methods "
 

@@ -339,7 +339,7 @@ Namespace EAM
         End Sub
 
         Private Overloads Sub DataPortal_Fetch(ByVal criteria As Criteria)
-            Dim selQR = From _row In REF_DATADataContext.DataContext.velvatix_RFMSCs _
+            Dim selQR = From _row In ContextManager(Of REF_DATADataContext).GetDataContext.DataContext.velvatix_RFMSCs _
                         Where _row.VELVATIX_DB = _DTB And _row.KEY_FIELDS = _DTB And _row.VELVATIX_TB = SUNTB
             For Each _rfmsc In selQR
                 ' The fetched text is kept in _data and is what the save passes to SetSubData and
@@ -633,7 +633,7 @@ Namespace EAM
         ''' code, and the table code is "EAM".
         ''' </summary>
         Private Overloads Sub DataPortal_Fetch(ByVal criteria As Criteria)
-            Dim selQR = From _row In REF_DATADataContext.DataContext.velvatix_RFMSCs _
+            Dim selQR = From _row In ContextManager(Of REF_DATADataContext).GetDataContext.DataContext.velvatix_RFMSCs _
                         Where _row.VELVATIX_DB = _sunDB And _row.KEY_FIELDS = _sunDB And _row.VELVATIX_TB = SUNTB
             For Each _rfmsc In selQR
                 Dim _data = _rfmsc.PSM_DATA.TrimEnd

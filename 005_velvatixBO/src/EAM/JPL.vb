@@ -15,7 +15,7 @@ Namespace EAM
 ''' written as one "JpNum:JpTask:LaborCode" string.
 ''' </summary>
 <Serializable()> _
-Public Class JPL
+Partial Public Class JPL
     Inherits BusinessBase(Of JPL)
     Implements IGenPartObject, IComparable
 

@@ -16,7 +16,7 @@ Namespace EAM
 ''' Editable tool line of a job plan, keyed by job plan number, task and tool number.
 ''' </summary>
 <Serializable()> _
-Public Class JPT
+Partial Public Class JPT
     Inherits BusinessBase(Of JPT)
     Implements IGenPartObject, IComparable
 

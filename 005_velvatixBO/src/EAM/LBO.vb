@@ -10,7 +10,7 @@ Namespace EAM
     ''' vendor drives the outside flag.
     ''' </summary>
     <Serializable()> _
-    Public Class LBO : Inherits Csla.BusinessBase(Of LBO) : Implements IGenPartObject, IComparable, BO.IDocLink
+    Partial Public Class LBO : Inherits Csla.BusinessBase(Of LBO) : Implements IGenPartObject, IComparable, BO.IDocLink
 #Region " Priv  "
         'Class Members
         Private _DTB As String

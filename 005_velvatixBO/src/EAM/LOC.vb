@@ -12,7 +12,7 @@ Namespace EAM
 ''' the end let generic screens create, fetch, clone and list locations without knowing this type.
 ''' </summary>
 <Serializable()> _
-Public Class LOC
+Partial Public Class LOC
     Inherits BusinessBase(Of LOC)
     Implements velvatix.Helper.IGenPartObject, IComparable
 #Region " Business Properties and Methods "

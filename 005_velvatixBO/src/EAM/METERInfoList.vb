@@ -123,7 +123,7 @@ Partial Public Class METERInfo
             Return _lineNo
         End Get
     End Property
-    Public ReadOnly Property LookUp() As String
+    Public ReadOnly Property LookUp() As String Implements IInfo.LookUp
         Get
             Return _equNo
         End Get
@@ -135,7 +135,7 @@ Partial Public Class METERInfo
     End Property
 
 
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         METERInfoList.InvalidateCache()
     End Sub
 
@@ -172,13 +172,13 @@ Public Class METERInfoList
     ''' Flattens the loaded rows into a table for reporting. The returned list always holds exactly
     ''' one table.
     ''' </summary>
-    Public Function GetMyReportDataset() As List(Of DataTable) Implements IQueryWorkSheet.GetMyReportDataset
+    Public Function GetMyReportDataset() As List(Of DataTable)
         ' using shredder class
         InvalidateCache()
         Dim shredder As ObjectShredder(Of METERInfo)
 
         Dim list As List(Of METERInfo) = Me.ToList( _
-            Of METERInfo)()
+            )
 
         shredder = New ObjectShredder(Of METERInfo)()
 

@@ -11,7 +11,7 @@ Imports Csla.Validation
 
 Namespace EAM
 <Serializable()> _
-Public Class Meter
+Partial Public Class Meter
     Inherits BusinessBase(Of Meter)
     Implements IGenPartObject, IComparable
 

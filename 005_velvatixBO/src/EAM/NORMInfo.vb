@@ -132,7 +132,7 @@ Partial Public Class NORMInfo
     ''' <summary>
     ''' LookUp shows the first norm value as text.
     ''' </summary>
-    Public ReadOnly Property LookUp() As String
+    Public ReadOnly Property LookUp() As String Implements IInfo.LookUp
         Get
             Return _norm1.Text
         End Get
@@ -147,7 +147,7 @@ Partial Public Class NORMInfo
     End Property
 
 
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         NORMInfoList.InvalidateCache()
 
     End Sub

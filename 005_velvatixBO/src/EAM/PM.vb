@@ -10,7 +10,7 @@ Imports System.Linq.Expressions
 
 Namespace EAM
 <Serializable()> _
-Public Class PM
+Partial Public Class PM
     Inherits BusinessBase(Of PM)
     Implements velvatix.Helper.IGenPartObject
     Implements IComparable
@@ -1086,7 +1086,7 @@ Public Class PM
     ''' <summary>
     ''' The standard reference commands, followed by a separator and a "Reset" command.
     ''' </summary>
-    Public Function myCommands() As String()
+    Public Function myCommands() As String() Implements Helper.IGenPartObject.myCommands
         Dim aCmds As List(Of String)
         aCmds = velvatix.Helper.Action.StandardReferenceCommands.ToList
         aCmds.Add("Seperator")
@@ -1094,7 +1094,7 @@ Public Class PM
         Return aCmds.ToArray
     End Function
 
-    Public Function myFullName() As String
+    Public Function myFullName() As String Implements Helper.IGenPartObject.myFullName
         Return GetType(PM).ToString
     End Function
 
@@ -1102,7 +1102,7 @@ Public Class PM
         Return GetType(PM).ToString.Leaf
     End Function
 
-    Public Function myQueryList() As System.Collections.IList
+    Public Function myQueryList() As System.Collections.IList Implements Helper.IGenPartObject.myQueryList
         Return PMInfoList.GetPMInfoList
     End Function
 

@@ -655,7 +655,7 @@ Namespace EAM
 
     End Property
     Private _accntCode As String
-    Public Property AccntCode() As String
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return _accntCode
         End Get
@@ -1333,7 +1333,7 @@ Namespace EAM
 #End Region
 
     Private _converter As ICurrencyConverter
-    Public ReadOnly Property CurrencyConverter() As ICurrencyConverter Implements ICurrencyConvertable.CurrencyConverter
+    Public ReadOnly Property CurrencyConverter() As ICurrencyConverter
         Get
             ' The converter is cached and rebuilt only when the trimmed ConvCode no longer matches
             ' its currency code.

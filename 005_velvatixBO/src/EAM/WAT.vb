@@ -207,7 +207,7 @@ Partial Public Class WAT
         End Set
     End Property
 
-    Public Property AccntCode() As String
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return _accntCode
         End Get
@@ -785,7 +785,7 @@ Partial Public Class WAT
 
 #Region "Currency"
 
-    Public ReadOnly Property CurrencyConverter() As ICurrencyConverter Implements ICurrencyConvertable.CurrencyConverter
+    Public ReadOnly Property CurrencyConverter() As ICurrencyConverter
         Get
             ' The converter is cached. It is rebuilt only when the trimmed currency code differs
             ' from the cached converter's code, so changing ConvCode picks up the new currency on

@@ -1827,7 +1827,7 @@ Namespace EAM
                     ' The header is the row whose TASK_NUM is empty. The next query reads the task
                     ' rows of the same table, so a header and its tasks always share one WO_NUM.
                     sqlComm.CommandText = "SELECT * FROM velvatix_EAM_WO" & _DTB & _
-                        " WHERE WO_NUM=@WO_NUM AND TASK_NUM=''".Trim
+                        " WHERE WO_NUM=@WO_NUM AND TASK_NUM=''"
                     Using sdr As New SafeDataReader(sqlComm.ExecuteReader)
                         ' When no header row matches, no field is loaded and MarkOld is skipped,
                         ' but the task and plan lists below are still read.
@@ -1837,36 +1837,36 @@ Namespace EAM
                         End If
                     End Using
                     sqlComm.CommandText = "SELECT * FROM velvatix_EAM_WO" & _DTB & _
-                   " WHERE WO_NUM=@WO_NUM AND NOT TASK_NUM=''".Trim
+                   " WHERE WO_NUM=@WO_NUM AND NOT TASK_NUM=''"
 
                     Using sdr As New SafeDataReader(sqlComm.ExecuteReader)
                         _tasks = TSKList.GetTSKList(sdr, Me)
                     End Using
 
                     sqlComm.CommandText = "SELECT * FROM velvatix_EAM_WPL" & _DTB & _
-                       " WHERE WO_NUM=@WO_NUM".Trim
+                       " WHERE WO_NUM=@WO_NUM"
                     Using sdr As New SafeDataReader(sqlComm.ExecuteReader)
                         _wpls = WPLList.GetWPLs(sdr, Me)
                     End Using
 
                     sqlComm.CommandText = "SELECT * FROM velvatix_EAM_WPM" & _DTB & _
-                      " WHERE WO_NUM=@WO_NUM".Trim
+                      " WHERE WO_NUM=@WO_NUM"
                     Using sdr As New SafeDataReader(sqlComm.ExecuteReader)
                         _wpms = WPMList.GetWPMs(sdr, Me)
                     End Using
 
                     sqlComm.CommandText = "SELECT * FROM velvatix_EAM_WPT" & _DTB & _
-                      " WHERE WO_NUM=@WO_NUM".Trim
+                      " WHERE WO_NUM=@WO_NUM"
                     Using sdr As New SafeDataReader(sqlComm.ExecuteReader)
                         _wpts = WPTList.GetWPTs(sdr, Me)
                     End Using
                     sqlComm.CommandText = "SELECT * FROM velvatix_EAM_WAL" & _DTB & _
-                     " WHERE WO_NUM=@WO_NUM".Trim
+                     " WHERE WO_NUM=@WO_NUM"
                     Using sdr As New SafeDataReader(sqlComm.ExecuteReader)
                         _wals = WALList.GetWALs(sdr, Me)
                     End Using
                     sqlComm.CommandText = "SELECT * FROM velvatix_EAM_WAT" & _DTB & _
-                   " WHERE WO_NUM=@WO_NUM".Trim
+                   " WHERE WO_NUM=@WO_NUM"
                     Using sdr As New SafeDataReader(sqlComm.ExecuteReader)
                         _wats = WATList.GetWATs(sdr, Me)
                     End Using
@@ -2099,27 +2099,27 @@ Namespace EAM
                     ' same table under the same WO_NUM, with a non-empty TASK_NUM. Movements are
                     ' not deleted here; DeleteWO handles them separately.
                     sqlComm.CommandText = "DELETE velvatix_EAM_WO" & _DTB & _
-                        " WHERE WO_NUM=@WO_NUM".Trim
+                        " WHERE WO_NUM=@WO_NUM"
                     sqlComm.ExecuteNonQuery()
 
                     sqlComm.CommandText = "DELETE velvatix_EAM_WPL" & _DTB & _
-                        " WHERE WO_NUM=@WO_NUM".Trim
+                        " WHERE WO_NUM=@WO_NUM"
                     sqlComm.ExecuteNonQuery()
 
                     sqlComm.CommandText = "DELETE velvatix_EAM_WPM" & _DTB & _
-                        " WHERE WO_NUM=@WO_NUM".Trim
+                        " WHERE WO_NUM=@WO_NUM"
                     sqlComm.ExecuteNonQuery()
 
                     sqlComm.CommandText = "DELETE velvatix_EAM_WPT" & _DTB & _
-                        " WHERE WO_NUM=@WO_NUM".Trim
+                        " WHERE WO_NUM=@WO_NUM"
                     sqlComm.ExecuteNonQuery()
 
                     sqlComm.CommandText = "DELETE velvatix_EAM_WAL" & _DTB & _
-                        " WHERE WO_NUM=@WO_NUM".Trim
+                        " WHERE WO_NUM=@WO_NUM"
                     sqlComm.ExecuteNonQuery()
 
                     sqlComm.CommandText = "DELETE velvatix_EAM_WAT" & _DTB & _
-                        " WHERE WO_NUM=@WO_NUM".Trim
+                        " WHERE WO_NUM=@WO_NUM"
                     sqlComm.ExecuteNonQuery()
 
                 End Using
@@ -2203,7 +2203,7 @@ Namespace EAM
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Function MvmntRef() As String Implements IDocLink.Get_BO_Reference
+        Function MvmntRef() As String
             Return _woNum
         End Function
         ''' <summary>

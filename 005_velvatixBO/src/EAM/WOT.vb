@@ -540,7 +540,7 @@ Namespace EAM
                 Return _WoType
             End Get
         End Property
-        Public ReadOnly Property LookUp() As String 
+        Public ReadOnly Property LookUp() As String Implements IInfo.LookUp
             Get
                 Return _lookup 
             End Get

@@ -680,7 +680,7 @@ Namespace FA
 #End Region
 
 #Region "More Object Methods"
-    Protected Overrides Function GetIdValue() As Object Implements velvatix.Helper.IGenPartObject.GetIdValue
+    Protected Overrides Function GetIdValue() As Object
         ' This "asset:budget" form must stay in step with the colon split used by NewBO, GetBO,
         ' CompareTo and CloneBO.
         Return String.Format("{0}:{1}", _assetCode.Trim, _budget.Trim)

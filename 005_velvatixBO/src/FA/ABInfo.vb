@@ -6,7 +6,7 @@ Namespace FA
 ''' Read-only view of one asset in one book, keyed by asset code and budget. It also implements
 ''' ILockable, so callers can ask whether the asset may still be changed or depreciated.
 ''' </summary>
-<Serializable()> Public Class ABInfo : Inherits ReadOnlyBase(Of ABInfo) : Implements IComparable, velvatix.Helper.IInfo, velvatix.Helper.Model.ILockable, IAssetInfo
+<Serializable()> Public Class ABInfo : Inherits ReadOnlyBase(Of ABInfo) : Implements IComparable, velvatix.Helper.IInfo, velvatix.BO.ILockable, IAssetInfo
     Private _assetCode As String = String.Empty
     Private _budget As String = String.Empty
     Private _lookup As String = String.Empty
@@ -379,7 +379,7 @@ Namespace FA
             Return _name
         End Get
     End Property
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         ' This clears the shared list cache, so it affects every cached record, not just this one.
         ABInfoList.InvalidateCache()
     End Sub
@@ -473,7 +473,7 @@ Namespace FA
     ''' <summary>
     ''' The order matters. A disposed asset is always locked, before any other test runs.
     ''' </summary>
-    Public Function isLocked() As Boolean Implements velvatix.Helper.Model.ILockable.isLocked
+    Public Function isLocked() As Boolean Implements velvatix.BO.ILockable.isLocked
         If Disposed.Equals("Y", StringComparison.OrdinalIgnoreCase) Then Return True
         ' During disposal both this book and the asset record must show status "D". If either does
         ' not, the asset is locked.
@@ -492,7 +492,7 @@ Namespace FA
         End If
     End Function
 
-    Public Function LockingMessage() As String Implements velvatix.Helper.Model.ILockable.LockingMessage
+    Public Function LockingMessage() As String Implements velvatix.BO.ILockable.LockingMessage
         Return String.Format(velvatix.Helper.SatResourceProxy.ResStr("Asset {0} has been locked. It may be suspended, marked as disposal or disposed"), _assetCode)
     End Function
 
@@ -500,7 +500,7 @@ Namespace FA
     ''' The lock comes from the asset's data rather than from a user, so a fixed system owner is
     ''' reported.
     ''' </summary>
-    Public Function isLockedBy() As String Implements velvatix.Helper.Model.ILockable.isLockedBy
+    Public Function isLockedBy() As String Implements velvatix.BO.ILockable.isLockedBy
         Return "SYSTM"
     End Function
 
@@ -508,17 +508,17 @@ Namespace FA
     ''' Locks here depend only on this asset's own book and asset record. The family is never
     ''' reported as locked.
     ''' </summary>
-    Public Function isLockedsomeWhereInFamily() As Boolean Implements velvatix.Helper.Model.ILockable.isLockedsomeWhereInFamily
+    Public Function isLockedsomeWhereInFamily() As Boolean Implements velvatix.BO.ILockable.isLockedsomeWhereInFamily
         Return False
     End Function
     ''' <summary>
     ''' Nothing is acquired, because the lock state is computed in isLocked. Success is always
     ''' reported.
     ''' </summary>
-    Public Function LockMe() As Boolean Implements velvatix.Helper.Model.ILockable.LockMe
+    Public Function LockMe() As Boolean Implements velvatix.BO.ILockable.LockMe
         Return True
     End Function
-    Public Function LockMyFamily() As Boolean Implements velvatix.Helper.Model.ILockable.LockMyFamily
+    Public Function LockMyFamily() As Boolean Implements velvatix.BO.ILockable.LockMyFamily
         Return True
     End Function
 End Class

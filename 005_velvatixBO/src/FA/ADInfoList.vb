@@ -75,7 +75,7 @@ Public Class ADInfo
     End Function
 
 
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         ADInfoList.InvalidateCache()
     End Sub
 
@@ -112,7 +112,7 @@ Public Class ADInfo
         End Get
     End Property
 
-    Public ReadOnly Property Updated() As String Implements IInfo.Updated
+    Public ReadOnly Property Updated() As String
         Get
             Return _updated
         End Get

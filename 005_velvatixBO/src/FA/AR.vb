@@ -1042,7 +1042,7 @@ Public Class AR
             ExecuteInsert(ctx.Connection)
         End Using
     End Sub
-    Private Sub DetermineAutoCode(ByVal cn As Data.SqlClient.SqlConnection)
+    Private Sub DetermineAutoCode(ByVal cn As System.Data.SqlClient.SqlConnection)
         Using cmd = cn.CreateSQLCommand
             ' Only assets created from a template with SequenceLen = 0 carry a template. Every
             ' other asset keeps the code it was given.
@@ -1088,8 +1088,8 @@ Public Class AR
             _assetCode = String.Format(_assetTemplate, nextSeq)
         End Using
     End Sub
-    Private Sub ExecuteInsert(ByVal cn As Data.SqlClient.SqlConnection)
-        Using cm As Data.SqlClient.SqlCommand = cn.CreateSQLCommand
+    Private Sub ExecuteInsert(ByVal cn As System.Data.SqlClient.SqlConnection)
+        Using cm As System.Data.SqlClient.SqlCommand = cn.CreateSQLCommand
             cm.CommandType = CommandType.StoredProcedure
             cm.CommandText = "velvatix_AR_InsertUpdate"
             AddInsertParameters(cm)
@@ -1097,7 +1097,7 @@ Public Class AR
         End Using
     End Sub
 
-    Private Sub AddInsertParameters(ByVal cm As Data.SqlClient.SqlCommand)
+    Private Sub AddInsertParameters(ByVal cm As System.Data.SqlClient.SqlCommand)
         cm.Parameters.AddWithValue("@SUN_DB", _DTB)
         cm.Parameters.AddWithValue("@ASSET_CODE", _assetCode.Trim)
         cm.Parameters.AddWithValue("@LOOKUP", _lookup)
@@ -1173,8 +1173,8 @@ Public Class AR
             ExecuteDelete(ctx.Connection, criteria)
         End Using
     End Sub
-    Private Sub ExecuteDelete(ByVal cn As Data.SqlClient.SqlConnection, ByVal criteria As Criteria)
-        Using cm As Data.SqlClient.SqlCommand = cn.CreateSQLCommand
+    Private Sub ExecuteDelete(ByVal cn As System.Data.SqlClient.SqlConnection, ByVal criteria As Criteria)
+        Using cm As System.Data.SqlClient.SqlCommand = cn.CreateSQLCommand
             With criteria
                 cm.CommandText = _
                      <script>DELETE SSRFFVR WHERE [SUN_DB] = @SUN_DB AND [ASSET_CODE] = @ASSET_CODE</script>.Value

@@ -272,32 +272,32 @@ Namespace FA
 
         Private Const CODE_DT_DISPOSE As String = "Dispose"
 
-        Public Function CommandOf(ByVal shortcut As String) As String Implements velvatix.Helper.IQueryWorkSheet.CommandOf
+        Public Function CommandOf(ByVal shortcut As String) As String Implements velvatix.BO.IQueryWorkSheet.CommandOf
             If shortcut.MatchesRegExp("^[D,d]$", True) Then
                 Return CODE_DT_DISPOSE
             Else
                 Return Action.CommandOf(shortcut)
             End If
         End Function
-        Public Function ExtendedDescriptn() As String Implements velvatix.Helper.IQueryWorkSheet.ExtendedDescriptn
+        Public Function ExtendedDescriptn() As String Implements velvatix.BO.IQueryWorkSheet.ExtendedDescriptn
             Return String.Empty
         End Function
-        Public Function IconName() As String Implements velvatix.Helper.IQueryWorkSheet.IconName
+        Public Function IconName() As String Implements velvatix.BO.IQueryWorkSheet.IconName
             Return "AR"
         End Function
-        Public Function IsolatedFileName() As String Implements velvatix.Helper.IQueryWorkSheet.IsolatedFileName
+        Public Function IsolatedFileName() As String Implements velvatix.BO.IQueryWorkSheet.IsolatedFileName
             Return "ARinfolist"
         End Function
-        Public Function myCommands() As String() Implements velvatix.Helper.IQueryWorkSheet.myCommands
+        Public Function myCommands() As String() Implements velvatix.BO.IQueryWorkSheet.myCommands
             Return New String() {"Mark4Disposal"}
         End Function
-        Public Function myFullName() As String Implements velvatix.Helper.IQueryWorkSheet.myFullName
+        Public Function myFullName() As String Implements velvatix.BO.IQueryWorkSheet.myFullName
             Return Me.GetType().ToString
         End Function
-        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements velvatix.Helper.IQueryWorkSheet.PostRevision
+        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements velvatix.BO.IQueryWorkSheet.PostRevision
             Return 0
         End Function
-        Public Sub UnlockAll() Implements velvatix.Helper.IQueryWorkSheet.UnlockAll
+        Public Sub UnlockAll() Implements velvatix.BO.IQueryWorkSheet.UnlockAll
 
         End Sub
 

@@ -89,7 +89,7 @@ Public Class SRInfo
         Return 0
     End Function
 
-    Public Overloads Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Overloads Sub InvalidateCache()
         SRInfoList.InvalidateCache()
     End Sub
 #End Region

@@ -738,7 +738,7 @@ Namespace Gadget
 
 #Region " Implement IGenPartObject "
 
-        Public Function CloneBO(ByVal newId As String) As Object Implements Helper.IGenPartObject.Clone
+        Public Function CloneBO(ByVal newId As String) As Object Implements Helper.IGenPartObject.CloneBO
             Return CloneDBL(newId)
         End Function
 

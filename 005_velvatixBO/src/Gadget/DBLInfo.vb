@@ -124,7 +124,7 @@ Namespace Gadget
                 Return _dblId
             End Get
         End Property
-        Public ReadOnly Property Description() As String
+        Public ReadOnly Property Description() As String Implements IInfo.Description
             Get
                 Return _descriptn
             End Get

@@ -27,7 +27,7 @@ Public Class GadgetInfoList
         Dim result = GetGadgetInfoList().ToList()
         Dim strg As New ObjectShredder(Of GadgetInfo)
         lst2D = New List(Of DataTable)
-        lst2D.Add(strg.Shred(result, Nothing, Data.LoadOption.OverwriteChanges))
+        lst2D.Add(strg.Shred(result, Nothing, System.Data.LoadOption.OverwriteChanges))
         GetMyReportDataset = lst2D
     End Function
     Private Sub New()

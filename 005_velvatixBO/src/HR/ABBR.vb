@@ -276,7 +276,7 @@ Namespace HR
 
         End Function
 
-        Public Sub InvalidateCache() Implements Helper.IInfo.InvalidateCache
+        Public Sub InvalidateCache()
             TSAbbreviation.InvalidateCache()
         End Sub
 

@@ -337,7 +337,7 @@ Public Class CDDInfo
         End Get
     End Property
 
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         CDDInfoList.InvalidateCache()
     End Sub
 
@@ -448,7 +448,7 @@ Public Class CDDInfoList
     ''' <returns></returns>
     Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
 
-        Dim dtb As New Data.DataTable(GetType(CDD).ToString)
+        Dim dtb As New System.Data.DataTable(GetType(CDD).ToString)
         Dim adp As New ObjectAdapter
 
         For Each rowinfo As CDDInfo In GetCDDInfoList()
@@ -470,8 +470,8 @@ Public Class CDDInfoList
             'ignore this
         End Try
         ' Each row is written as one element with its fields as attributes.
-        For Each col As Data.DataColumn In dtb.Columns
-            col.ColumnMapping = Data.MappingType.Attribute
+        For Each col As System.Data.DataColumn In dtb.Columns
+            col.ColumnMapping = System.Data.MappingType.Attribute
         Next
         dtb.WriteXml(FileName)
         Return dtb.Rows.Count
@@ -481,13 +481,12 @@ Public Class CDDInfoList
     ''' <summary>
     ''' Shreds this instance's items, not the shared cached list.
     ''' </summary>
-    Public Function GetDataset() As List(Of DataTable) _
-        Implements velvatix.Helper.IQueryWorkSheet.GetDataset
+    Public Function GetDataset() As List(Of DataTable)
         Dim myData = Me.ToList
         Dim shredder As New ObjectShredder(Of CDDInfo)
         Dim tables As New List(Of DataTable)
         tables.Add( _
-            shredder.Shred(myData, Nothing, Data.LoadOption.OverwriteChanges))
+            shredder.Shred(myData, Nothing, System.Data.LoadOption.OverwriteChanges))
         Return tables
     End Function
 
@@ -499,7 +498,7 @@ Public Class CDDInfoList
         Dim shredder As New ObjectShredder(Of CDDInfo)
         Dim tables As New List(Of DataTable)
         tables.Add( _
-            shredder.Shred(myData, Nothing, Data.LoadOption.OverwriteChanges))
+            shredder.Shred(myData, Nothing, System.Data.LoadOption.OverwriteChanges))
         Return tables
 
     End Function

@@ -751,25 +751,25 @@ Namespace HR
       SQLCommander.RunInsertUpdate(pSCM, "", 0)
     End Sub
 #Region " Lock & UnLock "
-    Public Function isLocked() As Boolean Implements Helper.ILockable.isLocked
+    Public Function isLocked() As Boolean Implements ILockable.isLocked
       ' Locked and done are the same condition here. The match uses the same pattern as
       ' CheckStatusBeforeEditing and MarkedAsDone.
       Return _updatedBy.MatchesRegExp("DONE", True)
     End Function
 
-    Public Function isLockedBy() As String Implements Helper.ILockable.isLockedBy
+    Public Function isLockedBy() As String Implements ILockable.isLockedBy
       Return String.Empty
     End Function
-    Public Function isLockedsomeWhereInFamily() As Boolean Implements Helper.ILockable.isLockedsomeWhereInFamily
+    Public Function isLockedsomeWhereInFamily() As Boolean Implements ILockable.isLockedsomeWhereInFamily
       Return False
     End Function
-    Public Function LockingMessage() As String Implements Helper.ILockable.LockingMessage
+    Public Function LockingMessage() As String Implements ILockable.LockingMessage
       Return String.Format("Employee Appraisal has been locked by")
     End Function
-    Public Function LockMe() As Boolean Implements Helper.ILockable.LockMe
+    Public Function LockMe() As Boolean Implements ILockable.LockMe
       Return False
     End Function
-    Public Function LockMyFamily() As Boolean Implements Helper.ILockable.LockMyFamily
+    Public Function LockMyFamily() As Boolean Implements ILockable.LockMyFamily
       Return True
     End Function
 #End Region

@@ -256,7 +256,7 @@ Public Class EADInfoList : Inherits ReadOnlyListBase(Of EADInfoList, EADInfo) : 
   Public Shared Function GetMyReportDataset() As List(Of DataTable)
     ' Invalidate first so the report reflects the current table rather than the cached copy.
     EADInfoList.InvalidateCache()
-    Dim _EADs As List(Of EADInfo) = EADInfoList.GetEADInfoList.ToList(Of EADInfo)()
+    Dim _EADs As List(Of EADInfo) = EADInfoList.GetEADInfoList.ToList()
     Dim _Shred As New ObjectShredder(Of EADInfo)
     Dim _dts As New List(Of DataTable)
     _dts.Add(_Shred.Shred(_EADs, Nothing, LoadOption.OverwriteChanges))
@@ -397,31 +397,31 @@ Public Class EADInfoList : Inherits ReadOnlyListBase(Of EADInfoList, EADInfo) : 
 #End Region
 
 #Region " EF, IQueryWorkSheet "
-  Public Function CommandOf(ByVal shortcut As String) As String Implements Helper.IQueryWorkSheet.CommandOf
+  Public Function CommandOf(ByVal shortcut As String) As String Implements IQueryWorkSheet.CommandOf
     ' "L" is mapped here before falling back to the shared shortcut mapping.
     If shortcut = "L" Then Return "Lock"
     Return Helper.Action.CommandOf(shortcut)
   End Function
-  Public Function ExtendedDescriptn() As String Implements Helper.IQueryWorkSheet.ExtendedDescriptn
+  Public Function ExtendedDescriptn() As String Implements IQueryWorkSheet.ExtendedDescriptn
     Return String.Empty
   End Function
-  Public Function IconName() As String Implements Helper.IQueryWorkSheet.IconName
+  Public Function IconName() As String Implements IQueryWorkSheet.IconName
     Return "EAD"
   End Function
-  Public Function IsolatedFileName() As String Implements Helper.IQueryWorkSheet.IsolatedFileName
+  Public Function IsolatedFileName() As String Implements IQueryWorkSheet.IsolatedFileName
     Return "EmployeeAppraisal_Details"
   End Function
-  Public Function myCommands() As String() Implements Helper.IQueryWorkSheet.myCommands
+  Public Function myCommands() As String() Implements IQueryWorkSheet.myCommands
     Return {"Amend", "|", "Lock", "|", "Document"}
   End Function
-  Public Function myFullName() As String Implements Helper.IQueryWorkSheet.myFullName
+  Public Function myFullName() As String Implements IQueryWorkSheet.myFullName
     Return Me.GetType.ToClassSchemaName
   End Function
-  Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements Helper.IQueryWorkSheet.PostRevision
+  Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements IQueryWorkSheet.PostRevision
     Return 0
   End Function
 
-  Public Sub UnlockAll() Implements Helper.IQueryWorkSheet.UnlockAll
+  Public Sub UnlockAll() Implements IQueryWorkSheet.UnlockAll
 
   End Sub
 #End Region

@@ -540,7 +540,7 @@ DELETE velvatix_HR_APPRDET<%= _DTB %> WHERE APPRAISAL_NO=<%= criteria._appraisal
 #End Region
 
 #Region "IDocLinks"
-    Public Function GetMyReportDataset() As List(Of DataTable) Implements IDocLink.GetMyReportDataset
+    Public Function GetMyReportDataset() As List(Of DataTable)
 
         Dim myTables As New List(Of DataTable)
         Dim tbl As DataTable

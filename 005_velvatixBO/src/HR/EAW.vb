@@ -669,7 +669,7 @@ Public Class EAWInfo
         End Get
     End Property
 
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         EAWInfoList.InvalidateCache()
     End Sub
 

@@ -265,7 +265,7 @@ Namespace HR
       If CATMAPInfoList.ContainsCode(oField) Then
         ValidationRules.AddRule(AddressOf BO.LKUInfoList.ContainsLiveCode, oField.FieldName, 2)
       ElseIf oField.FieldName = "EmplCode" Then
-        ValidationRules.AddRule(AddressOf BO.EMPInfoList.ContainsCode, "EmplCode", 1)
+        ValidationRules.AddRule(AddressOf EMPInfoList.ContainsCode, "EmplCode", 1)
 
       End If
     Next

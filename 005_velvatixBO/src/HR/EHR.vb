@@ -830,7 +830,7 @@ Namespace HR
 		Public Shared Function KeyDuplicated(ByVal pPageNo As Integer) As Boolean
 			' --------------------------------------------------------------------------------
 
-			Dim strSQL As String = <SqlText>SELECT COUNT(*) FROM velvatix_HR_EMPL_HEALTH WHERE DTB='<%= Context.velvatixContext.CurrentUserCode.Replace("'", "''") %>' AND PAGE_NO=<%= pPageNo %></SqlText>.Value.Trim
+			Dim strSQL As String = <SqlText>SELECT COUNT(*) FROM velvatix_HR_EMPL_HEALTH WHERE DTB='<%= Context.velvatixContext.CurrentBECode.Replace("'", "''") %>' AND PAGE_NO=<%= pPageNo %></SqlText>.Value.Trim
 			' The count is read straight from the database, unlike Exists, which uses the cache.
 			Return (SQLCommander.GetScalarInteger(strSQL, "") > 0)
 
@@ -857,7 +857,7 @@ Namespace HR
 		Public Function myCommands() As String() Implements IGenPartObject.myCommands
 			' -----------------------------------------------------------------------------
 
-			Return Action.StandardReferenceCommands
+			Return Helper.Action.StandardReferenceCommands
 		End Function
 
 		Public Function myFullName() As String Implements IGenPartObject.myFullName

@@ -1208,7 +1208,7 @@ DELETE velvatix_HR_EMPL_CONTRACT_EXT WHERE DTB='<%= _DTB %>' AND CTR_NO=@CONTRAC
 
   End Function
 
-  Public Function CloneBO(ByVal newId As String) As Object Implements IGenPart.CloneBO
+  Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.CloneBO
 
     Return CloneELC(newId)
 
@@ -1327,7 +1327,7 @@ DELETE velvatix_HR_EMPL_CONTRACT_EXT WHERE DTB='<%= _DTB %>' AND CTR_NO=@CONTRAC
     Save()
     ' The Else binds to the inner If, so nothing is logged unless auditing for contracts is on.
     ' When it is, "Lock" or "UnLock" is logged after the save.
-    If AUDInfo.GetAUDInfo.AudELC Then If Suspend = "S" Then Log(Me, "Lock") Else Log(Me, "UnLock")
+    If AUDInfo.GetAUDInfo.AudELC Then If Suspend = "S" Then ALOG.Log(Me, "Lock") Else ALOG.Log(Me, "UnLock")
   End Sub
 
 #End Region

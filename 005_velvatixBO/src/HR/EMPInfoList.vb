@@ -16,7 +16,7 @@ Namespace HR
     <Serializable()> _
     Public Class EMPInfoList
         Inherits ReadOnlyListBase(Of EMPInfoList, EMPInfo)
-        Implements velvatix.Helper.IQueryWorkSheet
+        Implements IQueryWorkSheet
 #Region " Shared Factory Methods "
         ''' <summary>
         ''' The full cache and the dictionary built from it hold the same EMPInfo instances.
@@ -275,30 +275,30 @@ Namespace HR
             End If
             Return _emplDic
         End Function
-        Public Function CommandOf(ByVal shortcut As String) As String Implements Helper.IQueryWorkSheet.CommandOf
+        Public Function CommandOf(ByVal shortcut As String) As String Implements IQueryWorkSheet.CommandOf
             ' "L" maps to Lock here. All other shortcuts use the shared mapping.
             If shortcut = "L" Then Return "Lock"
             Return velvatix.Helper.Action.CommandOf(shortcut)
         End Function
-        Public Function ExtendedDescriptn() As String Implements Helper.IQueryWorkSheet.ExtendedDescriptn
+        Public Function ExtendedDescriptn() As String Implements IQueryWorkSheet.ExtendedDescriptn
             Return String.Empty
         End Function
-        Public Function IconName() As String Implements Helper.IQueryWorkSheet.IconName
+        Public Function IconName() As String Implements IQueryWorkSheet.IconName
             Return "EMP"
         End Function
-        Public Function IsolatedFileName() As String Implements Helper.IQueryWorkSheet.IsolatedFileName
+        Public Function IsolatedFileName() As String Implements IQueryWorkSheet.IsolatedFileName
             Return "EmployeeList"
         End Function
-        Public Function myCommands() As String() Implements Helper.IQueryWorkSheet.myCommands
+        Public Function myCommands() As String() Implements IQueryWorkSheet.myCommands
             Return {"Create", "Amend", "Delete", "|", "Document"}
         End Function
-        Public Function myFullName() As String Implements Helper.IQueryWorkSheet.myFullName
+        Public Function myFullName() As String Implements IQueryWorkSheet.myFullName
             Return Me.GetType.ToClassSchemaName
         End Function
-        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object
+        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements IQueryWorkSheet.PostRevision
             Return 0
         End Function
-        Public Sub UnlockAll()
+        Public Sub UnlockAll() Implements IQueryWorkSheet.UnlockAll
         End Sub
 #End Region
     End Class

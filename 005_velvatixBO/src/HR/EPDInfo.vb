@@ -113,7 +113,7 @@ Namespace HR
         End Get
     End Property
 
-    Public ReadOnly Property Description() As String Implements Helper.IInfo.myInfo
+    Public ReadOnly Property Description() As String Implements Helper.IInfo.Description
         Get
             Return _source
         End Get
@@ -121,7 +121,7 @@ Namespace HR
 #End Region
 
 #Region "TU"
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         EPDInfoList.InvalidateCache()
     End Sub
 

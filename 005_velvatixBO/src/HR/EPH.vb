@@ -548,7 +548,7 @@ Namespace HR
             End Get
         End Property
 
-        Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+        Public Sub InvalidateCache()
             EPHInfoList.InvalidateCache()
         End Sub
 

@@ -1973,7 +1973,7 @@ WHERE p.JRNAL_NO=<%= criteria._jrnalNo %> AND p.JRNAL_LINE=<%= criteria._jrnalLi
 #End Region
 
 #Region " IpbsBaseBO implementation "
-    Public Function CloneBO(newId As String) As Object Implements IpbsBaseBO.CloneBO
+    Public Function CloneBO(newId As String) As Object Implements IGenPartObject.CloneBO
         ' newId is not used; the clone gets its key on insert.
         Return CloneEPR(newId)
     End Function
@@ -1992,7 +1992,7 @@ WHERE p.JRNAL_NO=<%= criteria._jrnalNo %> AND p.JRNAL_LINE=<%= criteria._jrnalLi
 
 #Region " Interface implementables "
 
-    Function myCommands() As String() Implements IDocLink.myCommands
+    Function myCommands() As String() Implements IGenPartObject.myCommands
         ' The list is the standard reference commands, then a separator, then Approve.
         Dim retval = velvatix.Helper.Action.StandardReferenceCommands.ToList
         retval.Add("Seperator")
@@ -2000,15 +2000,15 @@ WHERE p.JRNAL_NO=<%= criteria._jrnalNo %> AND p.JRNAL_LINE=<%= criteria._jrnalLi
         Return retval.ToArray()
     End Function
 
-    Function myFullName() As String Implements IDocLink.myFullName
+    Function myFullName() As String Implements IGenPartObject.myFullName
         Return GetType(EPR).ToString
     End Function
 
-    Function myName() As String Implements IDocLink.myName
+    Function myName() As String Implements IGenPartObject.myName
         Return GetType(EPR).ToString.Leaf
     End Function
 
-    Function myQueryList() As System.Collections.IList Implements IDocLink.myQueryList
+    Function myQueryList() As System.Collections.IList Implements IGenPartObject.myQueryList
         ' Lists every payroll line of the same employee.
         Return EPRInfoList.GetEPRInfoList().Where(Function(info) info.EmplCode = _emplCode).ToList
     End Function
@@ -2016,13 +2016,13 @@ WHERE p.JRNAL_NO=<%= criteria._jrnalNo %> AND p.JRNAL_LINE=<%= criteria._jrnalLi
 #End Region
 
 #Region " Get_DOL_Reference "
-    Function Get_DOL_Reference() As String
+    Function Get_DOL_Reference() As String Implements IDocLink.Get_DOL_Reference
         Return String.Format("{0}#{1}", GetType(EPR).ToString.Leaf(), _treference)
     End Function
 #End Region
 
 #Region " Get_TransType"
-    Function Get_TransType() As String
+    Function Get_TransType() As String Implements IDocLink.Get_TransType
         Return GetType(EPR).ToString.Leaf()
     End Function
 #End Region
@@ -2040,7 +2040,7 @@ WHERE p.JRNAL_NO=<%= criteria._jrnalNo %> AND p.JRNAL_LINE=<%= criteria._jrnalLi
         PropertyHasChanged("EntryBy")
     End Sub
 
-    Public Sub UnApprove() Implements ILockable.UnApprove
+    Public Sub UnApprove()
         If Not isLocked() Then Exit Sub
         ' Clearing the poster unlocks the line. The posted date is set to today rather than
         ' cleared.

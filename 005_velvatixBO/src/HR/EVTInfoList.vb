@@ -162,7 +162,7 @@ Namespace HR
         Public Shared Function ContainsCode(ByVal Target As Object, ByVal e As Csla.Validation.RuleArgs) As Boolean
 
             ' Reads the checked property by name through late binding.
-            Dim value As String = CStr(CallByName(Target, e.PropertyName, vbGetProperty))
+            Dim value As String = CStr(CallByName(Target, e.PropertyName, CallType.Get))
 
             ' Empty passes here, so whether a value is required is left to other rules.
             If String.IsNullOrEmpty(value) Then

@@ -366,7 +366,7 @@ Namespace HR
             ' for the current entity.
             _info = Nothing
         End Sub
-        Public Sub InvalidateCache1() Implements IInfo.InvalidateCache
+        Public Sub InvalidateCache1()
             InvalidateCache()
         End Sub
         ''' <summary>

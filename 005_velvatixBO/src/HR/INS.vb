@@ -824,14 +824,14 @@ Public Class INS
   Public Function myQueryList() As System.Collections.IList Implements Helper.IGenPartObject.myQueryList
     Return INSInfoList.GetINSInfoList
   End Function
-  Public Function Get_DOL_Reference() As String Implements Common.IDocLink.Get_DOL_Reference
+  Public Function Get_DOL_Reference() As String Implements IDocLink.Get_DOL_Reference
     ' The reference is the type leaf followed by "#" and the employee code. All insurance records
     ' of one employee share the same document link.
     Return String.Format("{0}#{1}", _
                          Me.GetType.ToString.Leaf, _
                          _emplCode)
   End Function
-  Public Function Get_TransType() As String Implements Common.IDocLink.Get_TransType
+  Public Function Get_TransType() As String Implements IDocLink.Get_TransType
     Return String.Format(Me.GetType.ToString.Leaf)
   End Function
 #End Region

@@ -299,7 +299,7 @@ Namespace HR
             End Get
         End Property
 
-        Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+        Public Sub InvalidateCache()
             ' This clears the shared list for all records, not just this one.
             INSInfoList.InvalidateCache()
         End Sub
@@ -383,7 +383,7 @@ Namespace HR
             Dim shredder As New ObjectShredder(Of INSInfo)
             Dim tables As New List(Of DataTable)
             ' One table is built, with one column per public property of INSInfo.
-            tables.Add(shredder.Shred(l, Nothing, Data.LoadOption.OverwriteChanges))
+            tables.Add(shredder.Shred(l, Nothing, System.Data.LoadOption.OverwriteChanges))
             Return tables
         End Function
 

@@ -384,7 +384,7 @@ End Function
 
     End Function
 
-    Public Function Get_TransType() As String Implements velvatix.Helper.IDocLink.Get_TransType
+    Public Function Get_TransType() As String Implements IDocLink.Get_TransType
 
         Return GetType(CDD).ToString.Leaf()
 
@@ -394,7 +394,7 @@ End Class
 
 <Serializable()> Public Class ITVInfoList
     Inherits Csla.ReadOnlyListBase(Of ITVInfoList, ITVInfo)
-    Implements velvatix.Helper.IQueryWorkSheet
+    Implements IQueryWorkSheet
     Private Const _SUNTB As String = ""
     Private Shared _DTB As String = String.Empty
     Private Shared _lockObj As Object = New Object()
@@ -463,7 +463,7 @@ End Class
     End Function
 #End If
 
-    Public Function GetDataset() As List(Of Data.DataTable) Implements velvatix.Helper.IQueryWorkSheet.GetDataset
+    Public Function GetDataset() As List(Of Data.DataTable)
 
         Dim myItems As List(Of ITVInfo) = (From p In Me).ToList
         Dim myData As New ObjectShredder(Of ITVInfo)
@@ -731,7 +731,7 @@ End Class
 
 #Region " Implement IQueryWorkSheet "
 
-    Public Function CommandOf(ByVal shortcut As String) As String Implements Helper.IQueryWorksheet.CommandOf
+    Public Function CommandOf(ByVal shortcut As String) As String Implements IQueryWorkSheet.CommandOf
 
         ' "L" maps to "Lock"; every other shortcut is resolved by Action.CommandOf.
         If shortcut = "L" Then
@@ -744,25 +744,25 @@ End Class
 
     End Function
 
-    Public Function ExtendedDescriptn() As String Implements Helper.IQueryWorksheet.ExtendedDescriptn
+    Public Function ExtendedDescriptn() As String Implements IQueryWorkSheet.ExtendedDescriptn
 
         Return String.Empty
 
     End Function
 
-    Public Function IconName() As String Implements Helper.IQueryWorksheet.IconName
+    Public Function IconName() As String Implements IQueryWorkSheet.IconName
 
         Return "ITV"
 
     End Function
 
-    Public Function IsolatedFileName() As String Implements Helper.IQueryWorksheet.IsolatedFileName
+    Public Function IsolatedFileName() As String Implements IQueryWorkSheet.IsolatedFileName
 
         Return "Interviews"
 
     End Function
 
-    Public Function myCommands() As String() Implements Helper.IQueryWorksheet.myCommands
+    Public Function myCommands() As String() Implements IQueryWorkSheet.myCommands
 
         Return New String() _
       {"Create", "Amend", "Delete", "|", PCMAction._Finish, "CancelInterview", _
@@ -770,19 +770,19 @@ End Class
 
     End Function
 
-    Public Function myFullName() As String Implements Helper.IQueryWorksheet.myFullName
+    Public Function myFullName() As String Implements IQueryWorkSheet.myFullName
 
         Return Me.GetType.ToClassSchemaName
 
     End Function
 
-    Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements Helper.IQueryWorksheet.PostRevision
+    Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements IQueryWorkSheet.PostRevision
 
         Return 0
 
     End Function
 
-    Public Sub UnlockAll() Implements Helper.IQueryWorksheet.UnlockAll
+    Public Sub UnlockAll() Implements IQueryWorkSheet.UnlockAll
 
 
     End Sub

@@ -719,7 +719,7 @@ Namespace HR
         ''' CInt throws InvalidCastException when _itvNo is empty, as it is on a blank or newly
         ''' created line.
         ''' </summary>
-        Public Function GetHeaderInfo() As ITVInfo Implements IDocLink.GetHeaderInfo
+        Public Function GetHeaderInfo() As ITVInfo
             Return ITVInfoList.GetITVInfo(CInt(_itvNo))
         End Function
 
@@ -945,7 +945,7 @@ Namespace HR
         ''' <summary>
         ''' Any instance can clear the shared cache of the whole list.
         ''' </summary>
-        Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+        Public Sub InvalidateCache()
             IVDInfoList.InvalidateCache()
         End Sub
 
@@ -1004,7 +1004,7 @@ Namespace HR
         ''' <summary>
         ''' The same integer conversion rule as IVD: an empty interview number throws.
         ''' </summary>
-        Public Function GetHeaderInfo() As ITVInfo Implements IDocLink.GetHeaderInfo
+        Public Function GetHeaderInfo() As ITVInfo
             Return ITVInfoList.GetITVInfo(CInt(_itvNo))
         End Function
 

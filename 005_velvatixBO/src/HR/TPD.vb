@@ -723,7 +723,7 @@ Namespace HR
 
 #Region " Cloning "
 
-    Public Function CloneBO(ByVal newId As String) As Object
+    Public Function CloneBO(ByVal newId As String) As Object Implements Helper.IGenPartObject.CloneBO
 
         Dim mks As System.Text.RegularExpressions.MatchCollection = _
                System.Text.RegularExpressions.Regex.Matches(newId, "(?<=[\:])[^\:]*|^[^\:]*")

@@ -227,7 +227,7 @@ Public Class TPDInfo
     ''' <summary>
     ''' Clears the shared list for every line, not just this one.
     ''' </summary>
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         TPDInfoList.InvalidateCache()
     End Sub
 #End Region ' Business Methods

@@ -12,7 +12,7 @@ Namespace HR
 ''' </summary>
 <Serializable()> Public Class TSAInfo
     Inherits ReadOnlyBase(Of TSAInfo)
-    Implements System.IComparable, velvatix.Helper.IInfo, velvatix.BO.IDocLink, velvatix.Helper.IApprovable, velvatix.Helper.ILockable
+    Implements System.IComparable, velvatix.Helper.IInfo, velvatix.BO.IDocLink, velvatix.Helper.IApprovable, ILockable
 #Region " Constructors (private) "
     ''' <summary>
     ''' Leaves the period empty, so any call that builds SQL from the period throws on this object.
@@ -644,7 +644,7 @@ Namespace HR
             Return _name
         End Get
     End Property
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
     End Sub
 #End Region
 
@@ -1402,7 +1402,7 @@ WHERE SITE='TSM' AND PERIOD=]]><%= SqlPeriod() %><![CDATA[ AND EMPL_CODE=']]><%=
     ''' 'Approved.LR' leave lines are untouched. No status check is made first, so calling this on a
     ''' month with nothing approved changes no rows.
     ''' </summary>
-    Public Sub UnApprove() Implements IApprovable.UnApprove
+    Public Sub UnApprove()
         Dim note As String = String.Empty
         ClassSchema(Of TSH).SetSubData("_apprNotes", String.Empty, note)
         Dim aStr As String = <Script><![CDATA[
@@ -1460,7 +1460,7 @@ UPDATE velvatix_HR_TIMESHEET]]><%= Context.velvatixContext.CurrentBECode %><![CD
         Return SQLCommander.RunInsertUpdate(isLockedMe, "", 0) > 0
     End Function
 
-    Public Function UnLockMe() As Boolean Implements ILockable.UnLockMe
+    Public Function UnLockMe() As Boolean
         Dim emplCode As String = Me._emplCode
         Dim period As String = Me._period
         ' Writes a space into the flag position with the same three-character prefix rule as

@@ -157,7 +157,7 @@ Namespace HR
             Return SQLCommander.GetScalarString(strSQL, "")
         End Function
 
-        Public Function IsShowColumn(ByVal DIndex As Integer) As Boolean Implements IQueryWorkSheet.IsShowColumn
+        Public Function IsShowColumn(ByVal DIndex As Integer) As Boolean
             ' Columns run from 1 to 31, but a shorter timesheet month hides the trailing columns
             ' that fall past its last day.
             Dim LastDate As Date = Me._startDate.Date.AddMonths(1).AddDays(-1)
@@ -165,17 +165,17 @@ Namespace HR
             Return (TheDate <= LastDate AndAlso TheDate >= Me._startDate.Date)
         End Function
 
-        Public Function DateOfColumn(ByVal DIndex As Integer) As Date Implements IQueryWorkSheet.DateOfColumn
+        Public Function DateOfColumn(ByVal DIndex As Integer) As Date
             ' An index outside 1..31 yields Date.MinValue, which IsShowColumn then reports as
             ' hidden.
             Return If(DIndex <= 31 AndAlso DIndex >= 1, Me._startDate.Date.AddDays(DIndex - 1), Nothing)
         End Function
 
-        Public Function IsWorkingDay(ByVal DIndex As Integer) As Boolean Implements IQueryWorkSheet.IsWorkingDay
+        Public Function IsWorkingDay(ByVal DIndex As Integer) As Boolean
             Return WorkingDay.IsWorkingDay(DateOfColumn(DIndex))
         End Function
 
-        Public Function DayOfWeek(ByVal DIndex As Integer) As System.DayOfWeek Implements IQueryWorkSheet.DayOfWeek
+        Public Function DayOfWeek(ByVal DIndex As Integer) As System.DayOfWeek
             Dim tmpDate As Date = DateOfColumn(DIndex)
             Return tmpDate.DayOfWeek
         End Function

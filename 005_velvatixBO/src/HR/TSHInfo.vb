@@ -448,7 +448,7 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
             Return True
         End Function
 
-        Public Function UnLockMe() As Boolean Implements ILockable.UnLockMe
+        Public Function UnLockMe() As Boolean
             ' The first three characters of UPDATED_BY are kept and a space is appended. The
             ' result is True only when at least one row was updated.
             Dim sql As String = <Script>UPDATE velvatix_HR_TIMESHEET<%= Context.velvatixContext.CurrentBECode %> SET UPDATED_BY=SUBSTRING(UPDATED_BY, 1, 3) + ' ' WHERE LINE_NO='<%= _lineNo %>'</Script>.Value.Trim
@@ -511,7 +511,7 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
             Return result
         End Function
 
-        Public Function GetDataset() As System.Collections.Generic.List(Of System.Data.DataTable) Implements IQueryWorkSheet.GetDataset
+        Public Function GetDataset() As System.Collections.Generic.List(Of System.Data.DataTable)
             Dim lst As List(Of TSHInfo) = Me.ToList
             Dim shredder As New ObjectShredder(Of TSHInfo)
             Dim result As New List(Of DataTable)
@@ -737,7 +737,7 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
             Return Me.GetType().ToClassSchemaName()
         End Function
 
-        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object
+        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements IQueryWorkSheet.PostRevision
             Return 0
         End Function
 

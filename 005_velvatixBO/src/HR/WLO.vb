@@ -18,7 +18,7 @@ Namespace HR
 		Inherits BusinessBase(Of WLO)
         Implements IGenPartObject
         Implements IComparable
-        Implements velvatix.getDolLink.IDocLink
+        Implements IDocLink
 
 
         ''' <summary>
@@ -657,7 +657,7 @@ Namespace HR
 		Private Sub DataPortal_Fetch(ByVal criteria As Criteria)
 
 			Using ctx As ContextManager(Of HRMDataContext) = ContextManager(Of HRMDataContext).GetDataContext
-				Dim rec As velvatix.BO.DataAccess.velvatix_HR_WLO
+				Dim rec As velvatix_HR_WLO
 				' If no row matches, the fields keep their empty defaults and the object is still
 				' returned. If several rows match, the last one read wins. Only DTB and the code
 				' are filtered here.
@@ -870,11 +870,11 @@ Namespace HR
 #End Region
 
 
-        Public Function Get_DOL_Reference() As String Implements velvatix.getDolLink.IDocLink.Get_DOL_Reference
+        Public Function Get_DOL_Reference() As String Implements IDocLink.Get_DOL_Reference
             Return String.Format("{0}#{1}", Me.GetType.ToString.Leaf, _wloId)
         End Function
 
-        Public Function Get_TransType() As String Implements velvatix.getDolLink.IDocLink.Get_TransType
+        Public Function Get_TransType() As String Implements IDocLink.Get_TransType
             Return String.Format(Me.GetType.ToString.Leaf)
         End Function
     End Class

@@ -235,7 +235,7 @@ Namespace HR
         End Get
     End Property
 
-    Public Sub InvalidateCache() Implements Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         WLOInfoList.InvalidateCache()
     End Sub
 
@@ -444,7 +444,7 @@ Namespace HR
 
     End Function
 
-    Public ReadOnly Property Text() As String Implements Helper.IInfo.Text
+    Public ReadOnly Property Text() As String Implements Helper.ITreeNode(Of WLOInfo).Text
         Get
             ' Shown as "code - description".
             Return String.Format("{0} - {1}", _wloId, _descriptn)
@@ -686,7 +686,7 @@ End Class
 
             Dim q As IQueryable(Of velvatix_HR_WLO) = ctx.DataContext.velvatix_HR_WLOs.Where(Function(_WLO) _WLO.DTB = _DTB)
 
-            For Each data In q
+            For Each data As velvatix_HR_WLO In q
                 Dim bo As WLOInfo = WLOInfo.GetWLOInfo(data)
                 Me.Add(bo)
             Next

@@ -52,7 +52,7 @@ Public Class EEVInfoList
         Return retValue
     End Function
 
-    Public Function GetDataset() As List(Of System.Data.DataTable) Implements SatWorkBench.IQueryWorkSheet.GetDataset
+    Public Function GetDataset() As List(Of System.Data.DataTable)
         Dim full As List(Of EEVInfo) = Me.ToList
         ' Stops here because an empty list would leave the IN () lists below with no values.
         If full.Count = 0 Then ExceptionThower.BusinessRuleStop(velvatix.Helper.SatResourceProxy.ResStr("The list is empty"))

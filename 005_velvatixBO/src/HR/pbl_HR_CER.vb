@@ -781,7 +781,7 @@ Public Function CompareTo(ByVal IDObject As Object) As Integer Implements ICompa
 			End Get
 		End Property
 
-		Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+		Sub InvalidateCache()
 			CERInfoList.InvalidateCache
 		End Sub
 #End Region

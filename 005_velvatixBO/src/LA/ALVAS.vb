@@ -1,13 +1,13 @@
 Imports velvatix.Helper
 Namespace LA
 ''' <summary>
-''' One row of account reconciliation data. The protected constructor and Friend fields mean rows
+''' One row of account reconciliation data. The Friend constructor and fields mean rows
 ''' are built and filled inside this assembly.
 ''' </summary>
 Public Class ALVAS
 
 
-    Protected Sub New()
+    Friend Sub New()
 
     End Sub
 

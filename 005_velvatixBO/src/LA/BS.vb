@@ -595,7 +595,7 @@ Public Class BSInfo
     End Function
 
 
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         ' Clears the shared list for all callers, not just this item.
         BSInfoList.InvalidateCache()
     End Sub

@@ -398,7 +398,7 @@ Namespace LA
             End Get
         End Property
 
-        Public ReadOnly Property Status As Byte Implements velvatix.Helper.IInfo.Status
+        Public ReadOnly Property Status As Byte
             Get
                 ' Currencies carry no status, so this is always 0.
                 Return 0

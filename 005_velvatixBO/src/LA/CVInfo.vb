@@ -46,7 +46,7 @@ Partial Public Class CVInfo
     ''' in GetIdValue.
     ''' </summary>
     <System.ComponentModel.DataObjectField(True, False)> _
-    Public ReadOnly Property Period() As SmartPeriod Implements ICurrencyConverter.Period
+    Public ReadOnly Property Period() As SmartPeriod
         Get
             Return Me._period
         End Get
@@ -60,20 +60,20 @@ Partial Public Class CVInfo
     End Property
 
     <System.ComponentModel.DataObjectField(True, False)> _
-    Public ReadOnly Property FromAcct() As String Implements ICurrencyConverter.FromAcct
+    Public ReadOnly Property FromAcct() As String
         Get
             Return Me._fromAcct
         End Get
     End Property
 
     <System.ComponentModel.DataObjectField(True, False)> _
-    Public ReadOnly Property ToAcct() As String Implements ICurrencyConverter.ToAcct
+    Public ReadOnly Property ToAcct() As String
         Get
             Return Me._toAcct
         End Get
     End Property
 
-    Public ReadOnly Property Name() As String Implements ICurrencyConverter.Name
+    Public ReadOnly Property Name() As String
         Get
             Return Me._name
         End Get
@@ -85,61 +85,61 @@ Partial Public Class CVInfo
         End Get
     End Property
 
-    Public ReadOnly Property Rate() As Decimal Implements ICurrencyConverter.Rate
+    Public ReadOnly Property Rate() As Decimal
         Get
             Return Me._rate
         End Get
     End Property
 
-    Public ReadOnly Property Rate2() As Decimal Implements ICurrencyConverter.Rate2
+    Public ReadOnly Property Rate2() As Decimal
         Get
             Return Me._rate2.Float
         End Get
     End Property
 
-    Public ReadOnly Property Rate3() As Decimal Implements ICurrencyConverter.Rate3
+    Public ReadOnly Property Rate3() As Decimal
         Get
             Return Me._rate3.Float
         End Get
     End Property
 
-    Public ReadOnly Property Rate4() As Decimal Implements ICurrencyConverter.Rate4
+    Public ReadOnly Property Rate4() As Decimal
         Get
             Return Me._rate4.Float
         End Get
     End Property
 
-    Public ReadOnly Property Rate5() As Decimal Implements ICurrencyConverter.Rate5
+    Public ReadOnly Property Rate5() As Decimal
         Get
             Return Me._rate5.Float
         End Get
     End Property
 
-    Public ReadOnly Property Rate6() As Decimal Implements ICurrencyConverter.Rate6
+    Public ReadOnly Property Rate6() As Decimal
         Get
             Return Me._rate6.Float
         End Get
     End Property
 
-    Public ReadOnly Property Currency() As String Implements ICurrencyConverter.Currency
+    Public ReadOnly Property Currency() As String
         Get
             Return Me._currency
         End Get
     End Property
 
-    Public ReadOnly Property NetAcctReal() As String Implements ICurrencyConverter.NetAcctReal
+    Public ReadOnly Property NetAcctReal() As String
         Get
             Return Me._netAcctReal
         End Get
     End Property
 
-    Public ReadOnly Property LossAcctReal() As String Implements ICurrencyConverter.LossAcctReal
+    Public ReadOnly Property LossAcctReal() As String
         Get
             Return Me._lossAcctReal
         End Get
     End Property
 
-    Public ReadOnly Property GainAcctReal() As String Implements ICurrencyConverter.GainAcctReal
+    Public ReadOnly Property GainAcctReal() As String
         Get
             Return Me._gainAcctReal
         End Get
@@ -148,31 +148,31 @@ Partial Public Class CVInfo
     ''' <summary>
     ''' Falls back to the CNInfo entry of the same code, looked up on every read.
     ''' </summary>
-    Public ReadOnly Property NetAcctNonReal() As String Implements ICurrencyConverter.NetAcctNonReal
+    Public ReadOnly Property NetAcctNonReal() As String
         Get
             Return Nz(Me._netAcctNonReal, CNInfoList.GetCNInfo(Me._code).NetAcctNonReal)
         End Get
     End Property
 
-    Public ReadOnly Property LossAcctNonReal() As String Implements ICurrencyConverter.LossAcctNonReal
+    Public ReadOnly Property LossAcctNonReal() As String
         Get
             Return Nz(Me._lossAcctNonReal, CNInfoList.GetCNInfo(Me._code).LossAcctNonReal)
         End Get
     End Property
 
-    Public ReadOnly Property GainAcctNonReal() As String Implements ICurrencyConverter.GainAcctNonReal
+    Public ReadOnly Property GainAcctNonReal() As String
         Get
             Return Nz(Me._gainAcctNonReal, CNInfoList.GetCNInfo(Me._code).GainAcctNonReal)
         End Get
     End Property
 
-    Public ReadOnly Property EuroRate() As Decimal Implements ICurrencyConverter.EuroRate
+    Public ReadOnly Property EuroRate() As Decimal
         Get
             Return Me._euroRate
         End Get
     End Property
 
-    Public ReadOnly Property DecPlaces() As String Implements ICurrencyConverter.DecPlaces
+    Public ReadOnly Property DecPlaces() As String
         Get
             Return Me._decPlaces
         End Get

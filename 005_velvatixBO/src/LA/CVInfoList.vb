@@ -44,8 +44,8 @@ Public Class CVInfoList
         End Try
 
         ' Attribute mapping writes each row as a single element with its values as attributes.
-        For Each xColumn As Data.DataColumn In CV_dset.Columns
-            xColumn.ColumnMapping = Data.MappingType.Attribute
+        For Each xColumn As System.Data.DataColumn In CV_dset.Columns
+            xColumn.ColumnMapping = System.Data.MappingType.Attribute
         Next
 
         CV_dset.WriteXml(FileName)

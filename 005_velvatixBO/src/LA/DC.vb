@@ -727,7 +727,7 @@ Namespace LA
         ''' parts are equal.
         ''' </summary>
         Public Function CompareTo(ByVal key As Object) As Integer _
-            Implements IComparable.CompareTo, velvatix.Helper.IInfo.CompareTo
+            Implements IComparable.CompareTo
             'key ave form Docmove is of type string composite
             Dim sKey As String = key.ToString
             Dim _code As String = Regex.Match(sKey, "(?<=[\:])[^\:]*|^[^\:]*").ToString
@@ -893,7 +893,7 @@ Namespace LA
         Public Function CurrencyCode() As String Implements ICurrencyConverter.CurrencyCode
             Return _code
         End Function
-        Public Sub InvalidateCache() Implements ICurrencyConverter.InvalidateCache
+        Public Sub InvalidateCache()
             ' Clears the shared list cache, not just this item.
             DCInfoList.InvalidateCache()
         End Sub

@@ -147,7 +147,7 @@ Public Class ESRInfo
 
 #Region " Invalidate Cache "
 
-  Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+  Public Sub InvalidateCache()
     ESRInfoList.InvalidateCache()
   End Sub
 

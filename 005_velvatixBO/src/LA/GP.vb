@@ -55,7 +55,7 @@ Namespace LA
     Private _forexDifferences As String
     Private _converter As ICurrencyConverter
 
-    Public Property ForexDifference As Boolean Implements velvatix.BO.ICurrencyConvertable.ForexDifference
+    Public Property ForexDifference As Boolean
         Get
             ' Only "Y", ignoring case and surrounding spaces, counts as on.
             Return _forexDifferences.Trim.ToUpper = "Y"
@@ -185,7 +185,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property TransDate As String Implements velvatix.BO.ICurrencyConvertable.TransDate
+    Public Property TransDate As String
         Get
             Return Me._transDate.Text
         End Get
@@ -204,7 +204,7 @@ Namespace LA
         End Get
     End Property
 
-    Public Property AnalT0 As String Implements velvatix.BO.ICurrencyConvertable.AnalT0
+    Public Property AnalT0 As String
         Get
             Return Me._analT0
         End Get
@@ -220,7 +220,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT1 As String Implements velvatix.BO.ICurrencyConvertable.AnalT1
+    Public Property AnalT1 As String
         Get
             Return Me._analT1
         End Get
@@ -236,7 +236,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT2 As String Implements velvatix.BO.ICurrencyConvertable.AnalT2
+    Public Property AnalT2 As String
         Get
             Return Me._analT2
         End Get
@@ -252,7 +252,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT3 As String Implements velvatix.BO.ICurrencyConvertable.AnalT3
+    Public Property AnalT3 As String
         Get
             Return Me._analT3
         End Get
@@ -268,7 +268,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT4 As String Implements velvatix.BO.ICurrencyConvertable.AnalT4
+    Public Property AnalT4 As String
         Get
             Return Me._analT4
         End Get
@@ -284,7 +284,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT5 As String Implements velvatix.BO.ICurrencyConvertable.AnalT5
+    Public Property AnalT5 As String
         Get
             Return Me._analT5
         End Get
@@ -300,7 +300,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT6 As String Implements velvatix.BO.ICurrencyConvertable.AnalT6
+    Public Property AnalT6 As String
         Get
             Return Me._analT6
         End Get
@@ -316,7 +316,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT7 As String Implements velvatix.BO.ICurrencyConvertable.AnalT7
+    Public Property AnalT7 As String
         Get
             Return Me._analT7
         End Get
@@ -332,7 +332,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT8 As String Implements velvatix.BO.ICurrencyConvertable.AnalT8
+    Public Property AnalT8 As String
         Get
             Return Me._analT8
         End Get
@@ -348,7 +348,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property AnalT9 As String Implements velvatix.BO.ICurrencyConvertable.AnalT9
+    Public Property AnalT9 As String
         Get
             Return Me._analT9
         End Get
@@ -363,7 +363,7 @@ Namespace LA
             End If
         End Set
     End Property
-    Public ReadOnly Property CurrencyConverter As ICurrencyConverter Implements velvatix.BO.ICurrencyConvertable.CurrencyConverter
+    Public ReadOnly Property CurrencyConverter As ICurrencyConverter
         Get
             ' The converter is rebuilt only while ForexDifference is on and the code differs. When
             ' it is off, the last converter built, possibly Nothing, is returned.
@@ -376,7 +376,7 @@ Namespace LA
             Return Me._converter
         End Get
     End Property
-    Public Property ConvCode As String Implements velvatix.BO.ICurrencyConvertable.ConvCode
+    Public Property ConvCode As String
         Get
             Return Me._convCode
         End Get
@@ -394,7 +394,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property ConvRate As Decimal Implements velvatix.BO.ICurrencyConvertable.ConvRate
+    Public Property ConvRate As Decimal
         Get
             Return Me._convRate
         End Get
@@ -409,7 +409,7 @@ Namespace LA
 
     Friend _amount As velvatix.Helper.SmartFloat
 
-    Public Property Amount As String Implements velvatix.BO.ICurrencyConvertable.Amount
+    Public Property Amount As String
         Get
 
             ' Always returns the absolute rounded value. The side of the money is carried by D_C
@@ -430,7 +430,7 @@ Namespace LA
     ' Extras
     Private _extDesc0 As String        ' Description   
 
-    Public Property ExtDesc0 As String Implements velvatix.BO.ICurrencyConvertable.ExtDesc0
+    Public Property ExtDesc0 As String
         Get
             Return Me._extDesc0
         End Get
@@ -455,7 +455,7 @@ Namespace LA
     Private _extDescriptn6 As String   ' Extended Description 6 
     Friend _sequenceNumberTaken As Boolean ' indicator if we already took a GNXT number, so we can reuse the same number on posting.
 
-    Public Property ExtDescriptn1 As String Implements velvatix.BO.ICurrencyConvertable.ExtDescriptn1
+    Public Property ExtDescriptn1 As String
         Get
             Return Me._extDescriptn1
         End Get
@@ -470,7 +470,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property ExtDescriptn2 As String Implements velvatix.BO.ICurrencyConvertable.ExtDescriptn2
+    Public Property ExtDescriptn2 As String
         Get
             Return Me._extDescriptn2
         End Get
@@ -485,7 +485,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property ExtDescriptn3 As String Implements velvatix.BO.ICurrencyConvertable.ExtDescriptn3
+    Public Property ExtDescriptn3 As String
         Get
             Return Me._extDescriptn3
         End Get
@@ -500,7 +500,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property ExtDescriptn4 As String Implements velvatix.BO.ICurrencyConvertable.ExtDescriptn4
+    Public Property ExtDescriptn4 As String
         Get
             Return Me._extDescriptn4
         End Get
@@ -515,7 +515,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property ExtDescriptn5 As String Implements velvatix.BO.ICurrencyConvertable.ExtDescriptn5
+    Public Property ExtDescriptn5 As String
         Get
             Return Me._extDescriptn5
         End Get
@@ -530,7 +530,7 @@ Namespace LA
         End Set
     End Property
 
-    Public Property ExtDescriptn6 As String Implements velvatix.BO.ICurrencyConvertable.ExtDescriptn6
+    Public Property ExtDescriptn6 As String
         Get
             Return Me._extDescriptn6
         End Get

@@ -129,7 +129,7 @@ Partial Public Class HPInfo
 
 #Region " Invalidate Cache "
 
-  Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+  Public Sub InvalidateCache()
     HPInfoList.InvalidateCache()
   End Sub
 
@@ -208,7 +208,7 @@ Partial Public Class HPInfo
                       SELECT COUNT(*) FROM <%= ldgTable %> WHERE [JRNAL_NO] = <%= _jrnalNo %> <%= " " %>
                        AND [IN_USE_FLAG] = 'Y' AND [HOLD_OP_ID] &lt;&gt; '<%= velvatix.Helper.Context.velvatixContext.CurrentUserCode.Replace("'", "''") %>'
                            <%= "" %></Script>.Value
-    Dim ret As Boolean = BO.SQLCommander.GetScalarInteger(tmpScript, "") > 0
+    Dim ret As Boolean = Helper.SQLCommander.GetScalarInteger(tmpScript, "") > 0
     ' Another operator holds the journal, so nothing is updated.
     If ret Then
       Return False
@@ -219,7 +219,7 @@ Partial Public Class HPInfo
     ' JRNAL_NO only.
     tmpScript = <Script>
                   UPDATE  <%= ldgTable %> SET [IN_USE_FLAG] = 'Y', <%= " " %> HOLD_OP_ID = '<%= _holdOpId.Replace("'", "''") %>' WHERE [JRNAL_NO] = <%= _jrnalNo %> <%= "" %></Script>.Value
-    BO.SQLCommander.RunInsertUpdate(tmpScript, "", 0)
+    Helper.SQLCommander.RunInsertUpdate(tmpScript, "", 0)
     Return True
   End Function
   Public Function LockMyFamily() As Boolean Implements ILockable.LockMyFamily

@@ -462,7 +462,7 @@ Partial Public Class JILine
     ''' the cache. Otherwise the cached converter is reused while its currency code matches
     ''' _convCode after trimming, and rebuilt when the code changes.
     ''' </summary>
-    Public Function GetCurrencyConverter() As ICurrencyConverter Implements ICurrencyConvertable.GetCurrencyConverter
+    Public Function GetCurrencyConverter() As ICurrencyConverter
         If Not GetJrnalTypeInfo.Conversion Then Return New EmptyConverter(_convCode)
         If _converter Is Nothing OrElse Not _convCode.Trim = _converter.CurrencyCode.Trim Then
             _converter = CNInfoList.GetConverter(_convCode, Me)
@@ -1761,7 +1761,7 @@ Partial Public Class JILine
         End If
     End Sub
 
-    Public Property SourceAmount() As Decimal Implements Helper.iVariableBag.SourceAmount
+    Public Property SourceAmount() As Decimal
         Get
             Return _sourceAmount
         End Get
@@ -1770,7 +1770,7 @@ Partial Public Class JILine
         End Set
     End Property
 
-    Public Property RatioValue() As Decimal Implements Helper.iVariableBag.RatioValue
+    Public Property RatioValue() As Decimal
         Get
             Return _ratioValue
         End Get
@@ -1779,7 +1779,7 @@ Partial Public Class JILine
         End Set
     End Property
 
-    Public ReadOnly Property RatioFilter() As String Implements Helper.iVariableBag.RatioFilter
+    Public ReadOnly Property RatioFilter() As String
         Get
             Return _ratioFilter
         End Get

@@ -800,7 +800,7 @@ Namespace LA
             Return CloneLI(newId)
         End Function
 
-        Public Function getBO1(ByVal id As String) As Object Implements velvatix.Helper.IGenPartObject.getBO1
+        Public Function getBO1(ByVal id As String) As Object
             Return GetBO(id)
         End Function
 

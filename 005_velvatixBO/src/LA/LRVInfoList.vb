@@ -216,7 +216,7 @@ Namespace LA
         ''' </summary>
         Private _endPeriod As New SmartPeriod("C")
 
-        Public Function GetPeriod() As String Implements IQueryWorkSheet.GetPeriod
+        Public Function GetPeriod() As String
             Return _endPeriod.Text
         End Function
 

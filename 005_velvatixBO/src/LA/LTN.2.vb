@@ -311,7 +311,7 @@ Partial Public Class LTNInfo
             Return _descriptn
         End Get
     End Property
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         ' Clears the shared cache, which affects every caller, not just this item.
         LTNInfoList.InvalidateCache()
     End Sub

@@ -1204,7 +1204,7 @@ Namespace LA
             Return New SmartPeriod(_transDate.Date.ToSunPeriod)
         End Function
 
-        Public ReadOnly Property CurrencyConverter() As ICurrencyConverter Implements ICurrencyConvertable.CurrencyConverter
+        Public ReadOnly Property CurrencyConverter() As ICurrencyConverter
             Get
                 ' The converter is cached and rebuilt only when the currency code differs from the
                 ' one it was built for, compared without surrounding spaces.
@@ -1330,7 +1330,7 @@ Namespace LA
 
         ' will be used in loading from LA
 
-        Public Sub CheckStatusBeforeEditing() Implements ILockable.CheckStatusBeforeEditing
+        Public Sub CheckStatusBeforeEditing()
 
             ' Only the status is checked here; the interfaced flag and the entry user count in
             ' isLocked but not in this check.
@@ -1341,7 +1341,7 @@ Namespace LA
 
 #Region " Actions "
 
-        Public Sub Approve(ByVal pNotes As String) Implements ILockable.Approve
+        Public Sub Approve(ByVal pNotes As String)
 
             Const ACTION As String = "Locking"
 
@@ -1370,7 +1370,7 @@ Namespace LA
 
         End Sub
 
-        Public Sub ZClear() Implements ILockable.ZClear
+        Public Sub ZClear()
 
             Const ACTION As String = "UnLocking"
 

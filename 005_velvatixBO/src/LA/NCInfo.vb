@@ -26,13 +26,13 @@ Public Class NCInfo
       End Get
    End Property
    Private _code As String = String.Empty
-   Public ReadOnly Property Code() As String Implements IInfo.LookUp
+   Public ReadOnly Property Code() As String Implements IInfo.Code
       Get
          Return _code
       End Get
    End Property
    Private _lookup As String = String.Empty
-   Public ReadOnly Property LookUp() As String Implements IInfoStatus.LookUp
+   Public ReadOnly Property LookUp() As String Implements IInfo.LookUp
       Get
          Return _lookup
       End Get

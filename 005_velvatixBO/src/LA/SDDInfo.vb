@@ -235,7 +235,7 @@ Public Class SDDInfo
         End Get
     End Property
 
-    Public Sub InvalidateCache() Implements Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         ' This clears the shared list for every business entity, not just this item. The next
         ' GetSDDInfoList call refetches it.
         SDDInfoList.InvalidateCache()

@@ -66,7 +66,7 @@ Namespace Mail
                 Return _code
             End Get
         End Property
-        Public ReadOnly Property Description As String
+        Public ReadOnly Property Description As String Implements IInfo.Description
             Get
                 Return _descriptn
             End Get

@@ -115,7 +115,7 @@ Public Class MCTInfo
 
 #Region " Shared Methods "
 
-  Sub InvalidateCache() Implements Helper.IInfo.InvalidateCache
+  Sub InvalidateCache()
     MCTInfoList.InvalidateCache()
   End Sub
 #End Region

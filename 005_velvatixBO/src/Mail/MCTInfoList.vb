@@ -17,7 +17,7 @@ Public Class MCTInfoList : Inherits ReadOnlyListBase(Of MCTInfoList, MCTInfo)
   Public Shared Function TransferOut(ByVal Code_From As String, _
                                      ByVal Code_To As String, _
                                      ByVal FileName As String) As Integer
-    Dim FC As New Data.DataTable(GetType(velvatix.BO.Mail.MCT).ToString)
+    Dim FC As New System.Data.DataTable(GetType(velvatix.BO.Mail.MCT).ToString)
 
     Dim OA As New Csla.Data.ObjectAdapter
     For Each info As velvatix.BO.Mail.MCTInfo In GetMCTInfoList()
@@ -43,8 +43,8 @@ Public Class MCTInfoList : Inherits ReadOnlyListBase(Of MCTInfoList, MCTInfo)
 
     ' Attribute mapping writes each value as an attribute of its row element instead of a child
     ' element.
-    For Each cln As Data.DataColumn In FC.Columns
-      cln.ColumnMapping = Data.MappingType.Attribute
+    For Each cln As System.Data.DataColumn In FC.Columns
+      cln.ColumnMapping = System.Data.MappingType.Attribute
     Next
     FC.WriteXml(FileName)
 
@@ -52,14 +52,14 @@ Public Class MCTInfoList : Inherits ReadOnlyListBase(Of MCTInfoList, MCTInfo)
 
   End Function
 
-  Public Shared Function GetMyReportDataset() As List(Of Data.DataTable)
+  Public Shared Function GetMyReportDataset() As List(Of System.Data.DataTable)
     ' Drops the cache so the report is built from the stored templates.
     InvalidateCache()
 
     Dim list As List(Of MCTInfo) = GetMCTInfoList().ToList
     Dim ds As New ObjectShredder(Of MCTInfo)
-    Dim dt As New List(Of Data.DataTable)
-    dt.Add(ds.Shred(list, Nothing, Data.LoadOption.OverwriteChanges))
+    Dim dt As New List(Of System.Data.DataTable)
+    dt.Add(ds.Shred(list, Nothing, System.Data.LoadOption.OverwriteChanges))
     Return dt
   End Function
 

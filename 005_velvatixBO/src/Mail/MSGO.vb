@@ -642,7 +642,7 @@ Public Class MSGO
             _sentDate = Now
             MarkAsDirty()
             Me.Save()
-            ALOG.Log(Me, "Sent", dtb, Nothing)
+            ALOG.Log(Me, "Sent", dtb)
         End If
 
     End Sub

@@ -233,7 +233,7 @@ Namespace Mail
         Return "MSGO"
     End Function
 
-    Public Function myCommands() As System.String()
+    Public Function myCommands() As System.String() Implements IQueryWorkSheet.myCommands
         Return New String() {"Examine", "Amend", "Delete", "|", "Approve", "Send"}
     End Function
 

@@ -179,7 +179,7 @@ Public Class MailLogInfo
   ''' <summary>
   ''' Clears the shared list cache, not this instance. Its fields stay as they were.
   ''' </summary>
-  Public Sub InvalidateCache() Implements Helper.IInfo.InvalidateCache
+  Public Sub InvalidateCache()
     MailLogInfoList.InvalidateCache()
   End Sub
 #End Region

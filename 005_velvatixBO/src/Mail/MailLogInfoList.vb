@@ -165,7 +165,7 @@ Public Class MailLogInfoList
         ' Matching uses CompareTo against the probe's ToString; only the first match is returned.
         Dim qr = From info In GetMailLogInfoList Where info.CompareTo(compInfo.ToString) = 0
 
-        For Each item In qr
+        For Each item As MailLogInfo In qr
             RetInfo = item
             Return True
         Next
@@ -179,7 +179,7 @@ Public Class MailLogInfoList
         Dim qr = From info In GetMailLogInfoList Where info.CompareTo(ID) = 0
         Dim compInfo As MailLogInfo
         compInfo = MailLogInfo.EmptyMailLogInfo("", "")
-        For Each item In qr
+        For Each item As MailLogInfo In qr
             RetInfo = item
             Return True
         Next

@@ -120,7 +120,7 @@ Public Class CDInfo
     ''' <summary>
     ''' Clears the shared list cache for all items, not just this one.
     ''' </summary>
-    Public Sub InvalidateCache() Implements Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         CDInfoList.InvalidateCache()
     End Sub
 

@@ -1364,7 +1364,7 @@ Public Class IRT
         Return GetBO(id)
     End Function
 
-    Public Function ImportBO() As Object Implements IGenPartObject.ImportBO
+    Public Function ImportBO() As Object
 
     End Function
 

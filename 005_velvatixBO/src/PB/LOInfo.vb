@@ -117,7 +117,7 @@ Public Class LOInfo
     ''' Case and surrounding spaces are ignored. Only "S" and "C" map to suspended and closed;
     ''' anything else, including empty, is active.
     ''' </summary>
-    Public ReadOnly Property Status() As InfoStatusEnum Implements IInfoStatus.Status
+    Public ReadOnly Property Status() As Byte Implements IInfoStatus.Status
         Get
 
             Select Case _suspend.Trim.ToUpper

@@ -196,7 +196,7 @@ Partial Public Class UCInfo
         End Get
     End Property
 
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         UCInfoList.InvalidateCache()
     End Sub
 

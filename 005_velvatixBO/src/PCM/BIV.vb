@@ -7,7 +7,7 @@ Namespace PCM
 	''' Budget Item Value business object (editable root object).
 	''' </summary>
     <Serializable()>
-    Public Class BIV
+    Partial Public Class BIV
 		Inherits Csla.BusinessBase(Of BIV)
         Implements velvatix.Helper.IGenPartObject, IComparable, ICurrencyConvertable, IDocLink
 

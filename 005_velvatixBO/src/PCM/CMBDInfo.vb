@@ -398,7 +398,7 @@ Public Class CMBDInfo
         ''' <summary>
         ''' Always returns 0, so all instances sort as equal.
         ''' </summary>
-        Public Function CompareTo(ByVal IDObject As Object) As Integer Implements IInfo.CompareTo
+        Public Function CompareTo(ByVal IDObject As Object) As Integer Implements IComparable.CompareTo
             Dim ident As String = IDObject.ToString
             Return 0
         End Function
@@ -428,7 +428,7 @@ Public Class CMBDInfo
         ''' <summary>
         ''' IInfo entry point that clears the shared cache for every caller.
         ''' </summary>
-        Public Overloads Sub InvalidateCache1() Implements IInfo.InvalidateCache
+        Public Overloads Sub InvalidateCache1()
             InvalidateCache()
         End Sub
 

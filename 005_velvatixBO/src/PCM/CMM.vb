@@ -1154,13 +1154,13 @@ WHERE c.DTB='<%= SqlSafe(_DTB) %>' AND c.SITE='<%= SqlSafe(_SITE) %>' AND c.PO_N
             Return Myds
         End Function
 
-        Public Function Get_DOL_Reference() As String Implements velvatix.Helper.IDocLink.Get_DOL_Reference
+        Public Function Get_DOL_Reference() As String Implements IDocLink.Get_DOL_Reference
             ' Reference text is the type code, "#", then the PO number. For example, PO "A17"
             ' gives "CMM#A17".
             Return String.Format("{0}#{1}", Get_TransType, _poNo)
         End Function
 
-        Public Function Get_TransType() As String Implements velvatix.Helper.IDocLink.Get_TransType
+        Public Function Get_TransType() As String Implements IDocLink.Get_TransType
             Return "CMM"
         End Function
 

@@ -33,7 +33,7 @@ Namespace PCM
     ''' <summary>
     ''' Looks up the budget item by _wbsId, not by the displayed BudgetCode.
     ''' </summary>
-    Public Function GetWBIInfo() As BO.WBIInfo
+    Public Function GetWBIInfo() As WBIInfo
       Return WBIInfoList.GetWBIInfo(_wbsId)
     End Function
     Friend _wbsCode As String

@@ -71,7 +71,7 @@ Public Class CMMInfoList
         Return mRes
     End Function
 
-    Public Function ToReportDataset() As List(Of DataTable) Implements IQueryWorkSheet.ToReportDataset
+    Public Function ToReportDataset() As List(Of DataTable)
         Dim ListOfItems As List(Of CMMInfo) = Me.ToList()
         Dim shredder As New ObjectShredder(Of CMMInfo)
         Dim mRes = New List(Of DataTable)

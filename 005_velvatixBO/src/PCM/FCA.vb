@@ -10,7 +10,7 @@ Imports System.Data.SqlClient
 Imports System.Xml.Linq
 Namespace PCM
     <Serializable()> _
-    Public Class FCA
+    Partial Public Class FCA
       Inherits BusinessBase(Of FCA)
         Implements IGenPartObject, IComparable, ICurrencyConvertable, IDocLink
 #Region " Business Properties and Methods "
@@ -913,7 +913,7 @@ Namespace PCM
 #End Region
 
 #Region "ICurrencyConvertable"
-        Public Property AccntCode() As String
+        Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
             Get
                 Return "dummy"
             End Get
@@ -931,7 +931,7 @@ Namespace PCM
         End Function
 
         Private _converter As ICurrencyConverter
-        Public ReadOnly Property CurrencyConverter() As ICurrencyConverter Implements ICurrencyConvertable.CurrencyConverter
+        Public ReadOnly Property CurrencyConverter() As ICurrencyConverter
             Get
                 ' The converter is cached and rebuilt only when the trimmed currency code differs
                 ' from the cached converter's code.

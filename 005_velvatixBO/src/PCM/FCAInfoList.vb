@@ -6,6 +6,7 @@ Imports velvatix.Helper
 Imports velvatix.Helper.Context
 Imports velvatix.BO.DataAccess
 Imports Csla.Validation
+Imports IWorkSheet = velvatix.BO.IQueryWorkSheet
 
 
 Namespace PCM
@@ -276,7 +277,7 @@ Namespace PCM
         Return GetType(FCA).ToString
     End Function
 
-    Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object
+    Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements IWorkSheet.PostRevision
         Return 0
     End Function
 

@@ -11,7 +11,7 @@ Namespace PCM
 <Serializable()>
 Public Class FCVs
     Inherits BusinessListBase(Of FCVs, FCV)
-    Implements velvatix.Helper.IQueryWorkSheet
+    Implements IQueryWorkSheet
 
     Public _wbsId As String = String.Empty
     Private _DTB As String = String.Empty
@@ -87,7 +87,7 @@ Public Class FCVs
         Next
         Return SaveCounter
     End Function
-    Public Overloads Function ToReportDataset() As List(Of DataTable) Implements velvatix.Helper.IQueryWorkSheet.ToReportDataset
+    Public Overloads Function ToReportDataset() As List(Of DataTable)
         Dim wbsList As List(Of FCV) = Me.ToList
         Dim shredder As New ObjectShredder(Of FCV)
         Dim tables As New List(Of DataTable)
@@ -209,38 +209,38 @@ AND SITE='<%= Context.velvatixContext.MySite %>' AND REC_TYPE='<%= "E" %>' AND W
 
 #Region "IQueryWorkSheet"
 
-    Public Function CommandOf(ByVal shortcut As String) As String Implements Helper.IQueryWorkSheet.CommandOf
+    Public Function CommandOf(ByVal shortcut As String) As String Implements IQueryWorkSheet.CommandOf
         Return Helper.Action.CommandOf(shortcut)
     End Function
 
-    Public Function ExtendedDescriptn() As String Implements Helper.IQueryWorkSheet.ExtendedDescriptn
+    Public Function ExtendedDescriptn() As String Implements IQueryWorkSheet.ExtendedDescriptn
         Return ""
     End Function
 
-    Public Function IconName() As String Implements Helper.IQueryWorkSheet.IconName
+    Public Function IconName() As String Implements IQueryWorkSheet.IconName
         Return "Phasing"
     End Function
 
-    Public Function IsolatedFileName() As String Implements Helper.IQueryWorkSheet.IsolatedFileName
+    Public Function IsolatedFileName() As String Implements IQueryWorkSheet.IsolatedFileName
         Return "FCVPhasing"
     End Function
 
-    Public Function myCommands() As String() Implements Helper.IQueryWorkSheet.myCommands
+    Public Function myCommands() As String() Implements IQueryWorkSheet.myCommands
         Return New String() {"Amend", _
                              "Examine", "Delete", "|", _
                              "Post", PCMAction._Finish, "|", _
                              "Report", "Document"}
     End Function
 
-    Public Function myFullName() As String Implements Helper.IQueryWorkSheet.myFullName
+    Public Function myFullName() As String Implements IQueryWorkSheet.myFullName
         Return Me.GetType.ToString
     End Function
 
-    Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements Helper.IQueryWorkSheet.PostRevision
+    Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements IQueryWorkSheet.PostRevision
         Return Post()
     End Function
 
-    Public Sub UnlockAll() Implements Helper.IQueryWorkSheet.UnlockAll
+    Public Sub UnlockAll() Implements IQueryWorkSheet.UnlockAll
 
     End Sub
 
@@ -296,7 +296,7 @@ Public Class LabelInfo
         _info = Nothing
     End Sub
 
-    Public Sub InvalidateCache1() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache1()
         LabelInfo.InvalidateCache()
     End Sub
     Friend Shared Function GetLabelInfo() As LabelInfo

@@ -1013,7 +1013,7 @@ Namespace PCM
         Return FCVInfoList.GetFCVInfoList
     End Function
 
-    Public Property AccntCode() As String Implements ProfitCenter.AccntCode
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return "dummy"
         End Get
@@ -1022,23 +1022,23 @@ Namespace PCM
         End Set
     End Property
 
-    Public Function SDate() As SmartDate Implements BudgetValue.SDate
+    Public Function SDate() As SmartDate Implements ICurrencyConvertable.SDate
         Return _effectiveDate
     End Function
 
-    Public Shadows Function YearMonth() As String Implements BudgetValue.YearMonth
+    Public Shadows Function YearMonth() As String
         ' A year of 1 means the effective date is empty, so the stored period is used instead.
         If SDate.Date.Year = 1 Then Return Me.SPeriod.toSunPeriod
         Return SDate.Date.ToSunPeriod
     End Function
 
-    Public Function SPeriod() As velvatix.Helper.SmartPeriod Implements velvatix.BO.BudgetValue.SPeriod
+    Public Function SPeriod() As velvatix.Helper.SmartPeriod Implements ICurrencyConvertable.SPeriod
         Return _period
     End Function
 
 
     Private _converter As LA.ICurrencyConverter
-    Public ReadOnly Property CurrencyConverter() As LA.ICurrencyConverter Implements ICurrencyConvertable.CurrencyConverter
+    Public ReadOnly Property CurrencyConverter() As LA.ICurrencyConverter
         Get
             ' The converter is cached and rebuilt only when the currency code changes.
             If _converter Is Nothing OrElse Not _convCode.Trim = _converter.CurrencyCode.Trim Then

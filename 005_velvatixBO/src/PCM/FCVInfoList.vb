@@ -80,7 +80,7 @@ Namespace PCM
         _DTB = velvatixContext.CurrentBECode
         _list = DataPortal.Fetch(Of FCVInfoList)(New FilterCriteria())
         WBIInfoList.InvalidateCache()
-        For Each item In _list
+        For Each item As BIVInfo In _list
           Dim WbsInfo As WBIInfo = Nothing
           If WBIInfoList.ContainsCode(item.WbsId, WbsInfo) Then
             item._wbsCode = WbsInfo.WbsCode
@@ -120,7 +120,7 @@ Namespace PCM
       Criteria._sqlText = Script
       Dim result = DataPortal.Fetch(Of FCVInfoList)(Criteria)
       WBIInfoList.InvalidateCache()
-      For Each item In result
+      For Each item As BIVInfo In result
         Dim WbsInfo As WBIInfo = Nothing
         If WBIInfoList.ContainsCode(item.WbsId, WbsInfo) Then
           item._wbsCode = WbsInfo.WbsCode

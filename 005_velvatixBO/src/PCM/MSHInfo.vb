@@ -251,7 +251,7 @@ Public Class MSHInfo
 
 #Region " Shared "
 
-    Friend Shared Function GetMSDInfo(ByVal dr As QDBO.velvatix_RFMSC) As MSHInfo
+    Friend Shared Function GetMSDInfo(ByVal dr As velvatix_RFMSC) As MSHInfo
         Return New MSHInfo(dr)
     End Function
 
@@ -268,7 +268,7 @@ Public Class MSHInfo
 
 #Region " Construction "
 
-    Private Sub New(ByVal _row As QDBO.velvatix_RFMSC)
+    Private Sub New(ByVal _row As velvatix_RFMSC)
         ' TrimEnd strips padding from the stored fields, so that CompareTo matches entered codes
         ' against them.
         _code = BusinessRules.ClassSchema(Of MSH).GetSubData("_code", _row.KEY_FIELDS).TrimEnd
@@ -432,15 +432,15 @@ Public Class MSHInfoList
         ' The list is made writable only during the load, and change events are held off while
         ' rows are added.
         Me.IsReadOnly = False
-        Using ctxContext = ContextManager(Of QDBO.REF_DATADataContext).GetDataContext()
+        Using ctxContext = ContextManager(Of REF_DATADataContext).GetDataContext()
 
             ' Rows are limited to the current BE and to the MSH table of the shared reference
             ' data.
-            Dim result = From _MSD As QDBO.velvatix_RFMSC In ctxContext.DataContext.velvatix_RFMSCs _
+            Dim result = From _MSD As velvatix_RFMSC In ctxContext.DataContext.velvatix_RFMSCs _
                                       Where _MSD.VELVATIX_DB = _DTB _
                                       AndAlso _MSD.VELVATIX_TB = "MSH"
 
-            For Each _row As QDBO.velvatix_RFMSC In result
+            For Each _row As velvatix_RFMSC In result
                 Dim _newInfo As MSHInfo = MSHInfo.GetMSDInfo(_row)
                 Me.Add(_newInfo)
             Next

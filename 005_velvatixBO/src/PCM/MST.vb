@@ -12,7 +12,7 @@ Namespace PCM
 ''' One instalment line of a payment-terms table, keyed by code and line number. It is stored as a
 ''' key text plus one packed data text in the shared reference table.
 ''' </summary>
-<Serializable()> Public Class MST
+<Serializable()> Partial Public Class MST
     Inherits BusinessBase(Of MST)
     Implements IGenPartObject, IComparable
 #Region " Business Methods "
@@ -972,7 +972,7 @@ Namespace PCM
     End Function
 
     REM Clonning
-    Public Function CloneBO(ByVal newId As String) As Object
+    Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.CloneBO
         ' Same splitting as CompareTo: the ID must contain a colon. The clone takes the new key.
         Dim sParts As MatchCollection = Regex.Matches(newId, "(?<=[\:])[^\:]*|^[^\:]*")
         Dim xCode As String = sParts(0).Value.Trim
@@ -983,24 +983,24 @@ Namespace PCM
 
     REM instance methods
     REM 1 - for the backoffice query, returing standard commands
-    Public Function myCommands() As String()
+    Public Function myCommands() As String() Implements IGenPartObject.myCommands
         ' ToList copies the standard commands, so each caller gets its own array and cannot change
         ' the shared source.
         Dim theList As List(Of String) = Action.StandardReferenceCommands.ToList
         Return theList.ToArray
     End Function
 
-    Public Function myFullName() As String
+    Public Function myFullName() As String Implements IGenPartObject.myFullName
         ' Returns the namespace-qualified name, "velvatix.BO.PCM.MST".
         Return GetType(MST).ToString
     End Function
 
-    Public Function myName() As String
+    Public Function myName() As String Implements IGenPartObject.myName
         Return GetType(MST).ToString.Leaf
     End Function
 
     REM 1 - for the backoffice query, returning list informations names
-    Public Function myQueryList() As System.Collections.IList
+    Public Function myQueryList() As System.Collections.IList Implements IGenPartObject.myQueryList
         Return MSTInfoList.GetMSTInfoList
     End Function
 

@@ -388,7 +388,7 @@ Namespace PCM
 		''' <summary>
 		''' Clears the shared list, so every holder reloads on the next access.
 		''' </summary>
-		Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+		Public Sub InvalidateCache()
 			MSTInfoList.InvalidateCache()
 		End Sub
 

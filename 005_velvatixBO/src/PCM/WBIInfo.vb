@@ -8,7 +8,7 @@ Namespace PCM
         Inherits Csla.ReadOnlyBase(Of WBIInfo)
         Implements System.IComparable
         Implements velvatix.Helper.IInfo
-        Implements velvatix.BO.PCM.IDocLink
+        Implements IDocLink
 
         Private _wbsId As String = String.Empty
         Private _wbsCode As String = String.Empty
@@ -282,19 +282,19 @@ Namespace PCM
 
 #Region " ComboDataMember "
 
-        Public ReadOnly Property Code() As String Implements IInfoComboMember.Code
+        Public ReadOnly Property Code() As String Implements IInfo.Code
             Get
                 Return Me._wbsId
             End Get
         End Property
 
-        Public ReadOnly Property LookUp() As String Implements IInfoComboMember.LookUp
+        Public ReadOnly Property LookUp() As String Implements IInfo.LookUp
             Get
                 Return Me._wbsCode
             End Get
         End Property
 
-        Public ReadOnly Property Description() As String Implements IInfoComboMember.Description
+        Public ReadOnly Property Description() As String Implements IInfo.Description
             Get
                 Return Me._wbsName
             End Get
@@ -303,7 +303,7 @@ Namespace PCM
         ''' <summary>
         ''' Clears the shared list cache rather than anything held by this instance.
         ''' </summary>
-        Public Sub InvalidateCache() Implements IInfoListDataBinder.InvalidateCache
+        Public Sub InvalidateCache()
             WBIInfoList.InvalidateCache()
         End Sub
 

@@ -52,7 +52,7 @@ Namespace PCM
             Return GetWBIInfoList().ToReportDataset
         End Function
 
-        Public Function ToReportDataset() As List(Of DataTable) Implements Interfaces.IReportDataset.ToReportDataset
+        Public Function ToReportDataset() As List(Of DataTable)
             Dim retVal As New List(Of DataTable)
 
             Dim ol As List(Of WBIInfo) = Me.ToList
@@ -283,24 +283,24 @@ Namespace PCM
 #End Region
 
 #Region "IQueryWorkSheet"
-        Public Function CommandOf(ByVal shortcut As String) As String Implements Interfaces.IQueryWorkSheet.CommandOf
+        Public Function CommandOf(ByVal shortcut As String) As String Implements IQueryWorkSheet.CommandOf
             If shortcut = "L" Then Return "Lock"
             If shortcut = "UL" Then Return "UnLock"
             Return Action.CommandOf(shortcut)
         End Function
 
-        Public Function ExtendedDescriptn() As String Implements Interfaces.IQueryWorkSheet.ExtendedDescriptn
+        Public Function ExtendedDescriptn() As String Implements IQueryWorkSheet.ExtendedDescriptn
             Return String.Empty
         End Function
-        Public Function IconName() As String Implements Interfaces.IQueryWorkSheet.IconName
+        Public Function IconName() As String Implements IQueryWorkSheet.IconName
             Return "WBS"
         End Function
 
-        Public Function IsolatedFileName() As String Implements Interfaces.IQueryWorkSheet.IsolatedFileName
+        Public Function IsolatedFileName() As String Implements IQueryWorkSheet.IsolatedFileName
             Return "WBSList"
         End Function
 
-        Public Function myCommands() As String() Implements Interfaces.IQueryWorkSheet.myCommands
+        Public Function myCommands() As String() Implements IQueryWorkSheet.myCommands
             Dim commands(13) As String
             commands(0) = "Examine"
             commands(1) = "Create"
@@ -319,15 +319,15 @@ Namespace PCM
             Return commands
         End Function
 
-        Public Function myFullName() As String Implements Interfaces.IQueryWorkSheet.myFullName
+        Public Function myFullName() As String Implements IQueryWorkSheet.myFullName
             Return ToClassSchemaName(Me.GetType)
         End Function
 
-        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements Interfaces.IQueryWorkSheet.PostRevision
+        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements IQueryWorkSheet.PostRevision
             Return 0
         End Function
 
-        Public Sub UnlockAll() Implements Interfaces.IQueryWorkSheet.UnlockAll
+        Public Sub UnlockAll() Implements IQueryWorkSheet.UnlockAll
             'NOTHING DONE HERE
         End Sub
 #End Region

@@ -6,7 +6,7 @@ Imports velvatix.BO.DataAccess
 Namespace PCM
 
     <Serializable()> _
-    Public Class BIVInfo
+    Partial Public Class BIVInfo
         Inherits Csla.ReadOnlyBase(Of BIVInfo)
         Implements System.IComparable
         Implements velvatix.Helper.IInfo
@@ -608,7 +608,7 @@ Namespace PCM
         ''' Produces a single table with one row per entry, built from the entry's public
         ''' properties.
         ''' </summary>
-        Public Function ToReportDataset() As List(Of DataTable) Implements IQueryWorkSheet.ToReportDataset
+        Public Function ToReportDataset() As List(Of DataTable)
             Dim dlist As List(Of BIVInfo) = Me.ToList
             Dim shredder As New ObjectShredder(Of BIVInfo)
             Dim dt As New List(Of DataTable)

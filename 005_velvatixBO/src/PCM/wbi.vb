@@ -834,7 +834,7 @@ Namespace PCM
             Dim cmds As List(Of String) = Helper.Action.StandardReferenceCommands.ToList
             cmds.Add("UnLock")
             cmds.Add("|")
-            cmds.Add(velvatix.BO.PCM.PCMAction._Milestones)
+            cmds.Add(velvatix.BO.PCMAction._Milestones)
             Return cmds.ToArray
         End Function
 

@@ -9,7 +9,7 @@ Namespace PI
 ''' packed into and read out of that record's data string by name through the class schema.
 ''' </summary>
 <Serializable()> _
-Public Class BD
+Partial Public Class BD
     Inherits BusinessBase(Of BD)
     Implements velvatix.Helper.IGenPartObject
 

@@ -7,7 +7,7 @@ Namespace PI
     ''' cached in a shared instance.
     ''' </summary>
     <Serializable()> _
-    Public Class BDInfo
+    Partial Public Class BDInfo
         Inherits Csla.BusinessBase(Of BDInfo)
         'return cached data if CODE is the same
 

@@ -437,7 +437,7 @@ Namespace PI
             'explo line
             Dim childs = ASTInfoList.GetASTChildOfMasterIR(line.ItemCode)
 
-            For Each child In childs
+            For Each child As ASTComponent In childs
 
                 ' The line is created under the header explode type, not the source line's
                 ' movement type.

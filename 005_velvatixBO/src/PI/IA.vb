@@ -328,7 +328,7 @@ Partial Public Class IA
         End Get
     End Property
 
-    Public Property AccntCode() As String
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return _accntCode
         End Get
@@ -1082,7 +1082,7 @@ Partial Public Class IA
         End Select
     End Sub
 
-    Public Function myConverter() As ICurrencyConverter Implements ICurrencyConvertable.myConverter
+    Public Function myConverter() As ICurrencyConverter
         Return LA.CNInfoList.GetConverter(_convCode, Me)
     End Function
 
@@ -1470,7 +1470,7 @@ Partial Public Class IA
 
             Dim dicRootAveValue As New Dictionary(Of String, Decimal)
 
-            For Each Root In RootList
+            For Each Root As String In RootList
                 Dim mAve = Aggregate ave As AveRecord In Me
                            Where ave._root = Root
                            Into qty = Sum(ave._qty), value = Sum(ave._value)

@@ -120,7 +120,7 @@ Public Class IAList
     ''' Auto correct purchase price of lines with movement date in specified period</summary>
     ''' <param name="Period">YYYYMM-Period without -. Ex: 201207</param>
     ''' <remarks></remarks>
-    Public Function CalculateRec(Period As String) As String Implements SQLBuilder.IQueryWorkSheet.CalculateRec
+    Public Function CalculateRec(Period As String) As String
         Dim ret = 0
         ' Lines are grouped by item so the average cost lookup runs once per item, not once per
         ' line.
@@ -139,7 +139,7 @@ Public Class IAList
         Next
         Return String.Format("Put purchase price for {0} lines", ret)
     End Function
-    Public Function CalculateIss(Period As String) As String Implements SQLBuilder.IQueryWorkSheet.CalculateIss
+    Public Function CalculateIss(Period As String) As String
         Dim ret = 0
         ' Zero-quantity lines are left out of the cost update entirely.
         Dim grp = (From iar As IA In Me Where iar.Quantity <> 0 Group By iar.ItemCode Into IALines = Group).ToList

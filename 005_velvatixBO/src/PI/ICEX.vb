@@ -18,7 +18,7 @@ Namespace PI
      Public Class ICEX
 
         Inherits Csla.BusinessBase(Of ICEX)
-        Implements IGenPartObject
+        Implements IGenPartObject, IComparable
 
 #Region "Class Level Variables"
 

@@ -1681,7 +1681,7 @@ FROM SMMFMOV<%= _DTB %> m LEFT OUTER JOIN SMMFMOV<%= _DTB %>_EXT e  ON m.MVMNT_R
     End Function
 
     Public Function GetLineCountByMvmntRef(ByVal pMvmntRef As String) As Integer
-        Dim _count As Integer = _lines.Count(Function(line) line.MvmntRef.TrimEnd = pMvmntRef.TrimEnd)
+        Dim _count As Integer = Enumerable.Count(_lines, Function(line) line.MvmntRef.TrimEnd = pMvmntRef.TrimEnd)
         Return _count
     End Function
 

@@ -198,7 +198,7 @@ Namespace PI
             '----------------
             Return Save()
         End Function
-        Public Function PostRevision(Optional ByVal IgnoreNegativeBalance As Boolean = False)
+        Public Function PostRevision(Optional ByVal IgnoreNegativeBalance As Boolean = False) Implements IQueryWorkSheet.PostRevision
             If IgnoreNegativeBalance = True Then SuppressNegativeQuatityBrokenRule()
             _importDestination = MIDest.Movement
             Dim posted_mi As MI = Save()

@@ -128,7 +128,7 @@ Namespace PI
     ''' <summary>
     ''' SmartDate is a structure, so callers get a copy, and changing it leaves the line unchanged.
     ''' </summary>
-    Public Function SDate() As SmartDate
+    Public Function SDate() As SmartDate Implements ICurrencyConvertable.SDate
         Return _mvmntDate
     End Function
 
@@ -149,7 +149,7 @@ Namespace PI
         End Set
     End Property
 
-    Public Function SPeriod() As SmartPeriod
+    Public Function SPeriod() As SmartPeriod Implements ICurrencyConvertable.SPeriod
         Return _period
     End Function
     Private _recptRef As String
@@ -291,7 +291,7 @@ Namespace PI
 
     Private _accntCode As String
 
-    Public Property AccntCode() As String
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return _accntCode
         End Get

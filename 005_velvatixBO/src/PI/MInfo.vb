@@ -281,7 +281,7 @@ Namespace PI
 
     End Function
 
-    Public Shadows Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Shadows Sub InvalidateCache()
 
     End Sub
 

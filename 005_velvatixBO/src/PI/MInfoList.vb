@@ -152,7 +152,7 @@ ORDER BY [BATCH_NO]
 
 #Region " Data Access - Fetch "
 
-    Public Shadows Sub InvalidateCache() Implements IInfoList.InvalidateCache
+    Public Shadows Sub InvalidateCache()
 
     End Sub
 
@@ -241,7 +241,7 @@ ORDER BY [BATCH_NO]
         Return Me.GetType.ToString
     End Function
 
-    Public Function PostRevision(Optional zPostOption As Boolean = False) As Object Implements IWorksheetInterface.PostRevision
+    Public Function PostRevision(Optional zPostOption As Boolean = False) As Object Implements IQueryWorkSheet.PostRevision
         Return Nothing
     End Function
 

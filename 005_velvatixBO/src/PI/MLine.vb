@@ -82,7 +82,7 @@ Partial Public Class MLine
             End If
         End Set
     End Property
-    Public Function SDate() As SmartDate
+    Public Function SDate() As SmartDate Implements ICurrencyConvertable.SDate
         Return _mvmntDate
     End Function
     Friend _sequence As Integer
@@ -271,7 +271,7 @@ Partial Public Class MLine
             Return _period.Text
         End Get
     End Property
-    Public Function SPeriod() As SmartPeriod
+    Public Function SPeriod() As SmartPeriod Implements ICurrencyConvertable.SPeriod
         Return _period
     End Function
     Public ReadOnly Property UpdtePhys() As Boolean
@@ -345,7 +345,7 @@ Partial Public Class MLine
     End Property
 
     Private _accntCode As String
-    Public Property AccntCode() As String
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             CanReadProperty("AccntCode", True)
             Return _accntCode

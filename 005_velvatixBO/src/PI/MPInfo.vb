@@ -103,7 +103,7 @@ Public Class MPInfo
     ''' </summary>
     ReadOnly Property Description() As String Implements IInfo.Description
         Get
-            Return velvatix.BO.MDInfoList.GetMDinfo(Me._mvmntType).Description
+            Return MDInfoList.GetMDinfo(Me._mvmntType).Description
         End Get
     End Property
 

@@ -455,7 +455,7 @@ Namespace PI
         End Set
     End Property
 
-    Public Property AccntCode() As String
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return _accountCode
         End Get
@@ -951,7 +951,7 @@ Namespace PI
                 ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.RegExMatch, _
                 New Csla.Validation.CommonRules.RegExRuleArgs(rule.FieldName, rule.RegexPattern), 1)
             If CATMAPInfoList.ContainsCode(rule.FieldName) Then _
-                ValidationRules.AddRule(AddressOf velvatix.BO.LA.LKUInfoList.ContainsLiveCode, rule.FieldName, 2)
+                ValidationRules.AddRule(AddressOf velvatix.BO.LKUInfoList.ContainsLiveCode, rule.FieldName, 2)
 
         Next
         MyBase.AddBusinessRules()
@@ -1443,12 +1443,12 @@ Namespace PI
 
     End Sub
 
-    Public Function SDate() As SmartDate
+    Public Function SDate() As SmartDate Implements ICurrencyConvertable.SDate
         Dim aSDate As New SmartDate(Today)
         Return aSDate
     End Function
 
-    Public Function SPeriod() As SmartPeriod
+    Public Function SPeriod() As SmartPeriod Implements ICurrencyConvertable.SPeriod
         Return New SmartPeriod("C")
     End Function
 #End Region ' Methods 

@@ -491,7 +491,7 @@ Protected Overrides Function GetIdValue() As Object
 
     End Class
 #End Region
-    Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.ClonePartner
+    Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.CloneBO
         Return ClonePCD(newId)
     End Function
 

@@ -110,7 +110,7 @@ Namespace PI
     ''' <summary>
     ''' Clears the shared list for every caller, not just this item.
     ''' </summary>
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
 
         PCDInfoList.InvalidateCache()
 

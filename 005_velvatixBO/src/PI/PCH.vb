@@ -16,7 +16,7 @@ Imports System.Data
 
 Namespace PI
 <Serializable()> _
-Public Class PCH
+Partial Public Class PCH
     Inherits BusinessBase(Of PCH)
     Implements IGenPartObject
     Implements IComparable
@@ -552,7 +552,7 @@ Public Class PCH
 
 #Region "IGenPartObject"
 
-    Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.Clone
+    Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.CloneBO
         Return ClonePCH(newId)
     End Function
 

@@ -32,7 +32,7 @@ Namespace PI
    ''' XML file and returns the number of rows written.
    ''' </summary>
    Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
-    Dim LDA As New Data.DataTable(GetType(PCH).ToString)
+    Dim LDA As New System.Data.DataTable(GetType(PCH).ToString)
     dim AD as new csla.data.objectadapter
     For Each Info As PCHInfo In PCHInfoList.GetPCHInfoList
       If Info.Code < Code_From OrElse Info.Code> Code_To Then Continue For
@@ -51,24 +51,24 @@ Namespace PI
     End Try
     ' Mapping every column to an attribute writes each header as one element with its fields as
     ' attributes.
-    For Each col As Data.DataColumn In LDA.Columns
-        col.ColumnMapping =  Data.MappingType.Attribute
+    For Each col As System.Data.DataColumn In LDA.Columns
+        col.ColumnMapping =  System.Data.MappingType.Attribute
     Next
 
     LDA.WriteXml(FileName) 
     Return LDA.Rows.Count()
 
   End Function
-  Public Shared Function GetMyReportDataset() As list(Of Data.DataTable)
+  Public Shared Function GetMyReportDataset() As list(Of System.Data.DataTable)
   	' Clears the cache first so the report reads fresh rows from the database.
   	invalidatecache  
     Dim LST1 As List(Of velvatix.BO.PI.PCHInfo)
-    Dim LST As List(Of Data.DataTable)
+    Dim LST As List(Of System.Data.DataTable)
     Dim shredder As New ObjectShredder(Of velvatix.BO.PI.PCHInfo)()
-    Dim tables As New List(Of Data.DataTable)()
+    Dim tables As New List(Of System.Data.DataTable)()
     
     LST1 = GetPCHInfoList.ToList
-    tables.Add(shredder.Shred(LST1, Nothing, Data.LoadOption.OverwriteChanges))
+    tables.Add(shredder.Shred(LST1, Nothing, System.Data.LoadOption.OverwriteChanges))
     LST=tables
     Return LST
   End Function

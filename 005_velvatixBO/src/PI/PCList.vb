@@ -116,9 +116,9 @@ Namespace PI
 
   Public Shared Function GetPcNoDetList() As List(of Integer)
     dim SQLS as String = <Script>SELECT DISTINCT PC_NO FROM SMPCDET<%= velvatixContext.CurrentBECode %> WHERE SITE='<%= velvatixContext.MySite %>'</Script>.Value.Trim()
-    Dim Lda As data.DataTable = SQLCommander.Extract(SQLS, "", 0) 
+    Dim Lda As System.Data.DataTable = SQLCommander.Extract(SQLS, "", 0) 
     Dim LST As New List(of Integer)()
-    For each lRow As Data.DataRow in lda.Rows
+    For each lRow As System.Data.DataRow in lda.Rows
       LST.Add(lRow(0))
     next
     return LST
@@ -132,7 +132,7 @@ Namespace PI
   ''' Runs only when no line is Closed; otherwise nothing is posted and Nothing is returned.
   ''' </summary>
   Public Function Approve() As MI
-    Dim Info As MI = velvatix.BO.SM.MI.EmptyMI()
+    Dim Info As MI = MI.EmptyMI()
     Dim VarianceCount As Integer = (
       From _pc As velvatix.BO.PI.PC In Me
       Where _pc.Status = velvatix.BO.PI.PCStatus.Closed
@@ -224,7 +224,7 @@ Namespace PI
 
 #Region "IQueryWorkSheet Interface"
 
-  Public Function CommandOf(ByVal shortcut As String) As String Implements velvatix.Helper.IAction.CommandOf
+  Public Function CommandOf(ByVal shortcut As String) As String Implements velvatix.BO.IQueryWorkSheet.CommandOf
     Return action.CommandOf(shortcut)
   End Function
 
@@ -285,7 +285,7 @@ Namespace PI
       ' The first row supplies the column names, and all values are trimmed.
       igp.FirstRowHasHeader = True
       igp.TrimResults = True
-      Dim dt As Data.DataTable = igp.GetDataTable
+      Dim dt As System.Data.DataTable = igp.GetDataTable
       Me.ReadDataTable(dt)
     End Using
   End Sub

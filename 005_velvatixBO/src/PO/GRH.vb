@@ -413,15 +413,15 @@ SELECT MAX(GRN_REF) FROM SPMFGRN<%= _DTB %>
             End Using
         End Using
     End Sub
-    Public Function Get_DOL_Reference() As String Implements velvatix.Helper.IDocLink.Get_DOL_Reference
+    Public Function Get_DOL_Reference() As String Implements IDocLink.Get_DOL_Reference
         Return "GRN#" & _grnRef
     End Function
 
-    Public Function Get_DocTransType() As String Implements velvatix.Helper.IDocLink.Get_TransType
+    Public Function Get_DocTransType() As String Implements IDocLink.Get_TransType
         Return "GRN"
     End Function
 
-    Public Function Enable_QTY_CrossCheck() As Boolean Implements velvatix.Helper.IDocLink.Enable_QTY_CrossCheck
+    Public Function Enable_QTY_CrossCheck() As Boolean
         ' Cross-checking applies only to new GRNs, and only while quantity balancing is enabled.
         Return POBDInfo.GetBDInfo(False).QtyBalancing AndAlso IsNew()
     End Function
@@ -432,13 +432,13 @@ SELECT MAX(GRN_REF) FROM SPMFGRN<%= _DTB %>
     End Sub
 #End Region
 #Region "IFLock"
-    Public Function isLocked() As Boolean Implements velvatix.Helper.ILockable.isLocked
+    Public Function isLocked() As Boolean Implements ILockable.isLocked
         ' Only a lock held by someone else counts. The holder comparison ignores case, so the
         ' current user's own lock returns False.
         Return _voidStatus.Equals("L") AndAlso Not isLockedBy.Equals(Context.velvatixContext.CurrentUserCode, StringComparison.OrdinalIgnoreCase)
     End Function
 
-    Public Function isLockedBy() As String Implements velvatix.Helper.ILockable.isLockedBy
+    Public Function isLockedBy() As String Implements ILockable.isLockedBy
         Dim culprint As String = _exText7.Trim
         ' "N/A" is the marker LockMe stores when another user holds the lock. It is shown as the
         ' localized "other user".
@@ -449,15 +449,15 @@ SELECT MAX(GRN_REF) FROM SPMFGRN<%= _DTB %>
         End If
     End Function
 
-    Public Function isLockedsomeWhereInFamily() As Boolean Implements velvatix.Helper.ILockable.isLockedsomeWhereInFamily
+    Public Function isLockedsomeWhereInFamily() As Boolean Implements ILockable.isLockedsomeWhereInFamily
         Return _voidStatus = "L" AndAlso Not isLockedBy.Equals(Context.velvatixContext.CurrentUserCode, StringComparison.OrdinalIgnoreCase)
     End Function
 
-    Public Function LockingMessage() As String Implements velvatix.Helper.ILockable.LockingMessage
+    Public Function LockingMessage() As String Implements ILockable.LockingMessage
         Return String.Format(ResStr("This GRN is locked by {0}"), isLockedBy())
     End Function
 
-    Public Function LockMe() As Boolean Implements velvatix.Helper.ILockable.LockMe
+    Public Function LockMe() As Boolean Implements ILockable.LockMe
         ' A GRH without a stored reference has no row to lock, so locking it always succeeds.
         If (String.IsNullOrEmpty(_grnRef)) OrElse (_grnRef.Equals(AutoGRNRef)) Then
             Return True
@@ -499,7 +499,7 @@ UPDATE  <%= target %> SET [VOID_STATUS] = 'L',  EX_TEXT7 = '<%= SqlQuote(Context
         Return True
     End Function
 
-    Public Function LockMyFamily() As Boolean Implements velvatix.Helper.ILockable.LockMyFamily
+    Public Function LockMyFamily() As Boolean Implements ILockable.LockMyFamily
         Return LockMe()
     End Function
     Public Shared Sub UnlockAllGRNHoldByMe()
@@ -1048,7 +1048,7 @@ WHERE [GRN_REF] = '<%= SqlQuote(pGrnRef) %>'
             ' code at 2.
             If field.Required Then ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, field.FieldName, 0)
             If Not String.IsNullOrEmpty(field.RegexPattern) Then ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.RegExMatch, New Csla.Validation.CommonRules.RegExRuleArgs(field.FieldName, field.RegexPattern), 1)
-            If CATMAPInfoList.ContainsCode(field) Then ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, field.FieldName, 2)
+            If CATMAPInfoList.ContainsCode(field.FieldName) Then ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, field.FieldName, 2)
         Next
         MyBase.AddBusinessRules()
     End Sub

@@ -13,7 +13,7 @@ Imports velvatix.Helper
 Namespace PO
 
     <Serializable()> _
-    Public Class INH
+    Partial Public Class INH
         Inherits Csla.BusinessBase(Of INH)
         Implements IDocLink
         Implements ILockable
@@ -1947,30 +1947,30 @@ WHERE [INV_REF] = '<%= Replace(pInvRef, "'", "''") %>'
         ''' <summary>
         ''' This returns this same instance, and newId is not used.
         ''' </summary>
-        Public Function CloneBO(newId As String) As Object Implements IDocLink.CloneBO, IGenPartObject.CloneBO
+        Public Function CloneBO(newId As String) As Object Implements IGenPartObject.CloneBO
             Return Me
         End Function
 
         ''' <summary>
         ''' This loads through GetINH, so its rule handling for completed invoices applies.
         ''' </summary>
-        Public Function GetBO(id As String) As Object Implements IDocLink.GetBO, IGenPartObject.GetBO
+        Public Function GetBO(id As String) As Object Implements IGenPartObject.GetBO
             Return GetINH(id)
         End Function
 
-        Public Function myCommands() As String() Implements IDocLink.myCommands, IGenPartObject.myCommands
+        Public Function myCommands() As String() Implements IGenPartObject.myCommands
             Return velvatix.Helper.Action.StandardReferenceCommands
         End Function
 
-        Public Function myFullName() As String Implements IDocLink.myFullName, IGenPartObject.myFullName
+        Public Function myFullName() As String Implements IGenPartObject.myFullName
             Return GetType(INH).ToString
         End Function
 
-        Public Function myName() As String Implements IDocLink.myName
+        Public Function myName() As String Implements IGenPartObject.myName
             Return GetType(INH).ToString.Leaf
         End Function
 
-        Public Function myQueryList() As System.Collections.IList Implements IDocLink.myQueryList
+        Public Function myQueryList() As System.Collections.IList Implements IGenPartObject.myQueryList
             Return INHInfoList.GetINHInfoList
         End Function
 #End Region

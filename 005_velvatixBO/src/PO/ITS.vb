@@ -17,7 +17,7 @@ Namespace PO
     ''' plus ranking, and its rows are filtered by business entity (SUN_DB).
     ''' </summary>
     <Serializable()> _
-    Public Class ITS
+    Partial Public Class ITS
         Inherits BusinessBase(Of ITS)
         Implements IGenPartObject, IComparable
 

@@ -97,7 +97,7 @@ Public Class ITSInfoList
     ' Stored values are compared untrimmed and case-sensitively. The lowest ranking wins when a
     ' supplier has several rankings.
     Dim query = From data In GetITSInfoList Where data.Supplier.Equals(pSupplier.Trim) AndAlso data.ItemCode.Equals(pItemCode.Trim) Order By data.Ranking Take 1
-    For Each item In query
+    For Each item As ITSInfo In query
       RetInfo = item
       Return True
     Next
@@ -124,7 +124,7 @@ Public Class ITSInfoList
   Public Shared Function ContainsID(ID As String, Optional ByRef RetInfo As ITSInfo = Nothing) As Boolean
     Dim info As ITSInfo = ITSInfo.EmptyITSInfo("", vbNullChar)
     Dim query = From data In GetITSInfoList Where data.CompareTo(ID) = 0
-    For Each item In query
+    For Each item As ITSInfo In query
       RetInfo = item
       Return True
     Next

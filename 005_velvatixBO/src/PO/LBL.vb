@@ -1015,20 +1015,20 @@ Public Class LBL
 
     'List of commands supported (for double click or simple list popup
     'e.g. Amend to allow amend of partially finished record
-    Public Function myCommands() As String()
+    Public Function myCommands() As String() Implements velvatix.Helper.IGenPartObject.myCommands
         Dim tstr() As String = {"Amend"}
         Return tstr
     End Function
     'Fullname
-    Public Function myFullName() As String
+    Public Function myFullName() As String Implements velvatix.Helper.IGenPartObject.myFullName
         Return GetType(LBL).ToString
     End Function
     'Name
-    Public Function myName() As String
+    Public Function myName() As String Implements velvatix.Helper.IGenPartObject.myName
         Return GetType(LBL).ToString.Leaf
     End Function
     'Partial list
-    Public Function myQueryList() As IList
+    Public Function myQueryList() As IList Implements velvatix.Helper.IGenPartObject.myQueryList
         Return Nothing
     End Function
 

@@ -54,19 +54,19 @@ Public Class LBLInfo
     End Function
 
 #Region "Propriétés et Méthodes Partagées"
-    Public ReadOnly Property Code() As String
+    Public ReadOnly Property Code() As String Implements velvatix.Helper.IInfo.Code
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public ReadOnly Property LookUp() As String
+    Public ReadOnly Property LookUp() As String Implements velvatix.Helper.IInfo.LookUp
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public ReadOnly Property Description() As String
+    Public ReadOnly Property Description() As String Implements velvatix.Helper.IInfo.Description
         Get
             Return String.Empty
         End Get
@@ -76,7 +76,7 @@ Public Class LBLInfo
         _info = Nothing
     End Sub
 
-    Public Sub InvalidateCache1() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache1()
         LBLInfo.InvalidateCache()
     End Sub
 

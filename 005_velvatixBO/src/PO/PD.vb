@@ -1786,7 +1786,7 @@ Namespace PO
 
         Private Sub ExecuteInsert(ByVal cn As SqlClient.SqlConnection)
             Using cm As SqlClient.SqlCommand = cn.CreateSQLCommand()
-                cm.CommandType = Data.CommandType.StoredProcedure
+                cm.CommandType = System.Data.CommandType.StoredProcedure
                 ' Updates go through this same stored procedure, so it must handle both a new key
                 ' and an existing one.
                 cm.CommandText = "velvatix_SSRFMSC_InsertUpdate"

@@ -224,7 +224,7 @@ Public Class PHPInfo
     ''' Clears the shared list for every caller, not just this entry, so the next read refetches
     ''' from the store.
     ''' </summary>
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         PHPInfoList.InvalidateCache()
     End Sub
 #End Region

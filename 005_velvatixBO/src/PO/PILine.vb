@@ -258,7 +258,7 @@ Partial Public Class PILine
 
             If Not Me.Parent Is Nothing Then
                 If TypeOf Me.Parent Is PILines Then
-                    _mySuppInfo = CType(Me.Parent, POLines)._parent.GetSuppCodeInfo
+                    _mySuppInfo = CType(Me.Parent, PILines)._parent.GetSuppInfo
                 Else
                     'what is parent ?
                     _mySuppInfo = POHInfo.GetPOHInfo(_transRef).GetSuppCodeInfo
@@ -608,7 +608,7 @@ Partial Public Class PILine
 
 
     Private _highRef As String
-    Public Property HighRef() As String Implements IDocLink.DocRef
+    Public Property HighRef() As String
         Get
             Return _highRef
         End Get
@@ -1497,7 +1497,7 @@ Partial Public Class PILine
 
 
     Private _accntCode As String
-    Public Property AccntCode() As String
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return _accntCode
         End Get
@@ -1782,7 +1782,7 @@ Partial Public Class PILine
             End If
         End Set
     End Property
-    Public Function SDate() As SmartDate
+    Public Function SDate() As SmartDate Implements ICurrencyConvertable.SDate
         Return _orderDate
     End Function
 
@@ -1817,7 +1817,7 @@ Partial Public Class PILine
             End If
         End Set
     End Property
-    Public Function SPeriod() As SmartPeriod
+    Public Function SPeriod() As SmartPeriod Implements ICurrencyConvertable.SPeriod
         Return _periodOrdered
     End Function
 

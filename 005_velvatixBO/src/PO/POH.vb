@@ -1226,7 +1226,7 @@ WHERE [ORDER_REF] = '<%= SqlText(pOrderRef) %>'
             End If
 
             Dim aCatMap As CATMAPInfo = Nothing
-            If Not aField.FieldName.MatchesRegExp("^AnalM[0-9]$", True) AndAlso CATMAPInfoList.ContainsCode(aField, aCatMap) Then
+            If Not aField.FieldName.MatchesRegExp("^AnalM[0-9]$", True) AndAlso CATMAPInfoList.ContainsCode(aField.FieldName, aCatMap) Then
                 Me.ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, aField.FieldName, 2)
             ElseIf aField.FieldName.MatchesRegExp("^SuppCode$", True) Then
                 Me.ValidationRules.AddRule(AddressOf CLInfoList.ContainsCode, aField.FieldName, 2)

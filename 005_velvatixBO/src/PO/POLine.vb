@@ -15,23 +15,23 @@ Partial Public Class POLine
     Friend _receivedQty As Decimal
     Friend _SuppressCalculation As Boolean
 
-    ReadOnly Property Supplier() As String Implements IDocLink.Supplier
+    ReadOnly Property Supplier() As String
         Get
             Return _suppCode
         End Get
     End Property
 
-    ReadOnly Property SuppName() As String Implements IDocLink.SuppName
+    ReadOnly Property SuppName() As String
         Get
             Return _suppName
         End Get
     End Property
-    ReadOnly Property OrderRef() As String Implements IDocLink.OrderRef
+    ReadOnly Property OrderRef() As String
         Get
             Return _transRef
         End Get
     End Property
-    Public Function ItemInfo() As PB.IRInfo Implements IDocLink.ItemInfo
+    Public Function ItemInfo() As PB.IRInfo
         Return PB.IRInfoList.GetIRinfo(_itemCode)
     End Function
     Public ReadOnly Property CommCode() As String
@@ -39,13 +39,13 @@ Partial Public Class POLine
             Return ItemInfo.CommCode
         End Get
     End Property
-    Public ReadOnly Property Comments() As String Implements IDocLink.Comments
+    Public ReadOnly Property Comments() As String
         Get
             Return ItemInfo.Comments
         End Get
     End Property
     ' Return the Line's PD which was used to generate the PO, it may be different from the branch stores the line
-    Public Function MyPDInfo() As PDInfo Implements IDocLink.MyPDInfo
+    Public Function MyPDInfo() As PDInfo
         ' The transaction type of the owning order is used when this line sits in a POLines list
         ' with a parent. In every other case the line's own transaction type is used.
         If Not (Parent Is Nothing) AndAlso TypeOf Parent Is POLines Then
@@ -80,7 +80,7 @@ Partial Public Class POLine
     ''' Reads return the absolute value while writes keep the sign. Code that needs the sign reads
     ''' _receivedQty.
     ''' </summary>
-    Public Property ReceivedQty() As Decimal Implements IDocLink.ReceivedQty
+    Public Property ReceivedQty() As Decimal
         Get
             Return Math.Abs(_receivedQty)
         End Get
@@ -92,7 +92,7 @@ Partial Public Class POLine
         End Set
     End Property
 
-    ReadOnly Property ReceiveUnit() As String Implements IDocLink.ReceiveUnit
+    ReadOnly Property ReceiveUnit() As String
         Get
             Return Me.ItemInfo.UnitStock
         End Get
@@ -508,7 +508,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
     ''' Builds a pipe-separated reference: the document number with its prefix, the transaction
     ''' type, then each analysis code that is not empty. Example: "PO#123|T1|M0#X".
     ''' </summary>
-    Function Get_DOL_Reference() As String
+    Function Get_DOL_Reference() As String Implements IDocLink.Get_DOL_Reference
         Dim Refs As New List(Of String)
         If (TypeOf Parent Is POLines) Then
             Refs.Add("PO#" & _transRef)
@@ -1123,7 +1123,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         Dim pd As PDInfo = Me.GetTransTypeInfo
         Return Ordinal2Number(pd.CalCode2ValueOrdinal(pd.MatchValue4))
     End Function
-    Function ExpValue() As Decimal Implements IDocLink.ExpValue
+    Function ExpValue() As Decimal
         Dim pd As PDInfo = Me.GetTransTypeInfo
         Return Ordinal2Number(pd.CalCode2ValueOrdinal(pd.ExpValue))
     End Function
@@ -1136,15 +1136,15 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         Return Ordinal2Number(pd.CalCode2ValueOrdinal(pd.SplitValue))
     End Function
 
-    Function StdValue() As Decimal Implements IDocLink.StdValue
+    Function StdValue() As Decimal
         Dim pd As PDInfo = Me.GetTransTypeInfo
         Return Ordinal2Number(pd.CalCode2ValueOrdinal(pd.C1Value))
     End Function
-    Function LatValue() As Decimal Implements IDocLink.LatValue
+    Function LatValue() As Decimal
         Dim pd As PDInfo = Me.GetTransTypeInfo
         Return Ordinal2Number(pd.CalCode2ValueOrdinal(pd.C2Value))
     End Function
-    Function AveValue() As Decimal Implements IDocLink.AveValue
+    Function AveValue() As Decimal
         Dim pd As PDInfo = Me.GetTransTypeInfo
         Return Ordinal2Number(pd.CalCode2ValueOrdinal(pd.C3Value))
     End Function
@@ -1159,7 +1159,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
 
     End Property
     Friend _transRef As String
-    Public Function TransRef() As String Implements IDocLink.TransRef
+    Public Function TransRef() As String
         Return _transRef
     End Function
     Friend _transLine As String
@@ -1220,7 +1220,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
 
     End Property
     Private _highRef As String
-    Public Property HighRef() As String Implements IDocLink.Number
+    Public Property HighRef() As String
         Get
             Return _highRef
         End Get
@@ -1327,7 +1327,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _linkText As String
-    Public Overloads Property LinkText() As String Implements IDocLink.LinkText
+    Public Overloads Property LinkText() As String
         Get
             Return _linkText
         End Get
@@ -1472,7 +1472,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _stockQty As SmartFloat
-    Public Property StockQty() As String Implements IDocLink.StockQty
+    Public Property StockQty() As String
         Get
             Return _stockQty.Float.ToBusinessAmountStr
         End Get
@@ -1486,7 +1486,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SStockQty() As Decimal Implements IDocLink.SStockQty
+    ReadOnly Property SStockQty() As Decimal
         Get
             Return _stockQty.Float
         End Get
@@ -1507,7 +1507,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    Public ReadOnly Property SBaseCost() As Decimal Implements IDocLink.SBaseCost
+    Public ReadOnly Property SBaseCost() As Decimal
         Get
             Return _baseCost.Float
         End Get
@@ -1527,7 +1527,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue1() As Decimal Implements IDocLink.SValue1
+    ReadOnly Property SValue1() As Decimal
         Get
             Return _value1.Float
         End Get
@@ -1547,7 +1547,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue2() As Decimal Implements IDocLink.SValue2
+    ReadOnly Property SValue2() As Decimal
         Get
             Return _value2.Float
         End Get
@@ -1567,7 +1567,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue3() As Decimal Implements IDocLink.SValue3
+    ReadOnly Property SValue3() As Decimal
         Get
             Return _value3.Float
         End Get
@@ -1587,7 +1587,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue4() As Decimal Implements IDocLink.SValue4
+    ReadOnly Property SValue4() As Decimal
         Get
             Return _value4.Float
         End Get
@@ -1607,7 +1607,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue5() As Decimal Implements IDocLink.SValue5
+    ReadOnly Property SValue5() As Decimal
         Get
             Return _value5.Float
         End Get
@@ -1627,7 +1627,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue6() As Decimal Implements IDocLink.SValue6
+    ReadOnly Property SValue6() As Decimal
         Get
             Return _value6.Float
         End Get
@@ -1647,7 +1647,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue7() As Decimal Implements IDocLink.SValue7
+    ReadOnly Property SValue7() As Decimal
         Get
             Return _value7.Float
         End Get
@@ -1667,7 +1667,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue8() As Decimal Implements IDocLink.SValue8
+    ReadOnly Property SValue8() As Decimal
         Get
             Return _value8.Float
         End Get
@@ -1687,7 +1687,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue9() As Decimal Implements IDocLink.SValue9
+    ReadOnly Property SValue9() As Decimal
         Get
             Return _value9.Float
         End Get
@@ -1707,7 +1707,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue10() As Decimal Implements IDocLink.SValue10
+    ReadOnly Property SValue10() As Decimal
         Get
             Return _value10.Float
         End Get
@@ -1747,7 +1747,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue12() As Decimal Implements IDocLink.SValue12
+    ReadOnly Property SValue12() As Decimal
         Get
             Return _value12.Float
         End Get
@@ -1767,7 +1767,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue13() As Decimal Implements IDocLink.SValue13
+    ReadOnly Property SValue13() As Decimal
         Get
             Return _value13.Float
         End Get
@@ -1787,7 +1787,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue14() As Decimal Implements IDocLink.SValue14
+    ReadOnly Property SValue14() As Decimal
         Get
             Return _value14.Float
         End Get
@@ -1807,7 +1807,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue15() As Decimal Implements IDocLink.SValue15
+    ReadOnly Property SValue15() As Decimal
         Get
             Return _value15.Float
         End Get
@@ -1827,7 +1827,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue16() As Decimal Implements IDocLink.SValue16
+    ReadOnly Property SValue16() As Decimal
         Get
             Return _value16.Float
         End Get
@@ -1847,7 +1847,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             End If
         End Set
     End Property
-    ReadOnly Property SValue17() As Decimal Implements IDocLink.SValue17
+    ReadOnly Property SValue17() As Decimal
         Get
             Return _value17.Float
         End Get
@@ -1943,7 +1943,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             Return _transType
         End Get
     End Property
-    Public Function GetTransTypeInfo() As PDInfo Implements IDocLink.TransTypeInfo
+    Public Function GetTransTypeInfo() As PDInfo
         Return PDInfoList.GetPDInfo(_transType)
     End Function
     Private _stockUpd As String
@@ -2020,7 +2020,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _accntCode As String
-    Public Overloads Property AccntCode() As String Implements IDocLink.AccountCode
+    Public Overloads Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return _accntCode
         End Get
@@ -2048,7 +2048,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _assetSub As String
-    Public Property AssetSub() As String Implements IDocLink.AssetSub
+    Public Property AssetSub() As String
         Get
             Return _assetSub
         End Get
@@ -2062,7 +2062,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _assetInd As String
-    Public Property AssetInd() As String Implements IDocLink.AssetInd
+    Public Property AssetInd() As String
         Get
             Return _assetInd
         End Get
@@ -2104,7 +2104,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _analM0 As String
-    Public Property AnalM0() As String Implements IDocLink.M0
+    Public Property AnalM0() As String
         Get
             Return _analM0
         End Get
@@ -2118,7 +2118,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _analM1 As String
-    Public Property AnalM1() As String Implements IDocLink.M1
+    Public Property AnalM1() As String
         Get
             Return _analM1
         End Get
@@ -2132,7 +2132,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _analM2 As String
-    Public Property AnalM2() As String Implements IDocLink.M2
+    Public Property AnalM2() As String
         Get
             Return _analM2
         End Get
@@ -2146,7 +2146,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Set
     End Property
     Private _analM3 As String
-    Public Property AnalM3() As String Implements IDocLink.M3
+    Public Property AnalM3() As String
         Get
             Return _analM3
         End Get
@@ -2259,12 +2259,12 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
     End Property
     Friend _orderDate As SmartDate
     ' It's date from adding a line in PO in edit screen, not from Header!!, it is in YYYYMMDD format in Db
-    ReadOnly Property OrderDate() As String Implements IDocLink.OrderDate
+    ReadOnly Property OrderDate() As String
         Get
             Return _orderDate.ToString("yyyy-MM-dd")
         End Get
     End Property
-    Public Function SDate() As SmartDate
+    Public Function SDate() As SmartDate Implements ICurrencyConvertable.SDate
         Return _orderDate
     End Function
     Private _stockPrdPosted As SmartPeriod
@@ -2289,7 +2289,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         End Get
 
     End Property
-    Public Function SPeriod() As SmartPeriod
+    Public Function SPeriod() As SmartPeriod Implements ICurrencyConvertable.SPeriod
         Return _periodOrdered
     End Function
     Private _amendDate As SmartDate
@@ -3087,7 +3087,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
             ' checks them.
             If Not V.FieldName.MatchesRegExp("^AnalM[0-9]$", True) Then
                 Dim mapInfo As CATMAPInfo = Nothing
-                If CATMAPInfoList.ContainsCode(V, mapInfo) Then
+                If CATMAPInfoList.ContainsCode(V.FieldName, mapInfo) Then
                     ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, V.FieldName, 2)
                 End If
             End If

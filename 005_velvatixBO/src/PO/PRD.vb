@@ -15,7 +15,7 @@ Namespace PO
 ''' A purchase requisition line stored as one row of velvatix_PR_DET, keyed by LINE_NO. Amounts are
 ''' kept as SmartFloat and exposed as text. Currency conversion comes through ICurrencyConvertable.
 ''' </summary>
-<Serializable> Public Class PRD
+<Serializable> Partial Public Class PRD
     Inherits BusinessBase(Of PRD)
     Implements IGenPartObject, IComparable, ICurrencyConvertable
 
@@ -1048,7 +1048,7 @@ Namespace PO
     ''' <summary>
     ''' The converter is looked up for the current ConvCode on each call.
     ''' </summary>
-    Public Function myConverter() As LA.ICurrencyConverter Implements ICurrencyConvertable.myConverter
+    Public Function myConverter() As LA.ICurrencyConverter
         Return LA.CNInfoList.GetConverter(ConvCode, Me)
     End Function
 

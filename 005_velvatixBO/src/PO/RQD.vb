@@ -13,7 +13,7 @@ Namespace PO
 ''' one another as fields change, and the line is read and written through the velvatix_PR_RFQDET
 ''' table and its InsertUpdate procedure.
 ''' </summary>
-<Serializable()> Public Class RQD : Inherits BusinessBase(Of RQD) : Implements IGenPartObject, IComparable
+<Serializable()> Partial Public Class RQD : Inherits BusinessBase(Of RQD) : Implements IGenPartObject, IComparable
     Implements ICurrencyConvertable
     ''' <summary>
     ''' Shared by every instance in the process. DataPortal_Insert holds it across both the

@@ -726,7 +726,7 @@ DELETE velvatix_PR_RFQDET<%= _DTB %> WHERE RFQ_NO = '<%= RfqNo %>'</SqlText>.Val
 
 #Region " IGenPartObject "
 
-    Public Function CloneBO(ByVal newId As String) As Object
+    Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.CloneBO
       Return Me.CloneRQH(newId)
     End Function
 
@@ -734,21 +734,21 @@ DELETE velvatix_PR_RFQDET<%= _DTB %> WHERE RFQ_NO = '<%= RfqNo %>'</SqlText>.Val
       Return GetBO(id)
     End Function
 
-    Function myCommands() As String()
+    Function myCommands() As String() Implements IGenPartObject.myCommands
       Dim r = New List(Of String)(velvatix.Helper.Action.StandardReferenceCommands())
       r.Add("Create.FromTemplate")
       Return r.ToArray
     End Function
 
-    Function myFullName() As String
+    Function myFullName() As String Implements IGenPartObject.myFullName
       Return GetType(RQH).ToString
     End Function
 
-    Function myName() As String
+    Function myName() As String Implements IGenPartObject.myName
       Return GetType(RQH).ToString.Leaf
     End Function
 
-    Function myQueryList() As System.Collections.IList
+    Function myQueryList() As System.Collections.IList Implements IGenPartObject.myQueryList
       Return RQHInfoList.GetRQHInfoList
     End Function
 

@@ -12,7 +12,7 @@ Imports Csla.Data
 Namespace PO
 
     <Serializable()> _
-    Public Class PIH
+    Partial Public Class PIH
         Inherits BusinessBase(Of PIH)
         Implements IDocLink
         Implements velvatix.Helper.IGenPartObject
@@ -307,8 +307,8 @@ Namespace PO
         ''' </summary>
         Public Sub RecalculateOrderValue()
             With Lines
-                Dim totals = New With {.Val = .Sum(Function(line As PILine) line.SMatchVal), _
-                                       .Qty = .Sum(Function(line As PILine) line.SPurchQty)}
+                Dim totals = New With {.Val = Lines.Sum(Function(line As PILine) line.SMatchVal), _
+                                       .Qty = Lines.Sum(Function(line As PILine) line.SPurchQty)}
                 Me.InvVal1 = totals.Val
                 Me.InvQty = totals.Qty
             End With

@@ -448,7 +448,7 @@ Namespace PS
     ''' This clears both this class's cache and AuditList's cache. The shared InvalidateCache below
     ''' clears only this class's cache.
     ''' </summary>
-    Public Sub InvalidateCache1() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache1()
         _aud = Nothing
         AuditList.InvalidateCache()
     End Sub

@@ -5,10 +5,10 @@ Imports velvatix.Helper
 Imports velvatix.BO.BusinessRules
 Imports velvatix.BO.BusinessRules.ClassSchema(Of velvatix.BO.PS.DB)
 Imports velvatix.UsrMan
-Imports velvatix.BO.ContextManager(Of REF_DATADataContext)
+Imports velvatix.BO.ContextManager(Of velvatix.BO.REF_DATADataContext)
 Imports System.Data.Linq
 Imports System.Xml.Linq
-Imports velvatix.BO.SQLCommander
+Imports velvatix.Helper.SQLCommander
 Imports velvatix.Helper.spcExtensions
 Imports System.Linq.Expressions
 

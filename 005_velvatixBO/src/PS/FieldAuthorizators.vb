@@ -49,6 +49,13 @@ Public Class FieldAuthorizators
         Return _queryResult.Count + _writeResult.Count
     End Function
 
+    ''' <summary>Every String or Decimal field of the business objects, keyed by FieldId.</summary>
+    Public Shared Function GetAllFields() As Dictionary(Of String, FieldAuthorizator)
+        Dim all As New FieldAuthorizators
+        all.Build()
+        Return all.ToDictionary(Function(fa) fa.FieldId)
+    End Function
+
     Private Sub Build()
         Dim _assembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         Dim _dic As New Dictionary(Of String, Boolean)

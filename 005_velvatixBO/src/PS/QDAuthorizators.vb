@@ -69,7 +69,7 @@ Namespace PS
         ''' Load existing user defined Quickdata Authorization from database
         ''' </summary>
         ''' <param name="NeedBuild">This parameter is not used</param>
-        Public Sub LoadData(pOperatorGroup As String, Optional NeedBuild As Boolean = True) Implements IQueryWorkSheet.LoadData
+        Public Sub LoadData(pOperatorGroup As String, Optional NeedBuild As Boolean = True)
             Dim abo = Me
             _OG = pOperatorGroup
             ' The cache is cleared and the operator group set before the first GetMapping call, so

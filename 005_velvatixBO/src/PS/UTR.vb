@@ -114,6 +114,10 @@ Public Class UTR
         End If
     End Sub
 
+    Public Shared Sub WriteActivityEvent(ByVal User As String, ByVal ActivityCode As String, ByVal LogKey As String, ByVal Msg As String)
+        WriteActivityEvent(User, ActivityCode)
+    End Sub
+
     ''' <summary>
     ''' An empty user deletes every listed row, including VELVATIX's. Desktop only.
     ''' </summary>

@@ -99,7 +99,7 @@ Public Class UTRInfo
     ''' <summary>
     ''' Clears the shared list cache, not just this entry.
     ''' </summary>
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         UTRInfoList.InvalidateCache()
     End Sub
 #End Region

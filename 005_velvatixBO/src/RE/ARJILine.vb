@@ -203,7 +203,7 @@ Partial Public Class ARJILine
 
 #Region " Properties "
     <DataObjectField(True)> _
-    Public Property AccntCode() As String
+    Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
         Get
             Return _accntCode
         End Get
@@ -409,7 +409,7 @@ Partial Public Class ARJILine
             End If
         End Set
     End Property
-    Public Function GetCurrencyConverter() As LA.ICurrencyConverter Implements ICurrencyConvertable.GetCurrencyConverter
+    Public Function GetCurrencyConverter() As LA.ICurrencyConverter
         ' The cached converter is reused only while its currency code matches _convCode once both
         ' are trimmed. Any other code fetches a new converter.
         If _converter IsNot Nothing AndAlso _convCode.Trim = _converter.CurrencyCode.Trim Then
@@ -678,13 +678,13 @@ Partial Public Class ARJILine
             End If
         End Get
     End Property
-    Public Function SPeriod() As SmartPeriod
+    Public Function SPeriod() As SmartPeriod Implements ICurrencyConvertable.SPeriod
         Return _period
     End Function
     Public Function SunPeriod() As Integer
         Return _period.toSunPeriod
     End Function
-    Public Function SDate() As SmartDate
+    Public Function SDate() As SmartDate Implements ICurrencyConvertable.SDate
         Return _transDate
     End Function
 

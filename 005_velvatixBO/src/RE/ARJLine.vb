@@ -963,7 +963,7 @@ SELECT COUNT(TREFERENCE) FROM velvatix_ARLDG<%= Context.velvatixContext.CurrentB
             End Set
         End Property
 
-        Public Property AccntCode() As String
+        Public Property AccntCode() As String Implements ICurrencyConvertable.AccntCode
             Get
                 Return _accntCode
             End Get
@@ -1013,11 +1013,11 @@ SELECT COUNT(TREFERENCE) FROM velvatix_ARLDG<%= Context.velvatixContext.CurrentB
             End Set
         End Property
 
-        Public Function SDate() As SmartDate
+        Public Function SDate() As SmartDate Implements ICurrencyConvertable.SDate
             Return _transDate
         End Function
 
-        Public Function SPeriod() As SmartPeriod
+        Public Function SPeriod() As SmartPeriod Implements ICurrencyConvertable.SPeriod
             Return _period
         End Function
 

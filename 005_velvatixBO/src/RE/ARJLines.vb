@@ -170,7 +170,7 @@ Public Class ARJLines
 
 #Region "Data Access"
 
-    Friend Overloads Sub Update(ByVal cn As Data.SqlClient.SqlConnection, ByVal parent As ARJ)
+    Friend Overloads Sub Update(ByVal cn As SqlConnection, ByVal parent As ARJ)
 
         RaiseListChangedEvents = False
         ' Deletions run first, before the temporary tables are created and merged.

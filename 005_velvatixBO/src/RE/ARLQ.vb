@@ -764,7 +764,7 @@ Partial Public Class ARLQ
         Return True
     End Function
 
-    Public Function isLockedsomeWhereInFamily() As Boolean
+    Public Function isLockedsomeWhereInFamily() As Boolean Implements ILockable.isLockedsomeWhereInFamily
         ' Checks every line of this journal, not just this one.
         Return JournalIsLocked(_jrnalNo)
     End Function
@@ -840,7 +840,7 @@ Partial Public Class ARLQ
 
     End Function
 
-    Public Function LockMyFamily() As Boolean
+    Public Function LockMyFamily() As Boolean Implements ILockable.LockMyFamily
         ' Locks the whole journal; returns False when another user holds any line of it.
         Return LockJournal(_jrnalNo)
     End Function
@@ -1486,7 +1486,7 @@ Partial Public Class ARLQ
     Private _holdRef As Integer
 
     Private _holdOpId As String
-    Public ReadOnly Property HoldOpId As String Implements ILockable.HoldOpId
+    Public ReadOnly Property HoldOpId As String
         Get
             Return _holdOpId
         End Get

@@ -162,7 +162,7 @@ Namespace RE
         ''' <summary>
         ''' Clears every lock field held by the current user, whatever the flag values are.
         ''' </summary>
-        Public Sub UnlockAll()
+        Public Sub UnlockAll() Implements IQueryWorkSheet.UnlockAll
             Dim tbl As String = String.Format("velvatix_ARLDG{0}", Context.velvatixContext.CurrentBECode)
 
             Dim script As String = <Script>
@@ -359,7 +359,7 @@ GROUP BY HOLD_OP_ID
 
 #Region " Insert Update "
         Private _newJrnalNo As Integer = 0
-        Private ReadOnly _allocBalance As New Cummulator
+        Private ReadOnly _allocBalance As New LA.Cummulator
         Friend _nextAllocRef As Integer = 0
         Friend _allocPeriod As SmartPeriod = New SmartPeriod()
         Friend _updateMode As UpdateMode = UpdateMode.Revise
@@ -398,8 +398,8 @@ GROUP BY HOLD_OP_ID
                     UpdateLastJournalNum(cn)
 
                     For i As Integer = 0 To newTransactions.Count - 1
-                        newTransactions(i).JrnalNo = _newJrnalNo
-                        newTransactions(i).JrnalLine = i + 1
+                        newTransactions(i)._jrnalNo = _newJrnalNo
+                        newTransactions(i)._jrnalLine = i + 1
                         newTransactions(i).Insert(cn, Me)
                     Next
                 End If
@@ -467,7 +467,7 @@ ELSE
 
 #Region "IQueryWorksheet"
 
-        Public Function CommandOf(shortcut As String) As String Implements RE.IQueryWorkSheet.CommandOf
+        Public Function CommandOf(shortcut As String) As String Implements IQueryWorkSheet.CommandOf
             Return Helper.Action.CommandOf(shortcut)
         End Function
 
@@ -507,7 +507,7 @@ ELSE
 #Region "PMS_RE_TRF para 3 "
 
 
-        Public ReadOnly Property AllocBalance() As Cummulator
+        Public ReadOnly Property AllocBalance() As LA.Cummulator
             Get
                 Return _allocBalance
             End Get

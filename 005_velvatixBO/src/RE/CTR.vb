@@ -12,7 +12,7 @@ Namespace RE
 ''' sorting. It is fetched and deleted through LINQ to SQL and written through a stored procedure.
 ''' </summary>
 <Serializable()> _
-Public Class CTR
+Partial Public Class CTR
     Inherits BusinessBase(Of CTR)
     Implements IComparable
     Implements IGenPartObject
@@ -1128,7 +1128,7 @@ Public Class CTR
         Return value.Replace("'", "''")
     End Function
 
-    Public Function GetMyReportDataset(Optional ByVal GetCLInfo As Boolean = True) As List(Of DataTable) Implements IGenPartObject.GetMyReportDataset
+    Public Function GetMyReportDataset(Optional ByVal GetCLInfo As Boolean = True) As List(Of DataTable)
         Dim myDTB As String = Context.CurrentBECode
         Dim mySITE As String = Context.MySite
         Dim rtnData As New List(Of DataTable)

@@ -140,11 +140,11 @@ Public Class EPHInfo
         End Get
     End Property
 
-	Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+	Public Sub InvalidateCache()
 		EPHInfoList.InvalidateCache()
     End Sub
 #Region "Factory Methods"
-    Friend Shared Function GetEPHInfo(ByVal dr As Data.velvatix_RFMSC) As EPHInfo
+    Friend Shared Function GetEPHInfo(ByVal dr As velvatix_RFMSC) As EPHInfo
         Return New EPHInfo(dr)
     End Function
 
@@ -154,7 +154,7 @@ Public Class EPHInfo
 #End Region
 
 #Region "Private Data And Methods"
-    Private Sub New(ByVal _row As Data.velvatix_RFMSC)
+    Private Sub New(ByVal _row As velvatix_RFMSC)
         Dim _PC As String
         Dim _PSM As String
 
@@ -474,12 +474,12 @@ Public Class EPHInfoList
 			RaiseListChangedEvents = False
 			IsReadOnly = False
 
-			Using ctx = ContextManager(Of Data.REF_DATADataContext).GetDataContext
+			Using ctx = ContextManager(Of REF_DATADataContext).GetDataContext
 				' Rows are limited to _DTB, so _DTB must be set before Fetch runs, as the line
 				' above does.
-				Dim _Query As IQueryable(Of Data.velvatix_RFMSC) = From _EPH In ctx.DataContext.velvatix_RFMSCs Where _EPH.VELVATIX_DB = _DTB AndAlso _EPH.VELVATIX_TB = "PEH"
+				Dim _Query As IQueryable(Of velvatix_RFMSC) = From _EPH In ctx.DataContext.velvatix_RFMSCs Where _EPH.VELVATIX_DB = _DTB AndAlso _EPH.VELVATIX_TB = "PEH"
 
-				For Each _Row As Data.velvatix_RFMSC In _Query
+				For Each _Row As velvatix_RFMSC In _Query
 					Dim item As EPHInfo = EPHInfo.GetEPHInfo(_Row)
 					Me.Add(item)
 				Next

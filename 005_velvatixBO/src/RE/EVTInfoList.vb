@@ -293,7 +293,7 @@ Public Class EVTInfo
     ''' Invalidate Cache of EVTInfoList
     ''' </summary>
     ''' <remarks>Called from VB6</remarks>
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         EVTInfoList.InvalidateCache()
     End Sub
 

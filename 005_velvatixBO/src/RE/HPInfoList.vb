@@ -2,6 +2,7 @@ Imports velvatix.BO.SQLBuilder
 Imports velvatix.BO.DataAccess
 Imports velvatix.Helper
 Imports velvatix.Helper.Context
+Imports IWorksheet = velvatix.BO.IQueryWorkSheet
 Namespace RE
 Public Class HPInfoList
     Inherits Csla.ReadOnlyListBase(Of HPInfoList, HPInfo)

@@ -12,7 +12,7 @@ Namespace RE
 ''' code and journal type. The row's settings travel packed together in a single data column.
 ''' </summary>
 <Serializable()> _
-Public Class JD
+Partial Public Class JD
     Inherits BusinessBase(Of JD)
     Implements Helper.IGenPartObject, IDocLink
 
@@ -1404,7 +1404,7 @@ Public Class JD
         End Sub
 
         Protected Overrides Sub DataPortal_Execute()
-            Using ctx = Helper.ContextManager(Of REF_DATADataContext).GetDataContext
+            Using ctx = ContextManager(Of REF_DATADataContext).GetDataContext
                 Dim q = From _JD In ctx.DataContext.velvatix_RFMSCs _
                         Where _JD.VELVATIX_DB = _DTB _
                         AndAlso _JD.VELVATIX_TB = _SUNTB _

@@ -16,7 +16,7 @@ Namespace RE
 ''' PSM_DATA column.
 ''' </summary>
 <Serializable()> _
-Public Class JP
+Partial Public Class JP
     Inherits BusinessBase(Of JP)
     Implements IGenPartObject
 

@@ -5,7 +5,7 @@ Imports velvatix.BO.BusinessRules
 
 Namespace RE
 <Serializable()> _
-Public Class JPLInfo
+Partial Public Class JPLInfo
     Inherits ReadOnlyBase(Of JPLInfo)
     Implements velvatix.Helper.IInfo, IComparable
     Private Const regexFormular As String = "^\="
@@ -49,7 +49,7 @@ Public Class JPLInfo
     End Property
 
     Private _lookup As String
-    Public ReadOnly Property LookUp() As String
+    Public ReadOnly Property LookUp() As String Implements velvatix.Helper.IInfo.LookUp
         Get
             Return _lookup
         End Get

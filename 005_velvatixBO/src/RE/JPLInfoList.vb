@@ -228,7 +228,7 @@ Namespace RE
                                 Where _JPL.VELVATIX_DB = _DTB _
                                       AndAlso _JPL.VELVATIX_TB = "RJP")
 
-                For Each item In data
+                For Each item As velvatix_RFMSC In data
                     Dim child = JPLInfo.GetJPLInfo(item)
                     Me.Add(child)
                 Next

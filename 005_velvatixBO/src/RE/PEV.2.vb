@@ -2,6 +2,7 @@ Imports System.Data
 Imports Csla
 Imports velvatix.Helper
 Imports velvatix.BO.DataAccess
+Imports IWorkSheet = velvatix.BO.IQueryWorkSheet
 
 Namespace RE
 #Region "PEVInfoList (Read Only collection)"
@@ -513,7 +514,7 @@ Namespace RE
     ''' Acts only when the event is not locked, so an existing lock and its owner are never
     ''' overwritten. The fields are set in memory before the UPDATE runs.
     ''' </summary>
-    Sub LockEvent() Implements ILockable.LockEvent
+    Sub LockEvent()
       If Not isLocked() Then
         _locked = "Y"
         _lockedBy = velvatix.Helper.Context.velvatixContext.CurrentUserCode
@@ -522,7 +523,7 @@ Namespace RE
       End If
     End Sub
 
-    Sub UnLockEvent() Implements ILockable.UnLockEvent
+    Sub UnLockEvent()
       If isLocked() Then
         _locked = String.Empty
         _lockedBy = String.Empty
@@ -644,7 +645,7 @@ Namespace RE
     End Function
 #End Region
 
-    Public Function GetDataset() As List(Of DataTable) Implements IQueryWorkSheet.GetDataset
+    Public Function GetDataset() As List(Of DataTable)
       Dim lst = Me.ToList
       ' Stops on an empty list. Otherwise both IN () lists below would be empty.
       If lst.Count = 0 Then velvatix.Helper.ExceptionThower.BusinessRuleStop(SatResourceProxy.ResStr("The list is empty"))

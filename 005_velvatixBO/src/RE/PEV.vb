@@ -10,7 +10,7 @@ Namespace RE
 ''' field here must be serializable.
 ''' </summary>
 <Serializable()> _
-Public Class PEV
+Partial Public Class PEV
     Inherits BusinessBase(Of PEV)
     Implements IGenPartObject
     Implements IComparable
@@ -1366,7 +1366,7 @@ Public Class PEV
     ''' <summary>
     ''' Editing stops with the "released" message once the event is locked.
     ''' </summary>
-    Sub CheckStatusBeforeEditing() Implements ILockable.CheckStatusBeforeEditing
+    Sub CheckStatusBeforeEditing()
         If isLocked() Then
             ExceptionThower.BusinessRuleStop(LockingMessage())
         End If
@@ -1376,7 +1376,7 @@ Public Class PEV
     ''' through Save. The in-memory _locked, _lockedBy and _notes fields and the dirty state stay as
     ''' they were.
     ''' </summary>
-    Sub Approve(ByVal pNotes As String) Implements ILockable.Approve
+    Sub Approve(ByVal pNotes As String)
 
         If isLocked() Then
             ExceptionThower.BusinessRuleStop(LockingMessage())

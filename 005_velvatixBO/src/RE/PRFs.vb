@@ -36,7 +36,7 @@ Namespace RE
         Friend Shared Function NewPRFs(ByVal parent As PRO) As PRFs
             Return New PRFs(parent)
         End Function
-        Friend Shared Function GetPRFs(ByVal ctx As ContextManagerData.ContextManager(Of REDataContext), ByVal parent As PRO) As PRFs
+        Friend Shared Function GetPRFs(ByVal ctx As ContextManager(Of REDataContext), ByVal parent As PRO) As PRFs
             Return New PRFs(ctx, parent)
         End Function
 
@@ -46,14 +46,14 @@ Namespace RE
             MarkAsChild()
         End Sub
 
-        Private Sub New(ByVal ctx As ContextManagerData.ContextManager(Of REDataContext), ByVal parent As PRO)
+        Private Sub New(ByVal ctx As ContextManager(Of REDataContext), ByVal parent As PRO)
             ' Require use of factory methods
             _parent = parent
             MarkAsChild()
             Fetch(ctx)
         End Sub
 
-        Private Sub Fetch(ByVal ctx As ContextManagerData.ContextManager(Of REDataContext))
+        Private Sub Fetch(ByVal ctx As ContextManager(Of REDataContext))
             ' List events are off while loading so bound views are not refreshed for each row.
             RaiseListChangedEvents = False
 
@@ -75,7 +75,7 @@ Namespace RE
             RaiseListChangedEvents = False
 
             ' delete records
-            For Each item In DeletedList
+            For Each item As PRF In DeletedList
                 item.DeleteSelf(cn)
             Next
             ' Cleared so the next save does not delete again.

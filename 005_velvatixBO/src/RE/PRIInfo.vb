@@ -92,7 +92,7 @@ Public Class PRIInfo
     End Property
 
     Shadows _
-        ReadOnly Property LookUp() As String
+        ReadOnly Property LookUp() As String Implements velvatix.Helper.IInfo.LookUp
         Get
             Return _propertyId
         End Get

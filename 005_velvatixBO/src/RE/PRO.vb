@@ -11,7 +11,7 @@ Namespace RE
 ''' PRO (editable root object).
 ''' </summary>
 <Serializable()> _
-Public Class PRO
+Partial Public Class PRO
     Inherits BusinessBase(Of PRO)
     Implements IDocLink, IGenPartObject, IComparable, ICloneNew
 
@@ -201,7 +201,7 @@ Public Class PRO
             ' Descendants finds PRF elements at any depth, so the Features, Rooms and Events
             ' wrapper elements written by ToXElement are looked through.
             Dim childElements = From element In pXElement.Descendants("PRF") Select element
-            For Each child In childElements
+            For Each child As XElement In childElements
                 Dim x = PRF.NewPRF(StrUtilities.Nz(child.@FeatureId, String.Empty))
                 With x
                     .Descriptn = child.@Descriptn
@@ -213,7 +213,7 @@ Public Class PRO
                 .Features.Add(x)
             Next
             childElements = From element In pXElement.Descendants("PRR") Select element
-            For Each child In childElements
+            For Each child As XElement In childElements
                 Dim x = PRR.NewPRR(StrUtilities.Nz(child.@PropertyId, String.Empty))
                 With x
                     .Comments = child.@Comments
@@ -226,7 +226,7 @@ Public Class PRO
                 .Rooms.Add(x)
             Next
             childElements = From element In pXElement.Descendants("PRE") Select element
-            For Each child In childElements
+            For Each child As XElement In childElements
                 Dim x = PRE.NewPRE(StrUtilities.Nz(child.@PropertyId, String.Empty))
                 With x
                     .EventType = child.@EventType
@@ -370,7 +370,7 @@ Public Class PRO
     ''' Returns report ds for current object id
     ''' </summary>
     ''' <returns>list of datasets</returns>
-    Public Function GetMyReportDataset() As List(Of DataTable) Implements IDocLink.GetMyReportDataset
+    Public Function GetMyReportDataset() As List(Of DataTable)
         Return GetReportDataset({_propertyId})
     End Function
 
@@ -449,7 +449,7 @@ SELECT * FROM velvatix_REM_PROPERTY_IMAGES WHERE DTB = '<%= Dtb %>' AND SITE='<%
     ''' St" and town "Leeds" give "...q=1+High+St,+Leeds,+". Spaces in the postcode are not
     ''' replaced. With no address parts at all, only the base URL is returned.
     ''' </summary>
-    Public Function MyGoogleMapUrl() As String Implements IDocLink.MyGoogleMapUrl
+    Public Function MyGoogleMapUrl() As String
         Dim url As String = "http://maps.google.com/maps?q="
         If Not String.IsNullOrEmpty(_longLat) Then
             url &= _longLat.Trim

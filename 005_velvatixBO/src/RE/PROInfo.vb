@@ -496,7 +496,7 @@ Partial Public Class PROInfo
     ''' The cache is shared, so this clears the list for every PROInfo and forces a fetch on next
     ''' use.
     ''' </summary>
-    Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         PROInfoList.InvalidateCache()
     End Sub
 
@@ -840,7 +840,7 @@ SELECT * FROM velvatix_REM_PROPERTY_IMAGES WHERE DTB = '<%= CurrentBECode() %>' 
             Dim _query = From _PRO In ctx.DataContext.velvatix_REM_PROPERTies Where _PRO.DTB = _DTB AndAlso _PRO.SITE = MySite()
             For Each _PRO In _query
                 Dim info As PROInfo = PROInfo.GetPROInfo(_PRO)
-                If CanAccess(info.Dag) Then
+                If DAG.CanAccess(info.Dag) Then
                     Me.Add(info)
                 End If
             Next

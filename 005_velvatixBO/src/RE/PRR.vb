@@ -297,7 +297,7 @@ Public Class PRR
         End Get
     End Property
 
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
 
     End Sub
 

@@ -57,21 +57,21 @@ Public Class PTDInfo
 
 #Region "Standard Info Code: Do Not Modify"
 
-    Public ReadOnly Property Code() As String
+    Public ReadOnly Property Code() As String Implements IInfo.Code
         Get
             Return _code
         End Get
     End Property
 
 
-    Public ReadOnly Property Description() As String
+    Public ReadOnly Property Description() As String Implements IInfo.Description
         Get
             Return _description
         End Get
     End Property
 
 
-    Public ReadOnly Property LookUp() As String
+    Public ReadOnly Property LookUp() As String Implements IInfo.LookUp
         Get
             Return _lookUp
         End Get
@@ -96,7 +96,7 @@ Public Class PTDInfo
     End Function 'CompareTo
 
 
-    Public Sub invalidateCache() Implements IInfo.InvalidateCache
+    Public Sub invalidateCache()
         PTDInfoList.InvalidateCache()
     End Sub
 

@@ -15,7 +15,7 @@ Namespace RE
     ''' one row of the shared reference table, tagged "PTI". All the other fields are packed into a
     ''' single data string through ClassSchema(Of PTI).
     ''' </summary>
-    <Serializable()> Public Class PTI
+    <Serializable()> Public Partial Class PTI
         Inherits BusinessBase(Of PTI)
         Implements IGenPartObject, IComparable
         Private _DTB As String

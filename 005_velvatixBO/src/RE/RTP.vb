@@ -165,8 +165,7 @@ Public Class RTP
 
 #Region " Reports "
 
-    Public Function GetMyReportDataset() As List(Of System.Data.DataTable) _
-      Implements velvatix.Helper.IXML.GetMyReportDataset
+    Public Function GetMyReportDataset() As List(Of System.Data.DataTable)
 
         Dim lResult As New List(Of System.Data.DataTable)
 
@@ -370,7 +369,7 @@ Public Class RTP
         Using cn As ConnectionManager = ConnectionManager.GetManager
 
             ' the object is new, so Insert a row
-            Using cm As SqlClient.SqlCommand = cn.Connection.CreateSQLCommand()
+            Using cm As System.Data.SqlClient.SqlCommand = cn.Connection.CreateSQLCommand()
 
                 cm.CommandType = CommandType.StoredProcedure
                 cm.CommandText = "velvatix_RTP_InsertUpdate"

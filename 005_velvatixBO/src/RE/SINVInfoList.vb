@@ -288,7 +288,7 @@ Public Class SINVInfoList
         Dim ti As SINVInfo
 
         Using mng As ConnectionManager = ConnectionManager.GetManager()
-            Using cmd As SqlClient.SqlCommand = mng.Connection.CreateSQLCommand
+            Using cmd As System.Data.SqlClient.SqlCommand = mng.Connection.CreateSQLCommand
 
                 cmd.CommandType = CommandType.Text
                 If String.IsNullOrEmpty(criteria._sqlText) Then
@@ -318,7 +318,7 @@ Public Class SINVInfoList
 
 #Region " IQueryWorkSheet "
     Public Function CommandOf(ByVal shortcut As String) As String Implements IQueryWorkSheet.CommandOf
-        Return Action.CommandOf(shortcut)
+        Return Helper.Action.CommandOf(shortcut)
     End Function
     Public Function ExtendedDescriptn() As String Implements IQueryWorkSheet.ExtendedDescriptn
         Return String.Empty

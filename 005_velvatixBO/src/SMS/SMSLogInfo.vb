@@ -181,7 +181,7 @@ Namespace SMS
     ''' <summary>
     ''' Clears the one shared list cache, not just this entry.
     ''' </summary>
-    Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache()
         SMSLogInfoList.InvalidateCache()
     End Sub
 #End Region

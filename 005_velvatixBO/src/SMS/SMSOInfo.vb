@@ -153,7 +153,7 @@ Namespace SMS
 
 #End Region
 
-        Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+        Public Sub InvalidateCache()
             SMSOInfoList.InvalidateCache()
         End Sub
 

@@ -235,7 +235,7 @@ Namespace SMS
                     _templateCode = _SMT.KEY_FIELDS.Trim()
                     _dag = _SMT.LOOKUP.Trim()
                     _updated = _SMT.UPDATED.Trim()
-                    _body = _SMT.PSM_DATA.Trim()
+                    _body = Compressor.Decompress(_SMT.PSM_DATA.Trim())
                 Next
             End Using
         End Sub
@@ -244,7 +244,7 @@ Namespace SMS
             Using CH = ContextManager(Of REF_DATADataContext).GetDataContext
                 Dim opk As String
                 opk = _templateCode
-                CH.DataContext.velvatix_RFMSC_InsertUpdate(_DTB, STR_SMT, opk, _dag, Today.ToSunDate, _body)
+                CH.DataContext.velvatix_RFMSC_InsertUpdate(_DTB, STR_SMT, opk, _dag, Today.ToSunDate, Compressor.Compress(_body))
             End Using
         End Sub
 

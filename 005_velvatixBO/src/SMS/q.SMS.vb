@@ -553,35 +553,35 @@ Namespace SMS
             Table = dt
         End Sub
 
-        Public Function CommandOf(ByVal shortcut As String) As String Implements Helper.IQueryWorkSheet.CommandOf
+        Public Function CommandOf(ByVal shortcut As String) As String Implements IQueryWorkSheet.CommandOf
             Return Action.CommandOf(shortcut)
         End Function
 
-        Public Function ExtendedDescriptn() As String Implements Helper.IQueryWorkSheet.ExtendedDescriptn
+        Public Function ExtendedDescriptn() As String Implements IQueryWorkSheet.ExtendedDescriptn
             Return String.Empty
         End Function
 
-        Public Function IconName() As String Implements Helper.IQueryWorkSheet.IconName
+        Public Function IconName() As String Implements IQueryWorkSheet.IconName
             Return "Mail"
         End Function
 
-        Public Function IsolatedFileName() As String Implements Helper.IQueryWorkSheet.IsolatedFileName
+        Public Function IsolatedFileName() As String Implements IQueryWorkSheet.IsolatedFileName
             Return "SMSList"
         End Function
 
-        Public Function myCommands() As String() Implements Helper.IQueryWorkSheet.myCommands
+        Public Function myCommands() As String() Implements IQueryWorkSheet.myCommands
             Return New String() {"Preview", "Run"}
         End Function
 
-        Public Function myFullName() As String Implements Helper.IQueryWorkSheet.myFullName
+        Public Function myFullName() As String Implements IQueryWorkSheet.myFullName
             Return GetType(SMSList).ToString
         End Function
 
-        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements Helper.IQueryWorkSheet.PostRevision
+        Public Function PostRevision(Optional ByVal zPostOption As Boolean = False) As Object Implements IQueryWorkSheet.PostRevision
             Return 0
         End Function
 
-        Public Sub UnlockAll() Implements Helper.IQueryWorkSheet.UnlockAll
+        Public Sub UnlockAll() Implements IQueryWorkSheet.UnlockAll
 
         End Sub
     End Class

@@ -13,7 +13,7 @@ Namespace SO
 <Serializable()> _
   Public Class SOLabel
     Inherits BusinessBase(Of SOLabel)
-    Implements IGenPartObject
+    Implements IGenPartObject, IComparable
 
 #Region " Local Variables and Constants "
 
@@ -753,7 +753,7 @@ Namespace SO
     End Function
 
 
-    Public Function CloneBO(ByVal newId As String) As Object
+    Public Function CloneBO(ByVal newId As String) As Object Implements IGenPartObject.CloneBO
 
       ' Returns this same instance, not a copy, and newId is ignored.
       Return Me

@@ -56,7 +56,7 @@ Public Class SOLabelInfo
     Public Shared Sub InvalidateCache()
         _info = Nothing
     End Sub
-    Public Sub InvalidateCache1() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache1()
         InvalidateCache()
     End Sub
     Friend Shared Function GetSOLabelInfo() As SOLabelInfo

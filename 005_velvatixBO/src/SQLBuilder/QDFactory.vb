@@ -1210,7 +1210,7 @@ Namespace SQLBuilder
             _qd.DAG = "SYSTEM"
             _qd.AddFilter("TSH\PERIOD", FilterFrom:=New velvatix.Helper.SmartPeriod(pPeriod).toSunPeriod)
             Dim sql As String = _qd.BuildSQL()
-            Dim dt As DataTable = BO.SQLCommander.Extract(sql)
+            Dim dt As DataTable = Helper.SQLCommander.Extract(sql)
             Dim toReturn As New List(Of String)
             For Each row As DataRow In dt.Rows
                 ' Returns the first column, LINE_NO, as text. No rows gives an empty list.
@@ -1229,7 +1229,7 @@ Namespace SQLBuilder
             ' already added. Otherwise it is the same as GetLeavesTSHInPeriod.
             _qd.AddFilter("TSH\TS_STATUS", "", "<ALL>")
             Dim sql As String = _qd.BuildSQL()
-            Dim dt As DataTable = BO.SQLCommander.Extract(sql)
+            Dim dt As DataTable = Helper.SQLCommander.Extract(sql)
             Dim toReturn As New List(Of String)
             For Each row As DataRow In dt.Rows
                 toReturn.Add(row(0).ToString)

@@ -39,11 +39,11 @@ Public Class QDInfos
         Return "Available Queries"
     End Function
 
-    Public Function PostRevision(Optional zPost As Boolean = False)
+    Public Function PostRevision(Optional zPost As Boolean = False) Implements velvatix.BO.IQueryWorkSheet.PostRevision
         Return 0
     End Function
 
-    Public Sub UnlockAll()
+    Public Sub UnlockAll() Implements velvatix.BO.IQueryWorkSheet.UnlockAll
     End Sub
 
     Public Function myCommands() As String() Implements velvatix.BO.IQueryWorkSheet.myCommands

@@ -106,7 +106,7 @@ Namespace SQLBuilder
             End Get
         End Property
 
-        Public Sub InvalidateCache() Implements velvatix.Helper.IInfo.InvalidateCache
+        Public Sub InvalidateCache()
             UDRLInfoList.InvalidateCache()
         End Sub
 
@@ -164,7 +164,7 @@ Namespace SQLBuilder
         ''' access rights are not exported.
         ''' </summary>
         Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
-            Dim dt As New Data.DataTable(GetType(UDRL).ToString)
+            Dim dt As New System.Data.DataTable(GetType(UDRL).ToString)
             Dim objAdapter As New Data.ObjectAdapter
 
             For Each param In UDRLInfoList.GetUDRLInfoList
@@ -188,21 +188,21 @@ Namespace SQLBuilder
 
             ' Each property becomes an XML attribute rather than a child element. This must run
             ' before WriteXml.
-            For Each coli As Data.DataColumn In dt.Columns
-                coli.ColumnMapping = Data.MappingType.Attribute
+            For Each coli As System.Data.DataColumn In dt.Columns
+                coli.ColumnMapping = System.Data.MappingType.Attribute
             Next
             dt.WriteXml(FileName)
 
             Return dt.Rows.Count
         End Function
-        Public Shared Function GetMyReportDataset() As List(Of Data.DataTable)
+        Public Shared Function GetMyReportDataset() As List(Of System.Data.DataTable)
             ' The cache is cleared first so the report reflects the current stored rows and access
             ' rights.
             UDRLInfoList.InvalidateCache()
             Dim objList As List(Of UDRLInfo) = UDRLInfoList.GetUDRLInfoList().ToList
             Dim shred As New velvatix.BO.ObjectShredder(Of UDRLInfo)
             Dim dt As New List(Of System.Data.DataTable)
-            dt.Add(shred.Shred(objList, Nothing, Data.LoadOption.OverwriteChanges))
+            dt.Add(shred.Shred(objList, Nothing, System.Data.LoadOption.OverwriteChanges))
             Return dt
         End Function
 

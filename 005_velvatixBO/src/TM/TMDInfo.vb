@@ -122,7 +122,7 @@ Partial Public Class TMDInfo
     Public Sub InvalidateCache()
         TMDInfoList.InvalidateCache()
     End Sub
-    Friend Shared Function GetTMDInfo(ByVal dr As REF_DATA.velvatix_RFMSC) As TMDInfo
+    Friend Shared Function GetTMDInfo(ByVal dr As velvatix_RFMSC) As TMDInfo
         Return New TMDInfo(dr)
     End Function
     Friend Shared Function EmptyTMDInfo(Optional ByVal pTmdCode As String = "") As TMDInfo
@@ -138,7 +138,7 @@ Partial Public Class TMDInfo
     ''' (Value is then Nothing and Trim throws), the catch keeps any fields already read and leaves
     ''' the rest at their defaults.
     ''' </summary>
-    Private Sub New(ByVal _TMD As REF_DATA.velvatix_RFMSC)
+    Private Sub New(ByVal _TMD As velvatix_RFMSC)
         Me._tmdCode = _TMD.KEY_FIELDS.Trim
         Me._lookup = _TMD.KEY_FIELDS.TrimEnd
         Dim thePsm As String = _TMD.PSM_DATA.TrimEnd

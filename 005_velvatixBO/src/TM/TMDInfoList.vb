@@ -21,11 +21,11 @@ Public Class TMDInfoList
     ''' </summary>
     Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
 
-        Dim dt As New DataTable(GetType(REF_DATA.TMD).ToString)
+        Dim dt As New DataTable(GetType(TMD).ToString)
         Dim oa As New Csla.Data.ObjectAdapter
         For Each itm In GetTMDInfoList()
             If itm.Code >= Code_From AndAlso itm.Code <= Code_To Then
-                oa.Fill(dt, REF_DATA.TMD.GetBO(itm.ToString))
+                oa.Fill(dt, TMD.GetBO(itm.ToString))
             End If
         Next
         Try
@@ -118,7 +118,7 @@ Public Class TMDInfoList
         Using ctx = ContextManager(Of REF_DATADataContext).GetDataContext
             Dim q = From _TMD In ctx.DataContext.velvatix_RFMSCs Where _TMD.VELVATIX_DB = _DTB AndAlso _TMD.VELVATIX_TB = _SUNTB
 
-            For Each velvatix_DLG As REF_DATA.velvatix_RFMSC In q
+            For Each velvatix_DLG As velvatix_RFMSC In q
                 Me.Add(TMDInfo.GetTMDInfo(velvatix_DLG))
             Next
         End Using

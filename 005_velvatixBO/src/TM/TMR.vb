@@ -745,7 +745,7 @@ Public Class TMR
                           bcm, _
                           _tmrCode, _
                           _qdId, _
-                          spcExtensions.ToSunDate(Today()), _
+                          CStr(spcExtensions.ToSunDate(Today())), _
                           strXML)
 
         End Using

@@ -840,7 +840,7 @@ Namespace Task
             Dim pDueDate = dr.GetSmartDate("DUE_DATE", False).Date
             ' A null DUE_DATE reads as the empty value of a SmartDate with emptyIsMin False. That
             ' value is skipped, so _dueDate keeps its constructed default.
-            If pDueDate <> Csla.SmartDate.Parse(String.Empty, False).Date Then _dueDate.Date = pDueDate
+            If pDueDate <> Helper.SmartDate.Parse(String.Empty, False).Date Then _dueDate.Date = pDueDate
             _analS0 = dr.GetString("ANAL_S0").TrimEnd()
             _analS1 = dr.GetString("ANAL_S1").TrimEnd()
             _analS2 = dr.GetString("ANAL_S2").TrimEnd()

@@ -431,7 +431,7 @@ Namespace WF
         ''' <summary>
         ''' Clears the shared WDTInfoList cache, not just this step.
         ''' </summary>
-        Public Sub InvalidateCache() Implements IInfo.InvalidateCache
+        Public Sub InvalidateCache()
             WDTInfoList.InvalidateCache()
         End Sub
         Friend Shared Function GetWDTInfo(ByVal dr As SafeDataReader) As WDTInfo

@@ -20,7 +20,7 @@ Public Class WFBDInfo
         _info = Nothing
     End Sub
 
-    Public Sub InvalidateCache1() Implements velvatix.Helper.IInfo.InvalidateCache
+    Public Sub InvalidateCache1()
         InvalidateCache()
     End Sub
 

@@ -24,7 +24,7 @@ Namespace WF
 <Serializable()> _
 Public Class WFT
     Inherits BusinessBase(Of WFT)
-    Implements IGenPartObject
+    Implements IGenPartObject, IComparable
 
 #Region " Deprecated Methods "
     Public Shared Sub CheckTableIsIdentity()
@@ -774,7 +774,7 @@ Public Class WFT
     Protected Overrides Sub DataPortal_OnDataPortalInvokeComplete(ByVal e As DataPortalEventArgs)
         ' This runs only where the data portal executes, so a client-side cache is cleared by Save
         ' instead.
-        If ApplicationContext.ExecutionLocation = ApplicationContext.ExecutionLocations.Server Then
+        If Csla.ApplicationContext.ExecutionLocation = Csla.ApplicationContext.ExecutionLocations.Server Then
             WFTInfoList.InvalidateCache()
         End If
     End Sub

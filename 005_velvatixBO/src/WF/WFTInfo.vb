@@ -380,7 +380,7 @@ Namespace WF
         ''' REJECT counts as done but not as approved. Approve, AutoApprove and Reject all refuse a
         ''' done task.
         ''' </summary>
-        Public ReadOnly Property IsDone As Boolean Implements IApprovable.IsDone
+        Public ReadOnly Property IsDone As Boolean
             Get
                 Return _taskStatus.MatchesRegExp("DONE|REJECT|APPROVED|RELEASE", True)
             End Get
@@ -437,7 +437,7 @@ Namespace WF
         ''' <summary>
         ''' Reject is not in this list, so a rejected task can still be edited or deleted.
         ''' </summary>
-        Public Sub CheckBeforeEditing() Implements IApprovable.CheckBeforeEditing
+        Public Sub CheckBeforeEditing()
             If _taskStatus.MatchesRegExp("Approved|Release|Done", True) Then
                 ExceptionThower.BusinessRuleStop("Task has been approved. You can not edit/delete it anymore")
             End If
@@ -447,7 +447,7 @@ Namespace WF
         ''' Conditions are checked in order 1 to 5 and checking stops at the first one that fails.
         ''' Only that condition's message is appended, and text already in warnings is kept.
         ''' </summary>
-        Public Function IsReadyForApproval(ByRef warnings As String) As Boolean Implements IApprovable.IsReadyForApproval
+        Public Function IsReadyForApproval(ByRef warnings As String) As Boolean
             Dim [step] = WfStepInfo()
             ' The full task is loaded at most once, and only if some condition is set.
             Dim task As WFT = Nothing

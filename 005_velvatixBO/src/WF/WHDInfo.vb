@@ -58,7 +58,7 @@ Public Class WHDInfo
         End Get
     End Property
 
-    Public ReadOnly Property Description() As String
+    Public ReadOnly Property Description() As String Implements velvatix.Helper.IInfo.Description
         Get
             Return _descriptn
         End Get

@@ -1,0 +1,19 @@
+Imports velvatix.Helper.Context
+
+Namespace EAM
+
+Partial Public Class BOMDET
+
+    ''' <summary>
+    ''' The business entity is taken when the object is built, and every text field starts
+    ''' empty, so a new one can be edited and saved at once.
+    ''' </summary>
+    Private Sub New()
+        _DTB = velvatixContext.CurrentBECode
+        _bomId = String.Empty : _lineNo = String.Empty : _itemCode = String.Empty
+        _storeRoom = String.Empty
+    End Sub
+
+End Class
+
+End Namespace

@@ -1,0 +1,84 @@
+Imports Csla
+Imports Csla.Data
+Imports velvatix.Helper
+Imports velvatix.Helper.Context
+Imports velvatix.BO.DataAccess
+
+Namespace HR
+
+''' <summary>
+''' Cached read-only list of the labour contracts (velvatix_HR_EMPL_CONTRACT) of the current business entity, reloaded when the entity
+''' changes.
+''' </summary>
+<Serializable()> _
+Public Class ELCInfoList
+    Inherits ReadOnlyListBase(Of ELCInfoList, ELCInfo)
+
+    Private Shared _list As ELCInfoList
+    Private Shared _DTB As String = String.Empty
+    Private Shared _lockObj As New Object
+
+    Private Sub New()
+        _DTB = velvatixContext.CurrentBECode
+    End Sub
+
+    Public Shared Function GetELCInfoList() As ELCInfoList
+        If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+            SyncLock _lockObj
+                _DTB = velvatixContext.CurrentBECode
+                _list = DataPortal.Fetch(Of ELCInfoList)(New FilterCriteria)
+            End SyncLock
+        End If
+        Return _list
+    End Function
+
+    Public Shared Sub InvalidateCache()
+        _list = Nothing
+    End Sub
+
+    ''' <summary>RetInfo is the cached row, or an empty one holding the key when none matches.</summary>
+    Public Shared Function ContainsCode(ByVal pKey As String, Optional ByRef RetInfo As ELCInfo = Nothing) As Boolean
+        For Each info As ELCInfo In GetELCInfoList()
+            If info.CtrNo = pKey Then
+                RetInfo = info
+                Return True
+            End If
+        Next
+        RetInfo = ELCInfo.EmptyELCInfo(pKey)
+        Return False
+    End Function
+
+    ''' <summary>Validation rule: the checked property holds an existing contract number (empty passes).</summary>
+    Public Shared Function ContainsCode(ByVal Target As Object, ByVal e As Csla.Validation.RuleArgs) As Boolean
+        Dim ctrNo As String = CStr(CallByName(Target, e.PropertyName, CallType.Get))
+        If String.IsNullOrEmpty(ctrNo) OrElse ContainsCode(ctrNo) Then Return True
+        e.Description = String.Format(SatResourceProxy.ResStr("NOSUCHITEM"), SatResourceProxy.ResStr("ELC"), ctrNo)
+        Return False
+    End Function
+
+    <Serializable()> _
+    Private Class FilterCriteria
+    End Class
+
+    Private Sub DataPortal_Fetch(ByVal criteria As FilterCriteria)
+        RaiseListChangedEvents = False
+        IsReadOnly = False
+        Using cn As New SqlClient.SqlConnection(Database.LanletecConnection)
+            cn.Open()
+            Using cm As SqlClient.SqlCommand = cn.CreateSQLCommand
+                cm.CommandText = "SELECT * FROM velvatix_HR_EMPL_CONTRACT WHERE DTB=@DTB ORDER BY CTR_NO"
+                cm.Parameters.AddWithValue("@DTB", _DTB)
+                Using dr As New SafeDataReader(cm.ExecuteReader)
+                    While dr.Read
+                        Add(ELCInfo.GetELCInfo(dr))
+                    End While
+                End Using
+            End Using
+        End Using
+        IsReadOnly = True
+        RaiseListChangedEvents = True
+    End Sub
+
+End Class
+
+End Namespace

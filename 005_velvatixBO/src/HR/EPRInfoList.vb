@@ -1,0 +1,64 @@
+Imports Csla
+Imports Csla.Data
+Imports velvatix.Helper
+Imports velvatix.Helper.Context
+Imports velvatix.BO.DataAccess
+
+Namespace HR
+
+''' <summary>
+''' Cached read-only list of the payroll lines (velvatix_HR_PAYROLL{DB}) of the current business
+''' entity, reloaded when the entity changes.
+''' </summary>
+<Serializable()> _
+Public Class EPRInfoList
+    Inherits ReadOnlyListBase(Of EPRInfoList, EPRInfo)
+
+    Private Shared _list As EPRInfoList
+    Private Shared _DTB As String = String.Empty
+    Private Shared _lockObj As New Object
+
+    Private Sub New()
+        _DTB = velvatixContext.CurrentBECode
+    End Sub
+
+    Public Shared Function GetEPRInfoList() As EPRInfoList
+        If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+            SyncLock _lockObj
+                _DTB = velvatixContext.CurrentBECode
+                _list = DataPortal.Fetch(Of EPRInfoList)(New FilterCriteria)
+            End SyncLock
+        End If
+        Return _list
+    End Function
+
+    Public Shared Sub InvalidateCache()
+        _list = Nothing
+    End Sub
+
+    <Serializable()> _
+    Private Class FilterCriteria
+    End Class
+
+    Private Sub DataPortal_Fetch(ByVal criteria As FilterCriteria)
+        RaiseListChangedEvents = False
+        IsReadOnly = False
+        Using cn As New SqlClient.SqlConnection(Database.LanletecConnection)
+            cn.Open()
+            Using cm As SqlClient.SqlCommand = cn.CreateSQLCommand
+                ' The entity code is part of the table name.
+                cm.CommandText = String.Format("SELECT * FROM velvatix_HR_PAYROLL{0} ORDER BY JRNAL_NO, JRNAL_LINE", _DTB)
+                Using dr As New SafeDataReader(cm.ExecuteReader)
+                    While dr.Read
+                        Add(EPRInfo.GetEPRInfo(dr))
+                    End While
+                End Using
+            End Using
+        End Using
+        IsReadOnly = True
+        RaiseListChangedEvents = True
+    End Sub
+
+End Class
+
+End Namespace

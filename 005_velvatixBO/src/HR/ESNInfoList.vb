@@ -1,0 +1,67 @@
+Imports Csla
+Imports velvatix.Helper.Context
+
+Namespace HR
+
+''' <summary>
+''' Cached read-only list of the employees' social network contacts (velvatix_HR_EMPL_SOCIAL_NETWORK) of the current business entity, reloaded when the entity
+''' changes.
+''' </summary>
+<Serializable()> _
+Public Class ESNInfoList
+    Inherits ReadOnlyListBase(Of ESNInfoList, ESNInfo)
+
+    Private Shared _list As ESNInfoList
+    Private Shared _DTB As String = String.Empty
+    Private Shared _lockObj As New Object
+
+    Private Sub New()
+        _DTB = velvatixContext.CurrentBECode
+    End Sub
+
+    Public Shared Function GetESNInfoList() As ESNInfoList
+        If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+            SyncLock _lockObj
+                _DTB = velvatixContext.CurrentBECode
+                _list = DataPortal.Fetch(Of ESNInfoList)(New FilterCriteria)
+            End SyncLock
+        End If
+        Return _list
+    End Function
+
+    Public Shared Sub InvalidateCache()
+        _list = Nothing
+    End Sub
+
+    ''' <summary>RetInfo is the cached row, or an empty one holding the key when none matches.</summary>
+    Public Shared Function ContainsCode(ByVal pKey As Integer, Optional ByRef RetInfo As ESNInfo = Nothing) As Boolean
+        If _DTB <> velvatixContext.CurrentBECode Then InvalidateCache()
+        For Each info As ESNInfo In GetESNInfoList()
+            If info.LineNo = pKey Then
+                RetInfo = info
+                Return True
+            End If
+        Next
+        RetInfo = ESNInfo.EmptyESNInfo(pKey)
+        Return False
+    End Function
+
+    <Serializable()> _
+    Private Class FilterCriteria
+    End Class
+
+    Private Sub DataPortal_Fetch(ByVal criteria As FilterCriteria)
+        RaiseListChangedEvents = False
+        IsReadOnly = False
+        Using ctx As ContextManager(Of HRMDataContext) = ContextManager(Of HRMDataContext).GetDataContext()
+            For Each row In ctx.DataContext.velvatix_HR_ESNs.Where(Function(r) r.DTB = _DTB).OrderBy(Function(r) r.LINE_NO)
+                Add(ESNInfo.GetESNInfo(row))
+            Next
+        End Using
+        IsReadOnly = True
+        RaiseListChangedEvents = True
+    End Sub
+
+End Class
+
+End Namespace

@@ -1,0 +1,9 @@
+Namespace Spread.Delegation
+
+    ''' <summary>
+    ''' Reads a cell for TT_VELSARIA: True when address is a cell reference; result receives the
+    ''' cell's value.
+    ''' </summary>
+    Public Delegate Function IsCellAddress(ByVal address As String, ByRef result As String) As Boolean
+
+End Namespace
