@@ -14,7 +14,7 @@ Namespace LA
     ''' again when the current unit code changes.
     ''' </summary>
     <Serializable()> _
-    Public Class LDInfo
+    Partial Public Class LDInfo
         Inherits BusinessBase(Of LDInfo)
 
 #Region " Business Methods "

@@ -1,0 +1,14 @@
+Imports velvatix.BO
+Imports velvatix.Helper.Context
+Imports Xunit
+
+Public Class CoreTests
+    <Fact>
+    Public Sub ChangeDBSwitchesToTheSeedEntity()
+        Dim trace = TestSession.LogIn()
+        Assert.Equal("DEM", velvatixContext.CurrentBECode)
+        Assert.Equal("A", velvatixContext.CurrentLDG)
+        Assert.Equal("2025001", CStr(Csla.ApplicationContext.ClientContext("CP")))
+        Assert.Contains("SALFLDGDEM", trace)
+    End Sub
+End Class
