@@ -10,5 +10,6 @@ Public Class CoreTests
         Assert.Equal("A", velvatixContext.CurrentLDG)
         Assert.Equal("2025001", CStr(Csla.ApplicationContext.ClientContext("CP")))
         Assert.Contains("SALFLDGDEM", trace)
+        Assert.Equal("DEMO", velvatixContext.CurrentUserCode)
     End Sub
 End Class

@@ -47,11 +47,16 @@ Namespace Csla
             End Get
         End Property
 
+        ' One user per host process, like the contexts above: a later change of the thread principal
+        ' (e.g. My.Application's first use sets the OS account) does not log the user out.
+        Private Shared _user As IPrincipal
+
         Public Shared Property User As IPrincipal
             Get
-                Return Thread.CurrentPrincipal
+                Return If(_user, Thread.CurrentPrincipal)
             End Get
             Set(value As IPrincipal)
+                _user = value
                 Thread.CurrentPrincipal = value
             End Set
         End Property
