@@ -5,10 +5,11 @@ Imports Xunit
 Public Class CoreTests
     <Fact>
     Public Sub ChangeDBSwitchesToTheSeedEntity()
-        Dim trace = TestSession.LogIn()
+        TestSession.LogIn()
         Assert.Equal("DEM", velvatixContext.CurrentBECode)
         Assert.Equal("A", velvatixContext.CurrentLDG)
         Assert.Equal("2025001", CStr(Csla.ApplicationContext.ClientContext("CP")))
-        Assert.Contains("SALFLDGDEM", trace)
+        ' Order-free: the install trace is empty when an earlier test opened the entity first.
+        Assert.Equal(1, velvatix.Helper.SQLCommander.GetScalarInteger("SELECT OBJECTPROPERTY(object_id('SALFLDGDEM'), 'IsUserTable')", ""))
     End Sub
 End Class

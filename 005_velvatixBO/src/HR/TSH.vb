@@ -14,7 +14,7 @@ Namespace HR
     ''' row by DoApprove, Reject and UnApprove.
     ''' </summary>
     <Serializable()> _
-    Public Class TSH
+    Partial Public Class TSH
         Inherits BusinessBase(Of TSH)
         Implements IGenPartObject, IComparable, IDocLink, velvatix.BO.ILockable
 

@@ -1,0 +1,77 @@
+Imports velvatix.BO
+Imports velvatix.Helper
+Imports Xunit
+
+Public Class PeopleTests
+    <Fact>
+    Public Sub EmployeeIsSavedAndFetched()
+        TestSession.LogIn()
+        Dim emp = HR.EMP.NewEMP("T2E01")
+        emp.FirstName = "Lan"
+        emp.LastName = "Tran"
+        emp.Email = "lan@example.com"
+        emp.Save()
+        Dim back = HR.EMP.GetEMP("T2E01")
+        Assert.Equal("Tran", back.LastName)
+        Assert.Equal("lan@example.com", back.Email)
+        Assert.Equal("Lan", HR.EMPInfoList.GetEMPInfo("T2E01").FirstName)
+    End Sub
+
+    <Fact>
+    Public Sub TimesheetLineGetsItsIdentityNumber()
+        TestSession.LogIn()
+        NewEmployee("T2E02")
+        Dim line = HR.TSH.NewTSH(0)
+        line.EmplCode = "T2E02"
+        line.TimesheetNo = "T2TS01"
+        line.Qty = "7.5"
+        line = line.Save()
+        Assert.True(line.LineNo > 0)
+        Dim back = HR.TSH.GetTSH(line.LineNo)
+        Assert.Equal("T2TS01", back.TimesheetNo)
+        Assert.Equal("T2E02", back.EmplCode)
+    End Sub
+
+    <Fact>
+    Public Sub WorkflowTaskIsCreatedAndReadBack()
+        TestSession.LogIn()
+        NewEmployee("T2E03")
+        Dim whd = WF.WHD.NewWHD("T2WF")
+        whd.Descriptn = "Leave request"
+        whd.Save()
+        Dim task = WF.WFT.NewWFT(0)
+        task.WfCode = "T2WF"
+        task.WfStep = "S1"
+        task.AssignedTo = "T2E03"
+        task.Descriptn = "Approve leave T2"
+        task.TaskDate = Today.ToSunDate
+        task.TaskStatus = "PENDING"
+        task = task.Save()
+        Assert.True(task.TaskId > 0)
+        Dim back = WF.WFT.GetWFT(task.TaskId)
+        Assert.Equal("Approve leave T2", back.Descriptn)
+        Assert.Equal("T2E03", back.AssignedTo)
+        Assert.Equal("PENDING", back.TaskStatus)
+    End Sub
+
+    <Fact>
+    Public Sub TakenCodesAndUnknownReferencesAreRefused()
+        TestSession.LogIn()
+        NewEmployee("T2E04")
+        Assert.Throws(Of Security.SecurityException)(Function() HR.EMP.NewEMP("T2E04"))
+        Dim line = HR.TSH.NewTSH(0)
+        line.EmplCode = "T2NOBODY"
+        line.Qty = "1"
+        Assert.Throws(Of Csla.Validation.ValidationException)(Function() line.Save())
+        Dim task = WF.WFT.NewWFT(0)
+        task.WfCode = "T2NOFLOW"
+        task.Descriptn = "x"
+        Assert.Throws(Of Csla.Validation.ValidationException)(Function() task.Save())
+    End Sub
+
+    Private Shared Sub NewEmployee(code As String)
+        Dim emp = HR.EMP.NewEMP(code)
+        emp.LastName = code
+        emp.Save()
+    End Sub
+End Class
