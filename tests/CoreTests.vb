@@ -5,11 +5,11 @@ Imports Xunit
 Public Class CoreTests
     <Fact>
     Public Sub ChangeDBSwitchesToTheSeedEntity()
-        Dim trace = TestSession.LogIn()
+        TestSession.LogIn()
         Assert.Equal("DEM", velvatixContext.CurrentBECode)
         Assert.Equal("A", velvatixContext.CurrentLDG)
         Assert.Equal("2025001", CStr(Csla.ApplicationContext.ClientContext("CP")))
-        Assert.Contains("SALFLDGDEM", trace)
+        Assert.Equal(1, velvatix.Helper.SQLCommander.GetScalarInteger("SELECT COUNT(*) FROM dbo.sysobjects WHERE name='SALFLDGDEM'"))
         Assert.Equal("DEMO", velvatixContext.CurrentUserCode)
     End Sub
 End Class

@@ -1,0 +1,72 @@
+Imports velvatix.BO
+Imports velvatix.BO.DM
+Imports velvatix.BO.Mail
+Imports velvatix.BO.SMS
+Imports velvatix.Helper
+Imports Xunit
+
+Public Class MessagingTests
+    Private Shared Function Count(sql As String) As Integer
+        Return SQLCommander.GetScalarInteger(sql)
+    End Function
+
+    ''' <summary>A one-row selection, as the add-in's Send Mail / Send SMS jobs take it from the sheet.</summary>
+    Private Shared Function Selection(column As String, value As String) As DataTable
+        Dim t As New DataTable()
+        t.Columns.Add(column)
+        t.Rows.Add(value)
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub MailProfileRunPutsAMessageInTheOutbox()
+        TestSession.LogIn()
+        TestDb.Run(String.Format("INSERT INTO velvatix_RFMSC (VELVATIX_DB, VELVATIX_TB, KEY_FIELDS, LOOKUP, UPDATED, PSM_DATA) VALUES ('DEM', 'MCT', 'T1', '', '20250101', '{0}')",
+                                 Compressor.Compress("<p>Dear {Email}, amount {P1}</p>")))
+        MCTInfoList.InvalidateCache()
+        Dim profile = MCD.NewMCD("E1")
+        profile.Descriptn = "Invoice {P1}"
+        profile.Template = "T1"
+        profile.Email = "=ann@example.com"
+        profile.P1 = "AMOUNT"
+        profile.Save()
+        Dim sheet = Selection("AMOUNT", "42")
+        Assert.Equal("Mail:Invoice 42", MCDInfoList.GetMCDInfo("E1").Run(sheet.Rows(0).DataRow2Dic(Nothing), sheet))
+        Dim msg = MSGO.GetMSGO(Count("SELECT MAX(MSG_ID) FROM velvatix_MSGOUTDEM WHERE MSG_TYPE='E1'"))
+        Assert.Equal("ann@example.com", msg.Receipient)
+        Assert.Equal("<p>Dear ann@example.com, amount 42</p>", msg.Body)
+    End Sub
+
+    <Fact>
+    Public Sub SmsProfileRunQueuesAnSms()
+        TestSession.LogIn()
+        Dim profile = SMD.NewSMD("S1")
+        profile.Descriptn = "Reminder"
+        profile.MobileNo = "=0901234567"
+        profile.Save()
+        Assert.Equal("SMS:0901234567", SMDInfoList.GetSMDInfo("S1").Run(Nothing, Selection("body", "hello")).Trim)
+        Dim sms = SMSO.GetSMSO(Count("SELECT MAX(MSG_ID) FROM velvatix_SMSOUTDEM WHERE MSG_TYPE='S1'"))
+        Assert.Equal("0901234567", sms.Receipient)
+        Assert.Equal("hello", sms.Body)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentLinkIsSavedAndListed()
+        TestSession.LogIn()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "velvatix-dol-" & Guid.NewGuid.ToString("N") & ".txt")
+        IO.File.WriteAllText(file, "scan")
+        Dim link = DOL.NewDOL()
+        link.DocId = DOC.SubmitFile(file, False)
+        link.Reference = "INV-DOL1"
+        link.Title = "Signed invoice"
+        link = link.Save()
+        Assert.Equal(file, DOL.GetDOL(link.Id).GetDocURL())
+        DOLInfoList.InvalidateCache()
+        Dim info = DOLInfoList.GetDOLInfo(link.Id.ToString)
+        Assert.Equal("INV-DOL1", info.Reference)
+        Assert.Equal("Signed invoice", info.Title)
+        Dim listed = DOLs.GetDOLs(DMD.SQLSelectDocByReference("INV-DOL1"))
+        Assert.Equal(link.Id, Assert.Single(listed).Id)
+        IO.File.Delete(file)
+    End Sub
+End Class
