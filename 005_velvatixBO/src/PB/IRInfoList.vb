@@ -183,10 +183,10 @@ Public Class IRInfoList
             Select Case info.Status
                 ' Closed items always fail. Suspended items pass only with the OverrideSuspended
                 ' permission, and any other status passes.
-                Case "C"
+                Case 1
                     e.Description = String.Format(SatResourceProxy.ResStr("CLOSED"), SatResourceProxy.ResStr("IR"), info.ItemCode)
                     Return False
-                Case "S"
+                Case 2
                     If Permission.isPermited(String.Format("{0}.{1}", GetType(IR).ToString, "OverrideSuspended")) Then Return True
                     e.Description = String.Format(SatResourceProxy.ResStr("SUSPENDED"), SatResourceProxy.ResStr("IR"), info.ItemCode)
                     Return False

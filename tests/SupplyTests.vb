@@ -1,0 +1,93 @@
+Imports velvatix.BO
+Imports Xunit
+
+Public Class SupplyTests
+    Private Shared _n As Integer
+
+    Private Shared Function Key(prefix As String) As String
+        _n += 1
+        Return prefix & (Environment.TickCount Mod 100000).ToString("00000") & _n
+    End Function
+
+    ''' <summary>A receipt movement type and a location made through their BOs, and an item.</summary>
+    Private Shared Sub StockSetup(mtype As String, loc As String, item As String)
+        Dim md = PI.MD.NewMD(mtype)
+        md.Descriptn = "Receipt " & mtype
+        md.Rit = "R"
+        md.Save()
+        Dim lo = PB.LO.NewLO(loc)
+        lo.Descriptn = "Store " & loc
+        lo.Save()
+        TestDb.Run(String.Format("INSERT INTO SSRFITM (SUN_DB, ITEM_CODE, DESCRIPTN, UNIT_STOCK, UNIT_SALE) VALUES ('DEM', '{0}', 'Bolt', 'EA', 'EA')", item))
+        PB.IRInfoList.InvalidateCache()
+    End Sub
+
+    <Fact>
+    Public Sub StockMovementIsPostedAndReadBack()
+        TestSession.LogIn()
+        Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), ref = Key("REF")
+        StockSetup(mtype, loc, item)
+        Dim m = PI.M.NewM()
+        m.MvmntType = mtype
+        m.Period = "001/2025"
+        m.MvmntDate = "2025-01-15"
+        m.MvmntRef = ref
+        Dim line = m.Mlines.AddNew()
+        line.ItemCode = item
+        line.Location = loc
+        line.Quantity = "12"
+        line.LotNo = "LOT7"
+        Dim batch = m.Post()
+        Dim ia = PI.IAList.GetIAListByMvmntRef(ref)
+        Assert.Equal(1, ia.Count)
+        Assert.Equal(item, ia(0).ItemCode)
+        Assert.Equal(12D, CDec(ia(0).Quantity))
+        Assert.Equal("R", ia(0).RiInd)
+        Assert.Equal("LOT7", ia(0).LotNo)
+        Assert.Equal(CInt(batch), CInt(ia(0).BatchNo))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseRequisitionIsImportedWithItsLine()
+        TestSession.LogIn()
+        Dim prNo = Key("PR")
+        Dim hdr As New DataTable, det As New DataTable
+        For Each c In {"PrNo", "DateRequest", "RequestedBy"} : hdr.Columns.Add(c) : Next
+        For Each c In {"PrNo", "ItemDesc", "Quantity"} : det.Columns.Add(c) : Next
+        hdr.Rows.Add(prNo, "2025-01-15", "Anna")
+        det.Rows.Add(prNo, "Copy paper", "3")
+        Dim ids = PO.PRH.ImportFromDataTable(hdr, det).PostRevision()
+        Assert.Equal({prNo}, ids.ToArray)
+        Dim pr = PO.PRH.GetPRH(prNo)
+        Assert.Equal("Anna", pr.RequestedBy)
+        Assert.Equal(New Date(2025, 1, 15), New Helper.SmartDate(pr.DateRequest).Date)
+        Dim lines = PO.PRDInfoList.GetPRDInfoListByPrNo(prNo)
+        Assert.Equal(1, lines.Count)
+        Assert.Equal("Copy paper", lines(0).ItemDesc)
+        Assert.Equal(3D, CDec(lines(0).Quantity))
+    End Sub
+
+    <Fact>
+    Public Sub BudgetLineIsSavedAndFetched()
+        TestSession.LogIn()
+        Dim wbsId = Key("W"), code = Key("BC")
+        Dim wbi = PCM.WBI.NewWBI(wbsId)
+        wbi.WbsCode = code
+        wbi.WbsName = "Site works"
+        wbi.IsBdgItem = True
+        wbi.Save()
+        Dim biv = PCM.BIV.NewBudgetItemValue(wbsId)
+        biv.ReferenceNo = "B-" & code
+        biv.Descriptn = "Initial budget"
+        biv.Period = "001/2025"
+        biv.EffectiveDate = "2025-01-15"
+        biv.Amount = "1500"
+        Dim saved = biv.Save()
+        Dim back = PCM.BIV.GetBIV(CStr(saved.Id))
+        Assert.Equal(wbsId, back.WbsId)
+        Assert.Equal(code, back.BudgetCode)
+        Assert.Equal("Initial budget", back.Descriptn)
+        Assert.Equal(1500D, CDec(back.Amount))
+        Assert.Equal(2025001, New Helper.SmartPeriod(back.Period).toSunPeriod)
+    End Sub
+End Class
