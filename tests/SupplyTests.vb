@@ -14,6 +14,7 @@ Public Class SupplyTests
         Dim md = PI.MD.NewMD(mtype)
         md.Descriptn = "Receipt " & mtype
         md.Rit = "R"
+        md.PhBalance = True
         md.Save()
         Dim lo = PB.LO.NewLO(loc)
         lo.Descriptn = "Store " & loc
@@ -22,11 +23,8 @@ Public Class SupplyTests
         PB.IRInfoList.InvalidateCache()
     End Sub
 
-    <Fact>
-    Public Sub StockMovementIsPostedAndReadBack()
-        TestSession.LogIn()
-        Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), ref = Key("REF")
-        StockSetup(mtype, loc, item)
+    ''' <summary>A receipt of qty of the item at the location, dated in the first period of 2025.</summary>
+    Private Shared Function NewReceipt(mtype As String, ref As String, item As String, loc As String, qty As String) As PI.M
         Dim m = PI.M.NewM()
         m.MvmntType = mtype
         m.Period = "001/2025"
@@ -35,8 +33,17 @@ Public Class SupplyTests
         Dim line = m.Mlines.AddNew()
         line.ItemCode = item
         line.Location = loc
-        line.Quantity = "12"
-        line.LotNo = "LOT7"
+        line.Quantity = qty
+        Return m
+    End Function
+
+    <Fact>
+    Public Sub StockMovementIsPostedAndReadBack()
+        TestSession.LogIn()
+        Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), ref = Key("REF")
+        StockSetup(mtype, loc, item)
+        Dim m = NewReceipt(mtype, ref, item, loc, "12")
+        m.Mlines(0).LotNo = "LOT7"
         Dim batch = m.Post()
         Dim ia = PI.IAList.GetIAListByMvmntRef(ref)
         Assert.Equal(1, ia.Count)
@@ -45,6 +52,20 @@ Public Class SupplyTests
         Assert.Equal("R", ia(0).RiInd)
         Assert.Equal("LOT7", ia(0).LotNo)
         Assert.Equal(CInt(batch), CInt(ia(0).BatchNo))
+        Assert.Equal(12D, PB.IB.GetIB(item, loc).Physical)
+    End Sub
+
+    <Fact>
+    Public Sub MovementOfAClosedItemIsRefused()
+        TestSession.LogIn()
+        Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), ref = Key("REF")
+        StockSetup(mtype, loc, item)
+        TestDb.Run(String.Format("UPDATE SSRFITM SET SOP_EXT_DESC = 'C' WHERE ITEM_CODE = '{0}'", item))
+        PB.IRInfoList.InvalidateCache()
+        Dim m = NewReceipt(mtype, ref, item, loc, "5")
+        Assert.False(m.IsValid)
+        Assert.Throws(Of Csla.Validation.ValidationException)(Function() m.Post())
+        Assert.Equal(0, PI.IAList.GetIAListByMvmntRef(ref).Count)
     End Sub
 
     <Fact>

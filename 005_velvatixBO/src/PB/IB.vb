@@ -18,7 +18,7 @@ Namespace PB
 ''' Balance record for one stock item at one location, identified as "itemCode:location". Create,
 ''' fetch, save and delete all go through the CSLA data portal.
 ''' </summary>
-<Serializable()> Public Class IB
+<Serializable()> Partial Public Class IB
     Inherits BusinessBase(Of IB)
     Implements IGenPartObject
 
