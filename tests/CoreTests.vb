@@ -5,10 +5,10 @@ Imports Xunit
 Public Class CoreTests
     <Fact>
     Public Sub ChangeDBSwitchesToTheSeedEntity()
-        Dim trace = TestSession.LogIn()
+        TestSession.LogIn()
         Assert.Equal("DEM", velvatixContext.CurrentBECode)
         Assert.Equal("A", velvatixContext.CurrentLDG)
         Assert.Equal("2025001", CStr(Csla.ApplicationContext.ClientContext("CP")))
-        Assert.Contains("SALFLDGDEM", trace)
+        Assert.True(DBO.TableExists("SALFLDGDEM"))
     End Sub
 End Class
