@@ -119,7 +119,7 @@ Friend Class AnalyserUI
                 CONInfo.BreakDownConString(strConn, server, db, Nothing, Nothing, Nothing, Nothing)
                 Me.Text = String.Format("Run {0}@{1}.{2}", pQD.QdId, server, db)
             End If
-            Dim tb As DataTable = BO.SQLCommander.Extract(q, pQD.MyDedicatedConStr, 0)
+            Dim tb As DataTable = velvatix.Helper.SQLCommander.Extract(q, pQD.MyDedicatedConStr, 0)
             Dim rowCount As Integer = tb.Rows.Count
             _hiddenRows = rowCount - tb.Rows.Count
             cloneQD.DecorateTable(tb)

@@ -348,8 +348,8 @@ Public Class ImportTarget
         Dim targets As New Dictionary(Of String, List(Of Mapping))
         ' "{}row" and "{}target" match only elements in no namespace. If the mapping file declares
         ' a default xmlns, nothing matches and an empty dictionary is returned without any error.
-        Dim rowName As XName = "{}row"
-        Dim targetName As XName = "{}target"
+        Dim rowName As XName = "row"
+        Dim targetName As XName = "target"
         Try
             ' The mapping file is XML stored under a .txt name in the Lanletec subfolder of the
             ' application folder. It is reread on every call, so edits take effect without a

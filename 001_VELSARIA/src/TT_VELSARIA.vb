@@ -11,6 +11,7 @@ Imports velvatix.Converter
 Imports System.Xml
 Imports System.Xml.Linq
 
+Namespace Global.VELSARIA
 ''' <summary>
 ''' Converts between a TT_VELSARIA_EB spreadsheet formula (or XML) and a QD query, and runs the query.
 ''' Parameters are numbered {P}1, {P}2 and so on, both when parsing and when writing.
@@ -667,3 +668,4 @@ Imports System.Xml.Linq
 #End Region
 
 End Class
+End Namespace

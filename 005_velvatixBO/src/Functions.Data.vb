@@ -2,7 +2,7 @@ Imports FlexCel.Core
 
 ''' <summary>
 ''' TT_VELSARIA_EB(query, own cell, values ...), the arguments of the formula or tag that
-''' Spread.TT_VELSARIA writes: the formula is rebuilt and extracted through Spread.TT_VELSARIA. One
+''' TT_VELSARIA writes: the formula is rebuilt and extracted through TT_VELSARIA. One
 ''' row gives its first value, several rows of one column their distinct values joined by "||".
 ''' Errors come back as text.
 ''' </summary>
@@ -15,7 +15,7 @@ Public Class TT_VELSARIA_EB_Imp
             ' as a lone apostrophe (literal empty text), so later values keep their {P}n numbers.
             Dim args = (From p In parameters.Skip(1) Let s = If(TypeOf p Is Date, UdfArgs.AsText(p), Convert.ToString(p, Globalization.CultureInfo.InvariantCulture)).Trim Select If(s = String.Empty, "'", s)).ToList
             If args.Count = 0 Then args.Add("A1")
-            Dim q As New Spread.TT_VELSARIA(String.Format("=TT_VELSARIA_EB(""{0}"",{1})", UdfArgs.AsText(parameters(0)), String.Join(",", args)), args(0), String.Empty)
+            Dim q As New VELSARIA.TT_VELSARIA(String.Format("=TT_VELSARIA_EB(""{0}"",{1})", UdfArgs.AsText(parameters(0)), String.Join(",", args)), args(0), String.Empty)
             q._IsCellAddress = AddressOf AsWritten
             Dim dtb As DataTable = q.Extract()
             If dtb Is Nothing Then Return String.Empty

@@ -10,6 +10,8 @@ Public Class SettingsProvider
     Public Shared _SoldeLioDefaultDTB As String = String.Empty
     Public Shared _Check_Integrity_On_Start As Boolean
     Public Shared _Set_Highest_Post_Number_On_Start As Boolean
+    ''' <summary>Separator of the arguments TT_VELSARIA writes into a formula (StartUpSettings Variable_Seperator).</summary>
+    Public Shared _Variable_Seperator As String = ","
     Private Shared _always_Check_New_Template As Boolean = True
     Private Shared _xlsx As Boolean
 
@@ -39,6 +41,7 @@ Public Class SettingsProvider
                 _Set_Highest_Post_Number_On_Start = Flag(xml.Element("Set_Highest_Post_Number_On_Start")?.Value, _Set_Highest_Post_Number_On_Start)
                 _always_Check_New_Template = Flag(xml.Descendants("Always_Check_New_Template").FirstOrDefault?.Value, _always_Check_New_Template)
                 _xlsx = Flag(xml.Descendants("XLSX").FirstOrDefault?.Value, _xlsx)
+                _Variable_Seperator = StrUtilities.DNz(xml.Descendants("Variable_Seperator").FirstOrDefault?.Value, _Variable_Seperator)
             End If
         Catch ex As Exception
             TextLogger.Log(ex)

@@ -10,6 +10,8 @@ Namespace ComponentFactory.Krypton.Toolkit
         End Sub
         Public Property AllowButtonSpecToolTips As Boolean
         Public ReadOnly Property ButtonSpecs As ButtonSpecAnyCollection
+        ''' <summary>Extra caption text (shown after the title in Krypton; kept here).</summary>
+        Public Property TextExtra As String = String.Empty
     End Class
 
     Public Class KryptonPanel
