@@ -79,7 +79,7 @@ Public Class DialogTests
         TestSession.LogIn()
         TestDb.Run("DELETE FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE LIKE 'T-%';" &
                    "INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'T-100', 'Cash'), ('DEM', 'T-200', 'Bank'), ('DEM', 'T-300', 'Stock');")
-        Dim tt As New TT_VELSARIA("=TT_VELSARIA_EB(""0,2,{P}1,CA,V=4,F=A,K=\LA\Ledger,F=T-100,T=T-200,K=ACCNT_CODE,E=,O=ACCNT_CODE,E=,O=ACCNT_NAME,"",A5,B1)", "A5", "Sheet1")
+        Dim tt As New VELSARIA.TT_VELSARIA("=TT_VELSARIA_EB(""0,2,{P}1,CA,V=4,F=A,K=\LA\Ledger,F=T-100,T=T-200,K=ACCNT_CODE,E=,O=ACCNT_CODE,E=,O=ACCNT_NAME,"",A5,B1)", "A5", "Sheet1")
         tt._IsCellAddress = AddressOf SheetCell
         Using frm = VELSARIA.Analyser.GetAnalyser(tt, True)
             frm.Show()
