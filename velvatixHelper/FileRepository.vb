@@ -37,8 +37,7 @@ Public Class FileRepository
     ''' <summary>The user-data folder (created when missing).</summary>
     Public Shared ReadOnly Property RootFolder As String
         Get
-            Dim root As String = Environment.GetEnvironmentVariable("VELVATIX_USERDATA")
-            If String.IsNullOrEmpty(root) Then root = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Lanletec")
+            Dim root As String = Path.Combine(GetAppFolder(), "Lanletec")
             Directory.CreateDirectory(root)
             Return root
         End Get
@@ -51,8 +50,12 @@ Public Class FileRepository
         Return f
     End Function
 
+    ''' <summary>The per-user application data folder (VELVATIX_USERDATA, else ApplicationData); the Lanletec folder sits in it.</summary>
     Public Shared Function GetAppFolder() As String
-        Return RootFolder
+        Dim app As String = Environment.GetEnvironmentVariable("VELVATIX_USERDATA")
+        If String.IsNullOrEmpty(app) Then app = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+        Directory.CreateDirectory(app)
+        Return app
     End Function
 
     Public Shared ReadOnly Property UserFolder As String
