@@ -1,14 +1,50 @@
 Imports velvatix.BO
+Imports velvatix.BO.SQLBuilder
+Imports velvatix.Helper
 Imports velvatix.Helper.Context
 Imports Xunit
 
 Public Class CoreTests
     <Fact>
     Public Sub ChangeDBSwitchesToTheSeedEntity()
-        Dim trace = TestSession.LogIn()
+        TestSession.LogIn()
         Assert.Equal("DEM", velvatixContext.CurrentBECode)
         Assert.Equal("A", velvatixContext.CurrentLDG)
         Assert.Equal("2025001", CStr(Csla.ApplicationContext.ClientContext("CP")))
-        Assert.Contains("SALFLDGDEM", trace)
+        Assert.True(DBO.TableExists("SALFLDGDEM"))
+    End Sub
+
+    <Fact>
+    Public Sub CategoryIsCreatedFetchedAndDeleted()
+        TestSession.LogIn()
+        Const cls As String = "velvatix.BO.CATEGORY"
+        Dim cat = CType(BOFactory.NewBO(cls, "TCAT1"), CATEGORY)
+        cat.Descriptn = "Test category"
+        cat.Header = "Test header"
+        cat.Len = "8"
+        cat.Save()
+        Dim back = CType(BOFactory.GetBO(cls, "TCAT1"), CATEGORY)
+        Assert.Equal({"TCAT1", "Test category", "Test header", "8"}, {back.LookupCategory, back.Descriptn, back.Header, back.Len})
+        Assert.True(BOFactory.Exists(cls, "TCAT1"))
+        Assert.Throws(Of Security.SecurityException)(Sub() CATEGORY.NewCATEGORY("TCAT1"))
+        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMINvelvatix.BO.CATEGORY.Delete', '')")
+        UsrMan.OPInfoList.InvalidateCache()
+        UsrMan.Permission.InvalidateCache()
+        DeleteCmd.Delete(cls, New Dictionary(Of String, String) From {{"LookupCategory", "TCAT1"}})
+        Assert.False(CATEGORY.KeyDuplicated("TCAT1"))
+    End Sub
+
+    <Fact>
+    Public Sub QueryExtractReturnsTheFilteredRows()
+        TestSession.LogIn()
+        TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'QX100', 'Kept'), ('DEM', 'QX101', 'Kept too'), ('DEM', 'QY100', 'Other code'), ('ZZZ', 'QX102', 'Other entity')")
+        Dim q = QD.BlankQD("TQD1")
+        q.AnalQ0 = "CA"
+        q.AddSelectedField("CA\ACCNT_CODE")
+        q.AddSelectedField("CA\ACCNT_NAME")
+        q.AddFilter("CA\ACCNT_CODE", "", "{P1}")
+        q.DecorateFilters(New Dictionary(Of String, String) From {{"P1", "^=QX"}})
+        Dim rows = q.Extract().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ACCNT_CODE")).Trim & "=" & CStr(r("ACCNT_NAME"))).OrderBy(Function(x) x)
+        Assert.Equal({"QX100=Kept", "QX101=Kept too"}, rows)
     End Sub
 End Class
