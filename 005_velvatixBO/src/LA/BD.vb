@@ -8,7 +8,7 @@ Imports velvatix.UsrMan
 
 
 Namespace LA
-<Serializable()> Public Class BD
+<Serializable()> Partial Public Class BD
   Inherits BusinessBase(Of BD)
   Implements IGenPartObject
 #Region " Business Methods "

@@ -1,0 +1,93 @@
+Imports velvatix.BO
+Imports velvatix.BO.LA
+Imports velvatix.BO.FA
+Imports velvatix.Helper
+Imports velvatix.Helper.Context
+Imports Xunit
+
+''' <summary>Ledger (LA), fixed assets (FA) and ledger switching, behind the login.</summary>
+Public Class LedgerTests
+    ''' <summary>Balance-sheet and profit accounts of entity DEM, as the account list reads them.</summary>
+    Private Shared Sub AddAccounts(ByVal ParamArray codes() As String)
+        For Each c In codes
+            TestDb.Run(String.Format("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME, ACCNT_TYPE) VALUES ('DEM', '{0}', 'Account {0}', 'B')", c))
+        Next
+        CAInfoList.InvalidateCache()
+    End Sub
+
+    ''' <summary>A journal type of entity DEM with no extra rules.</summary>
+    Private Shared Sub AddJournalType(ByVal code As String)
+        TestDb.Run(String.Format("INSERT INTO SSRFMSC (SUN_DB, SUN_TB, KEY_FIELDS, LOOKUP, UPDATED, SUN_DATA) VALUES ('DEM', 'AJD', '{0}', '', '20250101', '')", code))
+        JDInfoList.InvalidateCache()
+    End Sub
+
+    Private Shared Function NewJournal(ByVal jType As String, ByVal ParamArray lines() As String) As J
+        Dim jr = J.NewJ(jType)
+        jr.Period = "2025001"
+        For Each l In lines
+            Dim p = l.Split(" "c)
+            Dim line = JLine.NewJLine(jr.JrnalType)
+            jr.Lines.AddNewLine(line)
+            line.AccntCode = p(0)
+            line.Period = jr.Period
+            line.TransDate = "20250115"
+            line.Treference = "REF1"
+            line.Descriptn = "Line " & p(0)
+            line.D_C = p(1)
+            line.Amount = p(2)
+        Next
+        Return jr
+    End Function
+
+    <Fact>
+    Public Sub JournalPostedLandsInTheLedgerAndReadsBack()
+        TestSession.LogIn()
+        AddAccounts("LJ1000", "LJ2000")
+        AddJournalType("LJT")
+        Dim no = NewJournal("LJT", "LJ1000 D 125.50", "LJ2000 C 125.50").Post()
+        Dim dt = SQLCommander.Extract("SELECT ACCNT_CODE, D_C, AMOUNT FROM SALFLDGDEM WHERE JRNAL_NO = " & no & " ORDER BY JRNAL_LINE", "", 0)
+        Assert.Equal({"LJ1000 D -125.5", "LJ2000 C 125.5"}, dt.Rows.Cast(Of DataRow).Select(Function(r) String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} {2:0.##}", CStr(r(0)).Trim, CStr(r(1)).Trim, r(2))))
+        Dim back = J.GetJ(no, "A"c)
+        Assert.Equal("LJT", back.JrnalType)
+        Assert.Equal({"LJ1000 D 125.5", "LJ2000 C -125.5"}, back.Lines.Cast(Of JLine).Select(Function(l) String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} {2:0.##}", l.AccntCode, l.D_C, l.SAmount)))
+    End Sub
+
+    <Fact>
+    Public Sub PostingRefusesAnUnbalancedJournalOrAnUnknownAccount()
+        TestSession.LogIn()
+        AddAccounts("LR1000", "LR2000")
+        AddJournalType("LRT")
+        Assert.Throws(Of Csla.Validation.ValidationException)(Function() NewJournal("LRT", "LR1000 D 100", "LR2000 C 90").Post())
+        Assert.Throws(Of Csla.Validation.ValidationException)(Function() NewJournal("LRT", "LR1000 D 100", "LR9999 C 100").Post())
+        Assert.Equal(0, SQLCommander.Extract("SELECT ACCNT_CODE FROM SALFLDGDEM WHERE ACCNT_CODE LIKE 'LR%'", "", 0).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AssetIsSavedAndFetched()
+        TestSession.LogIn()
+        AddAccounts("LF1000", "LF2000")
+        Dim a = AR.NewAR("LFAR01")
+        a.Name = "Delivery van"
+        a.BsAc = "LF1000"
+        a.PlAc = "LF2000"
+        a.StartPerd = "2025001"
+        a.BasePerc = "20"
+        a.Save()
+        Dim back = AR.GetAR("LFAR01")
+        Assert.Equal({"LFAR01", "Delivery van", "LF1000", "LF2000", New SmartPeriod("2025001").Text}, {back.AssetCode, back.Name, back.BsAc, back.PlAc, back.StartPerd})
+        Assert.Contains(ARInfoList.GetARInfoList.Cast(Of ARInfo), Function(i) i.Code = "LFAR01")
+    End Sub
+
+    <Fact>
+    Public Sub SwitchLedgerGoesToABudgetLedgerOfTheEntity()
+        TestSession.LogIn()
+        Dim b = BD.NewBD("K")
+        b.Descriptn = "Budget K"
+        b.Save()
+        Assert.Contains(BDInfoList.GetBDInfoListOfEntity("DEM").Cast(Of BDInfo), Function(i) i.Code = "K")
+        BD.SwitchLedger(" k ")
+        Assert.Equal("K", velvatixContext.CurrentLDG)
+        Assert.ThrowsAny(Of Exception)(Sub() BD.SwitchLedger("J"))
+        Assert.Equal("K", velvatixContext.CurrentLDG)
+    End Sub
+End Class
