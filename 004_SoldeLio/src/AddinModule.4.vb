@@ -519,7 +519,7 @@ Partial Public Class AddinModule
                 Dim allFields As List(Of Object) = DiscretSelector.SelectList(GetUserTableColumnInfoList(tableName), SatResourceProxy.ResStr("Select disctint columns"), Nothing, "")
                 If allFields.Count = 0 Then Exit Sub
                 Dim fieldsPara As String = String.Join(";", (From c As velvatix.BO.SimpleInfo In allFields Select c.text).ToArray)
-                Dim fieldsName As String = String.Join("_", (From c As velvatix.BO.SimpleInfo In allFields Select c.value.ToString).ToArray)
+                Dim fieldsName As String = String.Join("_", (From c As velvatix.BO.SimpleInfo In allFields Select v = c.value.ToString).ToArray)
 
                 fieldsPara = String.Format("DISTINCT({0})", fieldsPara)
                 Dim RefName As String = String.Format("{0}_GRBY_{1}", tableName, fieldsName)
@@ -557,7 +557,7 @@ Partial Public Class AddinModule
                         c.Value = String.Format("<#{0}.{1}>", tableName, tbColumns(i))
                     Next
                 End If
-            ElseIf r.Value.ToString.MatchesRegExp("\<\#.+\.\*\*\*\>|\<\#.+\.\*\1\>", True) Then
+            ElseIf r.Value.ToString.MatchesRegExp("\<\#.+\.\*\*\*\>", True) Then
                 Dim tableName As String = Regex.Match(r.Value.ToString, "(?<=\<\#)[^\.]+").Value
                 Dim tbColumns As List(Of String) = GetUserTableColumms(tableName, Nothing)
                 For i As Integer = 0 To tbColumns.Count - 1

@@ -15,7 +15,6 @@ Imports System.Linq
 
 Imports AddinExpress.MSO
 
-Imports VELSARIA = velvatix.UI.UIParts
 Imports MSO = Microsoft.Office.Core
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports PBO = velvatix.BO

@@ -54,9 +54,8 @@ Public Class Functions
     Private Sub SetupApplicationContext()
         Try
             Dim addIn As Office.COMAddIn = Nothing
-            ' GetActiveObject takes the Excel instance registered in the running object table, not
-            ' HostApplication.
-            Dim app As Excel._Application = CType(Marshal.GetActiveObject("Excel.Application"), Excel._Application)
+            ' The host's application: this class and the add-in module live in its one process.
+            Dim app As Excel._Application = Me.ExcelApp
             Dim addinData As Office.COMAddIns = app.COMAddIns
             Dim ob As Object
             For i = 1 To addinData.Count

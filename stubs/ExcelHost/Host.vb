@@ -125,7 +125,15 @@ Namespace ExcelHost
         End Property
 
         Public Sub Load(assemblyPath As String)
-            Dim asm = Assembly.LoadFrom(IO.Path.GetFullPath(assemblyPath))
+            Dim full = IO.Path.GetFullPath(assemblyPath), dir = IO.Path.GetDirectoryName(full)
+            ' The add-in's folder is its base, as Add-in Express gives it: assemblies named only by text
+            ' (e.g. the resource reader of its .resources) are found there.
+            AddHandler AppDomain.CurrentDomain.AssemblyResolve,
+                Function(s, e)
+                    Dim f = IO.Path.Combine(dir, New AssemblyName(e.Name).Name & ".dll")
+                    Return If(IO.File.Exists(f), Assembly.LoadFrom(f), Nothing)
+                End Function
+            Dim asm = Assembly.LoadFrom(full)
             Dim types As Type()
             Try
                 types = asm.GetTypes()

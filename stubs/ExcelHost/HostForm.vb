@@ -98,7 +98,8 @@ Namespace ExcelHost
                 BuildMenu(_bar.Items, _host.Components().OfType(Of ADXCommandBar)().Where(Function(b) b.Visible AndAlso Not TypeOf b Is ADXContextMenu).SelectMany(Function(b) b.Controls))
             End If
             Dim app = _host.Application
-            _statusText.Text = If(TypeOf app.StatusBar Is String, CStr(app.StatusBar), "Ready")
+            ' Excel's status bar is one line: a message of several lines is shown joined.
+            _statusText.Text = If(TypeOf app.StatusBar Is String, String.Join(" ", CStr(app.StatusBar).Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)), "Ready")
             _syncing = True
             Dim items = (From wb As Excel.Workbook In app.Workbooks, ws As Excel.Worksheet In wb.Worksheets Where ws.Visible Select New SheetItem(wb, ws)).ToList()
             If Not items.Select(Function(i) i.ToString()).SequenceEqual(_sheets.Items.Cast(Of Object)().Select(Function(i) i.ToString())) Then

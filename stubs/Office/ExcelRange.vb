@@ -132,7 +132,7 @@ Namespace Microsoft.Office.Interop.Excel
                 If cell.Formula IsNot Nothing Then Return cell.Formula
                 If TypeOf cell.Value Is Double Then Return CDbl(cell.Value).ToString(CultureInfo.InvariantCulture)
                 If TypeOf cell.Value Is Boolean Then Return If(CBool(cell.Value), "TRUE", "FALSE")
-                Return CStr(cell.Value)
+                Return If(CStr(cell.Value), "")
             End Get
             Set(value As Object)
                 Me.Value = value
