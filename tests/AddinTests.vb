@@ -34,19 +34,45 @@ Public Class AddinTests
         Return host
     End Function
 
+    ''' <summary>
+    ''' The add-in started in its host, then what a successful login leaves (the login dialog itself
+    ''' stays refused by the licence check): the session of TestSession and the module's LoginState.
+    ''' </summary>
+    Public Shared Function StartLoggedIn() As Host
+        Dim message As String = Nothing
+        Dim host = StartHost(message)
+        TestSession.LogIn()
+        host.AddinModule.GetType().GetMethod("LoginState", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(host.AddinModule, Nothing)
+        Return host
+    End Function
+
+    Private Shared Function Available(host As Host, caption As String) As Boolean
+        Return host.IsAvailable(host.RibbonControls.Single(Function(c) c.Caption = caption))
+    End Function
+
     <Fact>
     Public Sub HostStartsTheAddinInTheNotLoggedInState()
         Dim message As String = Nothing
         Dim host = StartHost(message)
         Assert.Equal("Serialization Info is empty", message)
         Assert.False(SoldeLio.AddinModule._isAuthenticated)
-        Dim ribbon = host.RibbonControls
-        Dim available = Function(caption As String) host.IsAvailable(ribbon.Single(Function(c) c.Caption = caption))
-        Assert.True(available("Login"))
-        Assert.False(available("LogOut"))
-        Assert.True(available("About"))
-        Assert.False(available("Formula Link"))
-        Assert.False(available("Analyse"))
-        Assert.False(available("Recalc Sheet"))
+        Assert.True(Available(host, "Login"))
+        Assert.False(Available(host, "LogOut"))
+        Assert.True(Available(host, "About"))
+        Assert.False(Available(host, "Formula Link"))
+        Assert.False(Available(host, "Analyse"))
+        Assert.False(Available(host, "Recalc Sheet"))
+    End Sub
+
+    <Fact>
+    Public Sub LogOutReturnsToTheNotLoggedInState()
+        Dim host = StartLoggedIn()
+        Assert.True(Available(host, "LogOut"))
+        Assert.True(host.Click("LogOut"))
+        Assert.False(SoldeLio.AddinModule._isAuthenticated)
+        Assert.False(Csla.ApplicationContext.User.Identity.IsAuthenticated)
+        Assert.False(velvatix.BO.PS.UTR.Exists("DEMO"))
+        Assert.True(Available(host, "Login"))
+        Assert.False(Available(host, "LogOut"))
     End Sub
 End Class
