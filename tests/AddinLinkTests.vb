@@ -91,9 +91,9 @@ Public Class AddinLinkTests
                                End Sub, Sub() Assert.True(host.Click("Add Comments"))))
         For Each a In {"B2", "C2"}
             Assert.Equal("lanletec://DB?refresh=Y", host.Application.Range(a).Comment.Text())
+            Assert.Equal("Entity", host.Application.Range(a).Value)
+            Assert.Equal(1, host.Application.Range(a).Hyperlinks.Count)
         Next
-        Assert.Equal("Entity", host.Application.Range("B2").Value)
-        Assert.Equal(1, host.Application.Range("B2").Hyperlinks.Count)
     End Sub
 
     <Fact>

@@ -237,7 +237,7 @@ Partial Public Class AddinModule
                         r.Comment.Visible = False
                         r.Comment.Text(form._comment)
 
-                        If r.Hyperlinks Is Nothing OrElse TargetCell.Hyperlinks.Count = 0 Then
+                        If r.Hyperlinks Is Nothing OrElse r.Hyperlinks.Count = 0 Then
                             Dim str As String = form._link
                             ' A hyperlink is rebuilt only when the editor returned a non-empty
                             ' link. The link text also replaces the cell value.
