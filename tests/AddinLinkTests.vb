@@ -115,6 +115,17 @@ Public Class AddinLinkTests
         cell.Hyperlinks.Add(cell, "")
         Assert.Empty(Answering(Sub(f) f.Close(), Sub() Assert.True(host.FollowHyperlink("A1"))))
         Assert.Equal("hello", host.Application.Range("B3").Value)
+        ' lanletec://action.X routes the command X as its button does: "About" opens the about box.
+        Dim link = host.Application.Range("A2")
+        link.Value = "About"
+        link.AddComment("lanletec://action.About")
+        link.Hyperlinks.Add(link, "")
+        Dim opened As New List(Of String)
+        Assert.Empty(Answering(Sub(f)
+                                   opened.Add(f.GetType.Name)
+                                   f.Close()
+                               End Sub, Sub() Assert.True(host.FollowHyperlink("A2"))))
+        Assert.Contains("infoDialog", opened)
         IO.File.Delete(file)
     End Sub
 

@@ -83,7 +83,8 @@ Partial Public Class AddinModule
                 Dim Arg As String
 
                 Dim Uri As New Uri(CmdArg)
-                Dim Cmd As String = Uri.Host
+                ' Uri.Host is lower-cased; the command keeps its case, since captions route it (action.X).
+                Dim Cmd As String = Regex.Match(CmdArg, "(?<=^lanletec://)[^/?#]+", RegexOptions.IgnoreCase).Value
                 ' Strips the leading "?name=" and one trailing "&", so "?p=a&b=c&" becomes
                 ' "a&b=c": the first parameter's value plus any later pairs.
                 Arg = Regex.Replace(Uri.Query, "^\?[^\=]*\=|\&$", String.Empty)
