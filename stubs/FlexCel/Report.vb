@@ -35,7 +35,7 @@ Namespace FlexCel.Report
     ''' and cell text tags are replaced: &lt;#Var&gt;, &lt;#T.Field&gt;, &lt;#T.*&gt; (all fields, one per column) and &lt;#T.**&gt; (their captions),
     ''' &lt;#Fn(a;b)&gt; (user function), &lt;#Evaluate(formula)&gt;, &lt;#If(cond;a;b)&gt;, &lt;#format cell(Name)&gt; (the format of the
     ''' cell holding Name in the config sheet), &lt;#Column Width(Autofit)&gt;; &lt;#Row Height(..)&gt; is dropped.
-    ''' The sheet "&lt;#Config&gt;" is read (each &lt;#User Table(params)&gt; raises UserTable with the name in the cell to its left) and removed.
+    ''' The sheet "&lt;#Config&gt;" is read (each &lt;#User Table(params)&gt; or USER TABLE(params) raises UserTable with the name in the cell to its left) and removed.
     ''' </summary>
     Public Class FlexCelReport
         Private Shared ReadOnly NoValue As New Object
@@ -87,10 +87,11 @@ Namespace FlexCel.Report
                 For Each c In r.Cells.ToList()
                     If c.CellType <> CellType.String Then Continue For
                     Dim t = c.StringCellValue.Trim()
-                    Dim m = Regex.Match(t, "^<#\s*user\s+table\s*\((.*)\)\s*>$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                    Dim m = Regex.Match(t, "^(?:<#\s*user\s+table\s*\((.*)\)\s*>|user\s+table\s*\((.*)\))$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
                     If m.Success Then
                         Dim name = If(c.ColumnIndex > 0, _xls.CellText(r.GetCell(c.ColumnIndex - 1)).Trim(), "")
-                        RaiseEvent UserTable(Me, New UserTableEventArgs(If(name = "", m.Groups(1).Value, name), m.Groups(1).Value))
+                        Dim params = m.Groups(1).Value & m.Groups(2).Value
+                        RaiseEvent UserTable(Me, New UserTableEventArgs(If(name = "", params, name), params))
                     ElseIf t <> "" AndAlso Not t.StartsWith("<#") AndAlso Not _formats.ContainsKey(t) Then
                         _formats(t) = c.CellStyle.Index
                     End If

@@ -1,0 +1,88 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports ExcelHost
+Imports velvatix.BO.SQLBuilder
+Imports Xunit
+Imports Excel = Microsoft.Office.Interop.Excel
+
+''' <summary>The add-in's report, command and import jobs, run from its ribbon in the host stand-in.</summary>
+Public Class AddinReportTests
+
+    ''' <summary>
+    ''' Runs action while a timer answers the dialogs it opens: onForm gets each visible form once
+    ''' (False: not handled); a ConfirmDialog left over is answered OK. Returns the messages shown.
+    ''' </summary>
+    Private Shared Function Drive(action As Action, Optional onForm As Func(Of Form, Boolean) = Nothing) As List(Of String)
+        Dim shown As New List(Of String), seen As New HashSet(Of Form), until = Now.AddSeconds(30)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
+                                       If Now > until Then f.Close() : Continue For
+                                       If seen.Contains(f) Then Continue For
+                                       seen.Add(f)
+                                       If onForm IsNot Nothing AndAlso onForm(f) Then Continue For
+                                       If TypeOf f Is VELSARIA.ConfirmDialog Then
+                                           shown.Add(f.Controls.Find("Caption", True).Single.Text)
+                                           DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
+                                       Else
+                                           seen.Remove(f)
+                                       End If
+                                   Next
+                               End Sub
+            t.Start()
+            action()
+        End Using
+        Return shown
+    End Function
+
+    ''' <summary>A folder of its own for the workbooks of a test.</summary>
+    Private Shared Function Folder(name As String) As String
+        Dim d = Path.Combine(Path.GetTempPath(), "velvatix-addin-" & Process.GetCurrentProcess().Id, name)
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    ''' <summary>
+    ''' A report template as the designer leaves it: sheet Report with the band __T__ over row 2
+    ''' (&lt;#T.ACCNT_CODE&gt;, &lt;#T.ACCNT_NAME&gt;), and &lt;#Config&gt; with the version in B2 and the user table T
+    ''' (the accounts whose code starts with prefix, a query in XML) in A10:B10; saved as file.
+    ''' </summary>
+    Private Shared Function Template(host As Host, file As String, prefix As String, version As Integer) As Excel.Workbook
+        Dim wb = host.Application.Workbooks.Add()
+        Dim report = wb.Worksheets(1)
+        report.Name = "Report"
+        report.Range("A1").Value = "Accounts"
+        report.Range("A2").Value = "<#T.ACCNT_CODE>"
+        report.Range("B2").Value = "<#T.ACCNT_NAME>"
+        report.Range("A2:B2").Name = "__T__"
+        Dim config = wb.Worksheets.Add(After:=report)
+        config.Name = "<#Config>"
+        config.Range("B2").Value = version
+        Dim q = QD.BlankQD("T")
+        q.AnalQ0 = "CA"
+        q.AddSelectedField("CA\ACCNT_CODE")
+        q.AddSelectedField("CA\ACCNT_NAME")
+        q.AddFilter("CA\ACCNT_CODE", "", "{P1}")
+        q.DecorateFilters(New Dictionary(Of String, String) From {{"P1", "^=" & prefix}})
+        config.Range("A10").Value = "T"
+        config.Range("B10").Value = "USER TABLE(" & q.ToXElement().ToString(SaveOptions.DisableFormatting) & ")"
+        report.Activate()
+        wb.SaveAs(file)
+        Return wb
+    End Function
+
+    <Fact>
+    Public Sub RunFillsTheTemplateBandFromItsUserTable()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'RT100', 'First'), ('DEM', 'RT200', 'Second'), ('DEM', 'RX300', 'Not in the report')")
+        Template(host, Path.Combine(Folder("run"), "Accounts.template.xls"), "RT", 1)
+        Dim messages = Drive(Sub() Assert.True(host.Click("Run")))
+        Assert.Empty(messages)
+        Dim report = host.Application.ActiveWorkbook
+        Assert.Equal("Accounts.template.xls", report.Name)
+        Assert.NotEqual(Path.Combine(Folder("run"), "Accounts.template.xls"), report.FullName)
+        Dim sheet = report.Worksheets(1)
+        Assert.Equal({"Report"}, report.Worksheets.Cast(Of Excel.Worksheet).Select(Function(s) s.Name))
+        Assert.Equal({"RT100", "First", "RT200", "Second", Nothing}, {sheet.Range("A2").Value, sheet.Range("B2").Value, sheet.Range("A3").Value, sheet.Range("B3").Value, sheet.Range("A4").Value})
+    End Sub
+End Class
