@@ -79,10 +79,28 @@ Public Class AddinReportTests
         Dim messages = Drive(Sub() Assert.True(host.Click("Run")))
         Assert.Empty(messages)
         Dim report = host.Application.ActiveWorkbook
-        Assert.Equal("Accounts.template.xls", report.Name)
-        Assert.NotEqual(Path.Combine(Folder("run"), "Accounts.template.xls"), report.FullName)
+        Assert.Equal(velvatix.BO.FlexcelRepository.GetReportFileName("Accounts"), report.FullName)
         Dim sheet = report.Worksheets(1)
         Assert.Equal({"Report"}, report.Worksheets.Cast(Of Excel.Worksheet).Select(Function(s) s.Name))
         Assert.Equal({"RT100", "First", "RT200", "Second", Nothing}, {sheet.Range("A2").Value, sheet.Range("B2").Value, sheet.Range("A3").Value, sheet.Range("B3").Value, sheet.Range("A4").Value})
+    End Sub
+
+    <Fact>
+    Public Sub SubmitTemplateStoresAVersionAboveTheLastAndCopiesItToTheTemplateFolder()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMINvelvatix.BO.SQLBuilder.QD.SubmitTemplate', '')")
+        velvatix.UsrMan.OPInfoList.InvalidateCache()
+        velvatix.UsrMan.Permission.InvalidateCache()
+        Dim file = Path.Combine(Folder("submit"), "Budget.template.xls")
+        Template(host, file, "RT", 3)
+        Assert.Empty(Drive(Sub() Assert.True(host.Click("Submit Template"))))
+        Dim stored = New velvatix.BO.FlexcelRepository().LoadTemplate("Budget")
+        stored.ActiveSheetByName = "<#Config>"
+        Assert.Equal(3, CInt(stored.GetCellValue(2, 2)))
+        Dim local = velvatix.BO.FlexcelRepository.GetTemplateName("Budget")
+        Assert.True(System.IO.File.Exists(local), local)
+        Assert.Equal("Template has been copied to the Local template folder: " & local, host.Application.StatusBar)
+        Dim refused = Drive(Sub() Assert.True(host.Click("Submit Template")))
+        Assert.Contains("The current version number of the template 'Budget' is '3'.", Assert.Single(refused))
     End Sub
 End Class

@@ -58,11 +58,12 @@ Public Module StrUtilities
         Return m.Groups(1).Value & (Decimal.Parse(digits) + 1).ToString.PadLeft(digits.Length, "0"c)
     End Function
 
-    ''' <summary>File name of a path; with withoutExtension, the name without its extension.</summary>
+    ''' <summary>File name of a path; with withoutExtension, the name without its extension (a template
+    ''' "x.template.xls" gives its id "x", as the template folder, its upload key and version expect).</summary>
     <Extension>
     Public Function ShortFileName(path As String, Optional withoutExtension As Boolean = False) As String
         Dim name As String = Regex.Match(If(path, ""), "[^\\/]*$").Value
-        Return If(withoutExtension, Regex.Replace(name, "\.[^.]*$", ""), name)
+        Return If(withoutExtension, Regex.Replace(name, "(\.template)?\.[^.]*$", "", RegexOptions.IgnoreCase), name)
     End Function
 
     Public Function FileName(path As String) As String
