@@ -103,4 +103,41 @@ Public Class AddinReportTests
         Dim refused = Drive(Sub() Assert.True(host.Click("Submit Template")))
         Assert.Contains("The current version number of the template 'Budget' is '3'.", Assert.Single(refused))
     End Sub
+    ''' <summary>Picks the row with this code in the selector (ValueSelector) and clicks OK.</summary>
+    Private Shared Function Pick(f As Form, code As String) As Boolean
+        If f.Name <> "ValueSelector" Then Return False
+        Dim grid = DirectCast(f.Controls.Find("grid", True).Single, DataGridView)
+        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Code").Value) = code).Cells("Code")
+        DirectCast(f.Controls.Find("btnOK", True).Single, Button).PerformClick()
+        Return True
+    End Function
+
+    <Fact>
+    Public Sub CommandRunsTheScriptItsTemplateMakesFromTheWorkbook()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'CM100', 'Old name')")
+        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMINvelvatix.BO.CMD.RunScript', '')")
+        velvatix.UsrMan.OPInfoList.InvalidateCache()
+        velvatix.UsrMan.Permission.InvalidateCache()
+        ' The transformation template: the range SCRIPT holds one statement built from the parameters.
+        Dim t = host.Application.Workbooks.Add()
+        Dim s = t.Worksheets(1)
+        s.Range("A1").Value = "Descriptn"
+        s.Range("B1").Value = "Sql"
+        s.Range("A2").Value = "Rename"
+        s.Range("B2").Value = "UPDATE SSRFACC SET ACCNT_NAME = 'From <#ActiveSheet>' WHERE SUN_DB = 'DEM' AND ACCNT_CODE = 'CM100'"
+        s.Range("A1:B2").Name = "SCRIPT"
+        t.SaveAs(velvatix.BO.FlexcelRepository.GetTemplateName("CMD_RENAME"))
+        host.Application.Workbooks.Add().Worksheets(1).Name = "Budget"
+        Dim cmd = velvatix.BO.CMD.NewCMD("RENAME", "")
+        cmd.Descriptn = "Rename from the sheet"
+        cmd.CmdContext = "velvatix.BO.SoldeLio.Excel"
+        cmd.Template = "RENAME"
+        cmd.NameRange = "SCRIPT"
+        cmd.CmdText = "lanletec://sql"
+        cmd.Save()
+        Dim messages = Drive(Sub() Assert.True(host.Click("Command")), Function(f) Pick(f, "RENAME"))
+        Assert.Equal({"Rename. Affected 1 records"}, messages)
+        Assert.Equal("From Budget", velvatix.Helper.SQLCommander.GetScalarString("SELECT ACCNT_NAME FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = 'CM100'", "").Trim)
+    End Sub
 End Class
