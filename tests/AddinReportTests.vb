@@ -103,13 +103,17 @@ Public Class AddinReportTests
         Dim refused = Drive(Sub() Assert.True(host.Click("Submit Template")))
         Assert.Contains("The current version number of the template 'Budget' is '3'.", Assert.Single(refused))
     End Sub
+    Private Shared Function Click(f As Form, button As String) As Boolean
+        DirectCast(f.Controls.Find(button, True).Single, Button).PerformClick()
+        Return True
+    End Function
+
     ''' <summary>Picks the row with this code in the selector (ValueSelector) and clicks OK.</summary>
     Private Shared Function Pick(f As Form, code As String) As Boolean
         If f.Name <> "ValueSelector" Then Return False
         Dim grid = DirectCast(f.Controls.Find("grid", True).Single, DataGridView)
         grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Code").Value) = code).Cells("Code")
-        DirectCast(f.Controls.Find("btnOK", True).Single, Button).PerformClick()
-        Return True
+        Return Click(f, "btnOK")
     End Function
 
     <Fact>
@@ -139,5 +143,33 @@ Public Class AddinReportTests
         Dim messages = Drive(Sub() Assert.True(host.Click("Command")), Function(f) Pick(f, "RENAME"))
         Assert.Equal({"Rename. Affected 1 records"}, messages)
         Assert.Equal("From Budget", velvatix.Helper.SQLCommander.GetScalarString("SELECT ACCNT_NAME FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = 'CM100'", "").Trim)
+    End Sub
+    <Fact>
+    Public Sub VbaApiLooksUpListsRecalculatesAndTakesLanletecCommands()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'LIST100', 'Listed'), ('DEM', 'LIST150', 'Listed too'), ('DEM', 'LIST300', 'Beyond')")
+        Dim api = host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object
+        Dim picked As String = Nothing
+        Drive(Sub() picked = api.Lookup("DB", ""), Function(f) Pick(f, "DEM"))
+        Assert.Equal("DEM", picked)
+        Drive(Sub() picked = api.LookupSet("DB", "DEM"), Function(f) f.Name = "ValueSelector" AndAlso Click(f, "btnOK"))
+        Assert.Equal("DEM", picked)
+        Dim sheet = host.Application.ActiveSheet
+        ' List: the list definition in the comment of A5 is extracted below it.
+        sheet.Range("A5").AddComment("=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F=LIST100,T=LIST199,K=CA\ACCNT_CODE,E=,O=CA\ACCNT_CODE,E=,O=CA\ACCNT_NAME,"",A5)")
+        api.List("A5")
+        Assert.Equal({"LIST100", "Listed", "LIST150", "Listed too", Nothing}, {CStr(sheet.Range("A7").Value)?.Trim, sheet.Range("B7").Value, CStr(sheet.Range("A8").Value)?.Trim, sheet.Range("B8").Value, sheet.Range("A9").Value})
+        ' Recal: the range is recalculated in manual mode.
+        host.Application.Calculation = Excel.XlCalculation.xlCalculationManual
+        sheet.Range("A1").Value = 7
+        sheet.Range("B1").Formula = "=PadLeft(A1, 5, ""0"")"
+        sheet.Range("A1").Value = 42
+        Assert.Equal("00007", sheet.Range("B1").Value)
+        api.Recal("B1")
+        Assert.Equal("00042", sheet.Range("B1").Value)
+        ' LanletecCmd submitvalue: values into cells by sheet/row/column and by name.
+        sheet.Range("D1").Name = "Total"
+        api.LanletecCmd("lanletec://submitvalue?v=s1_r3_c1=Hello&Total=42")
+        Assert.Equal({"Hello", "42"}, {sheet.Range("A3").Value, CStr(sheet.Range("D1").Value)})
     End Sub
 End Class
