@@ -172,4 +172,40 @@ Public Class AddinReportTests
         api.LanletecCmd("lanletec://submitvalue?v=s1_r3_c1=Hello&Total=42")
         Assert.Equal({"Hello", "42"}, {sheet.Range("A3").Value, CStr(sheet.Range("D1").Value)})
     End Sub
+    <Fact>
+    Public Sub ImportTransfersTheMappedRowsIntoTheTarget()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMINvelvatix.BO.CATEGORY.TransferIn', '')")
+        velvatix.UsrMan.OPInfoList.InvalidateCache()
+        velvatix.UsrMan.Permission.InvalidateCache()
+        ' The sheet with its field map: f__<property> over each column of values.
+        Dim wb = host.Application.Workbooks.Add()
+        Dim s = wb.Worksheets(1)
+        For Each r In {New With {.Row = 2, .Code = "TIMP1", .Name = "First import"}, New With {.Row = 3, .Code = "TIMP2", .Name = "Second import"}}
+            s.Cells(r.Row, 1).Value = r.Code
+            s.Cells(r.Row, 2).Value = r.Name
+            s.Cells(r.Row, 3).Value = "Imported"
+            s.Cells(r.Row, 4).Value = "6"
+        Next
+        s.Range("A2:A3").Name = "f__LookupCategory"
+        s.Range("B2:B3").Name = "f__Descriptn"
+        s.Range("C2:C3").Name = "f__Header"
+        s.Range("D2:D3").Name = "f__Len"
+        wb.SaveAs(Path.Combine(Folder("import"), "Categories.xls"))
+        Assert.True(host.Click("Import"))
+        Dim dlg = DirectCast(host.AddinModule, SoldeLio.AddinModule).MDlg
+        dlg.TargetTextBox.Text = "velvatix.BO.CATEGORY"
+        Dim shown = Drive(Sub() Click(dlg, "btnTransferIn"))
+        Assert.Empty(shown)
+        Using part = Application.OpenForms.OfType(Of velvatix.UI.PartHostingForm).Last
+            Click(part, "btnSave")
+            Assert.Equal("2 records of type velvatix.BO.CATEGORY has been imported", part.Controls.Find("lblStatus", True).Single.Text)
+        End Using
+        dlg.Close()
+        Dim back = CType(velvatix.BO.BOFactory.GetBO("velvatix.BO.CATEGORY", "TIMP2"), velvatix.BO.CATEGORY)
+        Assert.Equal({"Second import", "Imported", "6"}, {back.Descriptn, back.Header, back.Len})
+        ' The workbook is kept as a document (copied to the document storage).
+        Dim url = velvatix.Helper.SQLCommander.GetScalarString("SELECT URL FROM velvatix_DOC WHERE TITLE = 'Categories.xls'", "")
+        Assert.True(url.EndsWith("Categories.xls") AndAlso System.IO.File.Exists(url), url)
+    End Sub
 End Class
