@@ -208,4 +208,36 @@ Public Class AddinReportTests
         Dim url = velvatix.Helper.SQLCommander.GetScalarString("SELECT URL FROM velvatix_DOC WHERE TITLE = 'Categories.xls'", "")
         Assert.True(url.EndsWith("Categories.xls") AndAlso System.IO.File.Exists(url), url)
     End Sub
+    <Fact>
+    Public Sub ManualCalcHoldsFormulasUntilRangeOrBookIsRecalculated()
+        Dim host = AddinTests.StartLoggedIn()
+        Dim book = host.Application.ActiveWorkbook
+        Dim first = book.Worksheets(1)
+        Dim second = book.Worksheets.Add(After:=first)
+        For Each s In {first, second}
+            s.Range("A1").Value = 1
+            s.Range("B1").Formula = "=PadLeft(A1, 3, ""0"")"
+        Next
+        first.Activate()
+        Dim mode = host.RibbonControls.OfType(Of AddinExpress.MSO.ADXRibbonButton).Single(Function(c) c.Caption = "Manual Calc")
+        Assert.True(host.Click("Manual Calc"))
+        Assert.Equal({"Manual", "True"}, {mode.Caption, CStr(mode.Pressed)})
+        Assert.Equal(Excel.XlCalculation.xlCalculationManual, host.Application.Calculation)
+        first.Range("A1").Value = 2
+        second.Range("A1").Value = 3
+        Assert.Equal({"001", "001"}, {first.Range("B1").Value, second.Range("B1").Value})
+        ' Recalculate: the selected range only.
+        host.SelectRange("B1")
+        Assert.True(host.Click("Recalculate"))
+        Assert.Equal({"002", "001"}, {first.Range("B1").Value, second.Range("B1").Value})
+        ' Recalc Book: every sheet, then the first is active again.
+        Assert.Equal({"Calculation workbook '" & book.Name & "' complete!!!"}, Drive(Sub() Assert.True(host.Click("Recalc Book"))))
+        Assert.Equal("003", second.Range("B1").Value)
+        Assert.Same(first, host.Application.ActiveSheet)
+        ' The toggle back: automatic calculation again.
+        Assert.True(host.Click("Manual"))
+        Assert.Equal({"Automatic", "False"}, {mode.Caption, CStr(mode.Pressed)})
+        first.Range("A1").Value = 4
+        Assert.Equal("004", first.Range("B1").Value)
+    End Sub
 End Class
