@@ -42,12 +42,33 @@ Public Class AddinReportTests
         Return d
     End Function
 
+    ''' <summary>Clicks the named button of a form.</summary>
+    Private Shared Function Click(f As Form, button As String) As Boolean
+        DirectCast(f.Controls.Find(button, True).Single, Button).PerformClick()
+        Return True
+    End Function
+
+    ''' <summary>Picks the row with this code in the selector (ValueSelector) and clicks OK.</summary>
+    Private Shared Function Pick(f As Form, code As String) As Boolean
+        If f.Name <> "ValueSelector" Then Return False
+        Dim grid = DirectCast(f.Controls.Find("grid", True).Single, DataGridView)
+        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Code").Value) = code).Cells("Code")
+        Return Click(f, "btnOK")
+    End Function
+
+    ''' <summary>Grants the logged-in user's role (ADMIN) a permission: its POP row.</summary>
+    Private Shared Sub Grant(permission As String)
+        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMIN" & permission & "', '')")
+        velvatix.UsrMan.OPInfoList.InvalidateCache()
+        velvatix.UsrMan.Permission.InvalidateCache()
+    End Sub
+
     ''' <summary>
     ''' A report template as the designer leaves it: sheet Report with the band __T__ over row 2
     ''' (&lt;#T.ACCNT_CODE&gt;, &lt;#T.ACCNT_NAME&gt;), and &lt;#Config&gt; with the version in B2 and the user table T
     ''' (the accounts whose code starts with prefix, a query in XML) in A10:B10; saved as file.
     ''' </summary>
-    Private Shared Function Template(host As Host, file As String, prefix As String, version As Integer) As Excel.Workbook
+    Private Shared Sub Template(host As Host, file As String, prefix As String, version As Integer)
         Dim wb = host.Application.Workbooks.Add()
         Dim report = wb.Worksheets(1)
         report.Name = "Report"
@@ -68,8 +89,7 @@ Public Class AddinReportTests
         config.Range("B10").Value = "USER TABLE(" & q.ToXElement().ToString(SaveOptions.DisableFormatting) & ")"
         report.Activate()
         wb.SaveAs(file)
-        Return wb
-    End Function
+    End Sub
 
     <Fact>
     Public Sub RunFillsTheTemplateBandFromItsUserTable()
@@ -88,9 +108,7 @@ Public Class AddinReportTests
     <Fact>
     Public Sub SubmitTemplateStoresAVersionAboveTheLastAndCopiesItToTheTemplateFolder()
         Dim host = AddinTests.StartLoggedIn()
-        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMINvelvatix.BO.SQLBuilder.QD.SubmitTemplate', '')")
-        velvatix.UsrMan.OPInfoList.InvalidateCache()
-        velvatix.UsrMan.Permission.InvalidateCache()
+        Grant("velvatix.BO.SQLBuilder.QD.SubmitTemplate")
         Dim file = Path.Combine(Folder("submit"), "Budget.template.xls")
         Template(host, file, "RT", 3)
         Assert.Empty(Drive(Sub() Assert.True(host.Click("Submit Template"))))
@@ -103,26 +121,12 @@ Public Class AddinReportTests
         Dim refused = Drive(Sub() Assert.True(host.Click("Submit Template")))
         Assert.Contains("The current version number of the template 'Budget' is '3'.", Assert.Single(refused))
     End Sub
-    Private Shared Function Click(f As Form, button As String) As Boolean
-        DirectCast(f.Controls.Find(button, True).Single, Button).PerformClick()
-        Return True
-    End Function
-
-    ''' <summary>Picks the row with this code in the selector (ValueSelector) and clicks OK.</summary>
-    Private Shared Function Pick(f As Form, code As String) As Boolean
-        If f.Name <> "ValueSelector" Then Return False
-        Dim grid = DirectCast(f.Controls.Find("grid", True).Single, DataGridView)
-        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Code").Value) = code).Cells("Code")
-        Return Click(f, "btnOK")
-    End Function
 
     <Fact>
     Public Sub CommandRunsTheScriptItsTemplateMakesFromTheWorkbook()
         Dim host = AddinTests.StartLoggedIn()
         TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'CM100', 'Old name')")
-        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMINvelvatix.BO.CMD.RunScript', '')")
-        velvatix.UsrMan.OPInfoList.InvalidateCache()
-        velvatix.UsrMan.Permission.InvalidateCache()
+        Grant("velvatix.BO.CMD.RunScript")
         ' The transformation template: the range SCRIPT holds one statement built from the parameters.
         Dim t = host.Application.Workbooks.Add()
         Dim s = t.Worksheets(1)
@@ -175,17 +179,15 @@ Public Class AddinReportTests
     <Fact>
     Public Sub ImportTransfersTheMappedRowsIntoTheTarget()
         Dim host = AddinTests.StartLoggedIn()
-        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMINvelvatix.BO.CATEGORY.TransferIn', '')")
-        velvatix.UsrMan.OPInfoList.InvalidateCache()
-        velvatix.UsrMan.Permission.InvalidateCache()
+        Grant("velvatix.BO.CATEGORY.TransferIn")
         ' The sheet with its field map: f__<property> over each column of values.
         Dim wb = host.Application.Workbooks.Add()
         Dim s = wb.Worksheets(1)
-        For Each r In {New With {.Row = 2, .Code = "TIMP1", .Name = "First import"}, New With {.Row = 3, .Code = "TIMP2", .Name = "Second import"}}
-            s.Cells(r.Row, 1).Value = r.Code
-            s.Cells(r.Row, 2).Value = r.Name
-            s.Cells(r.Row, 3).Value = "Imported"
-            s.Cells(r.Row, 4).Value = "6"
+        For r = 2 To 3
+            s.Cells(r, 1).Value = "TIMP" & (r - 1)
+            s.Cells(r, 2).Value = If(r = 2, "First import", "Second import")
+            s.Cells(r, 3).Value = "Imported"
+            s.Cells(r, 4).Value = "6"
         Next
         s.Range("A2:A3").Name = "f__LookupCategory"
         s.Range("B2:B3").Name = "f__Descriptn"
