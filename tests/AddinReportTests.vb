@@ -95,6 +95,7 @@ Public Class AddinReportTests
     Public Sub RunFillsTheTemplateBandFromItsUserTable()
         Dim host = AddinTests.StartLoggedIn()
         TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'RT100', 'First'), ('DEM', 'RT200', 'Second'), ('DEM', 'RX300', 'Not in the report')")
+        velvatix.BO.LA.CAInfoList.InvalidateCache() ' the report keeps only the accounts the cached chart knows
         Template(host, Path.Combine(Folder("run"), "Accounts.template.xls"), "RT", 1)
         Dim messages = Drive(Sub() Assert.True(host.Click("Run")))
         Assert.Empty(messages)
