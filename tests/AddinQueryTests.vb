@@ -127,31 +127,31 @@ Public Class AddinQueryTests
     <Fact>
     Public Sub FormulaLinkListsTheRowsBelowTheCellAndPivotsThem()
         Dim host = AddinTests.StartLoggedIn()
-        Accounts("LR-100=Cash", "LR-150=Bank", "LR-300=Stock")
+        Accounts("XQ-100=Cash", "XQ-150=Bank", "XQ-300=Stock")
         Dim sheet = host.Application.ActiveSheet
         Dim cell = host.SelectRange("B3")
         Dim rows = Function(s As Excel.Worksheet, col As Integer, first As Integer, last As Integer) Enumerable.Range(first, last - first + 1).Select(Function(r) s.Cells(r, col).Value & "|" & s.Cells(r, col + 1).Value).ToArray
         Assert.True(host.Click("Formula Link"))
         Assert.Empty(Answering(Sub()
                                    Using f = Dialog()
-                                       Define(f, "CA", {"ACCNT_CODE", "ACCNT_NAME"}, "ACCNT_CODE", "LR-100", "LR-199")
+                                       Define(f, "CA", {"ACCNT_CODE", "ACCNT_NAME"}, "ACCNT_CODE", "XQ-100", "XQ-199")
                                        f.btnList.PerformClick()
-                                       Assert.Equal({"ACCNT_CODE|ACCNT_NAME", "ACCNT_CODE|ACCNT_NAME", "LR-100|Cash", "LR-150|Bank", "|"}, rows(sheet, 2, 3, 7))
-                                       Assert.Equal("=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F=LR-100,T=LR-199,K=CA\ACCNT_CODE,E=,O=CA\ACCNT_CODE,E=,O=CA\ACCNT_NAME,"",$B$3)", cell.Comment.Text)
+                                       Assert.Equal({"ACCNT_CODE|ACCNT_NAME", "ACCNT_CODE|ACCNT_NAME", "XQ-100|Cash", "XQ-150|Bank", "|"}, rows(sheet, 2, 3, 7))
+                                       Assert.Equal("=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F=XQ-100,T=XQ-199,K=CA\ACCNT_CODE,E=,O=CA\ACCNT_CODE,E=,O=CA\ACCNT_NAME,"",$B$3)", cell.Comment.Text)
                                        ' Listed again, narrower, with the query kept as XML: the old rows are cleared first.
-                                       f.txtTo.Text = "LR-100"
+                                       f.txtTo.Text = "XQ-100"
                                        f.chkXML.Checked = True
                                        f.btnList.PerformClick()
-                                       Assert.Equal({"LR-100|Cash", "|"}, rows(sheet, 2, 5, 6))
+                                       Assert.Equal({"XQ-100|Cash", "|"}, rows(sheet, 2, 5, 6))
                                        Assert.Equal("Extracted '1' rows", host.Application.StatusBar)
-                                       Assert.Equal("LR-100", XElement.Parse(cell.Comment.Text).<Filter>.Single.@FilterTo)
+                                       Assert.Equal("XQ-100", XElement.Parse(cell.Comment.Text).<Filter>.Single.@FilterTo)
                                        ' Pivot: the rows go to a new sheet, the pivot table wizard is started on them.
                                        f.btnPivot.PerformClick()
                                    End Using
                                End Sub))
         Dim pivot = host.Application.ActiveSheet
         Assert.NotSame(sheet, pivot)
-        Assert.Equal({"ACCNT_CODE|ACCNT_NAME", "LR-100|Cash", "|"}, rows(pivot, 1, 1, 3))
+        Assert.Equal({"ACCNT_CODE|ACCNT_NAME", "XQ-100|Cash", "|"}, rows(pivot, 1, 1, 3))
         Dim cache = Assert.Single(host.Application.ActiveWorkbook.PivotCaches)
         Assert.Equal(pivot.Name & "!$A$1:$B$2", cache.SourceData)
         Assert.True(Assert.Single(cache.PivotTables).WizardShown)
