@@ -42,9 +42,8 @@ Public Class Analyser
                 objE._DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
                 objE._LDG = velvatix.Helper.Context.velvatixContext.CurrentLDG
             End If
-            Dim dt As DataTable
-            dt = pTT_VELSARIA.Extract
-            objE.BindingSource1.DataSource = dt
+            objE.dt = pTT_VELSARIA.Extract
+            objE.BindingSource1.DataSource = objE.dt
             objE.GridEX1.RetrieveStructure()
         Catch ex As Exception
             MessageBox.Show(ex.Message & " " & pTT_VELSARIA.MyQD.BrokenRules())

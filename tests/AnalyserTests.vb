@@ -1,0 +1,104 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Janus.Windows.GridEX
+Imports Xunit
+
+''' <summary>
+''' What a user does inside the Analyser family of dialogs (001): the Analyser opened by the add-in's
+''' Analyse on a TT_VELSARIA_EB cell, its toolbar, schema tree and grid context menu (cmsGridEx).
+''' </summary>
+Public Class AnalyserTests
+
+    Private Shared Function Ctl(Of C As Control)(f As Control, name As String) As C
+        Return DirectCast(f.Controls.Find(name, True).First, C)
+    End Function
+
+    ''' <summary>Chart-of-accounts rows of DEM: "code=name".</summary>
+    Private Shared Sub Accounts(ParamArray codeNames() As String)
+        TestDb.Run(String.Join(";", codeNames.Select(Function(cn) String.Format("DELETE FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = '{0}';INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', '{0}', '{1}')", cn.Split("="c)))))
+    End Sub
+
+    ''' <summary>The TT_VELSARIA_EB formula over the accounts from..to with these outputs.</summary>
+    Private Shared Function Formula(from As String, [to] As String, ParamArray outputs() As String) As String
+        Return String.Format("=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F={0},T={1},K=ACCNT_CODE,{2}"",$C$4)", from, [to], String.Concat(outputs.Select(Function(o) "E=,O=" & o & ",")))
+    End Function
+
+    ''' <summary>The add-in started and logged in, the formula typed in C4 and Analyse clicked: the Analyser it shows.</summary>
+    Private Shared Function Analyse(ByRef host As ExcelHost.Host, formula As String) As VELSARIA.Analyser
+        host = AddinTests.StartLoggedIn()
+        host.Edit("C4", formula)
+        Assert.True(host.Click("Analyse"))
+        Dim frm = Application.OpenForms.OfType(Of VELSARIA.Analyser).Last
+        Application.DoEvents()
+        Return frm
+    End Function
+
+    Private Shared Function Grid(f As Form) As GridEX
+        Return Ctl(Of GridEX)(f, "GridEX1")
+    End Function
+
+    ''' <summary>The record rows of a grid, each as its column values joined by "|".</summary>
+    Private Shared Function Rows(g As GridEX) As String()
+        Dim keys = g.RootTable.Columns.Cast(Of GridEXColumn).Select(Function(c) c.Key).ToList
+        Return Enumerable.Range(0, g.RowCount).Select(Function(i) g.GetRow(i)).Where(Function(r) r.RowType = RowType.Record).
+            Select(Function(r) String.Join("|", keys.Select(Function(k) Convert.ToString(r.Cells(k).Value).Trim))).ToArray
+    End Function
+
+    ''' <summary>Opens the grid's context menu (cmsGridEx) and clicks the item with this name.</summary>
+    Private Shared Sub MenuClick(g As GridEX, item As String)
+        g.ContextMenuStrip.Show(g, 5, 5)
+        Dim itm = g.ContextMenuStrip.Items.Find(item, True).Single
+        g.ContextMenuStrip.Close()
+        itm.PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub DoubleClickOnASchemaFieldAddsItsColumn()
+        Accounts("AF-100=Cash", "AF-200=Bank")
+        Dim host As ExcelHost.Host = Nothing
+        Using frm = Analyse(host, Formula("AF-100", "AF-200", "ACCNT_CODE"))
+            Dim tv = Ctl(Of TreeView)(frm, "TreeView1")
+            Dim node = tv.Nodes.Find("ACCNT_NAME", True).First
+            node.EnsureVisible()
+            Application.DoEvents()
+            Dim b = node.Bounds
+            GetType(Control).GetMethod("OnMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(tv, {New MouseEventArgs(MouseButtons.Left, 2, b.X + 2, b.Y + 2, 0)})
+            Assert.Equal({"AF-100|Cash", "AF-200|Bank"}, Rows(Grid(frm)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HidingAColumnDropsItsField()
+        Accounts("AH-100=Cash", "AH-200=Bank")
+        Dim host As ExcelHost.Host = Nothing
+        Using frm = Analyse(host, Formula("AH-100", "AH-200", "ACCNT_CODE", "ACCNT_NAME"))
+            Dim g = Grid(frm)
+            MenuClick(g, "cmnShowHiddenColumn")
+            Using chooser = Application.OpenForms.OfType(Of VELSARIA.FieldChooserDialog).Single
+                Dim list = Ctl(Of CheckedListBox)(chooser, "GridEXFieldChooserControl1")
+                list.SetItemChecked(list.Items.Cast(Of GridEXColumn).ToList.FindIndex(Function(c) c.Key = "ACCNT_NAME"), False)
+            End Using
+            Assert.Equal({"ACCNT_CODE"}, g.RootTable.Columns.Cast(Of GridEXColumn).Select(Function(c) c.Key).ToArray)
+            Assert.Equal({"AH-100", "AH-200"}, Rows(g))
+        End Using
+    End Sub
+
+    Private Shared Sub Press(f As Form, button As String)
+        Ctl(Of ToolStrip)(f, "ToolStrip1").Items(button).PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub PivotPutsTheRowsOnANewSheetUnderAPivotTable()
+        Accounts("AP-100=Cash", "AP-200=Bank")
+        Dim host As ExcelHost.Host = Nothing
+        Dim frm = Analyse(host, Formula("AP-100", "AP-200", "ACCNT_CODE", "ACCNT_NAME"))
+        Press(frm, "btnPivoting")
+        Assert.True(frm.IsDisposed)
+        Dim sheet = host.Application.ActiveSheet
+        Dim cells = From r In {1, 2, 3} Select String.Join("|", From c In {1, 2} Select Convert.ToString(sheet.Cells(r, c).Value).Trim)
+        Assert.Equal({"ACCNT_CODE|ACCNT_NAME", "AP-100|Cash", "AP-200|Bank"}, cells.ToArray)
+        Dim cache = host.Application.ActiveWorkbook.PivotCaches.Single
+        Assert.Equal(sheet.Name & "!$A$1:$B$3", cache.SourceData)
+        Assert.True(cache.PivotTables.Single.WizardShown)
+    End Sub
+End Class
