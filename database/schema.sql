@@ -1980,7 +1980,6 @@ CREATE TABLE [dbo].[SSRFANV] (
 )
 GO
 CREATE TABLE [dbo].[velvatix_DOC] (
-  [DTB] char(3) NULL,
   [ID] int IDENTITY(1,1) NOT NULL,
   [URL] nvarchar(512) NULL,
   [TITLE] nvarchar(256) NULL,

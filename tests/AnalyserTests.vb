@@ -1,6 +1,7 @@
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports Janus.Windows.GridEX
+Imports velvatix.BO
 Imports Xunit
 
 ''' <summary>
@@ -83,6 +84,32 @@ Public Class AnalyserTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Runs act while a timer answers the modal forms it opens: the handler of the form's type name
+    ''' (each time one shows). After 30 s the open forms are closed, so a form nobody answers fails the test.
+    ''' </summary>
+    Private Shared Sub Answering(handlers As Dictionary(Of String, Action(Of Form)), act As Action)
+        Dim until = Now.AddSeconds(30)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   Dim f = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
+                                   If Now > until Then
+                                       For Each open In Application.OpenForms.Cast(Of Form).ToList
+                                           open.Close()
+                                       Next
+                                   ElseIf f IsNot Nothing AndAlso handlers.ContainsKey(f.GetType.Name) Then
+                                       handlers(f.GetType.Name)(f)
+                                   End If
+                               End Sub
+            t.Start()
+            act()
+        End Using
+    End Sub
+
+    Private Shared Function Values(g As GridEX, key As String) As String()
+        Return Enumerable.Range(0, g.RowCount).Select(Function(i) Convert.ToString(g.GetRow(i).Cells(key).Value).Trim).ToArray
+    End Function
+
     Private Shared Sub Press(f As Form, button As String)
         Ctl(Of ToolStrip)(f, "ToolStrip1").Items(button).PerformClick()
     End Sub
@@ -100,5 +127,32 @@ Public Class AnalyserTests
         Dim cache = host.Application.ActiveWorkbook.PivotCaches.Single
         Assert.Equal(sheet.Name & "!$A$1:$B$3", cache.SourceData)
         Assert.True(cache.PivotTables.Single.WizardShown)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentsListsTheLinksOfTheCurrentRow()
+        Accounts("AD-100=Cash", "AD-200=Bank")
+        Dim host As ExcelHost.Host = Nothing
+        Using frm = Analyse(host, Formula("AD-100", "AD-200", "ACCNT_CODE", "ACCNT_NAME"))
+            TestDb.Run("DELETE FROM velvatix_DOCLINK WHERE REFERENCE LIKE 'AD-%'")
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "velvatix-ad-" & Guid.NewGuid.ToString("N") & ".txt")
+            IO.File.WriteAllText(file, "scan")
+            For Each refTitle In {"AD-100=Contract", "AD-100=Invoice scan", "AD-200=Other"}
+                Dim link = DM.DOL.NewDOL()
+                link.DocId = DM.DOC.SubmitFile(file, False)
+                link.Reference = refTitle.Split("="c)(0)
+                link.Title = refTitle.Split("="c)(1)
+                link.Save()
+            Next
+            Dim listed As String() = Nothing
+            Grid(frm).Row = 0
+            Answering(New Dictionary(Of String, Action(Of Form)) From {
+                {"DocListDlg", Sub(f)
+                                   listed = Values(Grid(f), "Name")
+                                   f.Close()
+                               End Sub}},
+                Sub() Press(frm, "btnDocument"))
+            Assert.Equal({"Contract", "Invoice scan"}, listed)
+        End Using
     End Sub
 End Class

@@ -24,8 +24,7 @@ Namespace DM
             End If
             Using ctx = ConnectionManager.GetManager
                 Using cm = ctx.Connection.CreateSQLCommand
-                    cm.CommandText = "INSERT INTO velvatix_DOC (DTB,URL,TITLE,CATEGORY,SUBJECT,AUTHOR,KEYWORDS,COMMENTS) VALUES (@DTB,@URL,@TITLE,@CATEGORY,'',@AUTHOR,'',''); SELECT CAST(SCOPE_IDENTITY() AS int)"
-                    cm.Parameters.AddWithValue("@DTB", velvatixContext.CurrentBECode)
+                    cm.CommandText = "INSERT INTO velvatix_DOC (URL,TITLE,CATEGORY,SUBJECT,AUTHOR,KEYWORDS,COMMENTS) VALUES (@URL,@TITLE,@CATEGORY,'',@AUTHOR,'',''); SELECT CAST(SCOPE_IDENTITY() AS int)"
                     cm.Parameters.AddWithValue("@URL", url)
                     cm.Parameters.AddWithValue("@TITLE", IO.Path.GetFileName(url))
                     cm.Parameters.AddWithValue("@CATEGORY", IO.Path.GetExtension(url).TrimStart("."c).ToUpper)
