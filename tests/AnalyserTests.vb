@@ -48,10 +48,21 @@ Public Class AnalyserTests
     ''' <summary>Opens the grid's context menu (cmsGridEx) and clicks the item with this name.</summary>
     Private Shared Sub MenuClick(g As GridEX, item As String)
         g.ContextMenuStrip.Show(g, 5, 5)
-        Dim itm = g.ContextMenuStrip.Items.Find(item, True).Single
+        Dim itm = Items(g.ContextMenuStrip.Items).Single(Function(i) i.Name = item)
         g.ContextMenuStrip.Close()
         itm.PerformClick()
     End Sub
+
+    Private Shared Iterator Function Items(list As ToolStripItemCollection) As IEnumerable(Of ToolStripItem)
+        For Each i As ToolStripItem In list
+            Yield i
+            If TypeOf i Is ToolStripDropDownItem Then
+                For Each s In Items(DirectCast(i, ToolStripDropDownItem).DropDownItems)
+                    Yield s
+                Next
+            End If
+        Next
+    End Function
 
     <Fact>
     Public Sub DoubleClickOnASchemaFieldAddsItsColumn()
@@ -153,6 +164,46 @@ Public Class AnalyserTests
                                End Sub}},
                 Sub() Press(frm, "btnDocument"))
             Assert.Equal({"Contract", "Invoice scan"}, listed)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PrintWritesTheGridAsAnHtmlFile()
+        Accounts("AX-100=Cash", "AX-200=Bank")
+        Dim host As ExcelHost.Host = Nothing
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "velvatix-ax-" & Guid.NewGuid.ToString("N") & ".htm")
+        Using frm = Analyse(host, Formula("AX-100", "AX-200", "ACCNT_CODE", "ACCNT_NAME"))
+            ' The save dialog takes the file name; the browser it then launches is not there, and its message is closed.
+            Answering(New Dictionary(Of String, Action(Of Form)) From {
+                {"DialogForm", Sub(f)
+                                   f.Controls.OfType(Of ComboBox).Single(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+                                   f.Controls.OfType(Of Button).Single(Function(b) b.Text = "Save").PerformClick()
+                               End Sub},
+                {"ConfirmDialog", Sub(f) f.Close()}},
+                Sub() MenuClick(Grid(frm), "cmnPrint"))
+        End Using
+        Dim html = IO.File.ReadAllText(file)
+        Assert.Matches("AX-100[\s\S]*Cash[\s\S]*AX-200[\s\S]*Bank", html)
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
+    Public Sub PredefinedFilterAndTotalRowOfTheGridMenu()
+        Accounts("AT-100=Cash", "AT-200=Bank", "AT-300=Stock")
+        TestDb.Run("UPDATE SSRFACC SET CREDIT_LIM = CASE ACCNT_CODE WHEN 'AT-100' THEN 50 WHEN 'AT-200' THEN 500 ELSE 1000 END WHERE SUN_DB = 'DEM' AND ACCNT_CODE LIKE 'AT-%'")
+        Dim host As ExcelHost.Host = Nothing
+        Using frm = Analyse(host, Formula("AT-100", "AT-300", "ACCNT_CODE", "CREDIT_LIM"))
+            Dim g = Grid(frm)
+            Dim limit = g.RootTable.Columns("CREDIT_LIM")
+            ' A stored filter, as a grid layout carries it, is offered under the predefined filters.
+            g.RootTable.StoredFilters.Add(New GridEXStoredFilter With {.Key = "Large", .Description = "Large limits", .FilterCondition = New GridEXFilterCondition(limit, ConditionOperator.Greater, 100)})
+            MenuClick(g, "Large")
+            Assert.Equal({"AT-200", "AT-300"}, Values(g, "ACCNT_CODE"))
+            ' Total on the column the user is in: the row under the records shows the sum.
+            g.CurrentColumn = limit
+            MenuClick(g, "cmnTotal")
+            Dim total = g.Rows(g.Rows.Count - 1).Cells.Cast(Of DataGridViewCell).Single(Function(c) c.OwningColumn.Tag Is limit).FormattedValue
+            Assert.Equal(1500D, Convert.ToDecimal(total))
         End Using
     End Sub
 End Class
