@@ -206,4 +206,47 @@ Public Class AnalyserTests
             Assert.Equal(1500D, Convert.ToDecimal(total))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A stored query over the accounts, filtered on ACCNT_CODE = {P1}, and a drill (UDRL) on the
+    ''' ACCNT_CODE column that opens it; an Analyser on the accounts whose row at rowIndex the user
+    ''' clicks, then the drill in its grid menu: inside is run in the AnalyserUI it shows.
+    ''' </summary>
+    Private Shared Sub Drill(prefix As String, rowIndex As Integer, inside As Action(Of Form))
+        Accounts(prefix & "-100=Cash", prefix & "-200=Bank")
+        Dim host As ExcelHost.Host = Nothing
+        Using frm = Analyse(host, Formula(prefix & "-100", prefix & "-200", "ACCNT_CODE"))
+            Dim q = SQLBuilder.QD.NewQD(prefix & "Q")
+            q.AnalQ0 = "CA"
+            q.Descriptn = "Account"
+            q.AddFilter("ACCNT_CODE", "", "{P1}")
+            q.AddSelectedField("ACCNT_CODE")
+            q.AddSelectedField("ACCNT_NAME")
+            q.Save()
+            If SQLBuilder.UDRL.Exists(prefix & "D") Then SQLBuilder.UDRL.DeleteUDRL(prefix & "D")
+            Dim u = SQLBuilder.UDRL.NewUDRL(prefix & "D")
+            u.Name = "Account"
+            u.DataColumn = "ACCNT_CODE"
+            u.QdId = prefix & "Q"
+            u.Save()
+            Dim g = Grid(frm)
+            g.Row = rowIndex
+            Answering(New Dictionary(Of String, Action(Of Form)) From {{"AnalyserUI", Sub(f)
+                                                                                         inside(f)
+                                                                                         f.Close()
+                                                                                     End Sub}},
+                      Sub() MenuClick(g, prefix & "D"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrillOnAColumnOpensItsStoredQueryForTheRowValue()
+        Dim shown As String() = Nothing, title As String = Nothing
+        Drill("AU", 1, Sub(f)
+                           shown = Rows(Grid(f))
+                           title = f.Text
+                       End Sub)
+        Assert.Equal({"AU-200|Bank"}, shown)
+        Assert.Contains("AU-200", title)
+    End Sub
 End Class
