@@ -249,4 +249,27 @@ Public Class AnalyserTests
         Assert.Equal({"AU-200|Bank"}, shown)
         Assert.Contains("AU-200", title)
     End Sub
+
+    <Fact>
+    Public Sub SaveLoadAndResetLayoutOfTheDrilledQuery()
+        Dim saved As String = Nothing, reset As String = Nothing, frozen As Integer
+        Drill("AL", 0, Sub(f)
+                           Dim g = Grid(f)
+                           ' The grid's layout file is named after its data source (the query's table, unnamed).
+                           Dim file = velvatix.Helper.FileRepository.FullLayoutFileName(g.DataSource.ToString)
+                           g.CurrentColumn = g.RootTable.Columns("ACCNT_NAME")
+                           MenuClick(g, "cmnFreezeColumn")
+                           MenuClick(g, "cmnSaveLayout")
+                           saved = SQLBuilder.QD.GetQD("ALQ").Layout & "|" & IO.File.Exists(file)
+                           MenuClick(g, "cmnUnFreezeColumn")
+                           MenuClick(g, "cmnLoadLayout")
+                           frozen = g.FrozenColumns
+                           MenuClick(g, "cmnResetLayout")
+                           reset = SQLBuilder.QD.GetQD("ALQ").Layout
+                       End Sub)
+        Assert.Matches("^.+\|True$", saved)
+        Assert.Equal(2, frozen)
+        ' Reset clears the layout kept in the query (the file of an unnamed table is left: empty view codes are ignored).
+        Assert.Equal("", reset)
+    End Sub
 End Class
