@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports Janus.Windows.GridEX
@@ -64,6 +65,36 @@ Public Class AnalyserTests
         Next
     End Function
 
+    ''' <summary>
+    ''' Runs act while a timer answers the modal forms it opens: the handler of the form's type name
+    ''' (each time one shows). After 30 s the open forms are closed, so a form nobody answers fails the test.
+    ''' </summary>
+    Private Shared Sub Answering(handlers As Dictionary(Of String, Action(Of Form)), act As Action)
+        Dim until = Now.AddSeconds(30)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   Dim f = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
+                                   If Now > until Then
+                                       For Each open In Application.OpenForms.Cast(Of Form).ToList
+                                           open.Close()
+                                       Next
+                                   ElseIf f IsNot Nothing AndAlso handlers.ContainsKey(f.GetType.Name) Then
+                                       handlers(f.GetType.Name)(f)
+                                   End If
+                               End Sub
+            t.Start()
+            act()
+        End Using
+    End Sub
+
+    Private Shared Function Values(g As GridEX, key As String) As String()
+        Return Enumerable.Range(0, g.RowCount).Select(Function(i) Convert.ToString(g.GetRow(i).Cells(key).Value).Trim).ToArray
+    End Function
+
+    Private Shared Sub Press(f As Form, button As String)
+        Ctl(Of ToolStrip)(f, "ToolStrip1").Items(button).PerformClick()
+    End Sub
+
     <Fact>
     Public Sub DoubleClickOnASchemaFieldAddsItsColumn()
         Accounts("AF-100=Cash", "AF-200=Bank")
@@ -93,36 +124,6 @@ Public Class AnalyserTests
             Assert.Equal({"ACCNT_CODE"}, g.RootTable.Columns.Cast(Of GridEXColumn).Select(Function(c) c.Key).ToArray)
             Assert.Equal({"AH-100", "AH-200"}, Rows(g))
         End Using
-    End Sub
-
-    ''' <summary>
-    ''' Runs act while a timer answers the modal forms it opens: the handler of the form's type name
-    ''' (each time one shows). After 30 s the open forms are closed, so a form nobody answers fails the test.
-    ''' </summary>
-    Private Shared Sub Answering(handlers As Dictionary(Of String, Action(Of Form)), act As Action)
-        Dim until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   Dim f = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
-                                   If Now > until Then
-                                       For Each open In Application.OpenForms.Cast(Of Form).ToList
-                                           open.Close()
-                                       Next
-                                   ElseIf f IsNot Nothing AndAlso handlers.ContainsKey(f.GetType.Name) Then
-                                       handlers(f.GetType.Name)(f)
-                                   End If
-                               End Sub
-            t.Start()
-            act()
-        End Using
-    End Sub
-
-    Private Shared Function Values(g As GridEX, key As String) As String()
-        Return Enumerable.Range(0, g.RowCount).Select(Function(i) Convert.ToString(g.GetRow(i).Cells(key).Value).Trim).ToArray
-    End Function
-
-    Private Shared Sub Press(f As Form, button As String)
-        Ctl(Of ToolStrip)(f, "ToolStrip1").Items(button).PerformClick()
     End Sub
 
     <Fact>
@@ -156,7 +157,7 @@ Public Class AnalyserTests
                 link.Save()
             Next
             Dim listed As String() = Nothing
-            Grid(frm).Row = 0
+            Grid(frm).Row = 0 ' the user clicks the first row
             Answering(New Dictionary(Of String, Action(Of Form)) From {
                 {"DocListDlg", Sub(f)
                                    listed = Values(Grid(f), "Name")
@@ -271,5 +272,62 @@ Public Class AnalyserTests
         Assert.Equal(2, frozen)
         ' Reset clears the layout kept in the query (the file of an unnamed table is left: empty view codes are ignored).
         Assert.Equal("", reset)
+    End Sub
+
+    <Fact>
+    Public Sub ExpressionBuilderDefinesACalculatedColumnOfTheList()
+        Dim host = AddinTests.StartLoggedIn()
+        Accounts("AE-100=Cash", "AE-200=Bank")
+        host.Edit("C4", Formula("AE-100", "AE-200", "ACCNT_CODE", "ACCNT_NAME"))
+        Assert.True(host.Click("Formula Link"))
+        Using xl = Application.OpenForms.OfType(Of VELSARIA.XLBUI).Single
+            ' Double-clicking a field in the builder's list appends it to the expression.
+            Answering(New Dictionary(Of String, Action(Of Form)) From {
+                {"ExpressionBuilder", Sub(f)
+                                          Dim fields = Ctl(Of DataGridView)(f, "KryptonDataGridView1")
+                                          Dim pick = Sub(code As String)
+                                                         fields.CurrentCell = fields.Rows.Cast(Of DataGridViewRow).Single(Function(r) DirectCast(r.DataBoundItem, SQLBuilder.Field).MyCode = code).Cells(0)
+                                                         GetType(Control).GetMethod("OnMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(fields, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+                                                     End Sub
+                                          Ctl(Of Control)(f, "UDOName").Text = "LABEL"
+                                          pick("ACCNT_CODE")
+                                          Ctl(Of Control)(f, "ExpressionTextBox").Text &= " + ' / ' + "
+                                          pick("ACCNT_NAME")
+                                          Ctl(Of Button)(f, "btnOK").PerformClick()
+                                      End Sub}},
+                Sub() Ctl(Of Button)(xl, "btnExpression").PerformClick())
+            Ctl(Of Button)(xl, "btnList").PerformClick()
+        End Using
+        Dim sheet = host.Application.ActiveSheet
+        ' The list under C4: its header row, then the rows; the calculated column is the third.
+        Dim cells = From r In {5, 6, 7} Select Convert.ToString(sheet.Cells(r, 5).Value)
+        Assert.Equal({"LABEL", "AE-100 / Cash", "AE-200 / Bank"}, cells.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub ConditionalFormatSetInThePropertiesDialogColoursMatchingCells()
+        Accounts("AC-100=Cash", "AC-200=Bank")
+        TestDb.Run("UPDATE SSRFACC SET CREDIT_LIM = CASE ACCNT_CODE WHEN 'AC-100' THEN 50 ELSE 500 END WHERE SUN_DB = 'DEM' AND ACCNT_CODE LIKE 'AC-%'")
+        Dim host As ExcelHost.Host = Nothing
+        Using frm = Analyse(host, Formula("AC-100", "AC-200", "ACCNT_CODE", "CREDIT_LIM"))
+            Dim g = Grid(frm)
+            Dim limit = g.RootTable.Columns("CREDIT_LIM")
+            g.CurrentColumn = limit
+            ' In the property grid the user sets the condition (limit > 100) and its back colour.
+            Answering(New Dictionary(Of String, Action(Of Form)) From {
+                {"PropertiesDialog", Sub(f)
+                                         Dim c = DirectCast(Ctl(Of PropertyGrid)(f, "PropertyGrid1").SelectedObject, GridEXFormatCondition)
+                                         c.ConditionOperator = ConditionOperator.Greater
+                                         c.Value1 = 100
+                                         c.FormatStyle.BackColor = Color.Red
+                                         f.Close()
+                                     End Sub}},
+                Sub() MenuClick(g, "cmnConditionalFormat"))
+            Dim backs As New Dictionary(Of Integer, Color)
+            AddHandler g.CellFormatting, Sub(s, e) If e.ColumnIndex >= 0 AndAlso g.Columns(e.ColumnIndex).Tag Is limit Then backs(e.RowIndex) = e.CellStyle.BackColor
+            ' The record rows follow the filter row; showing a cell formats it.
+            Dim shown = From i In Enumerable.Range(1, g.RowCount) Let v = g.Rows(i).Cells.Cast(Of DataGridViewCell).Single(Function(c) c.OwningColumn.Tag Is limit).FormattedValue Select backs(i) = Color.Red
+            Assert.Equal({False, True}, shown.ToArray)
+        End Using
     End Sub
 End Class
