@@ -165,6 +165,7 @@ Public Class AnalyserTests
                                End Sub}},
                 Sub() Press(frm, "btnDocument"))
             Assert.Equal({"Contract", "Invoice scan"}, listed)
+            IO.File.Delete(file)
         End Using
     End Sub
 
