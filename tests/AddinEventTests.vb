@@ -95,17 +95,25 @@ Public Class AddinEventTests
     Public Sub SelectingCellsWhileADialogBoxHasTheFocusWritesTheirAddressAndNamesTheRange()
         Dim host = AddinTests.StartLoggedIn()
         host.Application.ActiveSheet.Name = "Data"
-        ' Import's field map: the box of the picked field takes the cells and names them f__<field>.
-        Assert.True(host.Click("Import"))
-        Dim dlg = DirectCast(host.AddinModule, SoldeLio.AddinModule).MDlg
-        dlg.TargetTextBox.Text = "velvatix.BO.LA.CA"
-        dlg.ValidateChildren(ValidationConstraints.None)
-        Dim grid = Ctl(Of DataGridView)(dlg, "Grid")
-        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) DirectCast(r.DataBoundItem, VELSARIA.Mapping).GetFieldMapRange = "f__AccntName").Cells(0)
-        host.SelectRange("C2:C3")
-        Assert.Equal("Data!C2:C3", Ctl(Of Control)(dlg, "txtMapTo").Text)
-        Assert.Equal("$C$2:$C$3", host.Application.Range("f__AccntName").Address)
-        dlg.Close()
+        ' Import's field map (targets of MapData.txt, put back after): the picked field's box takes the cells, named f__<field>.
+        VELSARIA.ImportTarget.GetTargets() ' writes the file when there is none
+        Dim map = Path.Combine(velvatix.Helper.FileRepository.GetAppFolder(), "Lanletec", "MapData.txt"), before = File.ReadAllText(map)
+        File.WriteAllText(map, "<Targets><target id=""Budget (BUD)""><row id=""Account"" required=""Y""/><row id=""Amount""/></target></Targets>")
+        Try
+            Assert.True(host.Click("Import"))
+            Dim dlg = DirectCast(host.AddinModule, SoldeLio.AddinModule).MDlg
+            dlg.TargetTextBox.Text = "Budget (BUD)"
+            dlg.ValidateChildren(ValidationConstraints.None)
+            Dim grid = Ctl(Of DataGridView)(dlg, "Grid")
+            grid.CurrentCell = grid.Rows(1).Cells(0)
+            host.SelectRange("C2:C3")
+            Assert.Equal("Data!C2:C3", Ctl(Of Control)(dlg, "txtMapTo").Text)
+            Assert.Equal("$C$2:$C$3", host.Application.Range("f__Amount").Address)
+            dlg.Close()
+        Finally
+            File.WriteAllText(map, before)
+            VELSARIA.ImportTarget.GetTargets() ' the targets read last are what it writes to a missing file
+        End Try
         ' Formula Link's From box (for B2): a reference fixed on what differs from B2.
         host.SelectRange("B2")
         Assert.True(host.Click("Formula Link"))
