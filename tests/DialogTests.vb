@@ -112,7 +112,12 @@ Public Class DialogTests
                                      f.Close()
                                  End Sub)
             Using dlg As New VELSARIA.MappingDlg With {._nameDic = New Dictionary(Of String, String) From {{"d__ItemCode", "Sheet1!$A$2"}}}
-                dlg.ShowDialog()
+                Try
+                    dlg.ShowDialog()
+                Finally
+                    ' Other tests use the built-in targets: put the written file back and read it again.
+                    If written IsNot Nothing Then IO.File.WriteAllText(file, written) : VELSARIA.ImportTarget.GetTargets()
+                End Try
             End Using
         End Using
         Assert.Contains("<target id=""velvatix.BO.LA.NA"">", written)
