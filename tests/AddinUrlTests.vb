@@ -1,0 +1,232 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports ExcelHost
+Imports velvatix.BO
+Imports velvatix.BO.SQLBuilder
+Imports velvatix.Helper
+Imports velvatix.Helper.Context
+Imports Xunit
+
+''' <summary>
+''' The add-in's command dispatcher (RunURLCommand) as a user reaches it: the action box, a
+''' lanletec:// hyperlink in the sheet, or LanletecCmd of the VBA API; each asserts on what the
+''' command wrote or opened.
+''' </summary>
+Public Class AddinUrlTests
+
+    ''' <summary>
+    ''' Runs action while a timer answers the forms it opens: onForm gets each visible form once
+    ''' (False: not handled); a ConfirmDialog left over is answered OK. Returns the messages shown.
+    ''' </summary>
+    Private Shared Function Drive(action As System.Action, Optional onForm As Func(Of Form, Boolean) = Nothing) As List(Of String)
+        Dim shown As New List(Of String), seen As New HashSet(Of Form), until = Now.AddSeconds(30)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
+                                       If Now > until Then f.Close() : Continue For
+                                       If Not seen.Add(f) Then Continue For
+                                       If onForm IsNot Nothing AndAlso onForm(f) Then Continue For
+                                       If TypeOf f Is VELSARIA.ConfirmDialog Then
+                                           shown.Add(f.Controls.Find("Caption", True).Single.Text)
+                                           DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
+                                       Else
+                                           seen.Remove(f)
+                                       End If
+                                   Next
+                               End Sub
+            t.Start()
+            action()
+        End Using
+        Return shown
+    End Function
+
+    ''' <summary>LanletecCmd of the add-in's VBA API (Application.COMAddIns("SoldeLio.AddinModule").Object).</summary>
+    Private Shared Sub Cmd(host As Host, url As String)
+        host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object.LanletecCmd(url)
+    End Sub
+
+    ''' <summary>The part windows a command left open (the caller disposes them).</summary>
+    Private Shared Function Parts() As List(Of velvatix.UI.PartHostingForm)
+        Return Application.OpenForms.OfType(Of velvatix.UI.PartHostingForm).ToList
+    End Function
+
+    Private Shared Function Rows(part As velvatix.UI.UIPart, ParamArray columns() As String) As String()
+        Dim grid = DirectCast(part.Controls.Find("grid", True).First, DataGridView)
+        Return grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join("|", columns.Select(Function(c) CStr(r.Cells(c).Value).Trim))).ToArray
+    End Function
+
+    ''' <summary>Clicks the part's Save (or Post) button; returns the status it shows.</summary>
+    Private Shared Function Save(part As velvatix.UI.UIPart) As String
+        DirectCast(part.Controls.Find("btnSave", True).Single, Button).PerformClick()
+        Return part.Controls.Find("lblStatus", True).Single.Text
+    End Function
+
+    <Fact>
+    Public Sub DebugmodeInTheActionBoxTurnsDebugModeOnAndOff()
+        Dim host = AddinTests.StartLoggedIn()
+        velvatixContext.DebugMode = False
+        Assert.True(host.EnterText("Lanletec Command", "debugmode"))
+        Assert.True(velvatixContext.DebugMode)
+        Assert.Equal("Debug mode is ON", host.Application.StatusBar)
+        Assert.True(host.EnterText("Lanletec Command", "Debugmode"))
+        Assert.False(velvatixContext.DebugMode)
+        Assert.Equal("Debug mode is OFF", host.Application.StatusBar)
+    End Sub
+
+    <Fact>
+    Public Sub RefreshInTheActionBoxReloadsCachedListsAndEntitySettings()
+        Dim host = AddinTests.StartLoggedIn()
+        Assert.False(LA.CAInfoList.ContainsCode("RF100", Nothing))
+        TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'RF100', 'Added elsewhere')")
+        Csla.ApplicationContext.ClientContext("CP") = "1999001"
+        Assert.False(LA.CAInfoList.ContainsCode("RF100", Nothing))
+        Assert.True(host.EnterText("Lanletec Command", "refresh"))
+        Assert.True(LA.CAInfoList.ContainsCode("RF100", Nothing))
+        Assert.Equal("2025001", CStr(Csla.ApplicationContext.ClientContext("CP")))
+    End Sub
+
+    <Fact>
+    Public Sub MailInTheActionBoxOpensTheOutbox()
+        Dim host = AddinTests.StartLoggedIn()
+        Dim msg = Mail.MSGO.NewMSGO(0)
+        msg.Receipient = "outbox@example.com"
+        msg.Title = "Queued from the test"
+        msg.Save()
+        Assert.True(host.EnterText("Lanletec Command", "mail"))
+        Using f = Assert.Single(Parts())
+            Assert.Contains("outbox@example.com|Queued from the test", Rows(f.Part, "Receipient", "Title"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DashboardLinkOpensTheDashboardWithItsParameters()
+        Dim host = AddinTests.StartLoggedIn()
+        Dim ddb = Gadget.DDB.NewDDB("")
+        ddb.Description = "Sales dashboard"
+        ddb = ddb.Save()
+        Cmd(host, "lanletec://DDB?id=" & ddb.DdbPage & "&P1=2025003&P2=North")
+        Using f = Assert.Single(Parts())
+            Dim shown = Assert.IsType(Of Gadget.DDB)(f.Part.Data)
+            Assert.Equal({ddb.DdbPage, "Sales dashboard", "2025003", "North"}, {shown.DdbPage, shown.Description, shown.P1, shown.P2})
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Accounts "code=name" of entity DEM (the chart cache reloaded), and the stored query id over
+    ''' the accounts: code and name of those its parameter P1 selects.
+    ''' </summary>
+    Private Shared Sub AccountQuery(id As String, ParamArray accounts() As String)
+        TestDb.Run(String.Join(";", accounts.Select(Function(a) String.Format("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', '{0}', '{1}')", a.Split("="c)))))
+        LA.CAInfoList.InvalidateCache()
+        Dim q = QD.NewQD(id)
+        q.AnalQ0 = "CA"
+        q.AddSelectedField("CA\ACCNT_CODE")
+        q.AddSelectedField("CA\ACCNT_NAME")
+        q.AddFilter("CA\ACCNT_CODE", "", "{P1}")
+        q.Save()
+    End Sub
+
+    <Fact>
+    Public Sub DrillLinkShowsTheStoredQueryFilteredByItsParameters()
+        Dim host = AddinTests.StartLoggedIn()
+        AccountQuery("DRILLQ", "DR100=Drilled", "DR200=Drilled too", "DX300=Not drilled")
+        Cmd(host, "lanletec://drill?q=DRILLQ&P1=^=DR")
+        Using f = Assert.Single(Parts())
+            Assert.Equal({"DR100|Drilled", "DR200|Drilled too"}, Rows(f.Part, "ACCNT_CODE", "ACCNT_NAME"))
+        End Using
+    End Sub
+    <Fact>
+    Public Sub ReportLinkFillsTheQueryTemplateInExcelWordOrPdfOrShowsItsRows()
+        Dim host = AddinTests.StartLoggedIn()
+        AccountQuery("REPQ", "RP100=First", "RP200=Second", "RX300=Not reported")
+        Dim wb = host.Application.Workbooks.Add()
+        Dim s = wb.Worksheets(1)
+        s.Range("A1").Value = "<#P1>"
+        s.Range("A2").Value = "<#REPQ.ACCNT_CODE>"
+        s.Range("B2").Value = "<#REPQ.ACCNT_NAME>"
+        s.Range("A2:B2").Name = "__REPQ__"
+        wb.SaveAs(FlexcelRepository.GetTemplateName("REPQ"))
+        File.WriteAllText(RtfRepository.GetTemplateName("REPQ"), "{\rtf1\ansi <#P1>\par" & vbLf & "<#Each REPQ>\par" & vbLf & "<#ACCNT_CODE>=<#ACCNT_NAME>\par" & vbLf & "<#EndEach>\par" & vbLf & "}")
+        Const link = "lanletec://report?q=REPQ&P1=^=RP"
+        Cmd(host, link & "&target=excel")
+        Dim report = host.Application.ActiveWorkbook.Worksheets(1)
+        Assert.Equal({"^=RP", "RP100", "First", "RP200", "Second", Nothing}, {report.Range("A1").Value, CStr(report.Range("A2").Value).Trim, report.Range("B2").Value, CStr(report.Range("A3").Value).Trim, report.Range("B3").Value, report.Range("A4").Value})
+        Cmd(host, link & "&target=word")
+        Dim rtf = File.ReadAllText(RtfRepository.GetReportFileName("REPQ"))
+        Assert.Contains("RP100=First", rtf)
+        Assert.Contains("RP200=Second", rtf)
+        Assert.DoesNotContain("RX300", rtf)
+        Dim before = Directory.GetFiles(FlexcelRepository.GetReportFolder(), "REPQ_*.pdf")
+        Cmd(host, link & "&target=pdf")
+        Dim pdf = File.ReadAllText(Assert.Single(Directory.GetFiles(FlexcelRepository.GetReportFolder(), "REPQ_*.pdf").Except(before)))
+        Assert.Contains("RP200", pdf)
+        Cmd(host, link)
+        Using f = Assert.Single(Parts())
+            Assert.Equal({"RP100|First", "RP200|Second"}, Rows(f.Part, "ACCNT_CODE", "ACCNT_NAME"))
+        End Using
+    End Sub
+    ''' <summary>
+    ''' The active workbook saved (as name, in a folder of the run) with rows under a header in the
+    ''' named range table, and a cell holding the lanletec:// link (its comment) as a hyperlink.
+    ''' </summary>
+    Private Shared Function SheetWithLink(host As Host, name As String, table As String, rows As Object(,), link As String) As String
+        Dim book = host.Application.ActiveWorkbook, s = host.Application.ActiveSheet
+        Dim last = s.Cells(rows.GetLength(0), rows.GetLength(1))
+        s.Range(s.Cells(1, 1), last).Value = rows
+        s.Range(s.Cells(1, 1), last).Name = table
+        Dim cell = s.Cells(rows.GetLength(0) + 2, 1)
+        cell.Value = "Go"
+        cell.AddComment(link)
+        cell.Hyperlinks.Add(cell, "")
+        Dim folder = Path.Combine(Path.GetTempPath(), "velvatix-url-" & Process.GetCurrentProcess().Id)
+        Directory.CreateDirectory(folder)
+        book.SaveAs(Path.Combine(folder, name))
+        Return cell.Address(False, False)
+    End Function
+
+    <Fact>
+    Public Sub PayrollLinkWithShowNPostsTheSheetRows()
+        Dim host = AddinTests.StartLoggedIn()
+        For Each code In {"UEP01", "UEP02"}
+            Dim emp = HR.EMP.NewEMP(code)
+            emp.LastName = code
+            emp.Save()
+        Next
+        Dim link = SheetWithLink(host, "Payroll.xls", "PAYROLL", New Object(,) {
+            {"Treference", "TransDate", "Period", "AccntCode", "BaseSalary", "Value01"},
+            {"UPAY1", "20250131", "2025001", "UEP01", "1000", "50"},
+            {"UPAY1", "20250131", "2025001", "UEP02", "1200", "0"}}, "lanletec://epi?table=PAYROLL&show=N")
+        Dim shown = Drive(Sub() Assert.True(host.FollowHyperlink(link)))
+        Assert.Equal({"2/2 records has been imported"}, shown)
+        Dim posted = SQLCommander.Extract("SELECT JRNAL_NO, JRNAL_LINE FROM velvatix_HR_PAYROLLDEM WHERE TREFERENCE = 'UPAY1' ORDER BY JRNAL_LINE", "", 0).Rows.Cast(Of DataRow).
+            Select(Function(r) HR.EPR.GetEPR(CInt(r(0)), CInt(r(1)))).Select(Function(e) e.EmplCode & "|" & e.BaseSalary & "|" & e.Value01)
+        Assert.Equal({"UEP01|1,000.00|50.00", "UEP02|1,200.00|0.00"}, posted)
+    End Sub
+
+    <Fact>
+    Public Sub MovementLinkOpensTheImportScreenThatPostsAndKeepsTheWorkbookAsDocument()
+        Dim host = AddinTests.StartLoggedIn()
+        Dim md = PI.MD.NewMD("UMR")
+        md.Descriptn = "Receipt from the sheet"
+        md.Rit = "R"
+        md.PhBalance = True
+        md.Save()
+        Dim lo = PB.LO.NewLO("UML")
+        lo.Descriptn = "Store UML"
+        lo.Save()
+        TestDb.Run("INSERT INTO SSRFITM (SUN_DB, ITEM_CODE, DESCRIPTN, UNIT_STOCK, UNIT_SALE) VALUES ('DEM', 'UMI1', 'Bolt', 'EA', 'EA'), ('DEM', 'UMI2', 'Nut', 'EA', 'EA')")
+        PB.IRInfoList.InvalidateCache()
+        Dim link = SheetWithLink(host, "Receipts.xls", "MOVES", New Object(,) {
+            {"MvmntType", "MvmntRef", "Period", "MvmntDate", "ItemCode", "Location", "Quantity"},
+            {"UMR", "UMREF1", "001/2025", "2025-01-15", "UMI1", "UML", "12"},
+            {"UMR", "UMREF1", "001/2025", "2025-01-15", "UMI2", "UML", "30"}}, "lanletec://mi?table=MOVES")
+        Assert.Empty(Drive(Sub() Assert.True(host.FollowHyperlink(link))))
+        Using f = Assert.Single(Parts())
+            Assert.Equal({"UMI1|12", "UMI2|30"}, Rows(f.Part, "ItemCode", "Quantity"))
+            Assert.StartsWith("Posted", Save(f.Part))
+        End Using
+        Assert.Equal({"UMI1|12", "UMI2|30"}, PI.IAList.GetIAListByMvmntRef("UMREF1").Select(Function(a) a.ItemCode & "|" & CInt(a.Quantity)).OrderBy(Function(x) x))
+        Dim doc = Assert.Single(DM.DOLs.GetDOLs(DM.DMD.SQLSelectDocByReference("UMREF1")))
+        Assert.Equal("_ME", doc.TransType)
+    End Sub
+End Class
