@@ -13,24 +13,23 @@ Imports Xunit
 ''' command wrote or opened.
 ''' </summary>
 Public Class AddinUrlTests
+    Implements IDisposable
+    Private ReadOnly _granted As New List(Of String)
 
     ''' <summary>
-    ''' Runs action while a timer answers the forms it opens: onForm gets each visible form once
-    ''' (False: not handled); a ConfirmDialog left over is answered OK. Returns the messages shown.
+    ''' Runs action while a timer answers each ConfirmDialog it opens with OK; returns their
+    ''' messages. After 30 s the open forms are closed, so a form left waiting fails the test.
     ''' </summary>
-    Private Shared Function Drive(action As System.Action, Optional onForm As Func(Of Form, Boolean) = Nothing) As List(Of String)
+    Private Shared Function Drive(action As System.Action) As List(Of String)
         Dim shown As New List(Of String), seen As New HashSet(Of Form), until = Now.AddSeconds(30)
         Using t As New Timer With {.Interval = 100}
             AddHandler t.Tick, Sub()
                                    For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
                                        If Now > until Then f.Close() : Continue For
                                        If Not seen.Add(f) Then Continue For
-                                       If onForm IsNot Nothing AndAlso onForm(f) Then Continue For
                                        If TypeOf f Is VELSARIA.ConfirmDialog Then
                                            shown.Add(f.Controls.Find("Caption", True).Single.Text)
                                            DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
-                                       Else
-                                           seen.Remove(f)
                                        End If
                                    Next
                                End Sub
@@ -41,7 +40,7 @@ Public Class AddinUrlTests
     End Function
 
     ''' <summary>LanletecCmd of the add-in's VBA API (Application.COMAddIns("SoldeLio.AddinModule").Object).</summary>
-    Private Shared Sub Cmd(host As Host, url As String)
+    Private Shared Sub LanletecCmd(host As Host, url As String)
         host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object.LanletecCmd(url)
     End Sub
 
@@ -104,7 +103,7 @@ Public Class AddinUrlTests
         Dim ddb = Gadget.DDB.NewDDB("")
         ddb.Description = "Sales dashboard"
         ddb = ddb.Save()
-        Cmd(host, "lanletec://DDB?id=" & ddb.DdbPage & "&P1=2025003&P2=North")
+        LanletecCmd(host, "lanletec://DDB?id=" & ddb.DdbPage & "&P1=2025003&P2=North")
         Using f = Assert.Single(Parts())
             Dim shown = Assert.IsType(Of Gadget.DDB)(f.Part.Data)
             Assert.Equal({ddb.DdbPage, "Sales dashboard", "2025003", "North"}, {shown.DdbPage, shown.Description, shown.P1, shown.P2})
@@ -130,15 +129,16 @@ Public Class AddinUrlTests
     Public Sub DrillLinkShowsTheStoredQueryFilteredByItsParameters()
         Dim host = AddinTests.StartLoggedIn()
         AccountQuery("DRILLQ", "DR100=Drilled", "DR200=Drilled too", "DX300=Not drilled")
-        Cmd(host, "lanletec://drill?q=DRILLQ&P1=^=DR")
+        LanletecCmd(host, "lanletec://drill?q=DRILLQ&P1=^=DR")
         Using f = Assert.Single(Parts())
             Assert.Equal({"DR100|Drilled", "DR200|Drilled too"}, Rows(f.Part, "ACCNT_CODE", "ACCNT_NAME"))
         End Using
     End Sub
+
     <Fact>
     Public Sub ReportLinkFillsTheQueryTemplateInExcelWordOrPdfOrShowsItsRows()
         Dim host = AddinTests.StartLoggedIn()
-        AccountQuery("REPQ", "RP100=First", "RP200=Second", "RX300=Not reported")
+        AccountQuery("REPQ", "RP100=First", "RP200=Second", "UX300=Not reported")
         Dim wb = host.Application.Workbooks.Add()
         Dim s = wb.Worksheets(1)
         s.Range("A1").Value = "<#P1>"
@@ -148,23 +148,24 @@ Public Class AddinUrlTests
         wb.SaveAs(FlexcelRepository.GetTemplateName("REPQ"))
         File.WriteAllText(RtfRepository.GetTemplateName("REPQ"), "{\rtf1\ansi <#P1>\par" & vbLf & "<#Each REPQ>\par" & vbLf & "<#ACCNT_CODE>=<#ACCNT_NAME>\par" & vbLf & "<#EndEach>\par" & vbLf & "}")
         Const link = "lanletec://report?q=REPQ&P1=^=RP"
-        Cmd(host, link & "&target=excel")
+        LanletecCmd(host, link & "&target=excel")
         Dim report = host.Application.ActiveWorkbook.Worksheets(1)
         Assert.Equal({"^=RP", "RP100", "First", "RP200", "Second", Nothing}, {report.Range("A1").Value, CStr(report.Range("A2").Value).Trim, report.Range("B2").Value, CStr(report.Range("A3").Value).Trim, report.Range("B3").Value, report.Range("A4").Value})
-        Cmd(host, link & "&target=word")
+        LanletecCmd(host, link & "&target=word")
         Dim rtf = File.ReadAllText(RtfRepository.GetReportFileName("REPQ"))
         Assert.Contains("RP100=First", rtf)
         Assert.Contains("RP200=Second", rtf)
-        Assert.DoesNotContain("RX300", rtf)
+        Assert.DoesNotContain("UX300", rtf)
         Dim before = Directory.GetFiles(FlexcelRepository.GetReportFolder(), "REPQ_*.pdf")
-        Cmd(host, link & "&target=pdf")
+        LanletecCmd(host, link & "&target=pdf")
         Dim pdf = File.ReadAllText(Assert.Single(Directory.GetFiles(FlexcelRepository.GetReportFolder(), "REPQ_*.pdf").Except(before)))
         Assert.Contains("RP200", pdf)
-        Cmd(host, link)
+        LanletecCmd(host, link)
         Using f = Assert.Single(Parts())
             Assert.Equal({"RP100|First", "RP200|Second"}, Rows(f.Part, "ACCNT_CODE", "ACCNT_NAME"))
         End Using
     End Sub
+
     ''' <summary>
     ''' The active workbook saved (as name, in a folder of the run) with rows under a header in the
     ''' named range table, and a cell holding the lanletec:// link (its comment) as a hyperlink.
@@ -228,5 +229,124 @@ Public Class AddinUrlTests
         Assert.Equal({"UMI1|12", "UMI2|30"}, PI.IAList.GetIAListByMvmntRef("UMREF1").Select(Function(a) a.ItemCode & "|" & CInt(a.Quantity)).OrderBy(Function(x) x))
         Dim doc = Assert.Single(DM.DOLs.GetDOLs(DM.DMD.SQLSelectDocByReference("UMREF1")))
         Assert.Equal("_ME", doc.TransType)
+    End Sub
+
+    ''' <summary>A user-defined command saved through its BO: id, sequence, the command text and what more sets.</summary>
+    Private Shared Sub Command(id As String, sequence As String, text As String, Optional more As System.Action(Of velvatix.BO.CMD) = Nothing)
+        Dim c = velvatix.BO.CMD.NewCMD(id, sequence)
+        c.Descriptn = "Command " & id & sequence
+        c.CmdContext = "velvatix.BO.Gadget.DDB"
+        c.CmdText = text
+        If more IsNot Nothing Then more(c)
+        c.Save()
+    End Sub
+
+    ''' <summary>Grants the logged-in user's role (ADMIN) a permission (its POP row) until the test ends.</summary>
+    Private Sub Grant(permission As String)
+        If SQLCommander.GetScalarInteger("SELECT COUNT(*) FROM SSINSTAL WHERE INS_TB = 'POP' AND INS_KEY = 'ADMIN" & permission & "'") = 0 Then
+            TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMIN" & permission & "', '')")
+            _granted.Add(permission)
+        End If
+        velvatix.UsrMan.OPInfoList.InvalidateCache()
+        velvatix.UsrMan.Permission.InvalidateCache()
+    End Sub
+
+    ''' <summary>Takes back the grants and closes the part windows a failed test left open.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Parts().ForEach(Sub(f) f.Dispose())
+        For Each p In _granted
+            TestDb.Run("DELETE FROM SSINSTAL WHERE INS_TB = 'POP' AND INS_KEY = 'ADMIN" & p & "'")
+        Next
+        velvatix.UsrMan.OPInfoList.InvalidateCache()
+        velvatix.UsrMan.Permission.InvalidateCache()
+    End Sub
+
+    <Fact>
+    Public Sub RunCmdLinkRunsAnUpdateCommandWithTheLinkParametersUnlessItIsClosedOrSuspended()
+        Dim host = AddinTests.StartLoggedIn()
+        Grant("velvatix.BO.CATEGORY.TransferIn")
+        Const text = "lanletec://Update?velvatix.BO.CATEGORY&LookupCategory=[P1]&Descriptn=[P2]&Header=Set by command&Len=8&show=N"
+        Command("UUPD", "", text)
+        Command("UUPDS", "", text, Sub(c) c.Suspend = "S")
+        Command("UUPDC", "", text, Sub(c) c.Suspend = "C")
+        LanletecCmd(host, "lanletec://RunCmd?c=UUPD&P1=UCAT1&P2=From the link")
+        Assert.Equal("1 records of type velvatix.BO.CATEGORY has been imported", host.Application.StatusBar)
+        Dim back = CATEGORY.GetCATEGORY("UCAT1")
+        Assert.Equal({"From the link", "Set by command", "8"}, {back.Descriptn, back.Header, back.Len})
+        LanletecCmd(host, "lanletec://RunCmd?c=UUPDS&P1=UCAT2&P2=Suspended")
+        Assert.Equal("Selected command is suspended", host.Application.StatusBar)
+        LanletecCmd(host, "lanletec://RunCmd?c=UUPDC&P1=UCAT2&P2=Closed")
+        Assert.Equal("Selected Command is closed", host.Application.StatusBar)
+        Assert.False(CATEGORY.KeyDuplicated("UCAT2"))
+    End Sub
+
+    <Fact>
+    Public Sub RunCmdLinkOfAMailCommandQueuesTheMessageOfItsProfileForTheLinkParameters()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Run(String.Format("INSERT INTO velvatix_RFMSC (VELVATIX_DB, VELVATIX_TB, KEY_FIELDS, LOOKUP, UPDATED, PSM_DATA) VALUES ('DEM', 'MCT', 'UMT', '', '20250101', '{0}')",
+                                 Compressor.Compress("<p>Balance {P1}</p>")))
+        Mail.MCTInfoList.InvalidateCache()
+        Dim profile = Mail.MCD.NewMCD("UMP")
+        profile.Descriptn = "Balance"
+        profile.Template = "UMT"
+        profile.Email = "EMAIL"
+        profile.P1 = "BALANCE"
+        profile.Save()
+        Command("UMAIL", "", "lanletec://Mail", Sub(c) c.MailProfile = "UMP")
+        LanletecCmd(host, "lanletec://RunCmd?c=UMAIL&EMAIL=carl@example.com&BALANCE=15")
+        Assert.Equal("Complete running Mail profile", host.Application.StatusBar)
+        Dim id = SQLCommander.GetScalarInteger("SELECT MAX(MSG_ID) FROM velvatix_MSGOUTDEM WHERE MSG_TYPE = 'UMP'")
+        Dim m = Mail.MSGO.GetMSGO(id)
+        Assert.Equal({"carl@example.com", "<p>Balance 15</p>"}, {m.Receipient, m.Body})
+    End Sub
+
+    <Fact>
+    Public Sub RunCmdLinkOfACommandGroupRunsItsTemplateStepsInsertUpdateDeleteSettingAndApi()
+        Dim host = AddinTests.StartLoggedIn()
+        Grant("velvatix.BO.CATEGORY.Amend")
+        Grant("velvatix.BO.CATEGORY.Delete")
+        Dim old = CATEGORY.NewCATEGORY("UGOLD")
+        old.Descriptn = "To be deleted"
+        old.Header = "Old"
+        old.Len = "4"
+        old.Save()
+        ' The transformation template the steps share: a one-row range.
+        Dim t = host.Application.Workbooks.Add()
+        t.Worksheets(1).Range("A1:B2").Value = New Object(,) {{"Code", "Name"}, {"<#P1>", "<#P2>"}}
+        t.Worksheets(1).Range("A1:B2").Name = "ROWS"
+        t.SaveAs(FlexcelRepository.GetTemplateName("CMD_UGRP"))
+        Dim withTemplate = Sub(c As velvatix.BO.CMD)
+                               c.Template = "UGRP"
+                               c.NameRange = "ROWS"
+                           End Sub
+        Command("UGRP", "", "")
+        Command("UGRP", "1", "lanletec://insertupdate?velvatix.BO.CATEGORY&LookupCategory=[P1]&Descriptn=[P2]&Header=Made by command&Len=8", withTemplate)
+        Command("UGRP", "2", "lanletec://delete?velvatix.BO.CATEGORY&LookupCategory=[P3]", withTemplate)
+        Command("UGRP", "3", "lanletec://setting?id=UGRP&last=[P1]", withTemplate)
+        Command("UGRP", "4", "lanletec://api/velvatix.BO.CATEGORY", withTemplate)
+        Assert.Empty(Drive(Sub() LanletecCmd(host, "lanletec://RunCmd?c=UGRP&P1=UGNEW&P2=Made from the link&P3=UGOLD")))
+        Dim made = CATEGORY.GetCATEGORY("UGNEW")
+        Assert.Equal({"Made from the link", "Made by command", "8"}, {made.Descriptn, made.Header, made.Len})
+        Assert.False(CATEGORY.KeyDuplicated("UGOLD"))
+        Assert.Equal("UGNEW", Apps.Setting.GetCurrentSettingOf("UGRP")("last"))
+        Using f = Assert.Single(Parts())
+            Assert.Contains("NewCATEGORY", Rows(f.Part, "Name"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImportLinkShowsTheSheetRangeInTheTransferScreenThatImportsIt()
+        Dim host = AddinTests.StartLoggedIn()
+        Grant("velvatix.BO.CATEGORY.TransferIn")
+        Dim link = SheetWithLink(host, "Categories.xls", "CATS", New Object(,) {
+            {"LookupCategory", "Descriptn", "Header", "Len"}, {"UIMP1", "First by link", "Linked", "5"}, {"UIMP2", "Second by link", "Linked", "7"}},
+            "lanletec://import?type=velvatix.BO.CATEGORY&range=CATS")
+        Assert.Empty(Drive(Sub() Assert.True(host.FollowHyperlink(link))))
+        Using f = Assert.Single(Parts())
+            Assert.Equal({"UIMP1|First by link", "UIMP2|Second by link"}, Rows(f.Part, "LookupCategory", "Descriptn"))
+            Assert.Equal("2 records of type velvatix.BO.CATEGORY has been imported", Save(f.Part))
+        End Using
+        Dim back = CATEGORY.GetCATEGORY("UIMP2")
+        Assert.Equal({"Second by link", "Linked", "7"}, {back.Descriptn, back.Header, back.Len})
     End Sub
 End Class
