@@ -2,9 +2,9 @@ Imports Csla.Data
 
 Partial Public Class PFDInfo
 
-    ''' <summary>One row of velvatix_FORM_DATA&lt;entity&gt;, trailing blanks removed.</summary>
+    ''' <summary>One row of velvatix_FORM_DATA&lt;entity&gt; (the form data query names FORM_DATA_ID "ID"), trailing blanks removed.</summary>
     Private Sub New(ByVal dr As SafeDataReader)
-        _formDataId = dr.GetInt32("FORM_DATA_ID")
+        _formDataId = dr.GetInt32(If(Enumerable.Range(0, dr.FieldCount).Any(Function(i) dr.GetName(i) = "ID"), "ID", "FORM_DATA_ID"))
         _pbfCode = dr.GetString("PBF_CODE").TrimEnd
         _reference = dr.GetString("REFERENCE").TrimEnd
         _version = dr.GetString("VERSION").TrimEnd

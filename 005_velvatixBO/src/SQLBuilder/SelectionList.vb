@@ -94,10 +94,10 @@ Namespace SQLBuilder
             Return l
         End Function
 
-        ''' <summary>Date time columns are Date; columns named like dates SD, like periods SP; numbers N (decimals) or N1.</summary>
+        ''' <summary>Date time columns are Date; columns named like dates SD (not UPDATED_BY, UPDATED_TIME), like periods SP; numbers N (decimals) or N1.</summary>
         Private Shared Function TypeOfColumn(ByVal c As DataColumn) As String
             If c.DataType Is GetType(Date) Then Return "Date"
-            If c.ColumnName.MatchesRegExp("DATE", True) Then Return "SD"
+            If c.ColumnName.MatchesRegExp("DATE(?!D_)", True) Then Return "SD"
             If c.ColumnName.MatchesRegExp("PERIOD|PRD$|PERD$", True) Then Return "SP"
             If c.DataType Is GetType(Decimal) OrElse c.DataType Is GetType(Double) OrElse c.DataType Is GetType(Single) Then Return "N"
             If c.DataType Is GetType(Integer) OrElse c.DataType Is GetType(Long) OrElse c.DataType Is GetType(Short) OrElse c.DataType Is GetType(Byte) Then Return "N1"
