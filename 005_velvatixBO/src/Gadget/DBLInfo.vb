@@ -199,9 +199,11 @@ Namespace Gadget
             DBLInfoList.InvalidateCache()
         End Sub
         Public Function GetDDBInfo() As DDBInfo
-            ' Keyed as "<entity>:<id>". Nz supplies the current business entity code in place of
-            ' the stored entity.
-            Return DDBInfoList.GetDDBInfo(String.Format("{0}:{1}", Nz(_entity, velvatixContext.CurrentBECode), _dblId))
+            ' The dashboard the link opens: page DdbCode of the stored entity, else of the current
+            ' business entity; an empty info when there is none.
+            Dim info As DDBInfo = Nothing
+            DDBInfoList.ContainsCode(Nz(_entity, velvatixContext.CurrentBECode), _ddbCode, info)
+            Return info
         End Function
 #End Region
         ''' <summary>
@@ -337,7 +339,7 @@ Namespace Gadget
             Dim lst As New List(Of DBLInfo)
             lst.Add(Me)
             For Each d As DBLInfo In DBLInfoList.GetDBLInfoList
-                If d.ParentDbl = Me.DdbCode Then
+                If d.ParentDbl = Me.DblId Then
                     For Each c As DBLInfo In d.GetMyDecendants
                         lst.Add(c)
                     Next

@@ -187,8 +187,9 @@ Namespace Gadget
         ''' </summary>
         Private Shared Function GetDBLDic() As Dictionary(Of String, DBLInfo)
             If _dblDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+                Dim infos = DBLInfoList.GetDBLInfoList
                 _dblDic = New Dictionary(Of String, DBLInfo)
-                For Each itm As DBLInfo In DBLInfoList.GetDBLInfoList
+                For Each itm As DBLInfo In infos
                     _dblDic.Add(itm.Code, itm)
                 Next
             End If
