@@ -1,0 +1,216 @@
+Imports velvatix.BO
+Imports velvatix.Helper
+Imports velvatix.UI
+Imports System.Windows.Forms
+Imports Xunit
+
+''' <summary>
+''' Transfer mappings (TM), tasks (Task), form data (PFD), service work order types (CSM) and
+''' dashboard links (Gadget) as their screens (lanletec://X?id, SendCmd) and commands reach them.
+''' </summary>
+Public Class WorkTests
+    Implements IDisposable
+
+    ''' <summary>Closes the part windows a failed test left open.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Application.OpenForms.OfType(Of PartHostingForm).ToList.ForEach(Sub(f) f.Dispose())
+    End Sub
+
+    ''' <summary>The screen a command names for the id (SendCmd(shortcut, ID)): what it holds.</summary>
+    Private Shared Function Screen(name As String, id As String) As Object
+        Return SOUIPartFactory.GetPart(name, New velvatixCmdArgs(name, id)).Data
+    End Function
+
+    ''' <summary>
+    ''' Runs action while a timer answers each message (ConfirmDialog) it shows with OK; returns
+    ''' their texts. After 30 s the open forms are closed, so a form left waiting fails the test.
+    ''' </summary>
+    Private Shared Function Answering(action As System.Action) As List(Of String)
+        Dim shown As New List(Of String), until = Now.AddSeconds(30)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
+                                       If Now > until Then
+                                           f.Close()
+                                       ElseIf TypeOf f Is VELSARIA.ConfirmDialog Then
+                                           shown.Add(f.Controls.Find("Caption", True).Single.Text)
+                                           DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
+                                       End If
+                                   Next
+                               End Sub
+            t.Start()
+            action()
+        End Using
+        Return shown
+    End Function
+
+    <Fact>
+    Public Sub TransferMappingWithItsLineIsSavedAndShownOnItsScreens()
+        TestSession.LogIn()
+        Dim tmd = TM.TMD.NewBO("WKTMD1")
+        tmd.QdId = "WKQ1"
+        tmd.Descriptn = "Hours to ledger"
+        tmd.PostingLedger = "A"
+        tmd.FromPeriod = "2025/1"
+        tmd.ToPeriod = "2025/12"
+        tmd.Save()
+        Dim line = TM.TML.NewBO("WKTMD1:01")
+        line.AccntCode = "[ACCNT_CODE]"
+        line.Amount = "[AMOUNT]"
+        line.Dc = "D"
+        line.Save()
+        Dim shown = Assert.IsType(Of TM.TMD)(Screen("TMD", "WKTMD1"))
+        Assert.Equal({"WKTMD1", "WKQ1", "Hours to ledger", "A", "2025/1", "2025/12"}, {shown.TmdCode, shown.QdId, shown.Descriptn, shown.PostingLedger, shown.FromPeriod, shown.ToPeriod})
+        Dim shownLine = Assert.IsType(Of TM.TML)(Screen("TML", "WKTMD1:01"))
+        Assert.Equal({"WKTMD1", "01", "[ACCNT_CODE]", "[AMOUNT]", "D"}, {shownLine.TmdCode, shownLine.TmlCode, shownLine.AccntCode, shownLine.Amount, shownLine.Dc})
+        Assert.Equal({"01|[ACCNT_CODE]"}, TM.TMLInfoList.GetTMLInfoListByTmdCode("WKTMD1").Select(Function(i) i.TmlCode & "|" & i.AccntCode))
+    End Sub
+
+    <Fact>
+    Public Sub TransferMappingRefusesATakenCodeAReversedPeriodRangeOrAnUnknownLedger()
+        TestSession.LogIn()
+        Dim tmd = TM.TMD.NewBO("WKTMD2")
+        tmd.QdId = "WKQ2"
+        tmd.Save()
+        Assert.Throws(Of Security.SecurityException)(Function() TM.TMD.NewBO("WKTMD2"))
+        Dim bad = TM.TMD.NewBO("WKTMD3")
+        bad.QdId = "WKQ3"
+        bad.FromPeriod = "2025/6"
+        bad.ToPeriod = "2025/3"
+        Assert.False(bad.IsValid)
+        bad.ToPeriod = "2025/9"
+        Assert.True(bad.IsValid)
+        bad.SourceLDG = "Q"
+        Assert.False(bad.IsValid)
+        Assert.Throws(Of Csla.Validation.ValidationException)(Function() bad.Save())
+        Assert.False(TM.TMD.KeyDuplicated("WKTMD3"))
+    End Sub
+
+    <Fact>
+    Public Sub TransferRatioIsSavedAndShownOnItsScreen()
+        TestSession.LogIn()
+        Dim tmr = TM.TMR.NewBO("WKTMR1")
+        tmr.QdId = "WKQR"
+        tmr.SourceDTB = "DEM"
+        tmr.SourceLDG = "A"
+        tmr.Factor = "[HOURS]"
+        tmr.RatioFilter = "[DEPT]"
+        tmr.AccntCode = "[ACCNT_CODE]"
+        tmr.Save()
+        Dim shown = Assert.IsType(Of TM.TMR)(Screen("TMR", "WKTMR1"))
+        Assert.Equal({"WKTMR1", "WKQR", "DEM", "A", "[HOURS]", "[DEPT]", "[ACCNT_CODE]"}, {shown.TmrCode, shown.QdId, shown.SourceDTB, shown.SourceLDG, shown.Factor, shown.RatioFilter, shown.AccntCode})
+        Assert.True(TM.TMR.Exists("WKTMR1"))
+    End Sub
+
+    <Fact>
+    Public Sub TaskGetsTheNextNumberAndIsReadBackOnItsScreen()
+        TestSession.LogIn()
+        Dim last = SQLCommander.GetScalarInteger("SELECT MAX(TASK_ID) FROM velvatix_TASK WHERE DTB = 'DEM'", "")
+        Dim t = Task.TSK.NewBO("0")
+        t.Notes = "Call the supplier WK"
+        t.ExecuteBy = "DEMO"
+        t.DueDate = "2025-03-31"
+        t = t.Save()
+        Assert.Equal(last + 1, t.TaskId)
+        Dim shown = Assert.IsType(Of Task.TSK)(Screen("TSK", CStr(t.TaskId)))
+        Assert.Equal({"Call the supplier WK", "DEMO", "DEMO"}, {shown.Notes, shown.ExecuteBy, shown.CreatedBy})
+        Assert.Equal(New Date(2025, 3, 31), New SmartDate(shown.DueDate).Date)
+        Assert.False(shown.Done)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteCommandRemovesOnlyTasksTheUserCreated()
+        TestSession.LogIn()
+        Const cls = "velvatix.BO.Task.TSK"
+        Dim own = Task.TSK.NewTSK().Save().TaskId
+        Dim other = Task.TSK.NewTSK().Save().TaskId
+        TestDb.Run("UPDATE velvatix_TASK SET CREATED_BY = 'OTHR' WHERE DTB = 'DEM' AND TASK_ID = " & other)
+        Task.TSKInfoList.InvalidateCache()
+        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMIN" & cls & ".Delete', '')")
+        UsrMan.OPInfoList.InvalidateCache()
+        UsrMan.Permission.InvalidateCache()
+        Try
+            Dim delete = Function(id As Integer) DeleteCmd.Delete(velvatixCmdArgs.NewArgsFromURLLink("lanletec://delete?" & cls & "&TaskId=" & id))
+            Assert.Equal("", delete(own))
+            Assert.Equal("Cannot delete task, created by other user", delete(other))
+        Finally
+            TestDb.Run("DELETE FROM SSINSTAL WHERE INS_TB = 'POP' AND INS_KEY = 'ADMIN" & cls & ".Delete'")
+            UsrMan.OPInfoList.InvalidateCache()
+            UsrMan.Permission.InvalidateCache()
+        End Try
+        Assert.False(Task.TSK.KeyDuplicated(own))
+        Assert.True(Task.TSK.KeyDuplicated(other))
+    End Sub
+
+    <Fact>
+    Public Sub FormDataGetsItsIdentityNumberAndIsReadBackOnItsScreen()
+        TestSession.LogIn()
+        Dim f = PFD.NewBO("0")
+        f.PbfCode = "WKFORM"
+        f.Reference = "WKREF1"
+        f.Descriptn = "Expense claim"
+        f.AccntCode = "WK100"
+        f.DocValue1 = "250.5"
+        f = f.Save()
+        Assert.True(f.FormDataId > 0)
+        Dim shown = Assert.IsType(Of PFD)(Screen("PFD", CStr(f.FormDataId)))
+        Assert.Equal({"WKFORM", "WKREF1", "Expense claim", "WK100", "DEMO"}, {shown.PbfCode, shown.Reference, shown.Descriptn, shown.AccntCode, shown.UpdatedBy})
+        Assert.Equal(250.5D, CDec(shown.DocValue1))
+        Assert.Equal({"WKREF1"}, PFDInfoList.GetPFDInfoListByFormCode("WKFORM").Cast(Of PFDInfo).Select(Function(i) i.Reference))
+    End Sub
+
+    <Fact>
+    Public Sub ServiceWorkOrderTypeIsSavedAndShownOnItsScreen()
+        TestSession.LogIn()
+        Dim wot = CSM.WOT.NewBO("WKSRV")
+        wot.Descriptn = "Field service"
+        wot.DocTemplate = "WKDOC"
+        wot.PartsValue1 = "Price"
+        wot.LaborMultiCurrency = True
+        wot.Save()
+        Dim shown = Assert.IsType(Of CSM.WOT)(Screen("WOT", "WKSRV"))
+        Assert.Equal({"WKSRV", "Field service", "WKDOC", "Price"}, {shown.WoType, shown.Descriptn, shown.DocTemplate, shown.PartsValue1})
+        Assert.True(shown.LaborMultiCurrency)
+        Assert.True(CSM.WOT.Exists("WKSRV"))
+    End Sub
+
+    <Fact>
+    Public Sub DashboardLinkOpensItsDashboardWithTheLinkParameters()
+        Dim host = AddinTests.StartLoggedIn()
+        Dim ddb = Gadget.DDB.NewDDB("")
+        ddb.Description = "Regional sales WK"
+        ddb = ddb.Save()
+        Dim link = Gadget.DBL.NewBO("")
+        link.Descriptn = "North WK"
+        link.LinkText = "WKNORTH"
+        link.DdbCode = ddb.DdbPage
+        link.P1 = "North"
+        link = link.Save()
+        Assert.Matches("^[0-9]{5}$", link.DblId)
+        Assert.Empty(Answering(Sub() host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object.LanletecCmd("lanletec://DDB?id=WKNORTH&popup=Y")))
+        Using f = Assert.Single(Application.OpenForms.OfType(Of PartHostingForm).ToList)
+            Dim shown = Assert.IsType(Of Gadget.DDB)(f.Part.Data)
+            Assert.Equal({ddb.DdbPage, "Regional sales WK", "North"}, {shown.DdbPage, shown.Description, shown.P1})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DashboardLinkRefusesAnUnknownParentOrOneAmongItsChildren()
+        TestSession.LogIn()
+        Dim top = Gadget.DBL.NewBO("")
+        top.Descriptn = "Sales links WK"
+        top = top.Save()
+        Dim child = Gadget.DBL.NewBO("")
+        child.Descriptn = "West WK"
+        child.ParentDbl = top.DblId
+        child = child.Save()
+        Assert.Equal(top.DblId, Gadget.DBL.GetDBL(child.DblId).ParentDbl)
+        Dim looped = Gadget.DBL.GetDBL(top.DblId)
+        looped.ParentDbl = child.DblId
+        Assert.False(looped.IsValid)
+        looped.ParentDbl = "99999"
+        Assert.False(looped.IsValid)
+        looped.ParentDbl = ""
+        Assert.True(looped.IsValid)
+    End Sub
+End Class
