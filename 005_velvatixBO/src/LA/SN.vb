@@ -10,7 +10,7 @@ Namespace LA
 ''' the shared reference table.
 ''' </summary>
 <Serializable()> _
-Public Class SN
+Partial Public Class SN
     Inherits BusinessBase(Of SN)
     Implements velvatix.Helper.IGenPartObject
 

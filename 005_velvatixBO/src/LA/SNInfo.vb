@@ -195,18 +195,14 @@ Namespace LA
             ' require use of factory methods
             _SUNDB = dr.SUN_DB
             _SUNTB = dr.SUN_TB
-            ' KEY_FIELDS must be at least four characters long: two for the code, then two for the
-            ' ledger.
-            _code = dr.KEY_FIELDS.Substring(0, 2)
-            _ledger = dr.KEY_FIELDS.Substring(2, 2)
-            _description = dr.SUN_DES
-            _mode = dr.SUN_DATA.Substring(0, 1)
-            _nextNumber = dr.SUN_DATA.Substring(1, 7)
-            _format = dr.SUN_DATA.Substring(8)
-            ' SUN_DATA is a fixed-width record: offset 0 is the mode, offsets 1-7 the counter, and
-            ' everything from offset 8 onward the format. SUN_DATA must be at least 32 characters
-            ' long, or this Substring throws.
-            _autoReset = dr.SUN_DATA.Substring(31, 1)
+            ' The packed layout SN writes (ClassSchema of SN).
+            _code = BusinessRules.ClassSchema(Of SN).GetSubData("_code", dr.KEY_FIELDS).TrimEnd
+            _ledger = BusinessRules.ClassSchema(Of SN).GetSubData("_ledger", dr.KEY_FIELDS).TrimEnd
+            _description = BusinessRules.ClassSchema(Of SN).GetSubData("_description", dr.SUN_DATA).TrimEnd
+            _mode = BusinessRules.ClassSchema(Of SN).GetSubData("_mode", dr.SUN_DATA).Trim
+            _nextNumber.Text = BusinessRules.ClassSchema(Of SN).GetSubData("_nextNumber", dr.SUN_DATA).Trim
+            _format = BusinessRules.ClassSchema(Of SN).GetSubData("_format", dr.SUN_DATA).Trim
+            _autoReset = BusinessRules.ClassSchema(Of SN).GetSubData("_autoReset", dr.SUN_DATA).Trim
 
         End Sub
 

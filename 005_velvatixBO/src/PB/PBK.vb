@@ -19,7 +19,7 @@ Imports velvatix.BO.DataAccess
 
 Namespace PB
 <Serializable()> _
-Public Class PBK
+Partial Public Class PBK
     Inherits BusinessBase(Of PBK)
     Implements IGenPartObject, IComparable
 
