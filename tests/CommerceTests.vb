@@ -176,4 +176,47 @@ Public Class CommerceTests
         NonUIActionRunner.RunURLCommand("soi", "show=N", "", Orders(trans, "CUST2", "2025-02-04", {"BOLT", "1", "1.5"}))
         Assert.Equal("CUST2", SO.SOH.GetSOH(seq & "-0002").CustCode)
     End Sub
+
+    ''' <summary>A source, ratio and target saved through their screens' objects; returns their codes.</summary>
+    Private Shared Function AllocationParts() As String()
+        Dim src = CO.ALS.NewALS(Key("S"))
+        src.Descriptn = "Overheads"
+        src.Save()
+        Dim rto = CO.ALR.NewALR(Key("R"))
+        rto.Descriptn = "Head count"
+        rto.RatioOption = "R"
+        rto.Save()
+        Dim tgt = CO.ALT.NewALT(Key("T"))
+        tgt.Descriptn = "To departments"
+        tgt.AccntCode = "6100"
+        tgt.Save()
+        Return {src.AlsCode, rto.AlrCode, tgt.AltCode}
+    End Function
+
+    <Fact>
+    Public Sub AllocationDefinitionsFeedTheRunScreenByCodeAndSequence()
+        TestSession.LogIn()
+        Dim parts = AllocationParts(), code = Key("AL")
+        For Each s In {"02", "01"}
+            Dim ald = CO.ALD.NewALD(code, s)
+            ald.Descriptn = "Step " & s
+            ald.Source = parts(0) : ald.Ratio = parts(1) : ald.Target = parts(2)
+            ald.PostingOption = If(s = "01", "P", "")
+            ald.Save()
+        Next
+        Dim back = CO.ALD.GetALD(code, "02")
+        Assert.Equal({"Step 02", parts(0), parts(1), parts(2)}, {back.Descriptn, back.Source, back.Ratio, back.Target})
+        Assert.Equal({code & ":01", code & ":02"}, CO.ALDInfoList.GetALDSequenceByCode(code).Select(Function(x) x.ToString).ToArray)
+        ' The run screen (RAL) opened on the code lists the steps that post on their own.
+        Dim run = DirectCast(velvatix.UI.UIPartFactory.GetPart("RAL_Batch", New velvatixCmdArgs("RAL_Batch", code)).Data, CO.RAL_Batch)
+        Assert.Equal({code & ":01-Step 01"}, run.GetTheDirectPostingProfiles.ToArray)
+        ' A step naming an unknown source, or none of the three, is refused.
+        Dim bad = CO.ALD.NewALD(code, "03")
+        bad.Descriptn = "Broken"
+        bad.Source = Key("NOSRC")
+        Assert.False(bad.IsValid)
+        bad.Source = ""
+        Assert.False(bad.IsValid)
+        Assert.Throws(Of Csla.Validation.ValidationException)(Function() bad.Save())
+    End Sub
 End Class
