@@ -177,6 +177,19 @@ Public Class CommerceTests
         Assert.Equal("CUST2", SO.SOH.GetSOH(seq & "-0002").CustCode)
     End Sub
 
+    <Fact>
+    Public Sub SalesLabelsRenameTheValueFields()
+        TestSession.LogIn()
+        Dim lbl = If(SO.SOLabel.KeyDuplicated, SO.SOLabel.GetSOLabel, SO.SOLabel.NewSOLabels)
+        Dim freight = Key("Freight ")
+        lbl.Value1 = freight
+        lbl.Value12 = "Insurance"
+        lbl.Save()
+        Assert.Equal(freight, SO.SOLabelInfo.GetLabel("Value1"))
+        Assert.Equal("Insurance", SO.SOLabelInfo.GetLabel("Value12"))
+        Assert.Equal(freight, SO.SOLabel.GetSOLabel.Value1)
+    End Sub
+
     ''' <summary>A source, ratio and target saved through their screens' objects; returns their codes.</summary>
     Private Shared Function AllocationParts() As String()
         Dim src = CO.ALS.NewALS(Key("S"))
