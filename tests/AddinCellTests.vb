@@ -8,27 +8,10 @@ Public Class AddinCellTests
 
     ''' <summary>
     ''' Clicks the ribbon button while the user answers the dialogs it opens: a ValueSelector by taking the
-    ''' row with code pick, a ConfirmDialog with OK (its text is returned, so an error shown fails the test).
+    ''' row with the code, a ConfirmDialog with OK (its text is returned, so an error shown fails the test).
     ''' </summary>
-    Private Shared Function ClickAnswering(host As Host, caption As String, Optional pick As String = Nothing) As List(Of String)
-        Dim shown As New List(Of String)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   Dim f = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible)
-                                   If TypeOf f Is VELSARIA.ConfirmDialog Then
-                                       shown.Add(f.Controls.Find("Caption", True).Single.Text)
-                                       DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
-                                   ElseIf TypeOf f Is velvatix.UI.ValueSelector Then
-                                       Dim grid = DirectCast(f.Controls.Find("grid", True).Single, DataGridView)
-                                       Dim row = grid.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) CStr(r.Cells("Code").Value) = pick)
-                                       If row IsNot Nothing Then grid.CurrentCell = row.Cells("Code")
-                                       f.DialogResult = If(row Is Nothing, DialogResult.Cancel, DialogResult.OK)
-                                   End If
-                               End Sub
-            t.Start()
-            Assert.True(host.Click(caption))
-        End Using
-        Return shown
+    Private Shared Function ClickAnswering(host As Host, caption As String, Optional code As String = Nothing) As List(Of String)
+        Return Answering(Sub(f) Pick(f, code), Sub() Assert.True(host.Click(caption)))
     End Function
 
     <Fact>

@@ -12,51 +12,6 @@ Imports Excel = Microsoft.Office.Interop.Excel
 Public Class AddinEventTests
 
     ''' <summary>
-    ''' Runs act while a timer hands each form it shows, once, to answer; a ConfirmDialog's text is
-    ''' added to the result and OK clicked. After 30 s the open forms are closed, so a dialog left
-    ''' waiting fails the test, not the run.
-    ''' </summary>
-    Private Shared Function Answering(answer As Action(Of Form), act As Action) As List(Of String)
-        Dim shown As New List(Of String), seen As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)), failure As Exception = Nothing, until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
-                                       If Now > until Then f.Close() : Continue For
-                                       If Not seen.Add(f) Then Continue For
-                                       Try
-                                           If TypeOf f Is VELSARIA.ConfirmDialog Then
-                                               shown.Add(Ctl(Of Control)(f, "Caption").Text)
-                                               Ctl(Of Button)(f, "OK_Button").PerformClick()
-                                           Else
-                                               answer(f)
-                                           End If
-                                       Catch ex As Exception
-                                           failure = ex
-                                           f.Close()
-                                       End Try
-                                   Next
-                               End Sub
-            t.Start()
-            act()
-        End Using
-        If failure IsNot Nothing Then Throw New Exception("Answering " & failure.Message, failure)
-        Return shown
-    End Function
-
-    Private Shared Function Ctl(Of C As Control)(f As Control, name As String) As C
-        Return DirectCast(f.Controls.Find(name, True).First, C)
-    End Function
-
-    ''' <summary>A ValueSelector: ticks (several may be chosen) or takes the rows with these codes, then OK.</summary>
-    Private Shared Sub Pick(f As Form, ParamArray codes() As String)
-        Dim grid = Ctl(Of DataGridView)(f, "grid")
-        For Each r In grid.Rows.Cast(Of DataGridViewRow).Where(Function(x) codes.Contains(CStr(x.Cells("Code").Value)))
-            If grid.Columns.Contains("Pick") Then r.Cells("Pick").Value = True Else grid.CurrentCell = r.Cells("Code")
-        Next
-        Ctl(Of Button)(f, "btnOK").PerformClick()
-    End Sub
-
-    ''' <summary>
     ''' A template workbook: sheet Report, and &lt;#Config&gt; with the user table T (accounts: code,
     ''' name; described as Accounts) in row 10 and the variable Customer in M12:N12. Report is active.
     ''' </summary>
@@ -84,12 +39,6 @@ Public Class AddinEventTests
         config.Cells(row, 1).Value = name
         config.Cells(row, 2).Value = "USER TABLE(" & q.ToXElement().ToString(SaveOptions.DisableFormatting) & ")"
     End Sub
-
-    Private Shared Function Folder(name As String) As String
-        Dim d = Path.Combine(Path.GetTempPath(), "velvatix-addin-" & Process.GetCurrentProcess().Id, name)
-        Directory.CreateDirectory(d)
-        Return d
-    End Function
 
     <Fact>
     Public Sub SelectingCellsWhileADialogBoxHasTheFocusWritesTheirAddressAndNamesTheRange()
@@ -244,8 +193,7 @@ Public Class AddinEventTests
                           rows.AddRange(Ctl(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join("=", r.Cells.Cast(Of DataGridViewCell).Select(Function(c) CStr(c.Value)))))
                           f.Close()
                       Else
-                          Ctl(Of ComboBox)(f, "cboInput").Text = "Rates"
-                          Ctl(Of Button)(f, "btnOK").PerformClick()
+                          Enter(f, "Rates")
                       End If
                   End Sub, Sub() Assert.True(host.Click("PreviewMappedData")))
         Assert.Equal({"EUR=1.5", "USD=1"}, rows)

@@ -10,55 +10,6 @@ Imports Excel = Microsoft.Office.Interop.Excel
 ''' </summary>
 Public Class AddinLinkTests
 
-    ''' <summary>
-    ''' Runs act while a timer hands each dialog that opens, once, to answer; a ConfirmDialog's text
-    ''' is added to shown and OK clicked. After 30 s the open forms are closed, so a dialog left
-    ''' waiting fails the test, not the run.
-    ''' </summary>
-    Private Shared Function Answering(answer As Action(Of Form), act As Action) As List(Of String)
-        Dim shown As New List(Of String), seen As New HashSet(Of Form), failure As Exception = Nothing, until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
-                                       If Now > until Then f.Close() : Continue For
-                                       If Not seen.Add(f) Then Continue For
-                                       Try
-                                           If TypeOf f Is VELSARIA.ConfirmDialog Then
-                                               shown.Add(Ctl(Of Control)(f, "Caption").Text)
-                                               Ctl(Of Button)(f, "OK_Button").PerformClick()
-                                           Else
-                                               answer(f)
-                                           End If
-                                       Catch ex As Exception
-                                           failure = ex
-                                           f.Close()
-                                       End Try
-                                   Next
-                               End Sub
-            t.Start()
-            act()
-        End Using
-        If failure IsNot Nothing Then Throw New Exception("Answering " & failure.Message, failure)
-        Return shown
-    End Function
-
-    Private Shared Function Ctl(Of C As Control)(f As Form, name As String) As C
-        Return DirectCast(f.Controls.Find(name, True).First, C)
-    End Function
-
-    ''' <summary>ValueSelector: takes the row with this code.</summary>
-    Private Shared Sub Pick(f As Form, code As String)
-        Dim grid = Ctl(Of DataGridView)(f, "grid")
-        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Code").Value) = code).Cells("Code")
-        Ctl(Of Button)(f, "btnOK").PerformClick()
-    End Sub
-
-    ''' <summary>GetUserInput: types text and clicks OK.</summary>
-    Private Shared Sub Enter(f As Form, text As String)
-        Ctl(Of ComboBox)(f, "cboInput").Text = text
-        Ctl(Of Button)(f, "btnOK").PerformClick()
-    End Sub
-
     <Fact>
     Public Sub ChangeDBOpensThePickedEntity()
         TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) SELECT 'DBA', 'LK2', 'LK2' + SUBSTRING(SUN_DATA, 4, 4000) FROM SSINSTAL WHERE INS_TB = 'DBA' AND INS_KEY = 'DEM';" &

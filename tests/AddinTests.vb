@@ -14,23 +14,7 @@ Public Class AddinTests
         TestDb.EnsureStarted()
         Dim host As New Host()
         host.Load(GetType(SoldeLio.AddinModule).Assembly.Location)
-        Dim text As String = Nothing, until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   If Now > until Then
-                                       For Each f In Application.OpenForms.Cast(Of Form).ToList
-                                           f.Close()
-                                       Next
-                                   End If
-                                   Dim d = Application.OpenForms.OfType(Of VELSARIA.ConfirmDialog).FirstOrDefault(Function(x) x.Visible)
-                                   If d Is Nothing Then Return
-                                   text = d.Controls.Find("Caption", True).Single.Text
-                                   DirectCast(d.Controls.Find("OK_Button", True).Single, Button).PerformClick()
-                               End Sub
-            t.Start()
-            host.Start()
-        End Using
-        message = text
+        message = Answering(AddressOf host.Start).LastOrDefault
         Return host
     End Function
 

@@ -8,39 +8,6 @@ Imports Xunit
 ''' by a timer that finds it among the open forms, as a user would answer it.
 ''' </summary>
 Public Class UITests
-    ''' <summary>Runs open, which shows a modal form; the timer hands the form to drive.</summary>
-    Private Shared Function Driving(Of T)(drive As Action(Of Form), open As Func(Of T)) As T
-        Dim failure As Exception = Nothing
-        Using tm As New System.Windows.Forms.Timer With {.Interval = 200}
-            AddHandler tm.Tick, Sub()
-                                    Dim f = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible)
-                                    If f Is Nothing Then Return
-                                    tm.Stop()
-                                    Try
-                                        drive(f)
-                                    Catch ex As Exception
-                                        failure = ex
-                                        f.Close()
-                                    End Try
-                                End Sub
-            tm.Start()
-            Dim result = open()
-            tm.Stop()
-            If failure IsNot Nothing Then Throw New Exception("Driving the form failed", failure)
-            Return result
-        End Using
-    End Function
-
-    Private Shared Function Find(Of C As Control)(f As Form, name As String) As C
-        Return DirectCast(f.Controls.Find(name, True).First, C)
-    End Function
-
-    Private Shared Sub PickRow(f As Form, code As String)
-        Dim grid = Find(Of DataGridView)(f, "grid")
-        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Code").Value) = code).Cells("Code")
-        Find(Of Button)(f, "btnOK").PerformClick()
-    End Sub
-
     <Fact>
     Public Sub SelectorsGiveWhatIsPickedAndNothingOnCancel()
         ' DefineBand: a user table or "_.ignore._" from a SimpleInfo list.
@@ -49,48 +16,48 @@ Public Class UITests
         Dim title As String = Nothing
         Assert.Equal("_.ignore._", Driving(Sub(f)
                                                title = f.Text
-                                               PickRow(f, "_.ignore._")
+                                               Pick(f, "_.ignore._")
                                            End Sub, Function() ValueSelector.SelectValue(lst, "Select user table", "", Nothing, "")))
         Assert.Equal("Select user table", title)
         ' Cancel gives an empty code: the caller stops.
-        Assert.Equal("", Driving(Sub(f) Find(Of Button)(f, "btnCancel").PerformClick(),
+        Assert.Equal("", Driving(Sub(f) Ctl(Of Button)(f, "btnCancel").PerformClick(),
                                  Function() ValueSelector.SelectValue(lst, "Select user table", "SALES", Nothing, "")))
         ' The current value is the row OK takes; the filter narrows the rows.
-        Assert.Equal("SALES", Driving(Sub(f) Find(Of Button)(f, "btnOK").PerformClick(),
+        Assert.Equal("SALES", Driving(Sub(f) Ctl(Of Button)(f, "btnOK").PerformClick(),
                                       Function() ValueSelector.SelectValue(lst, "Select user table", "SALES", Nothing, "")))
         Dim visible As Integer
         Driving(Sub(f)
-                    visible = Find(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Visible)
-                    Find(Of Button)(f, "btnCancel").PerformClick()
+                    visible = Ctl(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow).Count(Function(r) r.Visible)
+                    Ctl(Of Button)(f, "btnCancel").PerformClick()
                 End Sub, Function() ValueSelector.SelectValue(lst, "Select user table", "", Nothing, "ignore"))
         Assert.Equal(1, visible)
 
         ' Change DB: the business entities behind the link source "DB" in the seed database.
         TestSession.LogIn()
-        Assert.Equal("DEM", Driving(Sub(f) PickRow(f, "DEM"), Function() ValueSelector.SelectValue("DB", "Select Database", "", Nothing, "")))
+        Assert.Equal("DEM", Driving(Sub(f) Pick(f, "DEM"), Function() ValueSelector.SelectValue("DB", "Select Database", "", Nothing, "")))
 
         ' DISTINCT(...) on <#Config>: ticked columns come back as the items; Cancel gives none.
         Dim ticked = Driving(Sub(f)
-                                 Dim grid = Find(Of DataGridView)(f, "grid")
+                                 Dim grid = Ctl(Of DataGridView)(f, "grid")
                                  For Each r As DataGridViewRow In grid.Rows
                                      r.Cells("Pick").Value = True
                                  Next
-                                 Find(Of Button)(f, "btnOK").PerformClick()
+                                 Ctl(Of Button)(f, "btnOK").PerformClick()
                              End Sub, Function() DiscretSelector.SelectList(lst, "Select disctint columns", Nothing, ""))
         Assert.Equal({"SALES", "_.ignore._"}, ticked.Cast(Of SimpleInfo).Select(Function(i) i.Code).ToArray)
-        Assert.Empty(Driving(Sub(f) Find(Of Button)(f, "btnCancel").PerformClick(),
+        Assert.Empty(Driving(Sub(f) Ctl(Of Button)(f, "btnCancel").PerformClick(),
                              Function() DiscretSelector.SelectList(lst, "Select disctint columns", Nothing, "")))
         ' LookupSet: the values already in the cell come ticked, the result joins the codes.
         Assert.Equal("SALES,_.ignore._", Driving(Sub(f)
-                                                     Dim grid = Find(Of DataGridView)(f, "grid")
+                                                     Dim grid = Ctl(Of DataGridView)(f, "grid")
                                                      Assert.True(CBool(grid.Rows(0).Cells("Pick").Value))
                                                      grid.Rows(1).Cells("Pick").Value = True
-                                                     Find(Of Button)(f, "btnOK").PerformClick()
+                                                     Ctl(Of Button)(f, "btnOK").PerformClick()
                                                  End Sub, Function() MultiValueSelector.SelectValues(lst, "Please select a value", "SALES", Nothing, "")))
         ' CalendarLink: the day picked (here the one in the box) as a short date; Cancel gives nothing.
         Dim day = New Date(2025, 3, 15).ToShortDateString
-        Assert.Equal(day, Driving(Sub(f) Find(Of Button)(f, "btnOK").PerformClick(), Function() DateSelector.SelectValue(day)))
-        Assert.Equal("", Driving(Sub(f) Find(Of Button)(f, "btnCancel").PerformClick(), Function() DateSelector.SelectValue(day)))
+        Assert.Equal(day, Driving(Sub(f) Ctl(Of Button)(f, "btnOK").PerformClick(), Function() DateSelector.SelectValue(day)))
+        Assert.Equal("", Driving(Sub(f) Ctl(Of Button)(f, "btnCancel").PerformClick(), Function() DateSelector.SelectValue(day)))
     End Sub
 
     <Fact>
@@ -107,8 +74,8 @@ Public Class UITests
         Dim closed As Boolean
         Driving(Sub(f)
                     Assert.IsType(Of PartHostingForm)(f)
-                    codes.AddRange(Find(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) DirectCast(r.DataBoundItem, IInfo).Code))
-                    Find(Of Button)(f, "btnClose").PerformClick()
+                    codes.AddRange(Ctl(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) DirectCast(r.DataBoundItem, IInfo).Code))
+                    Ctl(Of Button)(f, "btnClose").PerformClick()
                 End Sub, Function()
                              PartHostingForm.ShowPartForm(part, True, , Sub(s, e) closed = True)
                              Return 0
