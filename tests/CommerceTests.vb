@@ -6,11 +6,6 @@ Imports Xunit
 Public Class CommerceTests
     Private Shared _n As Integer
 
-    Private Shared Function Key(prefix As String) As String
-        _n += 1
-        Return prefix & (Environment.TickCount Mod 100000).ToString("00000") & _n
-    End Function
-
     ''' <summary>What a scanner reads from the PNG bytes.</summary>
     Private Shared Function Decode(png As Object) As String
         Using ms As New IO.MemoryStream(DirectCast(png, Byte())), bmp As New Bitmap(ms)

@@ -28,9 +28,7 @@ Public Class CoreTests
         Assert.Equal({"TCAT1", "Test category", "Test header", "8"}, {back.LookupCategory, back.Descriptn, back.Header, back.Len})
         Assert.True(BOFactory.Exists(cls, "TCAT1"))
         Assert.Throws(Of Security.SecurityException)(Sub() CATEGORY.NewCATEGORY("TCAT1"))
-        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMINvelvatix.BO.CATEGORY.Delete', '')")
-        UsrMan.OPInfoList.InvalidateCache()
-        UsrMan.Permission.InvalidateCache()
+        TestSession.Grant(cls & ".Delete")
         DeleteCmd.Delete(cls, New Dictionary(Of String, String) From {{"LookupCategory", "TCAT1"}})
         Assert.False(CATEGORY.KeyDuplicated("TCAT1"))
     End Sub

@@ -7,14 +7,6 @@ Imports Xunit
 
 ''' <summary>Ledger (LA), fixed assets (FA) and ledger switching, behind the login.</summary>
 Public Class LedgerTests
-    ''' <summary>Balance-sheet and profit accounts of entity DEM, as the account list reads them.</summary>
-    Private Shared Sub AddAccounts(ByVal ParamArray codes() As String)
-        For Each c In codes
-            TestDb.Run(String.Format("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME, ACCNT_TYPE) VALUES ('DEM', '{0}', 'Account {0}', 'B')", c))
-        Next
-        CAInfoList.InvalidateCache()
-    End Sub
-
     ''' <summary>A journal type of entity DEM with no extra rules.</summary>
     Private Shared Sub AddJournalType(ByVal code As String)
         TestDb.Run(String.Format("INSERT INTO SSRFMSC (SUN_DB, SUN_TB, KEY_FIELDS, LOOKUP, UPDATED, SUN_DATA) VALUES ('DEM', 'AJD', '{0}', '', '20250101', '')", code))
@@ -42,7 +34,7 @@ Public Class LedgerTests
     <Fact>
     Public Sub JournalPostedLandsInTheLedgerAndReadsBack()
         TestSession.LogIn()
-        AddAccounts("LJ1000", "LJ2000")
+        TestDb.Accounts("LJ1000=Cash", "LJ2000=Sales")
         AddJournalType("LJT")
         Dim no = NewJournal("LJT", "LJ1000 D 125.50", "LJ2000 C 125.50").Post()
         Dim dt = SQLCommander.Extract("SELECT ACCNT_CODE, D_C, AMOUNT FROM SALFLDGDEM WHERE JRNAL_NO = " & no & " ORDER BY JRNAL_LINE", "", 0)
@@ -55,7 +47,7 @@ Public Class LedgerTests
     <Fact>
     Public Sub PostingRefusesAnUnbalancedJournalOrAnUnknownAccount()
         TestSession.LogIn()
-        AddAccounts("LR1000", "LR2000")
+        TestDb.Accounts("LR1000=Cash", "LR2000=Sales")
         AddJournalType("LRT")
         Assert.Throws(Of Csla.Validation.ValidationException)(Function() NewJournal("LRT", "LR1000 D 100", "LR2000 C 90").Post())
         Assert.Throws(Of Csla.Validation.ValidationException)(Function() NewJournal("LRT", "LR1000 D 100", "LR9999 C 100").Post())
@@ -65,7 +57,7 @@ Public Class LedgerTests
     <Fact>
     Public Sub AssetIsSavedAndFetched()
         TestSession.LogIn()
-        AddAccounts("LF1000", "LF2000")
+        TestDb.Accounts("LF1000=Vans", "LF2000=Depreciation")
         Dim a = AR.NewAR("LFAR01")
         a.Name = "Delivery van"
         a.BsAc = "LF1000"

@@ -2,13 +2,6 @@ Imports velvatix.BO
 Imports Xunit
 
 Public Class SupplyTests
-    Private Shared _n As Integer
-
-    Private Shared Function Key(prefix As String) As String
-        _n += 1
-        Return prefix & (Environment.TickCount Mod 100000).ToString("00000") & _n
-    End Function
-
     ''' <summary>A receipt movement type and a location made through their BOs, and an item.</summary>
     Private Shared Sub StockSetup(mtype As String, loc As String, item As String)
         Dim md = PI.MD.NewMD(mtype)

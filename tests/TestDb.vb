@@ -36,4 +36,18 @@ Public Module TestDb
         EnsureStarted()
         _server.RunScript(sql)
     End Sub
+
+    ''' <summary>Chart-of-accounts rows of DEM, "code=name" (made anew), and the chart cache reloaded.</summary>
+    Public Sub Accounts(ParamArray codeNames() As String)
+        Run(String.Join(";", codeNames.Select(Function(cn) String.Format("DELETE FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = '{0}';INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', '{0}', '{1}')", cn.Split("="c)))))
+        velvatix.BO.LA.CAInfoList.InvalidateCache()
+    End Sub
+
+    Private _n As Integer
+
+    ''' <summary>A data key unique in the run: prefix, clock and a count.</summary>
+    Public Function Key(prefix As String) As String
+        _n += 1
+        Return prefix & (Environment.TickCount Mod 100000).ToString("00000") & _n
+    End Function
 End Module
