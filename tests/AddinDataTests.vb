@@ -10,40 +10,10 @@ Imports Xunit
 ''' </summary>
 Public Class AddinDataTests
 
-    Private Shared Function Ctl(Of C As Control)(f As Form, name As String) As C
-        Return DirectCast(f.Controls.Find(name, True).First, C)
-    End Function
-
-    ''' <summary>
-    ''' Runs act while a timer answers the modal forms it opens: the handler of the form's type name
-    ''' (each time one shows). After 30 s the open forms are closed, so a form nobody answers fails the test.
-    ''' </summary>
-    Private Shared Sub Answering(handlers As Dictionary(Of String, System.Action(Of Form)), act As System.Action)
-        Dim until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   Dim f = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
-                                   If Now > until Then
-                                       For Each open In Application.OpenForms.Cast(Of Form).ToList
-                                           open.Close()
-                                       Next
-                                   ElseIf f IsNot Nothing AndAlso handlers.ContainsKey(f.GetType.Name) Then
-                                       handlers(f.GetType.Name)(f)
-                                   End If
-                               End Sub
-            t.Start()
-            act()
-        End Using
-    End Sub
-
-    Private Shared Sub Accounts(ParamArray codeNames() As String)
-        TestDb.Run(String.Join(";", codeNames.Select(Function(cn) String.Format("DELETE FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = '{0}';INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', '{0}', '{1}')", cn.Split("="c)))))
-    End Sub
-
     <Fact>
     Public Sub FormulaLinkWritesAFormulaTheHostEvaluates()
         Dim host = AddinTests.StartLoggedIn()
-        Accounts("FL-100=Petty cash", "FL-200=Bank")
+        TestDb.Accounts("FL-100=Petty cash", "FL-200=Bank")
         host.SelectRange("B3")
         Assert.True(host.Click("Formula Link"))
         Using f = Application.OpenForms.OfType(Of VELSARIA.XLBUI).Single
@@ -66,7 +36,7 @@ Public Class AddinDataTests
     <Fact>
     Public Sub AnalyseShowsTheRowsBehindTheCell()
         Dim host = AddinTests.StartLoggedIn()
-        Accounts("AN-100=Cash", "AN-200=Bank", "AN-300=Stock")
+        TestDb.Accounts("AN-100=Cash", "AN-200=Bank", "AN-300=Stock")
         host.Edit("C4", "=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F=AN-100,T=AN-200,K=ACCNT_CODE,E=,O=ACCNT_CODE,E=,O=ACCNT_NAME,"",$C$4)")
         Assert.True(host.Click("Analyse"))
         Using frm = Application.OpenForms.OfType(Of VELSARIA.Analyser).Single
@@ -97,18 +67,7 @@ Public Class AddinDataTests
         host.Edit("A2", "ann@example.com") : host.Edit("B2", "42")
         host.Edit("A3", "bob@example.com") : host.Edit("B3", "7")
         host.SelectRange("A1:B3")
-        Dim said As New List(Of String)
-        Answering(New Dictionary(Of String, System.Action(Of Form)) From {
-            {"ValueSelector", Sub(f)
-                                  Dim grid = Ctl(Of DataGridView)(f, "grid")
-                                  grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Code").Value) = "SM").Cells("Code")
-                                  Ctl(Of Button)(f, "btnOK").PerformClick()
-                              End Sub},
-            {"ConfirmDialog", Sub(f)
-                                  said.Add(Ctl(Of Control)(f, "Caption").Text)
-                                  Ctl(Of Button)(f, "OK_Button").PerformClick()
-                              End Sub}},
-            Sub() Assert.True(host.Click("Send Mail")))
+        Dim said = Answering(Sub(f) Pick(f, "SM"), Sub() Assert.True(host.Click("Send Mail")))
         Assert.Equal({"Mail:StatementMail:Statement"}, said)
         Dim queued = From r In SQLCommander.Extract("SELECT MSG_ID FROM velvatix_MSGOUTDEM WHERE MSG_TYPE = 'SM' ORDER BY MSG_ID").Rows.Cast(Of DataRow)
                      Let m = Mail.MSGO.GetMSGO(CInt(r(0))) Select m.Receipient & ":" & m.Body
@@ -119,7 +78,7 @@ Public Class AddinDataTests
     Public Sub ActionBoxOpensTheScreenItNames()
         Dim host = AddinTests.StartLoggedIn()
         Assert.True(host.EnterText("Lanletec Command", "db"))
-        Using f = Application.OpenForms.OfType(Of velvatix.UI.PartHostingForm).Single
+        Using f = Parts().Single
             Dim grid = Ctl(Of DataGridView)(f, "grid")
             Assert.Contains("DEM", grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(0).Value).Trim))
         End Using

@@ -10,29 +10,6 @@ Imports Excel = Microsoft.Office.Interop.Excel
 ''' </summary>
 Public Class AddinQueryTests
 
-    ''' <summary>
-    ''' Runs act while a timer answers each ConfirmDialog with OK (its text is returned). After 30 s
-    ''' the open forms are closed, so a dialog left waiting fails the test, not the run.
-    ''' </summary>
-    Private Shared Function Answering(act As Action) As List(Of String)
-        Dim shown As New List(Of String), until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
-                                       If Now > until Then
-                                           f.Close()
-                                       ElseIf TypeOf f Is ConfirmDialog Then
-                                           shown.Add(f.Controls.Find("Caption", True).Single.Text)
-                                           DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
-                                       End If
-                                   Next
-                               End Sub
-            t.Start()
-            act()
-        End Using
-        Return shown
-    End Function
-
     ''' <summary>The open Formula Link dialog.</summary>
     Private Shared Function Dialog() As XLBUI
         Return Application.OpenForms.OfType(Of XLBUI).Single
@@ -51,10 +28,6 @@ Public Class AddinQueryTests
         For Each o In outputs
             GetType(TreeView).GetMethod("OnNodeMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f.tvFields, {New TreeNodeMouseClickEventArgs(f.tvFields.Nodes(o), MouseButtons.Left, 2, 0, 0)})
         Next
-    End Sub
-
-    Private Shared Sub Accounts(ParamArray codeNames() As String)
-        TestDb.Run(String.Join(";", codeNames.Select(Function(cn) String.Format("DELETE FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = '{0}';INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', '{0}', '{1}')", cn.Split("="c)))))
     End Sub
 
     <Fact>
@@ -127,7 +100,7 @@ Public Class AddinQueryTests
     <Fact>
     Public Sub FormulaLinkListsTheRowsBelowTheCellAndPivotsThem()
         Dim host = AddinTests.StartLoggedIn()
-        Accounts("XQ-100=Cash", "XQ-150=Bank", "XQ-300=Stock")
+        TestDb.Accounts("XQ-100=Cash", "XQ-150=Bank", "XQ-300=Stock")
         Dim sheet = host.Application.ActiveSheet
         Dim cell = host.SelectRange("B3")
         Dim rows = Function(s As Excel.Worksheet, col As Integer, first As Integer, last As Integer) Enumerable.Range(first, last - first + 1).Select(Function(r) s.Cells(r, col).Value & "|" & s.Cells(r, col + 1).Value).ToArray
@@ -160,11 +133,10 @@ Public Class AddinQueryTests
     <Fact>
     Public Sub FlaggedCellIsSelectedAgainOnItsSheet()
         Dim host = AddinTests.StartLoggedIn()
-        Dim api = host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object
         host.SelectRange("C5")
-        Assert.Empty(Answering(Sub() api.LanletecCmd("lanletec://action.FlagCurrentCell")))
+        Assert.Empty(Answering(Sub() LanletecCmd(host, "lanletec://action.FlagCurrentCell")))
         host.SelectRange("D7")
-        Assert.Empty(Answering(Sub() api.LanletecCmd("lanletec://action.SelectFlaggedCell")))
+        Assert.Empty(Answering(Sub() LanletecCmd(host, "lanletec://action.SelectFlaggedCell")))
         Assert.Equal("$C$5", host.Application.ActiveCell.Address)
     End Sub
 End Class

@@ -9,61 +9,6 @@ Imports Excel = Microsoft.Office.Interop.Excel
 Public Class AddinReportTests
 
     ''' <summary>
-    ''' Runs action while a timer answers the dialogs it opens: onForm gets each visible form once
-    ''' (False: not handled); a ConfirmDialog left over is answered OK. Returns the messages shown.
-    ''' </summary>
-    Private Shared Function Drive(action As Action, Optional onForm As Func(Of Form, Boolean) = Nothing) As List(Of String)
-        Dim shown As New List(Of String), seen As New HashSet(Of Form), until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
-                                       If Now > until Then f.Close() : Continue For
-                                       If seen.Contains(f) Then Continue For
-                                       seen.Add(f)
-                                       If onForm IsNot Nothing AndAlso onForm(f) Then Continue For
-                                       If TypeOf f Is VELSARIA.ConfirmDialog Then
-                                           shown.Add(f.Controls.Find("Caption", True).Single.Text)
-                                           DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
-                                       Else
-                                           seen.Remove(f)
-                                       End If
-                                   Next
-                               End Sub
-            t.Start()
-            action()
-        End Using
-        Return shown
-    End Function
-
-    ''' <summary>A folder of its own for the workbooks of a test.</summary>
-    Private Shared Function Folder(name As String) As String
-        Dim d = Path.Combine(Path.GetTempPath(), "velvatix-addin-" & Process.GetCurrentProcess().Id, name)
-        Directory.CreateDirectory(d)
-        Return d
-    End Function
-
-    ''' <summary>Clicks the named button of a form.</summary>
-    Private Shared Function Click(f As Form, button As String) As Boolean
-        DirectCast(f.Controls.Find(button, True).Single, Button).PerformClick()
-        Return True
-    End Function
-
-    ''' <summary>Picks the row with this code in the selector (ValueSelector) and clicks OK.</summary>
-    Private Shared Function Pick(f As Form, code As String) As Boolean
-        If f.Name <> "ValueSelector" Then Return False
-        Dim grid = DirectCast(f.Controls.Find("grid", True).Single, DataGridView)
-        grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Code").Value) = code).Cells("Code")
-        Return Click(f, "btnOK")
-    End Function
-
-    ''' <summary>Grants the logged-in user's role (ADMIN) a permission: its POP row.</summary>
-    Private Shared Sub Grant(permission As String)
-        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMIN" & permission & "', '')")
-        velvatix.UsrMan.OPInfoList.InvalidateCache()
-        velvatix.UsrMan.Permission.InvalidateCache()
-    End Sub
-
-    ''' <summary>
     ''' A report template as the designer leaves it: sheet Report with the band __T__ over row 2
     ''' (&lt;#T.ACCNT_CODE&gt;, &lt;#T.ACCNT_NAME&gt;), and &lt;#Config&gt; with the version in B2 and the user table T
     ''' (the accounts whose code starts with prefix, a query in XML) in A10:B10; saved as file.
@@ -94,10 +39,9 @@ Public Class AddinReportTests
     <Fact>
     Public Sub RunFillsTheTemplateBandFromItsUserTable()
         Dim host = AddinTests.StartLoggedIn()
-        TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'RT100', 'First'), ('DEM', 'RT200', 'Second'), ('DEM', 'RX300', 'Not in the report')")
-        velvatix.BO.LA.CAInfoList.InvalidateCache() ' the report keeps only the accounts the cached chart knows
+        TestDb.Accounts("RT100=First", "RT200=Second", "RX300=Not in the report") ' the report keeps only the accounts the cached chart knows
         Template(host, Path.Combine(Folder("run"), "Accounts.template.xls"), "RT", 1)
-        Dim messages = Drive(Sub() Assert.True(host.Click("Run")))
+        Dim messages = Answering(Sub() Assert.True(host.Click("Run")))
         Assert.Empty(messages)
         Dim report = host.Application.ActiveWorkbook
         Assert.Equal(velvatix.BO.FlexcelRepository.GetReportFileName("Accounts"), report.FullName)
@@ -109,25 +53,25 @@ Public Class AddinReportTests
     <Fact>
     Public Sub SubmitTemplateStoresAVersionAboveTheLastAndCopiesItToTheTemplateFolder()
         Dim host = AddinTests.StartLoggedIn()
-        Grant("velvatix.BO.SQLBuilder.QD.SubmitTemplate")
+        TestSession.Grant("velvatix.BO.SQLBuilder.QD.SubmitTemplate")
         Dim file = Path.Combine(Folder("submit"), "Budget.template.xls")
         Template(host, file, "RT", 3)
-        Assert.Empty(Drive(Sub() Assert.True(host.Click("Submit Template"))))
+        Assert.Empty(Answering(Sub() Assert.True(host.Click("Submit Template"))))
         Dim stored = New velvatix.BO.FlexcelRepository().LoadTemplate("Budget")
         stored.ActiveSheetByName = "<#Config>"
         Assert.Equal(3, CInt(stored.GetCellValue(2, 2)))
         Dim local = velvatix.BO.FlexcelRepository.GetTemplateName("Budget")
         Assert.True(System.IO.File.Exists(local), local)
         Assert.Equal("Template has been copied to the Local template folder: " & local, host.Application.StatusBar)
-        Dim refused = Drive(Sub() Assert.True(host.Click("Submit Template")))
+        Dim refused = Answering(Sub() Assert.True(host.Click("Submit Template")))
         Assert.Contains("The current version number of the template 'Budget' is '3'.", Assert.Single(refused))
     End Sub
 
     <Fact>
     Public Sub CommandRunsTheScriptItsTemplateMakesFromTheWorkbook()
         Dim host = AddinTests.StartLoggedIn()
-        TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'CM100', 'Old name')")
-        Grant("velvatix.BO.CMD.RunScript")
+        TestDb.Accounts("CM100=Old name")
+        TestSession.Grant("velvatix.BO.CMD.RunScript")
         ' The transformation template: the range SCRIPT holds one statement built from the parameters.
         Dim t = host.Application.Workbooks.Add()
         Dim s = t.Worksheets(1)
@@ -145,19 +89,19 @@ Public Class AddinReportTests
         cmd.NameRange = "SCRIPT"
         cmd.CmdText = "lanletec://sql"
         cmd.Save()
-        Dim messages = Drive(Sub() Assert.True(host.Click("Command")), Function(f) Pick(f, "RENAME"))
+        Dim messages = Answering(Sub(f) Pick(f, "RENAME"), Sub() Assert.True(host.Click("Command")))
         Assert.Equal({"Rename. Affected 1 records"}, messages)
         Assert.Equal("From Budget", velvatix.Helper.SQLCommander.GetScalarString("SELECT ACCNT_NAME FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = 'CM100'", "").Trim)
     End Sub
     <Fact>
     Public Sub VbaApiLooksUpListsRecalculatesAndTakesLanletecCommands()
         Dim host = AddinTests.StartLoggedIn()
-        TestDb.Run("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', 'LIST100', 'Listed'), ('DEM', 'LIST150', 'Listed too'), ('DEM', 'LIST300', 'Beyond')")
+        TestDb.Accounts("LIST100=Listed", "LIST150=Listed too", "LIST300=Beyond")
         Dim api = host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object
         Dim picked As String = Nothing
-        Drive(Sub() picked = api.Lookup("DB", ""), Function(f) Pick(f, "DEM"))
+        Answering(Sub(f) Pick(f, "DEM"), Sub() picked = api.Lookup("DB", ""))
         Assert.Equal("DEM", picked)
-        Drive(Sub() picked = api.LookupSet("DB", "DEM"), Function(f) f.Name = "ValueSelector" AndAlso Click(f, "btnOK"))
+        Answering(Sub(f) Ctl(Of Button)(f, "btnOK").PerformClick(), Sub() picked = api.LookupSet("DB", "DEM"))
         Assert.Equal("DEM", picked)
         Dim sheet = host.Application.ActiveSheet
         ' List: the list definition in the comment of A5 is extracted below it.
@@ -180,7 +124,7 @@ Public Class AddinReportTests
     <Fact>
     Public Sub ImportTransfersTheMappedRowsIntoTheTarget()
         Dim host = AddinTests.StartLoggedIn()
-        Grant("velvatix.BO.CATEGORY.TransferIn")
+        TestSession.Grant("velvatix.BO.CATEGORY.TransferIn")
         ' The sheet with its field map: f__<property> over each column of values.
         Dim wb = host.Application.Workbooks.Add()
         Dim s = wb.Worksheets(1)
@@ -198,10 +142,10 @@ Public Class AddinReportTests
         Assert.True(host.Click("Import"))
         Dim dlg = DirectCast(host.AddinModule, SoldeLio.AddinModule).MDlg
         dlg.TargetTextBox.Text = "velvatix.BO.CATEGORY"
-        Dim shown = Drive(Sub() Click(dlg, "btnTransferIn"))
+        Dim shown = Answering(Sub() Ctl(Of Button)(dlg, "btnTransferIn").PerformClick())
         Assert.Empty(shown)
-        Using part = Application.OpenForms.OfType(Of velvatix.UI.PartHostingForm).Last
-            Click(part, "btnSave")
+        Using part = Parts().Last
+            Ctl(Of Button)(part, "btnSave").PerformClick()
             Assert.Equal("2 records of type velvatix.BO.CATEGORY has been imported", part.Controls.Find("lblStatus", True).Single.Text)
         End Using
         dlg.Close()
@@ -234,7 +178,7 @@ Public Class AddinReportTests
         Assert.True(host.Click("Recalculate"))
         Assert.Equal({"002", "001"}, {first.Range("B1").Value, second.Range("B1").Value})
         ' Recalc Book: every sheet, then the first is active again.
-        Assert.Equal({"Calculation workbook '" & book.Name & "' complete!!!"}, Drive(Sub() Assert.True(host.Click("Recalc Book"))))
+        Assert.Equal({"Calculation workbook '" & book.Name & "' complete!!!"}, Answering(Sub() Assert.True(host.Click("Recalc Book"))))
         Assert.Equal("003", second.Range("B1").Value)
         Assert.Same(first, host.Application.ActiveSheet)
         ' The toggle back: automatic calculation again.

@@ -14,50 +14,15 @@ Imports Xunit
 ''' </summary>
 Public Class AddinUrlTests
     Implements IDisposable
-    Private ReadOnly _granted As New List(Of String)
-
-    ''' <summary>
-    ''' Runs action while a timer answers each ConfirmDialog it opens with OK; returns their
-    ''' messages. After 30 s the open forms are closed, so a form left waiting fails the test.
-    ''' </summary>
-    Private Shared Function Drive(action As System.Action) As List(Of String)
-        Dim shown As New List(Of String), seen As New HashSet(Of Form), until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
-                                       If Now > until Then f.Close() : Continue For
-                                       If Not seen.Add(f) Then Continue For
-                                       If TypeOf f Is VELSARIA.ConfirmDialog Then
-                                           shown.Add(f.Controls.Find("Caption", True).Single.Text)
-                                           DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
-                                       End If
-                                   Next
-                               End Sub
-            t.Start()
-            action()
-        End Using
-        Return shown
-    End Function
-
-    ''' <summary>LanletecCmd of the add-in's VBA API (Application.COMAddIns("SoldeLio.AddinModule").Object).</summary>
-    Private Shared Sub LanletecCmd(host As Host, url As String)
-        host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object.LanletecCmd(url)
-    End Sub
-
-    ''' <summary>The part windows a command left open (the caller disposes them).</summary>
-    Private Shared Function Parts() As List(Of velvatix.UI.PartHostingForm)
-        Return Application.OpenForms.OfType(Of velvatix.UI.PartHostingForm).ToList
-    End Function
 
     Private Shared Function Rows(part As velvatix.UI.UIPart, ParamArray columns() As String) As String()
-        Dim grid = DirectCast(part.Controls.Find("grid", True).First, DataGridView)
-        Return grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join("|", columns.Select(Function(c) CStr(r.Cells(c).Value).Trim))).ToArray
+        Return Ctl(Of DataGridView)(part, "grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join("|", columns.Select(Function(c) CStr(r.Cells(c).Value).Trim))).ToArray
     End Function
 
     ''' <summary>Clicks the part's Save (or Post) button; returns the status it shows.</summary>
     Private Shared Function Save(part As velvatix.UI.UIPart) As String
-        DirectCast(part.Controls.Find("btnSave", True).Single, Button).PerformClick()
-        Return part.Controls.Find("lblStatus", True).Single.Text
+        Ctl(Of Button)(part, "btnSave").PerformClick()
+        Return Ctl(Of Control)(part, "lblStatus").Text
     End Function
 
     <Fact>
@@ -115,8 +80,7 @@ Public Class AddinUrlTests
     ''' the accounts: code and name of those its parameter P1 selects.
     ''' </summary>
     Private Shared Sub AccountQuery(id As String, ParamArray accounts() As String)
-        TestDb.Run(String.Join(";", accounts.Select(Function(a) String.Format("INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', '{0}', '{1}')", a.Split("="c)))))
-        LA.CAInfoList.InvalidateCache()
+        TestDb.Accounts(accounts)
         Dim q = QD.NewQD(id)
         q.AnalQ0 = "CA"
         q.AddSelectedField("CA\ACCNT_CODE")
@@ -179,9 +143,7 @@ Public Class AddinUrlTests
         cell.Value = "Go"
         cell.AddComment(link)
         cell.Hyperlinks.Add(cell, "")
-        Dim folder = Path.Combine(Path.GetTempPath(), "velvatix-url-" & Process.GetCurrentProcess().Id)
-        Directory.CreateDirectory(folder)
-        book.SaveAs(Path.Combine(folder, name))
+        book.SaveAs(Path.Combine(Folder("url"), name))
         Return cell.Address(False, False)
     End Function
 
@@ -197,7 +159,7 @@ Public Class AddinUrlTests
             {"Treference", "TransDate", "Period", "AccntCode", "BaseSalary", "Value01"},
             {"UPAY1", "20250131", "2025001", "UEP01", "1000", "50"},
             {"UPAY1", "20250131", "2025001", "UEP02", "1200", "0"}}, "lanletec://epi?table=PAYROLL&show=N")
-        Dim shown = Drive(Sub() Assert.True(host.FollowHyperlink(link)))
+        Dim shown = Answering(Sub() Assert.True(host.FollowHyperlink(link)))
         Assert.Equal({"2/2 records has been imported"}, shown)
         Dim posted = SQLCommander.Extract("SELECT JRNAL_NO, JRNAL_LINE FROM velvatix_HR_PAYROLLDEM WHERE TREFERENCE = 'UPAY1' ORDER BY JRNAL_LINE", "", 0).Rows.Cast(Of DataRow).
             Select(Function(r) HR.EPR.GetEPR(CInt(r(0)), CInt(r(1)))).Select(Function(e) e.EmplCode & "|" & e.BaseSalary & "|" & e.Value01)
@@ -221,7 +183,7 @@ Public Class AddinUrlTests
             {"MvmntType", "MvmntRef", "Period", "MvmntDate", "ItemCode", "Location", "Quantity"},
             {"UMR", "UMREF1", "001/2025", "2025-01-15", "UMI1", "UML", "12"},
             {"UMR", "UMREF1", "001/2025", "2025-01-15", "UMI2", "UML", "30"}}, "lanletec://mi?table=MOVES")
-        Assert.Empty(Drive(Sub() Assert.True(host.FollowHyperlink(link))))
+        Assert.Empty(Answering(Sub() Assert.True(host.FollowHyperlink(link))))
         Using f = Assert.Single(Parts())
             Assert.Equal({"UMI1|12", "UMI2|30"}, Rows(f.Part, "ItemCode", "Quantity"))
             Assert.StartsWith("Posted", Save(f.Part))
@@ -241,30 +203,15 @@ Public Class AddinUrlTests
         c.Save()
     End Sub
 
-    ''' <summary>Grants the logged-in user's role (ADMIN) a permission (its POP row) until the test ends.</summary>
-    Private Sub Grant(permission As String)
-        If SQLCommander.GetScalarInteger("SELECT COUNT(*) FROM SSINSTAL WHERE INS_TB = 'POP' AND INS_KEY = 'ADMIN" & permission & "'") = 0 Then
-            TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMIN" & permission & "', '')")
-            _granted.Add(permission)
-        End If
-        velvatix.UsrMan.OPInfoList.InvalidateCache()
-        velvatix.UsrMan.Permission.InvalidateCache()
-    End Sub
-
-    ''' <summary>Takes back the grants and closes the part windows a failed test left open.</summary>
+    ''' <summary>Closes the part windows a failed test left open.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Parts().ForEach(Sub(f) f.Dispose())
-        For Each p In _granted
-            TestDb.Run("DELETE FROM SSINSTAL WHERE INS_TB = 'POP' AND INS_KEY = 'ADMIN" & p & "'")
-        Next
-        velvatix.UsrMan.OPInfoList.InvalidateCache()
-        velvatix.UsrMan.Permission.InvalidateCache()
+        CloseParts()
     End Sub
 
     <Fact>
     Public Sub RunCmdLinkRunsAnUpdateCommandWithTheLinkParametersUnlessItIsClosedOrSuspended()
         Dim host = AddinTests.StartLoggedIn()
-        Grant("velvatix.BO.CATEGORY.TransferIn")
+        TestSession.Grant("velvatix.BO.CATEGORY.TransferIn")
         Const text = "lanletec://Update?velvatix.BO.CATEGORY&LookupCategory=[P1]&Descriptn=[P2]&Header=Set by command&Len=8&show=N"
         Command("UUPD", "", text)
         Command("UUPDS", "", text, Sub(c) c.Suspend = "S")
@@ -303,8 +250,8 @@ Public Class AddinUrlTests
     <Fact>
     Public Sub RunCmdLinkOfACommandGroupRunsItsTemplateStepsInsertUpdateDeleteSettingAndApi()
         Dim host = AddinTests.StartLoggedIn()
-        Grant("velvatix.BO.CATEGORY.Amend")
-        Grant("velvatix.BO.CATEGORY.Delete")
+        TestSession.Grant("velvatix.BO.CATEGORY.Amend")
+        TestSession.Grant("velvatix.BO.CATEGORY.Delete")
         Dim old = CATEGORY.NewCATEGORY("UGOLD")
         old.Descriptn = "To be deleted"
         old.Header = "Old"
@@ -324,7 +271,7 @@ Public Class AddinUrlTests
         Command("UGRP", "2", "lanletec://delete?velvatix.BO.CATEGORY&LookupCategory=[P3]", withTemplate)
         Command("UGRP", "3", "lanletec://setting?id=UGRP&last=[P1]", withTemplate)
         Command("UGRP", "4", "lanletec://api/velvatix.BO.CATEGORY", withTemplate)
-        Assert.Empty(Drive(Sub() LanletecCmd(host, "lanletec://RunCmd?c=UGRP&P1=UGNEW&P2=Made from the link&P3=UGOLD")))
+        Assert.Empty(Answering(Sub() LanletecCmd(host, "lanletec://RunCmd?c=UGRP&P1=UGNEW&P2=Made from the link&P3=UGOLD")))
         Dim made = CATEGORY.GetCATEGORY("UGNEW")
         Assert.Equal({"Made from the link", "Made by command", "8"}, {made.Descriptn, made.Header, made.Len})
         Assert.False(CATEGORY.KeyDuplicated("UGOLD"))
@@ -337,11 +284,11 @@ Public Class AddinUrlTests
     <Fact>
     Public Sub ImportLinkShowsTheSheetRangeInTheTransferScreenThatImportsIt()
         Dim host = AddinTests.StartLoggedIn()
-        Grant("velvatix.BO.CATEGORY.TransferIn")
+        TestSession.Grant("velvatix.BO.CATEGORY.TransferIn")
         Dim link = SheetWithLink(host, "Categories.xls", "CATS", New Object(,) {
             {"LookupCategory", "Descriptn", "Header", "Len"}, {"UIMP1", "First by link", "Linked", "5"}, {"UIMP2", "Second by link", "Linked", "7"}},
             "lanletec://import?type=velvatix.BO.CATEGORY&range=CATS")
-        Assert.Empty(Drive(Sub() Assert.True(host.FollowHyperlink(link))))
+        Assert.Empty(Answering(Sub() Assert.True(host.FollowHyperlink(link))))
         Using f = Assert.Single(Parts())
             Assert.Equal({"UIMP1|First by link", "UIMP2|Second by link"}, Rows(f.Part, "LookupCategory", "Descriptn"))
             Assert.Equal("2 records of type velvatix.BO.CATEGORY has been imported", Save(f.Part))

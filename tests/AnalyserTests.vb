@@ -11,15 +11,6 @@ Imports Xunit
 ''' </summary>
 Public Class AnalyserTests
 
-    Private Shared Function Ctl(Of C As Control)(f As Control, name As String) As C
-        Return DirectCast(f.Controls.Find(name, True).First, C)
-    End Function
-
-    ''' <summary>Chart-of-accounts rows of DEM: "code=name".</summary>
-    Private Shared Sub Accounts(ParamArray codeNames() As String)
-        TestDb.Run(String.Join(";", codeNames.Select(Function(cn) String.Format("DELETE FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = '{0}';INSERT INTO SSRFACC (SUN_DB, ACCNT_CODE, ACCNT_NAME) VALUES ('DEM', '{0}', '{1}')", cn.Split("="c)))))
-    End Sub
-
     ''' <summary>The TT_VELSARIA_EB formula over the accounts from..to with these outputs.</summary>
     Private Shared Function Formula(from As String, [to] As String, ParamArray outputs() As String) As String
         Return String.Format("=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F={0},T={1},K=ACCNT_CODE,{2}"",$C$4)", from, [to], String.Concat(outputs.Select(Function(o) "E=,O=" & o & ",")))
@@ -65,28 +56,6 @@ Public Class AnalyserTests
         Next
     End Function
 
-    ''' <summary>
-    ''' Runs act while a timer answers the modal forms it opens: the handler of the form's type name
-    ''' (each time one shows). After 30 s the open forms are closed, so a form nobody answers fails the test.
-    ''' </summary>
-    Private Shared Sub Answering(handlers As Dictionary(Of String, Action(Of Form)), act As Action)
-        Dim until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   Dim f = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
-                                   If Now > until Then
-                                       For Each open In Application.OpenForms.Cast(Of Form).ToList
-                                           open.Close()
-                                       Next
-                                   ElseIf f IsNot Nothing AndAlso handlers.ContainsKey(f.GetType.Name) Then
-                                       handlers(f.GetType.Name)(f)
-                                   End If
-                               End Sub
-            t.Start()
-            act()
-        End Using
-    End Sub
-
     Private Shared Function Values(g As GridEX, key As String) As String()
         Return Enumerable.Range(0, g.RowCount).Select(Function(i) Convert.ToString(g.GetRow(i).Cells(key).Value).Trim).ToArray
     End Function
@@ -97,7 +66,7 @@ Public Class AnalyserTests
 
     <Fact>
     Public Sub DoubleClickOnASchemaFieldAddsItsColumn()
-        Accounts("AF-100=Cash", "AF-200=Bank")
+        TestDb.Accounts("AF-100=Cash", "AF-200=Bank")
         Dim host As ExcelHost.Host = Nothing
         Using frm = Analyse(host, Formula("AF-100", "AF-200", "ACCNT_CODE"))
             Dim tv = Ctl(Of TreeView)(frm, "TreeView1")
@@ -112,7 +81,7 @@ Public Class AnalyserTests
 
     <Fact>
     Public Sub HidingAColumnDropsItsField()
-        Accounts("AH-100=Cash", "AH-200=Bank")
+        TestDb.Accounts("AH-100=Cash", "AH-200=Bank")
         Dim host As ExcelHost.Host = Nothing
         Using frm = Analyse(host, Formula("AH-100", "AH-200", "ACCNT_CODE", "ACCNT_NAME"))
             Dim g = Grid(frm)
@@ -128,7 +97,7 @@ Public Class AnalyserTests
 
     <Fact>
     Public Sub PivotPutsTheRowsOnANewSheetUnderAPivotTable()
-        Accounts("AP-100=Cash", "AP-200=Bank")
+        TestDb.Accounts("AP-100=Cash", "AP-200=Bank")
         Dim host As ExcelHost.Host = Nothing
         Dim frm = Analyse(host, Formula("AP-100", "AP-200", "ACCNT_CODE", "ACCNT_NAME"))
         Press(frm, "btnPivoting")
@@ -143,7 +112,7 @@ Public Class AnalyserTests
 
     <Fact>
     Public Sub DocumentsListsTheLinksOfTheCurrentRow()
-        Accounts("AD-100=Cash", "AD-200=Bank")
+        TestDb.Accounts("AD-100=Cash", "AD-200=Bank")
         Dim host As ExcelHost.Host = Nothing
         Using frm = Analyse(host, Formula("AD-100", "AD-200", "ACCNT_CODE", "ACCNT_NAME"))
             TestDb.Run("DELETE FROM velvatix_DOCLINK WHERE REFERENCE LIKE 'AD-%'")
@@ -158,12 +127,10 @@ Public Class AnalyserTests
             Next
             Dim listed As String() = Nothing
             Grid(frm).Row = 0 ' the user clicks the first row
-            Answering(New Dictionary(Of String, Action(Of Form)) From {
-                {"DocListDlg", Sub(f)
-                                   listed = Values(Grid(f), "Name")
-                                   f.Close()
-                               End Sub}},
-                Sub() Press(frm, "btnDocument"))
+            Answering(Sub(f)
+                          listed = Values(Grid(f), "Name")
+                          f.Close()
+                      End Sub, Sub() Press(frm, "btnDocument"))
             Assert.Equal({"Contract", "Invoice scan"}, listed)
             IO.File.Delete(file)
         End Using
@@ -171,18 +138,15 @@ Public Class AnalyserTests
 
     <Fact>
     Public Sub PrintWritesTheGridAsAnHtmlFile()
-        Accounts("AX-100=Cash", "AX-200=Bank")
+        TestDb.Accounts("AX-100=Cash", "AX-200=Bank")
         Dim host As ExcelHost.Host = Nothing
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "velvatix-ax-" & Guid.NewGuid.ToString("N") & ".htm")
         Using frm = Analyse(host, Formula("AX-100", "AX-200", "ACCNT_CODE", "ACCNT_NAME"))
-            ' The save dialog takes the file name; the browser it then launches is not there, and its message is closed.
-            Answering(New Dictionary(Of String, Action(Of Form)) From {
-                {"DialogForm", Sub(f)
-                                   f.Controls.OfType(Of ComboBox).Single(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
-                                   f.Controls.OfType(Of Button).Single(Function(b) b.Text = "Save").PerformClick()
-                               End Sub},
-                {"ConfirmDialog", Sub(f) f.Close()}},
-                Sub() MenuClick(Grid(frm), "cmnPrint"))
+            ' The save dialog takes the file name; the browser it then launches is not there, and its message is answered.
+            Answering(Sub(f)
+                          f.Controls.OfType(Of ComboBox).Single(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+                          f.Controls.OfType(Of Button).Single(Function(b) b.Text = "Save").PerformClick()
+                      End Sub, Sub() MenuClick(Grid(frm), "cmnPrint"))
         End Using
         Dim html = IO.File.ReadAllText(file)
         Assert.Matches("AX-100[\s\S]*Cash[\s\S]*AX-200[\s\S]*Bank", html)
@@ -191,7 +155,7 @@ Public Class AnalyserTests
 
     <Fact>
     Public Sub PredefinedFilterAndTotalRowOfTheGridMenu()
-        Accounts("AT-100=Cash", "AT-200=Bank", "AT-300=Stock")
+        TestDb.Accounts("AT-100=Cash", "AT-200=Bank", "AT-300=Stock")
         TestDb.Run("UPDATE SSRFACC SET CREDIT_LIM = CASE ACCNT_CODE WHEN 'AT-100' THEN 50 WHEN 'AT-200' THEN 500 ELSE 1000 END WHERE SUN_DB = 'DEM' AND ACCNT_CODE LIKE 'AT-%'")
         Dim host As ExcelHost.Host = Nothing
         Using frm = Analyse(host, Formula("AT-100", "AT-300", "ACCNT_CODE", "CREDIT_LIM"))
@@ -215,7 +179,7 @@ Public Class AnalyserTests
     ''' clicks, then the drill in its grid menu: inside is run in the AnalyserUI it shows.
     ''' </summary>
     Private Shared Sub Drill(prefix As String, rowIndex As Integer, inside As Action(Of Form))
-        Accounts(prefix & "-100=Cash", prefix & "-200=Bank")
+        TestDb.Accounts(prefix & "-100=Cash", prefix & "-200=Bank")
         Dim host As ExcelHost.Host = Nothing
         Using frm = Analyse(host, Formula(prefix & "-100", prefix & "-200", "ACCNT_CODE"))
             Dim q = SQLBuilder.QD.NewQD(prefix & "Q")
@@ -233,11 +197,10 @@ Public Class AnalyserTests
             u.Save()
             Dim g = Grid(frm)
             g.Row = rowIndex
-            Answering(New Dictionary(Of String, Action(Of Form)) From {{"AnalyserUI", Sub(f)
-                                                                                         inside(f)
-                                                                                         f.Close()
-                                                                                     End Sub}},
-                      Sub() MenuClick(g, prefix & "D"))
+            Answering(Sub(f)
+                          inside(f)
+                          f.Close()
+                      End Sub, Sub() MenuClick(g, prefix & "D"))
         End Using
     End Sub
 
@@ -278,25 +241,23 @@ Public Class AnalyserTests
     <Fact>
     Public Sub ExpressionBuilderDefinesACalculatedColumnOfTheList()
         Dim host = AddinTests.StartLoggedIn()
-        Accounts("AE-100=Cash", "AE-200=Bank")
+        TestDb.Accounts("AE-100=Cash", "AE-200=Bank")
         host.Edit("C4", Formula("AE-100", "AE-200", "ACCNT_CODE", "ACCNT_NAME"))
         Assert.True(host.Click("Formula Link"))
         Using xl = Application.OpenForms.OfType(Of VELSARIA.XLBUI).Single
             ' Double-clicking a field in the builder's list appends it to the expression.
-            Answering(New Dictionary(Of String, Action(Of Form)) From {
-                {"ExpressionBuilder", Sub(f)
-                                          Dim fields = Ctl(Of DataGridView)(f, "KryptonDataGridView1")
-                                          Dim pick = Sub(code As String)
-                                                         fields.CurrentCell = fields.Rows.Cast(Of DataGridViewRow).Single(Function(r) DirectCast(r.DataBoundItem, SQLBuilder.Field).MyCode = code).Cells(0)
-                                                         GetType(Control).GetMethod("OnMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(fields, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
-                                                     End Sub
-                                          Ctl(Of Control)(f, "UDOName").Text = "LABEL"
-                                          pick("ACCNT_CODE")
-                                          Ctl(Of Control)(f, "ExpressionTextBox").Text &= " + ' / ' + "
-                                          pick("ACCNT_NAME")
-                                          Ctl(Of Button)(f, "btnOK").PerformClick()
-                                      End Sub}},
-                Sub() Ctl(Of Button)(xl, "btnExpression").PerformClick())
+            Answering(Sub(f)
+                          Dim fields = Ctl(Of DataGridView)(f, "KryptonDataGridView1")
+                          Dim pick = Sub(code As String)
+                                         fields.CurrentCell = fields.Rows.Cast(Of DataGridViewRow).Single(Function(r) DirectCast(r.DataBoundItem, SQLBuilder.Field).MyCode = code).Cells(0)
+                                         GetType(Control).GetMethod("OnMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(fields, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+                                     End Sub
+                          Ctl(Of Control)(f, "UDOName").Text = "LABEL"
+                          pick("ACCNT_CODE")
+                          Ctl(Of Control)(f, "ExpressionTextBox").Text &= " + ' / ' + "
+                          pick("ACCNT_NAME")
+                          Ctl(Of Button)(f, "btnOK").PerformClick()
+                      End Sub, Sub() Ctl(Of Button)(xl, "btnExpression").PerformClick())
             Ctl(Of Button)(xl, "btnList").PerformClick()
         End Using
         Dim sheet = host.Application.ActiveSheet
@@ -307,7 +268,7 @@ Public Class AnalyserTests
 
     <Fact>
     Public Sub ConditionalFormatSetInThePropertiesDialogColoursMatchingCells()
-        Accounts("AC-100=Cash", "AC-200=Bank")
+        TestDb.Accounts("AC-100=Cash", "AC-200=Bank")
         TestDb.Run("UPDATE SSRFACC SET CREDIT_LIM = CASE ACCNT_CODE WHEN 'AC-100' THEN 50 ELSE 500 END WHERE SUN_DB = 'DEM' AND ACCNT_CODE LIKE 'AC-%'")
         Dim host As ExcelHost.Host = Nothing
         Using frm = Analyse(host, Formula("AC-100", "AC-200", "ACCNT_CODE", "CREDIT_LIM"))
@@ -315,15 +276,13 @@ Public Class AnalyserTests
             Dim limit = g.RootTable.Columns("CREDIT_LIM")
             g.CurrentColumn = limit
             ' In the property grid the user sets the condition (limit > 100) and its back colour.
-            Answering(New Dictionary(Of String, Action(Of Form)) From {
-                {"PropertiesDialog", Sub(f)
-                                         Dim c = DirectCast(Ctl(Of PropertyGrid)(f, "PropertyGrid1").SelectedObject, GridEXFormatCondition)
-                                         c.ConditionOperator = ConditionOperator.Greater
-                                         c.Value1 = 100
-                                         c.FormatStyle.BackColor = Color.Red
-                                         f.Close()
-                                     End Sub}},
-                Sub() MenuClick(g, "cmnConditionalFormat"))
+            Answering(Sub(f)
+                          Dim c = DirectCast(Ctl(Of PropertyGrid)(f, "PropertyGrid1").SelectedObject, GridEXFormatCondition)
+                          c.ConditionOperator = ConditionOperator.Greater
+                          c.Value1 = 100
+                          c.FormatStyle.BackColor = Color.Red
+                          f.Close()
+                      End Sub, Sub() MenuClick(g, "cmnConditionalFormat"))
             Dim backs As New Dictionary(Of Integer, Color)
             AddHandler g.CellFormatting, Sub(s, e) If e.ColumnIndex >= 0 AndAlso g.Columns(e.ColumnIndex).Tag Is limit Then backs(e.RowIndex) = e.CellStyle.BackColor
             ' The record rows follow the filter row; showing a cell formats it.

@@ -13,35 +13,12 @@ Public Class WorkTests
 
     ''' <summary>Closes the part windows a failed test left open.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Application.OpenForms.OfType(Of PartHostingForm).ToList.ForEach(Sub(f) f.Dispose())
+        CloseParts()
     End Sub
 
     ''' <summary>The screen a command names for the id (SendCmd(shortcut, ID)): what it holds.</summary>
     Private Shared Function Screen(name As String, id As String) As Object
         Return SOUIPartFactory.GetPart(name, New velvatixCmdArgs(name, id)).Data
-    End Function
-
-    ''' <summary>
-    ''' Runs action while a timer answers each message (ConfirmDialog) it shows with OK; returns
-    ''' their texts. After 30 s the open forms are closed, so a form left waiting fails the test.
-    ''' </summary>
-    Private Shared Function Answering(action As System.Action) As List(Of String)
-        Dim shown As New List(Of String), until = Now.AddSeconds(30)
-        Using t As New Timer With {.Interval = 100}
-            AddHandler t.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible).ToList
-                                       If Now > until Then
-                                           f.Close()
-                                       ElseIf TypeOf f Is VELSARIA.ConfirmDialog Then
-                                           shown.Add(f.Controls.Find("Caption", True).Single.Text)
-                                           DirectCast(f.Controls.Find("OK_Button", True).Single, Button).PerformClick()
-                                       End If
-                                   Next
-                               End Sub
-            t.Start()
-            action()
-        End Using
-        Return shown
     End Function
 
     <Fact>
@@ -126,18 +103,10 @@ Public Class WorkTests
         Dim other = Task.TSK.NewTSK().Save().TaskId
         TestDb.Run("UPDATE velvatix_TASK SET CREATED_BY = 'OTHR' WHERE DTB = 'DEM' AND TASK_ID = " & other)
         Task.TSKInfoList.InvalidateCache()
-        TestDb.Run("INSERT INTO SSINSTAL (INS_TB, INS_KEY, SUN_DATA) VALUES ('POP', 'ADMIN" & cls & ".Delete', '')")
-        UsrMan.OPInfoList.InvalidateCache()
-        UsrMan.Permission.InvalidateCache()
-        Try
-            Dim delete = Function(id As Integer) DeleteCmd.Delete(velvatixCmdArgs.NewArgsFromURLLink("lanletec://delete?" & cls & "&TaskId=" & id))
-            Assert.Equal("", delete(own))
-            Assert.Equal("Cannot delete task, created by other user", delete(other))
-        Finally
-            TestDb.Run("DELETE FROM SSINSTAL WHERE INS_TB = 'POP' AND INS_KEY = 'ADMIN" & cls & ".Delete'")
-            UsrMan.OPInfoList.InvalidateCache()
-            UsrMan.Permission.InvalidateCache()
-        End Try
+        TestSession.Grant(cls & ".Delete")
+        Dim delete = Function(id As Integer) DeleteCmd.Delete(velvatixCmdArgs.NewArgsFromURLLink("lanletec://delete?" & cls & "&TaskId=" & id))
+        Assert.Equal("", delete(own))
+        Assert.Equal("Cannot delete task, created by other user", delete(other))
         Assert.False(Task.TSK.KeyDuplicated(own))
         Assert.True(Task.TSK.KeyDuplicated(other))
     End Sub
@@ -187,8 +156,8 @@ Public Class WorkTests
         link.P1 = "North"
         link = link.Save()
         Assert.Matches("^[0-9]{5}$", link.DblId)
-        Assert.Empty(Answering(Sub() host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object.LanletecCmd("lanletec://DDB?id=WKNORTH&popup=Y")))
-        Using f = Assert.Single(Application.OpenForms.OfType(Of PartHostingForm).ToList)
+        Assert.Empty(Answering(Sub() LanletecCmd(host, "lanletec://DDB?id=WKNORTH&popup=Y")))
+        Using f = Assert.Single(Parts())
             Dim shown = Assert.IsType(Of Gadget.DDB)(f.Part.Data)
             Assert.Equal({ddb.DdbPage, "Regional sales WK", "North"}, {shown.DdbPage, shown.Description, shown.P1})
         End Using
