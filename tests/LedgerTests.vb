@@ -82,4 +82,30 @@ Public Class LedgerTests
         Assert.ThrowsAny(Of Exception)(Sub() BD.SwitchLedger("J"))
         Assert.Equal("K", velvatixContext.CurrentLDG)
     End Sub
+
+    <Fact>
+    Public Sub LedgerReferenceDataIsCreatedOnItsScreensSavedAndReadBack()
+        TestSession.LogIn()
+        TestDb.Accounts("LRD100=Bank")
+        Dim jd = RoundTrip(Of JD)("LRJ", "JournalName=Reference journal")
+        Dim ca = RoundTrip(Of CA)("LRD200", "AccntName=Petty cash")
+        Dim cn = RoundTrip(Of CN)("LRC", "ConvName=Test currency")
+        Dim cv = RoundTrip(Of CV)("LRC:2025001::", "Operator=*", "Rate=1.5")
+        Dim dc = RoundTrip(Of DC)("LRC:20250115::", "Operator=/", "Rate=2")
+        Dim cl = RoundTrip(Of CL)("LRCL1", "Address1=Client one", "AccntCode=LRD100", "PaymentTerms=30")
+        Assert.Equal({"Reference journal", "Petty cash", "Test currency", "*", "/", "Client one", "LRD100", "30"},
+                     {jd.JournalName, ca.AccntName, cn.ConvName, cv.Operator, dc.Operator, cl.Address1, cl.AccntCode, cl.PaymentTerms})
+        Assert.Equal({1.5D, 2D}, {cv.Rate, dc.Rate})
+    End Sub
+
+    ''' <summary>A record made on its screen (BOFactory.NewBO), given "Property=value"s, saved and fetched back by its key.</summary>
+    Private Shared Function RoundTrip(Of T)(key As String, ParamArray values() As String) As T
+        Dim cls = GetType(T).FullName
+        Dim bo As Object = BOFactory.NewBO(cls, key)
+        For Each v In values
+            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
+        Next
+        bo.Save()
+        Return CType(BOFactory.GetBO(cls, key), T)
+    End Function
 End Class

@@ -14,7 +14,7 @@ Namespace LA
 ''' Fetch and delete use plain SQL. Insert and update share one stored procedure.
 ''' </summary>
 <Serializable()> _
-Public Class CA
+Partial Public Class CA
     Inherits BusinessBase(Of CA)
     Implements velvatix.Helper.IGenPartObject
     Implements velvatix.BO.IDocLink

@@ -7,7 +7,7 @@ Imports velvatix.BO.BusinessRules
 
 Namespace LA
   <Serializable()> _
-  Public Class CL
+  Partial Public Class CL
     Inherits BusinessBase(Of CL)
     Implements IGenPartObject
     Implements velvatix.BO.IDocLink

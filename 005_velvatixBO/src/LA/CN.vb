@@ -14,7 +14,7 @@ Namespace LA
   ''' CNInfoList.
   ''' </summary>
   <Serializable()> _
-  Public Class CN
+  Partial Public Class CN
       Inherits BusinessBase(Of CN)
       Implements IGenPartObject
 

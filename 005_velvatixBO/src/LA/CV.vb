@@ -16,7 +16,7 @@ Namespace LA
 ''' deletes through stored procedures and implements IGenPartObject.
 ''' </summary>
 <Serializable()> _
-Public Class CV
+Partial Public Class CV
     Inherits BusinessBase(Of CV)
     Implements IGenPartObject
 

@@ -9,7 +9,7 @@ Imports System.Text.RegularExpressions
 Namespace LA
 
     <Serializable()> _
-    Public Class DC
+    Partial Public Class DC
         Inherits Csla.BusinessBase(Of DC)
         Implements IGenPartObject
 #Region " Business Methods "
