@@ -98,6 +98,16 @@ Public Class LedgerTests
         Assert.Equal({1.5D, 2D}, {cv.Rate, dc.Rate})
     End Sub
 
+    <Fact>
+    Public Sub AssetReferenceDataIsCreatedOnItsScreensSavedAndReadBack()
+        TestSession.LogIn()
+        Dim art = RoundTrip(Of ART)("LFT01", "Name=Vans template", "BaseMeth=S", "BasePerc=20")
+        Dim aa = RoundTrip(Of AA)("LFAA1:01", "Descriptn=Half to branch", "Factor=0.5")
+        Dim ad = RoundTrip(Of AD)("LFAD1:1", "Descriptn1=Blue van", "SerialNo=SN-77", "PurchasePrice=1234.5")
+        Assert.Equal({"Vans template", "S", "Half to branch", "Blue van", "SN-77"}, {art.Name, art.BaseMeth, aa.Descriptn, ad.Descriptn1, ad.SerialNo})
+        Assert.Equal({20D, 0.5D, 1234.5D}, {CDec(art.BasePerc), CDec(aa.Factor), CDec(ad.PurchasePrice)})
+    End Sub
+
     ''' <summary>A record made on its screen (BOFactory.NewBO), given "Property=value"s, saved and fetched back by its key.</summary>
     Private Shared Function RoundTrip(Of T)(key As String, ParamArray values() As String) As T
         Dim cls = GetType(T).FullName

@@ -191,12 +191,12 @@ Friend Class ClassSchema(Of T)
     End Function
 
     ''' <summary>
-    ''' _data is ByRef because the filled string replaces the caller's.
+    ''' _data is ByRef because the filled string replaces the caller's. DBNull (an empty date's DBValue) fills blanks.
     ''' </summary>
-    Public Shared Sub SetSubData(ByVal fieldId As String, ByVal subdata As String, ByRef _data As String)
+    Public Shared Sub SetSubData(ByVal fieldId As String, ByVal subdata As Object, ByRef _data As String)
         Dim start As Integer = ClassSchema(Of T).FieldStart(fieldId)
         Dim len As Integer = ClassSchema(Of T).FieldLen(fieldId)
-        _data.Fill(ClassSchema(Of T).FieldStart(fieldId), ClassSchema(Of T).FieldLen(fieldId), subdata, " "c)
+        _data.Fill(ClassSchema(Of T).FieldStart(fieldId), ClassSchema(Of T).FieldLen(fieldId), DNz(subdata), " "c)
     End Sub
 
     ''' <summary>

@@ -19,7 +19,7 @@ Imports velvatix.Helper
 Namespace FA
 #Region " BO "
 <Serializable()> _
-Public Class AA
+Partial Public Class AA
     Inherits BusinessBase(Of AA)
     Implements IGenPartObject
 

@@ -21,7 +21,7 @@ Namespace FA
 	''' Serializable is required so that the DataPortal can move the object between tiers.
 	''' </summary>
 	<Serializable()>
-	Public Class AD
+	Partial Public Class AD
 		Inherits BusinessBase(Of AD)
 		Implements IGenPartObject
 		

@@ -12,7 +12,7 @@ Imports velvatix.BO.BusinessRules
 Namespace FA
 
     <Serializable()> _
-    Public Class ART
+    Partial Public Class ART
         Inherits Csla.BusinessBase(Of ART)
         Implements velvatix.Helper.IGenPartObject
         Implements IComparable
