@@ -69,6 +69,31 @@ Public Class PeopleTests
         Assert.Throws(Of Csla.Validation.ValidationException)(Function() task.Save())
     End Sub
 
+    <Fact>
+    Public Sub PeopleRecordsAreCreatedOnTheirScreensSavedAndReadBack()
+        TestSession.LogIn()
+        NewEmployee("T2E05")
+        Dim cdd = HR.CDD.NewCDD("T2C05")
+        cdd.LastName = "Candidate"
+        cdd.Save()
+        Dim elc = RoundTrip(Of HR.ELC)("T2CT05", Function(x) x.CtrNo, "EmplCode=T2E05", "BaseSalary=1500")
+        Dim ehr = RoundTrip(Of HR.EHR)("0", Function(x) CStr(x.PageNo), "EmplCode=T2E05", "BloodGroup=O")
+        Dim hrq = RoundTrip(Of HR.HRQ)("0", Function(x) x.ReqId, "ReqNo=RQ05", "Qty=2")
+        Dim itv = RoundTrip(Of HR.ITV)("0", Function(x) CStr(x.LineNo), "CddCode=T2C05", "IvPlace=Room 5")
+        Assert.Equal({"T2E05", "T2E05", "O", "RQ05", "T2C05", "Room 5"}, {elc.EmplCode, ehr.EmplCode, ehr.BloodGroup, hrq.ReqNo, itv.CddCode, itv.IvPlace})
+        Assert.Equal({1500D, 2D}, {CDec(elc.BaseSalary), CDec(hrq.Qty)})
+    End Sub
+
+    ''' <summary>A record made on its screen (BOFactory.NewBO with key), given "Property=value"s, saved and fetched back by the key it was saved under.</summary>
+    Private Shared Function RoundTrip(Of T)(key As String, savedKey As Func(Of T, String), ParamArray values() As String) As T
+        Dim cls = GetType(T).FullName
+        Dim bo As Object = BOFactory.NewBO(cls, key)
+        For Each v In values
+            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
+        Next
+        Return CType(BOFactory.GetBO(cls, savedKey(CType(bo.Save(), T))), T)
+    End Function
+
     Private Shared Sub NewEmployee(code As String)
         Dim emp = HR.EMP.NewEMP(code)
         emp.LastName = code

@@ -15,7 +15,7 @@ Namespace HR
 	''' velvatix_HR_EMPL_HEALTH.
 	''' </summary>
 	<Serializable> _
-	Public Class EHR
+	Partial Public Class EHR
 		Inherits BusinessBase(Of EHR)
 		Implements IGenPartObject
 		Implements IComparable

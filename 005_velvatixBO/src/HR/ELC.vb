@@ -22,7 +22,7 @@ Namespace HR
 ''' number, never the version.
 ''' </summary>
 <Serializable()> _
-Public Class ELC
+Partial Public Class ELC
   Inherits BusinessBase(Of ELC)
   Implements IGenPartObject
   Implements IComparable, IDocLink

@@ -18,7 +18,7 @@ Namespace HR
 ''' string property turns Nothing into an empty string.
 ''' </summary>
 <Serializable()> _
-Public Class HRQ
+Partial Public Class HRQ
     Inherits BusinessBase(Of HRQ)
     Implements IGenPartObject
     Implements IComparable

@@ -11,7 +11,7 @@ Imports velvatix.BO.Security
 Namespace HR
 
 <Serializable()> _
-Public Class ITV
+Partial Public Class ITV
     Inherits BusinessBase(Of ITV)
     Implements IGenPartObject
     Implements IComparable
@@ -634,8 +634,8 @@ Public Class ITV
         cm.Parameters.AddWithValue("@IV_TYPE", _ivType.Trim)
         cm.Parameters.AddWithValue("@APPLY_TO", _applyTo.Trim)
         cm.Parameters.AddWithValue("@CDD_CODE", _cddCode.Trim)
-        ' CSLA SmartDate.DBValue gives DBNull for an empty date, so a blank date is stored as NULL
-        ' rather than as a minimum date.
+        ' CSLA SmartDate.DBValue gives DBNull for an empty date, so a blank date is sent as NULL and stored
+        ' by the procedure as 0, the empty date read back.
         cm.Parameters.AddWithValue("@IV_DATE", _ivDate.DBValue)
         cm.Parameters.AddWithValue("@IV_TIME", _ivTime.Trim)
         cm.Parameters.AddWithValue("@IV_PLACE", _ivPlace.Trim)
