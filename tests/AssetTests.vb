@@ -46,4 +46,26 @@ Public Class AssetTests
         wo.Save()
         Assert.Throws(Of Security.SecurityException)(Function() EAM.WO.NewWO("T2WO02"))
     End Sub
+
+    <Fact>
+    Public Sub MaintenanceReferenceDataIsCreatedOnItsScreensSavedAndReadBack()
+        TestSession.LogIn()
+        Dim equ = RoundTrip(Of EAM.EQU)("T2EQ1", "Descriptn=Boiler pump", "SerialNumber=BP-9")
+        Dim tool = RoundTrip(Of EAM.TOOL)("T2TL1", "ToolName=Torque wrench", "ToolRate=12.5")
+        Dim jpm = RoundTrip(Of EAM.JPM)("T2JP1:10:T2IT1", "JmDesc1=Seal kit", "Quantity=2")
+        Dim bom = RoundTrip(Of EAM.BOM)("T2BOM1", "Descriptn=Pump spares", "Status=ACTIVE")
+        Assert.Equal({"Boiler pump", "BP-9", "Torque wrench", "Seal kit", "Pump spares", "ACTIVE"}, {equ.Descriptn, equ.SerialNumber, tool.ToolName, jpm.JmDesc1, bom.Descriptn, bom.Status})
+        Assert.Equal({12.5D, 2D}, {CDec(tool.ToolRate), CDec(jpm.Quantity)})
+    End Sub
+
+    ''' <summary>A record made on its screen (BOFactory.NewBO), given "Property=value"s, saved and fetched back by its key.</summary>
+    Private Shared Function RoundTrip(Of T)(key As String, ParamArray values() As String) As T
+        Dim cls = GetType(T).FullName
+        Dim bo As Object = BOFactory.NewBO(cls, key)
+        For Each v In values
+            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
+        Next
+        bo.Save()
+        Return CType(BOFactory.GetBO(cls, key), T)
+    End Function
 End Class

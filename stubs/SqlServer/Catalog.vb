@@ -175,7 +175,7 @@ Partial Friend Class Engine
             End If
             j += 1
         End While
-        If notNull AndAlso Not isIdent Then sb.Append(" NOT NULL")
+        If notNull AndAlso Not isIdent AndAlso Not p(1).IsW("TIMESTAMP", "ROWVERSION") Then sb.Append(" NOT NULL")
         Return sb.ToString()
     End Function
 End Class

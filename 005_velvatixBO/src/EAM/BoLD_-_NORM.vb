@@ -232,7 +232,7 @@ Namespace EAM
     End Class
 
     <Serializable()> _
-    Public Class TOOL
+    Partial Public Class TOOL
         Inherits Csla.BusinessBase(Of TOOL)
         Implements velvatix.Helper.IGenPartObject, IComparable, IDocLink
 

@@ -830,6 +830,14 @@ Public Class EQU
 
     Private Sub New()
         ' require use of factory methods
+        _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
+        _equNo = String.Empty : _descriptn = String.Empty : _lookUp = String.Empty : _emplCode = String.Empty : _location = String.Empty : _assetCode = String.Empty
+        _status = String.Empty : _modelNumber = String.Empty : _serialNumber = String.Empty : _manufacturer = String.Empty : _comments = String.Empty : _eq0 = String.Empty
+        _eq1 = String.Empty : _eq2 = String.Empty : _eq3 = String.Empty : _eq4 = String.Empty : _eq5 = String.Empty : _eq6 = String.Empty
+        _eq7 = String.Empty : _eq8 = String.Empty : _eq9 = String.Empty : _warrantyContract = String.Empty : _warrantyNotes = String.Empty : _contractor = String.Empty
+        _vendor = String.Empty : _bomId = String.Empty : _deptId = String.Empty : _failureCauseId = String.Empty : _criticality = String.Empty : _notesToTech = String.Empty
+        _parentEqu = String.Empty : _updatedBy = String.Empty : _isRunning = String.Empty : _itemCode = String.Empty : _meterLab = String.Empty : _meterUnit = String.Empty
+        _inheritMeter = String.Empty : _meterLab2 = String.Empty : _meterUnit2 = String.Empty : _inheritMeter2 = String.Empty
     End Sub
 
 

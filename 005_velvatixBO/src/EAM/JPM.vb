@@ -299,6 +299,9 @@ Public Class JPM
 
     Private Sub New()
         ' Require use of factory methods.
+        _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
+        _jpNum = String.Empty : _jpTask = String.Empty : _itemCode = String.Empty : _location = String.Empty : _directReq = String.Empty : _vendor = String.Empty
+        _jmDesc1 = String.Empty : _jmDesc2 = String.Empty : _jmDesc3 = String.Empty
     End Sub
 
     Public Shared Function BlankJPM() As JPM
