@@ -1,4 +1,5 @@
 Imports velvatix.BO
+Imports velvatix.Helper
 Imports Xunit
 
 Public Class AssetTests
@@ -56,6 +57,32 @@ Public Class AssetTests
         Dim bom = RoundTrip(Of EAM.BOM)("T2BOM1", "Descriptn=Pump spares", "Status=ACTIVE")
         Assert.Equal({"Boiler pump", "BP-9", "Torque wrench", "Seal kit", "Pump spares", "ACTIVE"}, {equ.Descriptn, equ.SerialNumber, tool.ToolName, jpm.JmDesc1, bom.Descriptn, bom.Status})
         Assert.Equal({12.5D, 2D}, {CDec(tool.ToolRate), CDec(jpm.Quantity)})
+    End Sub
+
+    ''' <summary>A report's PayPlan user table: the contract's amount split by its payment terms into receivable journal lines.</summary>
+    <Fact>
+    Public Sub PaymentPlanOfAContractListsItsInstalments()
+        TestSession.LogIn()
+        Dim ptd = RE.PTD.NewPTD("T2PT7")
+        ptd.Description = "Two payments"
+        ptd.Save()
+        For Each i In {"01:60:0", "02:40:3"}
+            Dim p = i.Split(":"c), pti = RE.PTI.NewPTI("T2PT7", p(0))
+            pti.Percentage = p(1)
+            pti.TimeUnit = "M"
+            pti.Quantity = p(2)
+            pti.Save()
+        Next
+        Dim ctr = RE.CTR.NewCTR("T2C07")
+        ctr.Title = "Lease of unit 7"
+        ctr.Amount = "1000"
+        ctr.PaymtTerms = "T2PT7"
+        ctr.StartDate = "20250115"
+        ctr.Save()
+        Dim plan = RE.CTRInfoList.CreatePaymentPlan({"T2C07"})
+        Assert.Equal({"T2PT7_01 600 " & New SmartDate("20250115").Text, "T2PT7_02 400 " & New SmartDate("20250415").Text},
+                     plan.Rows.Cast(Of DataRow).Select(Function(r) String.Format("{0} {1:0.##} {2}", r("Treference"), r("SAmount"), r("DueDate"))))
+        Assert.Equal({"T2C07", "T2C07"}, plan.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ContractId"))))
     End Sub
 
     ''' <summary>A record made on its screen (BOFactory.NewBO), given "Property=value"s, saved and fetched back by its key.</summary>

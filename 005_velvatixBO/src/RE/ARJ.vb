@@ -755,7 +755,16 @@ Public Class ARJ
         Public _transType As String
     End Class
 
-    Private Sub New() : End Sub
+    Private Sub New()
+        _DTB = Context.velvatixContext.CurrentBECode
+        _period = New SmartPeriod
+        _clientId = String.Empty : _agentId = String.Empty : _propertyId = String.Empty : _contractId = String.Empty : _jrnalType = String.Empty : _jrnalSrce = String.Empty
+        _analR0 = String.Empty : _analR1 = String.Empty : _analR2 = String.Empty : _analR3 = String.Empty : _analR4 = String.Empty : _analR5 = String.Empty
+        _analR6 = String.Empty : _analR7 = String.Empty : _analR8 = String.Empty : _analR9 = String.Empty : _allocInProgress = String.Empty : _holdOpId = String.Empty
+        _treference = String.Empty : _descriptn = String.Empty : _docNumPref1 = String.Empty : _docNumPref2 = String.Empty : _docNumPref3 = String.Empty : _docNumPref4 = String.Empty
+        _extDesc0 = String.Empty : _extDesc1 = String.Empty : _extDesc2 = String.Empty : _extDesc3 = String.Empty : _extDesc4 = String.Empty
+        _lines = ARJLines.NewARJLines(Me)
+    End Sub
 
     ''' <summary>
     ''' Single quotes are doubled so the value can sit inside a quoted SQL literal, so a'b becomes

@@ -59,11 +59,11 @@ Public Class ARJLines
             _item.AnalR9 = _parent.AnalR9
 
             'ext
-            _item.ExtDate0 = _parent._extDate0.DBValue
-            _item.ExtDate1 = _parent._extDate1.DBValue
-            _item.ExtDate2 = _parent._extDate2.DBValue
-            _item.ExtDate3 = _parent._extDate3.DBValue
-            _item.ExtDate4 = _parent._extDate4.DBValue
+            _item.ExtDate0 = _parent._extDate0.DBValueInt
+            _item.ExtDate1 = _parent._extDate1.DBValueInt
+            _item.ExtDate2 = _parent._extDate2.DBValueInt
+            _item.ExtDate3 = _parent._extDate3.DBValueInt
+            _item.ExtDate4 = _parent._extDate4.DBValueInt
 
             _item.DocNumPref1 = _parent.DocNumPref1
             _item.DocNumPref2 = _parent.DocNumPref2
