@@ -227,4 +227,36 @@ Public Class CommerceTests
         Assert.False(bad.IsValid)
         Assert.Throws(Of Csla.Validation.ValidationException)(Function() bad.Save())
     End Sub
+
+    <Fact>
+    Public Sub ItemReferenceDataIsCreatedOnItsScreensSavedAndReadBack()
+        TestSession.LogIn()
+        TestDb.Accounts("PBS100=Sales")
+        Dim cat = CATEGORY.NewCATEGORY("UNIT_CODE")
+        cat.Descriptn = "Units"
+        cat.Header = "Unit"
+        cat.Len = "5"
+        cat.Save()
+        For Each u In {"BOX", "EA"}
+            Dim lu = LOOKUP.NewLOOKUP("UNIT_CODE", u)
+            lu.Descriptn = u
+            lu.Save()
+        Next
+        Dim irt = RoundTrip(Of PB.IRT)("PBT01", "ItemTemplateName=Spare parts", "ItemCodeFormat=SP{0:0000}", "UnitStock=EA")
+        Dim ir = RoundTrip(Of PB.IR)("PBIT01", "Descriptn=Brake pad", "LongDescriptn=Front brake pad, ceramic", "UnitStock=EA", "SalesAcc=PBS100")
+        Dim uc = RoundTrip(Of PB.UC)("BOX:EA", "ConvertOperator=*", "Factor=12")
+        Assert.Equal({"Spare parts", "SP{0:0000}", "EA", "Brake pad", "Front brake pad, ceramic", "EA", "PBS100", "*"}, {irt.ItemTemplateName, irt.ItemCodeFormat, irt.UnitStock, ir.Descriptn, ir.LongDescriptn, ir.UnitStock, ir.SalesAcc, uc.ConvertOperator})
+        Assert.Equal(12D, CDec(uc.Factor))
+    End Sub
+
+    ''' <summary>A record made on its screen (BOFactory.NewBO), given "Property=value"s, saved and fetched back by its key.</summary>
+    Private Shared Function RoundTrip(Of T)(key As String, ParamArray values() As String) As T
+        Dim cls = GetType(T).FullName
+        Dim bo As Object = BOFactory.NewBO(cls, key)
+        For Each v In values
+            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
+        Next
+        bo.Save()
+        Return CType(BOFactory.GetBO(cls, key), T)
+    End Function
 End Class

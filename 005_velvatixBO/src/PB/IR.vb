@@ -9,7 +9,7 @@ Namespace PB
 ''' </summary>
 
 <Serializable()> _
-Public Class IR
+Partial Public Class IR
     Inherits Csla.BusinessBase(Of IR)
     Implements IGenPartObject, IDocLink
 
@@ -31,7 +31,6 @@ Public Class IR
 
     '        This structure will be created only for standard (not autoitemcode) The same way the Quotes are created
     Private _ItemCodeFormat As String
-    ''' <summary> Not used </summary>
     Private _DTB As String
     ''' <summary> Primary Key </summary>
     Private _itemCode As String

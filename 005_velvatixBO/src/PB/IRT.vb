@@ -17,7 +17,7 @@ Namespace PB
 ''' stored in PSM_DATA.
 ''' </summary>
 <Serializable()> _
-Public Class IRT
+Partial Public Class IRT
     Inherits BusinessBase(Of IRT)
     Implements IGenPartObject, IComparable
 
