@@ -84,15 +84,4 @@ Public Class AssetTests
                      plan.Rows.Cast(Of DataRow).Select(Function(r) String.Format("{0} {1:0.##} {2}", r("Treference"), r("SAmount"), r("DueDate"))))
         Assert.Equal({"T2C07", "T2C07"}, plan.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ContractId"))))
     End Sub
-
-    ''' <summary>A record made on its screen (BOFactory.NewBO), given "Property=value"s, saved and fetched back by its key.</summary>
-    Private Shared Function RoundTrip(Of T)(key As String, ParamArray values() As String) As T
-        Dim cls = GetType(T).FullName
-        Dim bo As Object = BOFactory.NewBO(cls, key)
-        For Each v In values
-            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
-        Next
-        bo.Save()
-        Return CType(BOFactory.GetBO(cls, key), T)
-    End Function
 End Class

@@ -248,15 +248,4 @@ Public Class CommerceTests
         Assert.Equal({"Spare parts", "SP{0:0000}", "EA", "Brake pad", "Front brake pad, ceramic", "EA", "PBS100", "*"}, {irt.ItemTemplateName, irt.ItemCodeFormat, irt.UnitStock, ir.Descriptn, ir.LongDescriptn, ir.UnitStock, ir.SalesAcc, uc.ConvertOperator})
         Assert.Equal(12D, CDec(uc.Factor))
     End Sub
-
-    ''' <summary>A record made on its screen (BOFactory.NewBO), given "Property=value"s, saved and fetched back by its key.</summary>
-    Private Shared Function RoundTrip(Of T)(key As String, ParamArray values() As String) As T
-        Dim cls = GetType(T).FullName
-        Dim bo As Object = BOFactory.NewBO(cls, key)
-        For Each v In values
-            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
-        Next
-        bo.Save()
-        Return CType(BOFactory.GetBO(cls, key), T)
-    End Function
 End Class

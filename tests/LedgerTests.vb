@@ -107,15 +107,4 @@ Public Class LedgerTests
         Assert.Equal({"Vans template", "S", "Half to branch", "Blue van", "SN-77"}, {art.Name, art.BaseMeth, aa.Descriptn, ad.Descriptn1, ad.SerialNo})
         Assert.Equal({20D, 0.5D, 1234.5D}, {CDec(art.BasePerc), CDec(aa.Factor), CDec(ad.PurchasePrice)})
     End Sub
-
-    ''' <summary>A record made on its screen (BOFactory.NewBO), given "Property=value"s, saved and fetched back by its key.</summary>
-    Private Shared Function RoundTrip(Of T)(key As String, ParamArray values() As String) As T
-        Dim cls = GetType(T).FullName
-        Dim bo As Object = BOFactory.NewBO(cls, key)
-        For Each v In values
-            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
-        Next
-        bo.Save()
-        Return CType(BOFactory.GetBO(cls, key), T)
-    End Function
 End Class

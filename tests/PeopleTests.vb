@@ -84,16 +84,6 @@ Public Class PeopleTests
         Assert.Equal({1500D, 2D}, {CDec(elc.BaseSalary), CDec(hrq.Qty)})
     End Sub
 
-    ''' <summary>A record made on its screen (BOFactory.NewBO with key), given "Property=value"s, saved and fetched back by the key it was saved under.</summary>
-    Private Shared Function RoundTrip(Of T)(key As String, savedKey As Func(Of T, String), ParamArray values() As String) As T
-        Dim cls = GetType(T).FullName
-        Dim bo As Object = BOFactory.NewBO(cls, key)
-        For Each v In values
-            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
-        Next
-        Return CType(BOFactory.GetBO(cls, savedKey(CType(bo.Save(), T))), T)
-    End Function
-
     Private Shared Sub NewEmployee(code As String)
         Dim emp = HR.EMP.NewEMP(code)
         emp.LastName = code

@@ -89,4 +89,22 @@ Public Module TestUI
     Public Function Folder(name As String) As String
         Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "velvatix-addin-" & Process.GetCurrentProcess().Id, name)).FullName
     End Function
+
+    ''' <summary>
+    ''' A record made on its screen (BOFactory.NewBO with key), given "Property=value"s, saved and
+    ''' fetched back (BOFactory.GetBO) by the key it was saved under: savedKey of the saved record, else key.
+    ''' </summary>
+    Public Function RoundTrip(Of T)(key As String, savedKey As Func(Of T, String), ParamArray values() As String) As T
+        Dim cls = GetType(T).FullName
+        Dim bo As Object = velvatix.BO.BOFactory.NewBO(cls, key)
+        For Each v In values
+            CallByName(bo, v.Split("="c)(0), CallType.Let, v.Substring(v.IndexOf("="c) + 1))
+        Next
+        Dim saved As T = bo.Save()
+        Return CType(velvatix.BO.BOFactory.GetBO(cls, If(savedKey Is Nothing, key, savedKey(saved))), T)
+    End Function
+
+    Public Function RoundTrip(Of T)(key As String, ParamArray values() As String) As T
+        Return RoundTrip(Of T)(key, Nothing, values)
+    End Function
 End Module
