@@ -393,7 +393,7 @@ Partial Public Class AA
     ''' </summary>
     <RunLocal()> _
     Private Overloads Sub DataPortal_Create(ByVal criteria As Criteria)
-        ' The other fields stay unset until a setter or fetch fills them.
+        ' The other fields stay empty until a setter or fetch fills them.
         _assetCode = criteria._AssetCode
         _assetSubCode = criteria._AssetSubCode
 

@@ -1001,7 +1001,7 @@ Partial Public Class ELC
 
   ''' <summary>
   ''' The CTR_NO parameter uses the same SubData layout that FetchObject splits. Objects from
-  ''' DataPortal_Create never set _version, so it passes through Nz before SetSubData.
+  ''' DataPortal_Create have an empty _version, which Nz also guards before SetSubData.
   ''' </summary>
   Private Sub AddInsertParameters(ByVal cm As SqlClient.SqlCommand)
 
