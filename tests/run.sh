@@ -6,7 +6,7 @@ dotnet build velvatix.sln -nologo -v q -c Release
 export MONO_IOMAP=all
 runner="$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: *//')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 rm -f tests/TestResults.xml
-xvfb-run -a mono --debug "$runner" tests/bin/Release/net48/velvatix.Tests.dll -xml tests/TestResults.xml -noshadow || true
+timeout 1800 xvfb-run -a mono --debug "$runner" tests/bin/Release/net48/velvatix.Tests.dll -xml tests/TestResults.xml -noshadow || true
 python3 - <<'PY'
 import sys, xml.etree.ElementTree as ET
 try:
