@@ -88,7 +88,7 @@ Namespace EAM
         Private Shared Sub CheckJoin(ByVal data As MasterDetailSet)
             Dim details = If(data._details, New Dictionary(Of String, DataTable)).Values
             For Each detail In details.Where(Function(t) t IsNot Nothing AndAlso t.Rows.Count > 0).DefaultIfEmpty(data._master)
-                PO.POImport.CheckJoin(data._master, detail, _joinCol, "WO table")
+                TableImport.CheckJoin(data._master, detail, _joinCol, "WO table")
             Next
         End Sub
 

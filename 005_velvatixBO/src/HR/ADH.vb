@@ -12,7 +12,7 @@ Namespace HR
 ''' </summary>
 <Serializable()> _
 Public Class ADH
-    Inherits BusinessBase(Of ADH)
+    Inherits TextFieldsBase(Of ADH)
     Implements IComparable
 
     Private _DTB As String = String.Empty
@@ -45,24 +45,6 @@ Public Class ADH
     Friend _join As String = String.Empty
 
 #Region " Properties "
-
-    Private Sub SetText(ByRef field As String, ByVal value As String, ByVal name As String)
-        CanWriteProperty(name, True)
-        If value Is Nothing Then value = String.Empty
-        If Not field.Equals(value) Then
-            field = value
-            PropertyHasChanged(name)
-        End If
-    End Sub
-
-    Private Sub SetDate(ByRef field As SmartDate, ByVal value As String, ByVal name As String)
-        CanWriteProperty(name, True)
-        If value Is Nothing Then value = String.Empty
-        If Not field.Text.Equals(value) Then
-            field.Text = value
-            PropertyHasChanged(name)
-        End If
-    End Sub
 
     Private Sub SetFloat(ByRef field As SmartFloat, ByVal value As Decimal, ByVal name As String)
         CanWriteProperty(name, True)
@@ -328,7 +310,7 @@ Public Class ADH
         Dim coll As New ADHList
         For Each row As DataRow In header.Rows
             Dim item As ADH = NewADH(String.Empty)
-            HRImport.MapRow(row, item)
+            TableImport.MapRow(row, item)
             If header.Columns.Contains(_joinCol) Then item._join = StrUtilities.DNz(row(_joinCol), String.Empty)
             item.ValidationRules.CheckRules()
             coll.Add(item)

@@ -13,7 +13,7 @@ Namespace HR
 ''' </summary>
 <Serializable()> _
 Public Class EEV
-    Inherits BusinessBase(Of EEV)
+    Inherits TextFieldsBase(Of EEV)
     Implements IComparable
 
     Private _DTB As String = String.Empty
@@ -42,24 +42,6 @@ Public Class EEV
     Private Shared ReadOnly _lockObj As New Object
 
 #Region " Properties "
-
-    Private Sub SetText(ByRef field As String, ByVal value As String, ByVal name As String)
-        CanWriteProperty(name, True)
-        If value Is Nothing Then value = String.Empty
-        If Not field.Equals(value) Then
-            field = value
-            PropertyHasChanged(name)
-        End If
-    End Sub
-
-    Private Sub SetDate(ByRef field As SmartDate, ByVal value As String, ByVal name As String)
-        CanWriteProperty(name, True)
-        If value Is Nothing Then value = String.Empty
-        If Not field.Text.Equals(value) Then
-            field.Text = value
-            PropertyHasChanged(name)
-        End If
-    End Sub
 
     Private Sub SetValue(ByVal idx As Integer, ByVal value As Decimal)
         CanWriteProperty("EvValue" & idx, True)

@@ -11,7 +11,7 @@ Namespace RE
 ''' </summary>
 <Serializable()> _
 Public Class PRE
-    Inherits BusinessBase(Of PRE)
+    Inherits TextFieldsBase(Of PRE)
 
     Private _DTB As String = String.Empty
     Private _SITE As String = String.Empty
@@ -171,16 +171,6 @@ Public Class PRE
             SetText(_conditions, value, "Conditions")
         End Set
     End Property
-
-    ''' <summary>Nothing is kept as an empty string, so the field can always be trimmed.</summary>
-    Private Sub SetText(ByRef field As String, ByVal value As String, ByVal propertyName As String)
-        CanWriteProperty(propertyName, True)
-        If value Is Nothing Then value = String.Empty
-        If Not field.Equals(value) Then
-            field = value
-            PropertyHasChanged(propertyName)
-        End If
-    End Sub
 
 #End Region
 

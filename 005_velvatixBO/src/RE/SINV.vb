@@ -14,7 +14,7 @@ Namespace RE
 ''' </summary>
 <Serializable()> _
 Public Class SINV
-    Inherits BusinessBase(Of SINV)
+    Inherits TextFieldsBase(Of SINV)
 
     Private _DTB As String = String.Empty
     Private _SITE As String = String.Empty
@@ -250,15 +250,6 @@ Public Class SINV
             Return _status
         End Get
     End Property
-
-    Private Sub SetText(ByRef field As String, ByVal value As String, ByVal propertyName As String)
-        CanWriteProperty(propertyName, True)
-        If value Is Nothing Then value = String.Empty
-        If Not field.Equals(value) Then
-            field = value
-            PropertyHasChanged(propertyName)
-        End If
-    End Sub
 
 #End Region
 

@@ -117,17 +117,15 @@ Public Class SOH
     ''' the columns named like its properties; the detail rows with the same OrderNo become its lines.
     ''' </summary>
     Public Shared Function ImportFromDataTable(ByVal header As DataTable, ByVal detail As DataTable) As SOHList
-        If header Is Nothing OrElse detail Is Nothing OrElse Not header.Columns.Contains(JoinCol) OrElse Not detail.Columns.Contains(JoinCol) Then
-            ExceptionThower.BusinessRuleStop("Importing to SO table requires that both header and detail table have a joint column named: {0}", JoinCol)
-        End If
+        TableImport.CheckJoin(header, detail, JoinCol, "SO table")
         Dim result As New SOHList
         For Each key In header.Rows.Cast(Of DataRow).Select(Function(r) StrUtilities.DNz(r(JoinCol), String.Empty).Trim).Distinct
             If key = String.Empty Then Continue For
             Dim order As SOH = If(Exists(key), GetSOH(key), NewSOH(key))
-            MapRow(header.Rows.Cast(Of DataRow).First(Function(r) StrUtilities.DNz(r(JoinCol), String.Empty).Trim = key), order)
-            For Each row In detail.Rows.Cast(Of DataRow).Where(Function(r) StrUtilities.DNz(r(JoinCol), String.Empty).Trim = key)
+            TableImport.MapRow(TableImport.DetailRows(header, JoinCol, key).First, order, JoinCol)
+            For Each row In TableImport.DetailRows(detail, JoinCol, key)
                 Dim line As SOD = SOD.NewSOD(order)
-                MapRow(row, line)
+                TableImport.MapRow(row, line, JoinCol)
                 order._lines.Add(line)
             Next
             order.ValidationRules.CheckRules()
@@ -135,15 +133,6 @@ Public Class SOH
         Next
         Return result
     End Function
-
-    ''' <summary>Columns named like a writable public property (other than OrderNo) set it.</summary>
-    Friend Shared Sub MapRow(ByVal row As DataRow, ByVal target As Object)
-        For Each col As DataColumn In row.Table.Columns
-            If col.ColumnName.Equals(JoinCol, StringComparison.OrdinalIgnoreCase) OrElse Convert.IsDBNull(row(col)) Then Continue For
-            Dim p = target.GetType.GetProperty(col.ColumnName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.IgnoreCase)
-            If p IsNot Nothing AndAlso p.CanWrite Then DataMapper.SetPropertyValue(target, p.Name, row(col))
-        Next
-    End Sub
 
     Public Overrides Function Save() As SOH
         If _orderNo = String.Empty OrElse _orderNo = "?" Then _orderNo = LA.SNInfo.DetectSOHLatestRef(_transCode)
