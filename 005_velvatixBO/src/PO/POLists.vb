@@ -4,7 +4,7 @@ Imports Csla.Data
 
 Namespace PO
 
-''' <summary>Numbering and saving shared by the purchasing line lists (SPMFDET rows).</summary>
+''' <summary>Numbering shared by the purchasing line lists (SPMFDET rows).</summary>
 Friend Module POLineListHelper
 
     ''' <summary>The next three-digit line number after the highest main line number in use.</summary>
@@ -19,10 +19,40 @@ Friend Module POLineListHelper
 
 End Module
 
+''' <summary>An order's lines read from SPMFDET and saved with it (order, goods received note, invoice).</summary>
+<Serializable()> _
+Public MustInherit Class POLineList(Of T As POLineList(Of T))
+    Inherits BusinessListBase(Of T, POLine)
+
+    ''' <summary>Adds the rows of dr as lines, in the working mode given (none keeps the line's own).</summary>
+    Protected Sub Load(ByVal dr As SafeDataReader, ByVal mode As WorkingMode?)
+        RaiseListChangedEvents = False
+        While dr.Read
+            Dim line As POLine = POLine.GetPOLine(dr)
+            If mode.HasValue Then line._Mode = mode.Value
+            Add(line)
+        End While
+        RaiseListChangedEvents = True
+    End Sub
+
+    Friend Sub Update(ByVal cn As SqlConnection, ByVal parent As Object)
+        RaiseListChangedEvents = False
+        For Each line As POLine In DeletedList
+            line.DeleteSelf(cn)
+        Next
+        DeletedList.Clear()
+        For Each line As POLine In Me
+            If line.IsNew Then line.Insert(cn) Else line.Update(cn)
+        Next
+        RaiseListChangedEvents = True
+    End Sub
+
+End Class
+
 ''' <summary>The lines of a purchase order (POH).</summary>
 <Serializable()> _
 Public Class POLines
-    Inherits BusinessListBase(Of POLines, POLine)
+    Inherits POLineList(Of POLines)
 
     Friend _parent As POH
 
@@ -50,11 +80,7 @@ Public Class POLines
 
     Friend Shared Function GetPOLines(ByVal dr As SafeDataReader, ByVal parent As POH) As POLines
         Dim x As New POLines(parent)
-        x.RaiseListChangedEvents = False
-        While dr.Read
-            x.Add(POLine.GetPOLine(dr))
-        End While
-        x.RaiseListChangedEvents = True
+        x.Load(dr, Nothing)
         Return x
     End Function
 
@@ -64,24 +90,12 @@ Public Class POLines
         MarkAsChild()
     End Sub
 
-    Friend Sub Update(ByVal cn As SqlConnection, ByVal parent As POH)
-        RaiseListChangedEvents = False
-        For Each line As POLine In DeletedList
-            line.DeleteSelf(cn)
-        Next
-        DeletedList.Clear()
-        For Each line As POLine In Me
-            If line.IsNew Then line.Insert(cn) Else line.Update(cn)
-        Next
-        RaiseListChangedEvents = True
-    End Sub
-
 End Class
 
 ''' <summary>The order lines received through a goods received note (GRH).</summary>
 <Serializable()> _
 Public Class GRNLines
-    Inherits BusinessListBase(Of GRNLines, POLine)
+    Inherits POLineList(Of GRNLines)
 
     Friend _parent As GRH
 
@@ -91,13 +105,7 @@ Public Class GRNLines
 
     Friend Shared Function GetGRNLines(ByVal dr As SafeDataReader, ByVal parent As GRH) As GRNLines
         Dim x As New GRNLines(parent)
-        x.RaiseListChangedEvents = False
-        While dr.Read
-            Dim line As POLine = POLine.GetPOLine(dr)
-            line._Mode = WorkingMode.GRN
-            x.Add(line)
-        End While
-        x.RaiseListChangedEvents = True
+        x.Load(dr, WorkingMode.GRN)
         Return x
     End Function
 
@@ -106,24 +114,12 @@ Public Class GRNLines
         MarkAsChild()
     End Sub
 
-    Friend Sub Update(ByVal cn As SqlConnection, ByVal parent As GRH)
-        RaiseListChangedEvents = False
-        For Each line As POLine In DeletedList
-            line.DeleteSelf(cn)
-        Next
-        DeletedList.Clear()
-        For Each line As POLine In Me
-            If line.IsNew Then line.Insert(cn) Else line.Update(cn)
-        Next
-        RaiseListChangedEvents = True
-    End Sub
-
 End Class
 
 ''' <summary>The order lines matched by a supplier invoice (INH).</summary>
 <Serializable()> _
 Public Class INVLines
-    Inherits BusinessListBase(Of INVLines, POLine)
+    Inherits POLineList(Of INVLines)
 
     Friend _parent As INH
 
@@ -133,31 +129,13 @@ Public Class INVLines
 
     Friend Shared Function GetINVLines(ByVal dr As SafeDataReader, ByVal parent As INH) As INVLines
         Dim x As New INVLines(parent)
-        x.RaiseListChangedEvents = False
-        While dr.Read
-            Dim line As POLine = POLine.GetPOLine(dr)
-            line._Mode = WorkingMode.Invoice
-            x.Add(line)
-        End While
-        x.RaiseListChangedEvents = True
+        x.Load(dr, WorkingMode.Invoice)
         Return x
     End Function
 
     Private Sub New(ByVal parent As INH)
         _parent = parent
         MarkAsChild()
-    End Sub
-
-    Friend Sub Update(ByVal cn As SqlConnection, ByVal parent As INH)
-        RaiseListChangedEvents = False
-        For Each line As POLine In DeletedList
-            line.DeleteSelf(cn)
-        Next
-        DeletedList.Clear()
-        For Each line As POLine In Me
-            If line.IsNew Then line.Insert(cn) Else line.Update(cn)
-        Next
-        RaiseListChangedEvents = True
     End Sub
 
 End Class
