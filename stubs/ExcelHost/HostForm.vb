@@ -38,7 +38,7 @@ Namespace ExcelHost
             Text = "ExcelHost"
             Size = New Size(1200, 800)
             For c = 0 To _grid.ColumnCount - 1
-                _grid.Columns(c).HeaderText = ColumnName(c + 1)
+                _grid.Columns(c).HeaderText = Excel.Xl.ColumnName(c + 1)
                 _grid.Columns(c).SortMode = DataGridViewColumnSortMode.NotSortable
             Next
             Dim formulaBar As New Panel With {.Dock = DockStyle.Top, .Height = 24}
@@ -112,7 +112,7 @@ Namespace ExcelHost
                 _grid.RowCount = Math.Max(100, Math.Max(cell.Row, app.ActiveSheet.UsedRange.Rows.Count + app.ActiveSheet.UsedRange.Row) + 20)
                 _grid.ColumnCount = Math.Max(_grid.ColumnCount, cell.Column + 5)
                 For c = 0 To _grid.ColumnCount - 1
-                    _grid.Columns(c).HeaderText = ColumnName(c + 1)
+                    _grid.Columns(c).HeaderText = Excel.Xl.ColumnName(c + 1)
                 Next
                 If followSelection AndAlso Not _grid(cell.Column - 1, cell.Row - 1).Selected Then _grid.CurrentCell = _grid(cell.Column - 1, cell.Row - 1)
                 _address.Text = cell.Address(False, False)
@@ -220,17 +220,9 @@ Namespace ExcelHost
         End Sub
 
         Private Function Address(row As Integer, col As Integer) As String
-            Return ColumnName(col + 1) & (row + 1)
+            Return Excel.Xl.ColumnName(col + 1) & (row + 1)
         End Function
 
-        Private Shared Function ColumnName(c As Integer) As String
-            Dim s = ""
-            Do While c > 0
-                s = ChrW(65 + (c - 1) Mod 26) & s
-                c = (c - 1) \ 26
-            Loop
-            Return s
-        End Function
 
         Private Class SheetItem
             Public ReadOnly Book As Excel.Workbook, Sheet As Excel.Worksheet

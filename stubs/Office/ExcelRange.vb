@@ -252,12 +252,12 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     ''' <summary>Addresses, typed entries and references as Excel reads them.</summary>
-    Friend Module Xl
+    Public Module Xl
         Friend Const MaxRow As Integer = 1048576, MaxCol As Integer = 16384
         Private ReadOnly AddressPattern As New Regex("^\$?([A-Za-z]{1,3})\$?([0-9]{1,7})(?::\$?([A-Za-z]{1,3})\$?([0-9]{1,7}))?$")
         Private ReadOnly RefPattern As New Regex("(?:(?:'(?:[^']|'')+'|[\w.]+)!)?[\w.$]+(?::[\w.$]+)?")
 
-        Friend Function ColumnName(c As Integer) As String
+        Public Function ColumnName(c As Integer) As String
             Dim s = ""
             Do While c > 0
                 s = ChrW(65 + (c - 1) Mod 26) & s
