@@ -53,6 +53,20 @@ Public Class AddinLinkTests
         host.Application.Range("D4").AddComment("lanletec://DB")
         Assert.Empty(Answering(Sub(f) Pick(f, "DEM"), Sub() Assert.True(host.DoubleClick("D4"))))
         Assert.Equal("DEM", host.Application.Range("D4").Value)
+        ' The picker opens on the code the cell holds, so OK keeps it; a code not in the list opens on the first row.
+        TestDb.Accounts("TD15A=First", "TD15B=Second", "TD15C=Third")
+        Dim b2 = host.Application.Range("B2"), first As String = Nothing
+        b2.AddComment("lanletec://CA") : b2.Value = "TD15B"
+        Assert.Empty(Answering(Sub(f) Ctl(Of Button)(f, "btnOK").PerformClick(), Sub() Assert.True(host.DoubleClick("B2"))))
+        Assert.Equal("TD15B", b2.Value)
+        Assert.Empty(Answering(Sub(f) Pick(f, "TD15C"), Sub() Assert.True(host.DoubleClick("B2"))))
+        Assert.Equal("TD15C", b2.Value)
+        b2.Value = "NOSUCH"
+        Assert.Empty(Answering(Sub(f)
+                                   first = CStr(Ctl(Of DataGridView)(f, "grid").Rows(0).Cells("Code").Value)
+                                   Ctl(Of Button)(f, "btnOK").PerformClick()
+                               End Sub, Sub() Assert.True(host.DoubleClick("B2"))))
+        Assert.Equal(first, b2.Value)
     End Sub
 
     <Fact>

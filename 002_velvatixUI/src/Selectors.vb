@@ -35,7 +35,7 @@ Public Class ValueSelector
         txtFilter.Text = If(filter, "")
         ApplyFilter()
         Dim current = grid.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) r.Visible AndAlso chosen.Contains(CStr(r.Cells("Code").Value)))
-        If current IsNot Nothing AndAlso Not multi Then grid.CurrentCell = current.Cells("Code")
+        If current IsNot Nothing AndAlso Not multi Then AddHandler Load, Sub() grid.CurrentCell = current.Cells("Code")
         AddHandler txtFilter.TextChanged, Sub() ApplyFilter()
         AddHandler grid.CellDoubleClick, Sub(s, e) If Not _multi AndAlso e.RowIndex >= 0 Then DialogResult = DialogResult.OK
     End Sub
