@@ -41,12 +41,16 @@ Public Class AddinReportTests
         Dim host = AddinTests.StartLoggedIn()
         TestDb.Accounts("RT100=First", "RT200=Second", "RX300=Not in the report") ' the report keeps only the accounts the cached chart knows
         Template(host, Path.Combine(Folder("run"), "Accounts.template.xls"), "RT", 1)
+        ' Row 1 of <#Config> stays empty; the variable Title in P10:Q10 is on its last used row.
+        host.Application.Range("Report!A1").Value = "<#Title>"
+        host.Application.Range("'<#Config>'!P10:Q10").Value = {"Title", "Accounts"}
         Dim messages = Answering(Sub() Assert.True(host.Click("Run")))
         Assert.Empty(messages)
         Dim report = host.Application.ActiveWorkbook
         Assert.Equal(velvatix.BO.FlexcelRepository.GetReportFileName("Accounts"), report.FullName)
         Dim sheet = report.Worksheets(1)
         Assert.Equal({"Report"}, report.Worksheets.Cast(Of Excel.Worksheet).Select(Function(s) s.Name))
+        Assert.Equal("Accounts", sheet.Range("A1").Value)
         Assert.Equal({"RT100", "First", "RT200", "Second", Nothing}, {sheet.Range("A2").Value, sheet.Range("B2").Value, sheet.Range("A3").Value, sheet.Range("B3").Value, sheet.Range("A4").Value})
     End Sub
 

@@ -246,7 +246,7 @@ Partial Public Class AddinModule
         utb = String.Empty
         ' Scans the <#Config> sheet from startRow. A row is a user table if column B starts with
         ' "User Table" or column C is a DISTINCT(...) expression.
-        For i As Int32 = startRow To s.UsedRange.Rows.Count
+        For i As Int32 = startRow To s.UsedRange.Row + s.UsedRange.Rows.Count - 1
             utb = GetAConfigCell(i, 2, s)
             If Not String.IsNullOrEmpty(utb) Then
                 Dim isUniString As Boolean = False
@@ -375,7 +375,7 @@ Partial Public Class AddinModule
         If s Is Nothing Then Return ret
         Dim relVar As String
         relVar = String.Empty
-        For i As Int32 = startRow To s.UsedRange.Rows.Count
+        For i As Int32 = startRow To s.UsedRange.Row + s.UsedRange.Rows.Count - 1
             relVar = GetAConfigCell(i, 1, s)
             ' Any column A text containing "Relationship", in any case, marks a row. The
             ' relationship name in column B is the key, and the first row with that name wins.
@@ -400,7 +400,7 @@ Partial Public Class AddinModule
             Return startRow
         Else
             Dim xlast As Int32
-            xlast = s.UsedRange.Rows.Count
+            xlast = s.UsedRange.Row + s.UsedRange.Rows.Count - 1
             ' Never below startRow. Returns startRow when there is no config sheet.
             Return Math.Max(xlast, startRow)
         End If
@@ -418,7 +418,7 @@ Partial Public Class AddinModule
                 Dim xlast As Int32
                 Dim UserVarCell As Excel.Range
                 Dim UserVar As Excel.Range
-                xlast = s.UsedRange.Rows.Count
+                xlast = s.UsedRange.Row + s.UsedRange.Rows.Count - 1
                 For r As Int32 = startRow To xlast
 
                     UserVarCell = s.Cells(r, UserVarCol)
@@ -544,7 +544,7 @@ Partial Public Class AddinModule
                 Dim UserVarCell As Excel.Range
                 Dim DesignVar As Excel.Range
                 Dim DesignVarContent As Excel.Range
-                xlast = s.UsedRange.Rows.Count
+                xlast = s.UsedRange.Row + s.UsedRange.Rows.Count - 1
                 For r As Int32 = startRow To xlast
 
                     UserVarCell = s.Cells(r, UserVarCol)
