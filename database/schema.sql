@@ -2039,7 +2039,8 @@ CREATE TABLE [dbo].[velvatix_CMD_LOG] (
   [CMD_CONNECTION] nvarchar(max) NULL,
   [CMD_TEXT] nvarchar(max) NULL,
   [CMD_DATA] nvarchar(max) NULL,
-  PRIMARY KEY (DTB, CMD_ID, TIME_STAMP)
+  [ID] int IDENTITY(1,1) NOT NULL,
+  PRIMARY KEY (DTB, CMD_ID, TIME_STAMP, ID)
 )
 GO
 CREATE TABLE [dbo].[velvatix_HR_EVENT] (

@@ -70,16 +70,18 @@ Public Class AddinReportTests
     <Fact>
     Public Sub CommandRunsTheScriptItsTemplateMakesFromTheWorkbook()
         Dim host = AddinTests.StartLoggedIn()
-        TestDb.Accounts("CM100=Old name")
+        TestDb.Accounts("CM100=Old name", "CM200=Old name")
         TestSession.Grant("velvatix.BO.CMD.RunScript")
-        ' The transformation template: the range SCRIPT holds one statement built from the parameters.
+        ' The transformation template: the range SCRIPT holds two statements built from the parameters.
         Dim t = host.Application.Workbooks.Add()
         Dim s = t.Worksheets(1)
         s.Range("A1").Value = "Descriptn"
         s.Range("B1").Value = "Sql"
         s.Range("A2").Value = "Rename"
         s.Range("B2").Value = "UPDATE SSRFACC SET ACCNT_NAME = 'From <#ActiveSheet>' WHERE SUN_DB = 'DEM' AND ACCNT_CODE = 'CM100'"
-        s.Range("A1:B2").Name = "SCRIPT"
+        s.Range("A3").Value = "Rename too"
+        s.Range("B3").Value = "UPDATE SSRFACC SET ACCNT_NAME = 'Too' WHERE SUN_DB = 'DEM' AND ACCNT_CODE = 'CM200'"
+        s.Range("A1:B3").Name = "SCRIPT"
         t.SaveAs(velvatix.BO.FlexcelRepository.GetTemplateName("CMD_RENAME"))
         host.Application.Workbooks.Add().Worksheets(1).Name = "Budget"
         Dim cmd = velvatix.BO.CMD.NewCMD("RENAME", "")
@@ -89,8 +91,17 @@ Public Class AddinReportTests
         cmd.NameRange = "SCRIPT"
         cmd.CmdText = "lanletec://sql"
         cmd.Save()
-        Dim messages = Answering(Sub(f) Pick(f, "RENAME"), Sub() Assert.True(host.Click("Command")))
-        Assert.Equal({"Rename. Affected 1 records"}, messages)
+        Dim suspended = cmd.CloneCMD("RENAMES", "")
+        suspended.Suspend = "S"
+        suspended.Save()
+        Dim offered As String() = Nothing
+        Dim messages = Answering(Sub(f)
+                                     offered = Ctl(Of DataGridView)(f, "grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Code").Value)).ToArray
+                                     Pick(f, "RENAME")
+                                 End Sub, Sub() Assert.True(host.Click("Command")))
+        Assert.Equal({"RENAME"}, offered) ' the suspended copy is not offered
+        Assert.Equal({"Rename. Affected 1 records" & Environment.NewLine & "Rename too. Affected 1 records"}, messages)
+        Assert.Equal(2, velvatix.BO.CMDInfoList.GetCMDInfo("RENAME", "").GetAuditTrail().Rows.Count)
         Assert.Equal("From Budget", velvatix.Helper.SQLCommander.GetScalarString("SELECT ACCNT_NAME FROM SSRFACC WHERE SUN_DB = 'DEM' AND ACCNT_CODE = 'CM100'", "").Trim)
     End Sub
     <Fact>

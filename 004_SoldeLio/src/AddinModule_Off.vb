@@ -253,8 +253,8 @@ Partial Public Class AddinModule
         End If
     End Sub
     Private Sub RunCommand()
-        ' Only commands registered for the object type "velvatix.BO.SoldeLio.Excel" are offered.
-        Dim pCMD As velvatix.BO.CMDInfoList = velvatix.BO.CMDInfoList.GetCMDInfoListByObjType("velvatix.BO.SoldeLio.Excel")
+        ' Only commands registered for the object type "velvatix.BO.SoldeLio.Excel" that CanExecute are offered.
+        Dim pCMD As List(Of velvatix.BO.CMDInfo) = (From c In velvatix.BO.CMDInfoList.GetCMDInfoListByObjType("velvatix.BO.SoldeLio.Excel") Where c.CanExecute).ToList
         Dim str As String = velvatix.UI.ValueSelector.SelectValue(pCMD, velvatix.Helper.SatResourceProxy.ResStr("Select a Lanletec User Defined Command"), "", Nothing, "")
         Dim dicParameters As New Dictionary(Of String, String)
         ' Without an open workbook the command still runs, but with no ActiveBook or ActiveSheet
