@@ -125,7 +125,7 @@ Public Class AddinReportTests
     Public Sub ImportTransfersTheMappedRowsIntoTheTarget()
         Dim host = AddinTests.StartLoggedIn()
         TestSession.Grant("velvatix.BO.CATEGORY.TransferIn")
-        ' The sheet with its field map: f__<property> over each column of values.
+        ' The sheet with its field map: d__<key> and f__<property> over each column of values.
         Dim wb = host.Application.Workbooks.Add()
         Dim s = wb.Worksheets(1)
         For r = 2 To 3
@@ -134,7 +134,7 @@ Public Class AddinReportTests
             s.Cells(r, 3).Value = "Imported"
             s.Cells(r, 4).Value = "6"
         Next
-        s.Range("A2:A3").Name = "f__LookupCategory"
+        s.Range("A2:A3").Name = "d__LookupCategory"
         s.Range("B2:B3").Name = "f__Descriptn"
         s.Range("C2:C3").Name = "f__Header"
         s.Range("D2:D3").Name = "f__Len"

@@ -25,14 +25,14 @@ Partial Public Class ExcelReader
     End Function
 
     ''' <summary>
-    ''' The values of the field map (names f__, fn__, fd__ ... of the data group, or of all
+    ''' The values of the field map (names d__, f__, fn__, fd__ ... of the data group, or of all
     ''' groups) as a table, one column per field. The driver fields (d__) give the number of rows:
     ''' as many as their first run of filled cells; without drivers the tallest field does, and
     ''' rows with no value are left out.
     ''' </summary>
     Public Function ReadMappingRanges(ByVal pDataGroup As String) As DataTable
         Dim all As List(Of FieldReader) = GetMapFields(pDataGroup)
-        Dim fields = all.Where(Function(f) Not f.IsDriverField AndAlso Not f._isIgnoreField).ToList
+        Dim fields = all.Where(Function(f) Not f._isIgnoreField).ToList
         Dim dt As DataTable = BuildEmptyTable(fields)
         Dim drivers = all.Where(Function(f) f.IsDriverField).ToList
         Dim rowCount As Integer = 0
