@@ -104,4 +104,16 @@ Public Class SupplyTests
         Assert.Equal(1500D, CDec(back.Amount))
         Assert.Equal(2025001, New Helper.SmartPeriod(back.Period).toSunPeriod)
     End Sub
+
+    <Fact>
+    Public Sub PaymentTermsLineWithoutRoundingDatesIsSavedAndReadBack()
+        TestSession.LogIn()
+        Dim code = Key("MS")
+        Dim h = PCM.MSH.NewMSH(code)
+        h.Description = "Half now"
+        h.Save()
+        Dim t = RoundTrip(Of PCM.MST)(code & ":1", "Percentage=50")
+        Assert.Equal(50D, CDec(t.Percentage))
+        Assert.Equal({"", "", "", "", ""}, {t.FixedDueDate, t.RoundingDate1, t.RoundingDate2, t.RoundingDate3, t.RoundingDate4})
+    End Sub
 End Class

@@ -154,7 +154,7 @@ Namespace PO
                 ' The movement date comes from the header GRN date, while the audit date comes
                 ' from each line.
                 newLine.MvmntDate = _grnDate.DBValue
-                newLine.AuditDate = grnLine._auditDate.DBValue
+                newLine.AuditDate = grnLine._auditDate.DBValue.ToString
                 newLine.ItemCode = grnLine.ItemCode
                 newLine.Location = grnLine.Location
                 newLine.Quantity = grnLine.ReceivedQty

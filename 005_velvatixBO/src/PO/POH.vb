@@ -129,7 +129,7 @@ Partial Public Class POH
             aLine.OrigLineNo = aLine._transLine
 
             aLine._periodOrdered.Text = aCopy._orderPrd.DBValue
-            aLine._orderDate.Text = aCopy._orderDate.DBValue
+            aLine._orderDate.Text = aCopy._orderDate.DBValue.ToString
 
             aLine.DelAdvisd = aCopy._delAdvisd
             POStateMachine.AssignStatusFor_NewPOLine(aLine, Me)

@@ -67,7 +67,7 @@ Public Class POLines
         line.LineVal = pd.CalCode2ValueOrdinal(pd.LineValue)
         line.MatchVal = pd.CalCode2ValueOrdinal(pd.MatchValue1)
         line.BcheckValue = pd.CalCode2ValueOrdinal(pd.BudgetValue)
-        line._orderDate.Text = _parent._orderDate.DBValue
+        line._orderDate.Text = _parent._orderDate.DBValue.ToString
         line.DelAdvisd = _parent._delAdvisd
         POStateMachine.AssignStatusFor_NewPOLine(line, _parent)
         Add(line)
