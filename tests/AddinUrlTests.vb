@@ -75,6 +75,26 @@ Public Class AddinUrlTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LocationLinkOfANewCodeSavesTheLocationUnderThatCode()
+        Dim host = AddinTests.StartLoggedIn()
+        For Each code In {"QLOC1", "QLOC2"}
+            LanletecCmd(host, "lanletec://LO?id=" & code)
+            Using f = Assert.Single(Parts())
+                Dim fresh = Assert.IsType(Of PB.LO)(f.Part.Data)
+                Assert.Equal(code, fresh.LocationCode)
+                fresh.Descriptn = "Store " & code
+                Assert.Equal("Saved", Save(f.Part))
+            End Using
+        Next
+        LanletecCmd(host, "lanletec://LO?id=QLOC1")
+        Using f = Assert.Single(Parts())
+            Dim shown = Assert.IsType(Of PB.LO)(f.Part.Data)
+            Assert.Equal({"QLOC1", "Store QLOC1"}, {shown.LocationCode, shown.Descriptn})
+        End Using
+        Assert.Equal("Store QLOC2", PB.LO.GetLO("QLOC2").Descriptn)
+    End Sub
+
     ''' <summary>
     ''' Accounts "code=name" of entity DEM (the chart cache reloaded), and the stored query id over
     ''' the accounts: code and name of those its parameter P1 selects.

@@ -55,7 +55,8 @@ Public NotInheritable Class UIPartFactory
 
     ''' <summary>
     ''' The screen of the business-object class called name in module ns (Nothing: in any, module
-    ''' ones first): the object passed or fetched by args._ID, else the class's list.
+    ''' ones first): the object passed or fetched by args._ID (a new one keyed by it where the class's
+    ''' Exists finds none), else the class's list.
     ''' </summary>
     Friend Shared Function BOPart(ns As String, name As String, args As velvatixCmdArgs) As UIPart
         If String.IsNullOrEmpty(name) Then Return Nothing
@@ -70,6 +71,7 @@ Public NotInheritable Class UIPartFactory
                 If t.IsInstanceOfType(given) Then Return given
                 If id = "" Then Return sample.myQueryList
                 Dim gen = TryCast(sample, IGenPartObject)
+                If t.GetMethod("Exists", {GetType(String)}) IsNot Nothing Then Return BOFactory.CreateNewIfNotExists(t.FullName, id)
                 Return If(gen IsNot Nothing, gen.GetBO(id), BOFactory.GetBO(t.FullName, id))
             End Function)
     End Function
