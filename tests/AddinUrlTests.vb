@@ -193,6 +193,50 @@ Public Class AddinUrlTests
         Assert.Equal("_ME", doc.TransType)
     End Sub
 
+    ''' <summary>The columns a journal import sheet (ji) carries, the ones a test fills first.</summary>
+    Private Const JournalColumns = "JrnalType AccntCode Period TransDate Treference D_C Amount IMPORT_KEY Descriptn DueDate AssetCode AssetInd AssetSub ConvCode OtherAmt MemoAmt " &
+        "AnalT0 AnalT1 AnalT2 AnalT3 AnalT4 AnalT5 AnalT6 AnalT7 AnalT8 AnalT9 ExtDescriptn1 ExtDescriptn2 ExtDescriptn3 ExtDescriptn4 ExtDescriptn5 ExtDescriptn6 " &
+        "ExtDesc0 ExtDesc1 ExtDesc2 ExtDesc3 ExtDesc4 ExtDate0 ExtDate1 ExtDate2 ExtDate3 ExtDate4 DocNumber1 DocNumPref1 DocNumber2 DocNumPref2 DocNumber3 DocNumPref3 DocNumber4 DocNumPref4"
+
+    ''' <summary>Sheet rows: the header's columns, then each row's values (blank-separated) in its first columns.</summary>
+    Private Shared Function Table(header As String, ParamArray rows() As String) As Object(,)
+        Dim cols = header.Split(" "c), t(rows.Length, cols.Length - 1) As Object
+        For c = 0 To cols.Length - 1
+            t(0, c) = cols(c)
+        Next
+        For r = 0 To rows.Length - 1
+            Dim v = rows(r).Split(" "c)
+            For c = 0 To v.Length - 1
+                t(r + 1, c) = v(c)
+            Next
+        Next
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub JournalLinkOpensTheImportScreenWhosePostPostsABalancedJournalOnly()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Accounts("1110=Cash", "4100=Sales")
+        TestDb.Run("INSERT INTO SSRFMSC (SUN_DB, SUN_TB, KEY_FIELDS, LOOKUP, UPDATED, SUN_DATA) VALUES ('DEM', 'AJD', 'UJT', '', '20250101', '')")
+        LA.JDInfoList.InvalidateCache()
+        Dim posted = Function(credit As String)
+                         CloseParts()
+                         host.Application.Workbooks.Add()
+                         Dim link = SheetWithLink(host, "Journal" & credit & ".xls", "JOURNAL", Table(JournalColumns,
+                             "UJT 1110 2025001 20250115 UJI" & credit & " D 1250.50", "UJT 4100 2025001 20250115 UJI" & credit & " C " & credit), "lanletec://ji?table=JOURNAL")
+                         Assert.Empty(Answering(Sub() Assert.True(host.FollowHyperlink(link))))
+                         Dim part = Assert.Single(Parts()).Part
+                         Assert.False(Ctl(Of Button)(part, "btnSave").Visible)
+                         Ctl(Of Button)(part, "cmdPost").PerformClick()
+                         Return Ctl(Of Control)(part, "lblStatus").Text
+                     End Function
+        Dim no = posted("1250.50").Replace("Post: ", "")
+        Dim dt = SQLCommander.Extract("SELECT ACCNT_CODE, D_C, AMOUNT FROM SALFLDGDEM WHERE JRNAL_NO = " & CInt(no) & " ORDER BY JRNAL_LINE", "", 0)
+        Assert.Equal({"1110 D -1250.5", "4100 C 1250.5"}, dt.Rows.Cast(Of DataRow).Select(Function(r) String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} {2:0.##}", CStr(r(0)).Trim, CStr(r(1)).Trim, r(2))))
+        Assert.Equal("JISNOTBALANCEBYPERIOD", posted("1200"))
+        Assert.Equal(0, SQLCommander.GetScalarInteger("SELECT COUNT(*) FROM SALFLDGDEM WHERE TREFERENCE = 'UJI1200'"))
+    End Sub
+
     ''' <summary>A user-defined command saved through its BO: id, sequence, the command text and what more sets.</summary>
     Private Shared Sub Command(id As String, sequence As String, text As String, Optional more As System.Action(Of velvatix.BO.CMD) = Nothing)
         Dim c = velvatix.BO.CMD.NewCMD(id, sequence)

@@ -6,7 +6,9 @@ Imports velvatix.Helper
 ''' A screen a command opens: what its loader gives (a table, tables, a list, an object or a text)
 ''' in a grid, tabs of grids, a property grid or a text box. Refresh loads it again; Save runs the
 ''' part's own action, else posts a worksheet (IQueryWorkSheet) or saves a business object; Close
-''' closes the window. Errors while loading are shown in place of the data.
+''' closes the window. Errors while loading are shown in place of the data. Each command the object
+''' offers (myCommands) that names a public method of it is a button running that method; a
+''' worksheet's own Post takes the place of the generic one.
 ''' </summary>
 Public Class UIPart
     Inherits UserControl
@@ -45,6 +47,13 @@ Public Class UIPart
             _view.BringToFront()
             btnSave.Visible = Not TypeOf value Is Exception AndAlso (_save IsNot Nothing OrElse TypeOf value Is IQueryWorkSheet OrElse TypeOf value Is Csla.Core.ISavable)
             btnSave.Text = ResStr(If(_saveText, If(TypeOf value Is IQueryWorkSheet, "Post", "Save")))
+            btnSave.Parent.Controls.OfType(Of KryptonButton).Where(Function(b) b.Name.StartsWith("cmd")).ToList.ForEach(Sub(b) b.Dispose())
+            For Each c In Commands(value)
+                Dim b = NewButton("cmd" & c, c)
+                AddHandler b.Click, Sub() RunCommand(c)
+                btnSave.Parent.Controls.Add(b)
+                If c = "Post" AndAlso TypeOf value Is IQueryWorkSheet Then btnSave.Visible = False
+            Next
         End Set
     End Property
 
@@ -70,6 +79,23 @@ Public Class UIPart
             End If
         Catch ex As Exception
             lblStatus.Text = ex.Message
+        End Try
+    End Sub
+
+    ''' <summary>The commands the object offers (myCommands) that name a public method of it.</summary>
+    Private Shared Function Commands(value As Object) As IEnumerable(Of String)
+        Dim names = If(TryCast(value, IQueryWorkSheet)?.myCommands, TryCast(value, ICMSReferenceObject)?.myCommands)
+        Return If(names, {}).Where(Function(c) value.GetType.GetMember(c, Reflection.MemberTypes.Method, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).Any)
+    End Function
+
+    ''' <summary>Runs the object's method the command names: a value it returns is shown with the command, an object becomes the data.</summary>
+    Public Sub RunCommand(name As String)
+        ValidateChildren()
+        Try
+            Dim r = CallByName(_data, name, CallType.Method)
+            If r Is Nothing OrElse TypeOf r Is ValueType OrElse TypeOf r Is String Then lblStatus.Text = ResStr(name) & ": " & CStr(r) Else Data = r
+        Catch ex As Exception
+            lblStatus.Text = If(TypeOf ex Is Reflection.TargetInvocationException AndAlso ex.InnerException IsNot Nothing, ex.InnerException, ex).Message
         End Try
     End Sub
 
