@@ -237,6 +237,27 @@ Public Class AddinUrlTests
         Assert.Equal(0, SQLCommander.GetScalarInteger("SELECT COUNT(*) FROM SALFLDGDEM WHERE TREFERENCE = 'UJI1200'"))
     End Sub
 
+    <Fact>
+    Public Sub ReceivablesLinkOpensTheImportScreenWhosePostPostsTheLines()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Run("INSERT INTO SSRFADB (SUN_DB, ADB_CODE, LOOKUP) VALUES ('DEM', 'UARC1', 'Client one')")
+        TestDb.Run("INSERT INTO SSRFCNH (CODE, SUN_DB, CONV_NAME) VALUES ('VND', 'DEM', 'Dong')")
+        LA.CLInfoList.InvalidateCache()
+        LA.CNInfoList.InvalidateCache()
+        RE.JD.NewJD("UAR").Save()
+        RE.JDInfoList.InvalidateCache()
+        Dim link = SheetWithLink(host, "Receivables.xls", "RECEIVABLES", Table("JrnalType ClientId AccntCode Period TransDate Treference D_C Amount ConvCode OtherAmt IMPORT_KEY AgentId PropertyId ContractId " &
+            "ProfInvNo ProfInvDate InvoiceNo InvoiceDate InstallmentNo Descriptn DueDate AssetCode AssetInd AssetSub MemoAmt AnalR0 AnalR1 AnalR2 AnalR3 AnalR4 AnalR5 AnalR6 AnalR7 AnalR8 AnalR9 " &
+            "ExtDesc0 ExtDesc1 ExtDesc2 ExtDesc3 ExtDesc4 ExtDate0 ExtDate1 ExtDate2 ExtDate3 ExtDate4 DocNumber1 DocNumPref1 DocNumber2 DocNumPref2 DocNumber3 DocNumPref3 DocNumber4 DocNumPref4",
+            "UAR UARC1 1210 2025001 20250115 UAR1 D 300 VND 300", "UAR UARC1 4100 2025001 20250115 UAR1 C 300 VND 300"), "lanletec://arji?table=RECEIVABLES")
+        Assert.Empty(Answering(Sub() Assert.True(host.FollowHyperlink(link))))
+        Dim part = Assert.Single(Parts()).Part
+        Ctl(Of Button)(part, "cmdPost").PerformClick()
+        Dim no = CInt(Ctl(Of Control)(part, "lblStatus").Text.Replace("Post: ", ""))
+        Dim dt = SQLCommander.Extract("SELECT CLIENT_ID, ACCNT_CODE, D_C FROM velvatix_ARLDGDEM WHERE JRNAL_NO = " & no & " ORDER BY JRNAL_LINE", "", 0)
+        Assert.Equal({"UARC1 1210 D", "UARC1 4100 C"}, dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray.Select(Function(v) CStr(v).Trim))))
+    End Sub
+
     ''' <summary>A user-defined command saved through its BO: id, sequence, the command text and what more sets.</summary>
     Private Shared Sub Command(id As String, sequence As String, text As String, Optional more As System.Action(Of velvatix.BO.CMD) = Nothing)
         Dim c = velvatix.BO.CMD.NewCMD(id, sequence)
