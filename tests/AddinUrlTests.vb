@@ -193,11 +193,6 @@ Public Class AddinUrlTests
         Assert.Equal("_ME", doc.TransType)
     End Sub
 
-    ''' <summary>The columns a journal import sheet (ji) carries, the ones a test fills first.</summary>
-    Private Const JournalColumns = "JrnalType AccntCode Period TransDate Treference D_C Amount IMPORT_KEY Descriptn DueDate AssetCode AssetInd AssetSub ConvCode OtherAmt MemoAmt " &
-        "AnalT0 AnalT1 AnalT2 AnalT3 AnalT4 AnalT5 AnalT6 AnalT7 AnalT8 AnalT9 ExtDescriptn1 ExtDescriptn2 ExtDescriptn3 ExtDescriptn4 ExtDescriptn5 ExtDescriptn6 " &
-        "ExtDesc0 ExtDesc1 ExtDesc2 ExtDesc3 ExtDesc4 ExtDate0 ExtDate1 ExtDate2 ExtDate3 ExtDate4 DocNumber1 DocNumPref1 DocNumber2 DocNumPref2 DocNumber3 DocNumPref3 DocNumber4 DocNumPref4"
-
     ''' <summary>Sheet rows: the header's columns, then each row's values (blank-separated) in its first columns.</summary>
     Private Shared Function Table(header As String, ParamArray rows() As String) As Object(,)
         Dim cols = header.Split(" "c), t(rows.Length, cols.Length - 1) As Object
@@ -213,6 +208,12 @@ Public Class AddinUrlTests
         Return t
     End Function
 
+    ''' <summary>The ledger lines (SALFLDGDEM) of a journal: "account D/C amount".</summary>
+    Private Shared Function LedgerLines(no As Integer) As IEnumerable(Of String)
+        Return SQLCommander.Extract("SELECT ACCNT_CODE, D_C, AMOUNT FROM SALFLDGDEM WHERE JRNAL_NO = " & no & " ORDER BY JRNAL_LINE", "", 0).Rows.Cast(Of DataRow).
+            Select(Function(r) String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} {2:0.##}", CStr(r(0)).Trim, CStr(r(1)).Trim, r(2)))
+    End Function
+
     <Fact>
     Public Sub JournalLinkOpensTheImportScreenWhosePostPostsABalancedJournalOnly()
         Dim host = AddinTests.StartLoggedIn()
@@ -222,7 +223,7 @@ Public Class AddinUrlTests
         Dim posted = Function(credit As String)
                          CloseParts()
                          host.Application.Workbooks.Add()
-                         Dim link = SheetWithLink(host, "Journal" & credit & ".xls", "JOURNAL", Table(JournalColumns,
+                         Dim link = SheetWithLink(host, "Journal" & credit & ".xls", "JOURNAL", Table("JrnalType AccntCode Period TransDate Treference D_C Amount",
                              "UJT 1110 2025001 20250115 UJI" & credit & " D 1250.50", "UJT 4100 2025001 20250115 UJI" & credit & " C " & credit), "lanletec://ji?table=JOURNAL")
                          Assert.Empty(Answering(Sub() Assert.True(host.FollowHyperlink(link))))
                          Dim part = Assert.Single(Parts()).Part
@@ -230,9 +231,7 @@ Public Class AddinUrlTests
                          Ctl(Of Button)(part, "cmdPost").PerformClick()
                          Return Ctl(Of Control)(part, "lblStatus").Text
                      End Function
-        Dim no = posted("1250.50").Replace("Post: ", "")
-        Dim dt = SQLCommander.Extract("SELECT ACCNT_CODE, D_C, AMOUNT FROM SALFLDGDEM WHERE JRNAL_NO = " & CInt(no) & " ORDER BY JRNAL_LINE", "", 0)
-        Assert.Equal({"1110 D -1250.5", "4100 C 1250.5"}, dt.Rows.Cast(Of DataRow).Select(Function(r) String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} {2:0.##}", CStr(r(0)).Trim, CStr(r(1)).Trim, r(2))))
+        Assert.Equal({"1110 D -1250.5", "4100 C 1250.5"}, LedgerLines(CInt(posted("1250.50").Replace("Post: ", ""))))
         Assert.Equal("JISNOTBALANCEBYPERIOD", posted("1200"))
         Assert.Equal(0, SQLCommander.GetScalarInteger("SELECT COUNT(*) FROM SALFLDGDEM WHERE TREFERENCE = 'UJI1200'"))
     End Sub
@@ -256,6 +255,45 @@ Public Class AddinUrlTests
         Dim no = CInt(Ctl(Of Control)(part, "lblStatus").Text.Replace("Post: ", ""))
         Dim dt = SQLCommander.Extract("SELECT CLIENT_ID, ACCNT_CODE, D_C FROM velvatix_ARLDGDEM WHERE JRNAL_NO = " & no & " ORDER BY JRNAL_LINE", "", 0)
         Assert.Equal({"UARC1 1210 D", "UARC1 4100 C"}, dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray.Select(Function(v) CStr(v).Trim))))
+    End Sub
+
+    <Fact>
+    Public Sub AllocationRunFromItsScreenPostsTheSourceSplitByTheRatio()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Accounts("AL6000=Overheads", "AL6100=Departments")
+        TestDb.Run("INSERT INTO SSRFMSC (SUN_DB, SUN_TB, KEY_FIELDS, LOOKUP, UPDATED, SUN_DATA) VALUES ('DEM', 'AJD', 'UAL', '', '20250101', '');" &
+                   "INSERT INTO SALFLDGDEM (ACCNT_CODE, PERIOD, JRNAL_NO, JRNAL_LINE, JRNAL_TYPE, AMOUNT, D_C) VALUES ('AL6000', 2025001, 9001, 1, 'UAL', -900, 'D'), ('AL9101', 2025001, 9001, 2, 'UAL', -100, 'D'), ('AL9102', 2025001, 9001, 3, 'UAL', -200, 'D')")
+        LA.JDInfoList.InvalidateCache()
+        Dim src = CO.ALS.NewALS(Key("S"))
+        src.Descriptn = "Overheads"
+        src.MyQD.Filters.getFieldByCode("LA\ACCNT_CODE").FilterFrom = "AL6000"
+        src.MyQD.Filters.getFieldByCode("LA\ACCNT_CODE").FilterTo = "AL6000"
+        src.MyQD.AddSelectedField("LA\JRNAL_TYPE")
+        src.Save()
+        Dim rto = CO.ALR.NewALR(Key("R"))
+        rto.Descriptn = "Head count"
+        rto.RatioOption = "R"
+        rto.MyQD.Filters.getFieldByCode("LA\ACCNT_CODE").FilterFrom = "AL9101"
+        rto.MyQD.Filters.getFieldByCode("LA\ACCNT_CODE").FilterTo = "AL9102"
+        rto.MyQD.AddSelectedField("LA\ACCNT_CODE")
+        rto.Save()
+        Dim tgt = CO.ALT.NewALT(Key("T"))
+        tgt.Descriptn = "To departments" : tgt.AccntCode = "AL6100" : tgt.DC = "D" : tgt.OfsOption = "A" : tgt.OfsAccntCode = "AL6000" : tgt.OfsDC = "R"
+        tgt.Save()
+        Dim ald = CO.ALD.NewALD("UALLOC", "01")
+        ald.Descriptn = "Overheads to departments"
+        ald.Source = src.AlsCode : ald.Ratio = rto.AlrCode : ald.Target = tgt.AltCode
+        ald.Save()
+        LanletecCmd(host, "lanletec://RAL_Batch?id=UALLOC")
+        Dim part = Assert.Single(Parts()).Part
+        Dim batch = DirectCast(part.Data, CO.RAL_Batch)
+        batch.PeriodFrom = "2025001"
+        batch.TransDate = "20250131"
+        Ctl(Of Button)(part, "cmdPreview").PerformClick()
+        Assert.Equal({"AL6100|D|300.00", "AL6000|C|300.00", "AL6100|D|600.00", "AL6000|C|600.00"}, Rows(part, "AccntCode", "D_C", "Amount"))
+        Ctl(Of Button)(part, "btnRefresh").PerformClick()
+        Ctl(Of Button)(part, "cmdRun").PerformClick()
+        Assert.Equal({"AL6100 D -300", "AL6000 C 300", "AL6100 D -600", "AL6000 C 600"}, LedgerLines(CInt(Ctl(Of Control)(part, "lblStatus").Text.Replace("Run: ", ""))))
     End Sub
 
     ''' <summary>A user-defined command saved through its BO: id, sequence, the command text and what more sets.</summary>

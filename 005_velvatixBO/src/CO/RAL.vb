@@ -417,6 +417,23 @@ Namespace CO
                 allocation.Run(pJI, Me._transDate.DBValue.ToString())
             Next
         End Sub
+
+        ''' <summary>The screen's Preview: the journal the batch builds in test mode.</summary>
+        Public Function Preview() As JI
+            Dim pJI As JI = Nothing
+            BuildJI(pJI, True)
+            Return pJI
+        End Function
+
+        ''' <summary>
+        ''' The screen's Run: builds the journal (definitions that hold, post or export do so
+        ''' themselves) and posts the journal left through its own Post; gives its number, else 0.
+        ''' </summary>
+        Public Function Run() As Integer
+            Dim pJI As JI = Nothing
+            BuildJI(pJI, False)
+            Return If(pJI Is Nothing, 0, pJI.Post())
+        End Function
 #End Region
 
 #Region " Validation Rules "

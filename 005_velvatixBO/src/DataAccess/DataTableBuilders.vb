@@ -87,8 +87,18 @@ Partial Public Module DataTableExtensions
         Return BuildHeaders(dt, joinCol, AddressOf PO.RQH.Exists, AddressOf PO.RQH.GetRQH, Function(k, r) PO.RQH.NewRQH(k))
     End Function
 
+    ''' <summary>
+    ''' Columns may also be named as the ledger names them (ACCNT_CODE for AccntCode, as the
+    ''' allocation queries over the ledger give them); a field the table lacks is read as empty.
+    ''' The caller's table is left as it is.
+    ''' </summary>
     <Extension()>
     Public Function Build_JILines(ByVal dt As DataTable, ByVal SuppressValidation As Boolean) As List(Of LA.JILine)
+        dt = dt.Copy
+        For Each n In GetType(LA.JILine).GetProperties.Select(Function(p) p.Name).Concat({"IMPORT_KEY"}).Distinct
+            Dim c = dt.Columns.Cast(Of DataColumn).FirstOrDefault(Function(x) x.ColumnName.Replace("_", "").Equals(n.Replace("_", ""), StringComparison.OrdinalIgnoreCase))
+            If c Is Nothing Then dt.Columns.Add(n) Else c.ColumnName = n
+        Next
         Return dt.Rows.Cast(Of DataRow).Select(Function(r) LA.JILine.GetJILine(r, SuppressValidation)).ToList
     End Function
 
