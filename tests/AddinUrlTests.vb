@@ -265,16 +265,16 @@ Public Class AddinUrlTests
         LA.CNInfoList.InvalidateCache()
         RE.JD.NewJD("UAR").Save()
         RE.JDInfoList.InvalidateCache()
-        Dim link = SheetWithLink(host, "Receivables.xls", "RECEIVABLES", Table("JrnalType ClientId AccntCode Period TransDate Treference D_C Amount ConvCode OtherAmt IMPORT_KEY AgentId PropertyId ContractId " &
-            "ProfInvNo ProfInvDate InvoiceNo InvoiceDate InstallmentNo Descriptn DueDate AssetCode AssetInd AssetSub MemoAmt AnalR0 AnalR1 AnalR2 AnalR3 AnalR4 AnalR5 AnalR6 AnalR7 AnalR8 AnalR9 " &
+        Dim link = SheetWithLink(host, "Receivables.xls", "RECEIVABLES", Table("JrnalType ClientId AccntCode Period TransDate Treference D_C Amount ConvCode OtherAmt Descriptn IMPORT_KEY AgentId PropertyId ContractId " &
+            "ProfInvNo ProfInvDate InvoiceNo InvoiceDate InstallmentNo DueDate AssetCode AssetInd AssetSub MemoAmt AnalR0 AnalR1 AnalR2 AnalR3 AnalR4 AnalR5 AnalR6 AnalR7 AnalR8 AnalR9 " &
             "ExtDesc0 ExtDesc1 ExtDesc2 ExtDesc3 ExtDesc4 ExtDate0 ExtDate1 ExtDate2 ExtDate3 ExtDate4 DocNumber1 DocNumPref1 DocNumber2 DocNumPref2 DocNumber3 DocNumPref3 DocNumber4 DocNumPref4",
-            "UAR UARC1 1210 2025001 20250115 UAR1 D 300 VND 300", "UAR UARC1 4100 2025001 20250115 UAR1 C 300 VND 300"), "lanletec://arji?table=RECEIVABLES")
+            "UAR UARC1 1210 2025001 20250115 UAR1 D 300 VND 300 RentJan", "UAR UARC1 4100 2025001 20250115 UAR1 C 300 VND 300 RentIncome"), "lanletec://arji?table=RECEIVABLES")
         Assert.Empty(Answering(Sub() Assert.True(host.FollowHyperlink(link))))
         Dim part = Assert.Single(Parts()).Part
         Ctl(Of Button)(part, "cmdPost").PerformClick()
         Dim no = CInt(Ctl(Of Control)(part, "lblStatus").Text.Replace("Post: ", ""))
-        Dim dt = SQLCommander.Extract("SELECT CLIENT_ID, ACCNT_CODE, D_C FROM velvatix_ARLDGDEM WHERE JRNAL_NO = " & no & " ORDER BY JRNAL_LINE", "", 0)
-        Assert.Equal({"UARC1 1210 D", "UARC1 4100 C"}, dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray.Select(Function(v) CStr(v).Trim))))
+        Dim dt = SQLCommander.Extract("SELECT CLIENT_ID, ACCNT_CODE, D_C, JRNAL_TYPE, TREFERENCE, DESCRIPTN FROM velvatix_ARLDGDEM WHERE JRNAL_NO = " & no & " ORDER BY JRNAL_LINE", "", 0)
+        Assert.Equal({"UARC1 1210 D UAR UAR1 RentJan", "UARC1 4100 C UAR UAR1 RentIncome"}, dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray.Select(Function(v) CStr(v).Trim))))
     End Sub
 
     <Fact>
