@@ -48,7 +48,7 @@ Public Class Analyser
         Catch ex As Exception
             MessageBox.Show(ex.Message & " " & pTT_VELSARIA.MyQD.BrokenRules())
             Clipboard.Clear()
-            Clipboard.SetText(objE._sqltext)
+            If Not String.IsNullOrEmpty(objE._sqltext) Then Clipboard.SetText(objE._sqltext)
         End Try
 
         Return objE
@@ -79,7 +79,7 @@ Public Class Analyser
             Catch ex As Exception
                 MessageBox.Show(ex.Message & " " & pTT_VELSARIA.MyQD.BrokenRules())
                 Clipboard.Clear()
-                Clipboard.SetText(objE._sqltext)
+                If Not String.IsNullOrEmpty(objE._sqltext) Then Clipboard.SetText(objE._sqltext)
             End Try
         End Using
     End Function
@@ -278,9 +278,10 @@ Public Class Analyser
             End If
         Catch ex As Exception
 
+        Finally
+            ' Restore stay-on-top after the document list or message closes.
+            Me.TopMost = True
         End Try
-        ' Restore stay-on-top after the document list or message closes.
-        Me.TopMost = True
 
     End Sub
     ''' <summary>
