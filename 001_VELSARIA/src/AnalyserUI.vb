@@ -121,8 +121,8 @@ Friend Class AnalyserUI
             End If
             Dim tb As DataTable = velvatix.Helper.SQLCommander.Extract(q, pQD.MyDedicatedConStr, 0)
             Dim rowCount As Integer = tb.Rows.Count
-            _hiddenRows = rowCount - tb.Rows.Count
             cloneQD.DecorateTable(tb)
+            _hiddenRows = rowCount - tb.Rows.Count
             cloneQD.AddFormularColumns(tb)
             Me.GridEX1.DataSource = tb
         Catch ex As Exception
@@ -349,6 +349,8 @@ Friend Class AnalyserUI
 
             End Select
         Catch ex As Exception
+            ConfirmDialog.ShowError(ex)
+            TextLogger.Log(ex)
         End Try
     End Sub
 #End Region
@@ -410,7 +412,8 @@ Friend Class AnalyserUI
             _QD.AddSelectedField(e.Data.GetData(GetType(Global.velvatix.BO.SQLBuilder.Field)))
             Reload()
         Catch ex As Exception
-
+            ConfirmDialog.ShowError(ex)
+            TextLogger.Log(ex)
         End Try
     End Sub
     Private Sub GridEX1_ColumnVisibleChanged(ByVal sender As Object, ByVal e As Janus.Windows.GridEX.ColumnActionEventArgs) Handles GridEX1.ColumnVisibleChanged
@@ -423,6 +426,6 @@ Friend Class AnalyserUI
 
 
     Private Sub CmsGridEx1_MenuItemSelected1(ByVal sender As Object, ByVal cmd As String) Handles CmsGridEx1.MenuItemSelected
-        RouteCommand(cmd)
+        If cmd = "cmnDrillDown" Then CmsGridEx1_MenuItemSelected(sender, cmd) Else RouteCommand(cmd)
     End Sub
 End Class
