@@ -18,7 +18,7 @@ Public Class CommentEditor
                 ' The lookup code is the text up to the first ?, = or &. For example, "NA?a=1&b=2"
                 ' gives l = "NA" and s = "a=1&b=2".
                 Dim l As String = System.Text.RegularExpressions.Regex.Match(v, "^[^\?\=\&]+").Value
-                Dim s As String = System.Text.RegularExpressions.Regex.Match(v, "[^\?]+$").Value
+                Dim s As String = System.Text.RegularExpressions.Regex.Match(v, "(?<=\?)[^\?]+$").Value
                 txtLookup.Text = l
                 txtLinkText.Text = val
                 txtTargetCell.Text = target
