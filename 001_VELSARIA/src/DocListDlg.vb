@@ -117,6 +117,8 @@ Public Class DocListDlg
                 End If
             End If
         Catch ex As Exception
+            TextLogger.Log(ex)
+            ConfirmDialog.Confirm("{0}", ex.Message)
         End Try
         ' This runs even after an error, because the Catch above swallows it.
         Cursor = Cursors.Arrow
