@@ -45,9 +45,10 @@ Public Class ExpressionBuilder
         Using obj As New ExpressionBuilder(dic, ExpressionField.Expression)
             obj._reportedFields = FieldList
             obj.UDOName.Text = ExpressionField.MyCode
+            obj._fieldType = ExpressionField.FType
             Select Case ExpressionField.FType
                 Case "N" : obj.radNumber.Checked = True
-                ' Both "SD" and "SP" open as Date, but saving always writes "SD".
+                ' Both "SD" and "SP" open as Date; saving as Date keeps "SP" and otherwise writes "SD".
                 Case "SD", "SP" : obj.radDateType.Checked = True
                 Case Else : obj.radText.Checked = True
             End Select
@@ -80,7 +81,7 @@ Public Class ExpressionBuilder
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOK.Click
-        If String.IsNullOrEmpty(Me.UDOName.Text) Then
+        If String.IsNullOrWhiteSpace(Me.UDOName.Text) Then
             Me.ErrorProvider1.SetError(Me.UDOName, velvatix.Helper.SatResourceProxy.ResStr("UDONameCannotbeEmpty"))
             Return
         Else
@@ -90,7 +91,7 @@ Public Class ExpressionBuilder
         For Each field As Field In DirectCast(Me.SelectedBindingSource.DataSource, IEnumerable)
             ' Names match ignoring case and surrounding spaces; only listed fields count, so the
             ' field being edited is never a duplicate of itself.
-            If Me.UDOName.Text.Trim().ToUpper() = field.MyCode.ToUpper() Then
+            If Me.UDOName.Text.Trim().ToUpper() = field.MyCode.Trim().ToUpper() Then
                 Me.ErrorProvider1.SetError(Me.UDOName, velvatix.Helper.SatResourceProxy.ResStr("ColumnNameExisted"))
                 Return
             End If
@@ -110,7 +111,7 @@ Public Class ExpressionBuilder
         ElseIf radNumber.Checked Then
             _fieldType = "N"
         ElseIf radDateType.Checked Then
-            _fieldType = "SD"
+            _fieldType = If(_fieldType = "SP", "SP", "SD")
         End If
 
         _f = New Field("", Me.UDOName.Text, "", _fieldType, False)
@@ -148,7 +149,10 @@ Public Class ExpressionBuilder
         Me.ExpressionTextBox.Focus()
         ' The caret follows the pointer during the drag so the Paste in ExpressionTextBox_DragDrop
         ' inserts at the drop point rather than at the end.
-        Me.ExpressionTextBox.SelectionStart = Math.Max(Me.ExpressionTextBox.GetCharIndexFromPosition(Me.ExpressionTextBox.PointToClient(New Point(e.X, e.Y))) + 1, 0)
+        Dim pt As Point = Me.ExpressionTextBox.TextBox.PointToClient(New Point(e.X, e.Y))
+        Dim idx As Integer = Me.ExpressionTextBox.TextBox.GetCharIndexFromPosition(pt)
+        If idx >= 0 AndAlso pt.X > Me.ExpressionTextBox.TextBox.GetPositionFromCharIndex(idx).X Then idx += 1
+        Me.ExpressionTextBox.SelectionStart = Math.Max(idx, 0)
         Me.ExpressionTextBox.SelectionLength = 0
         Me.Expression.Values.Description = CStr(Me.ExpressionTextBox.SelectionStart)
     End Sub
