@@ -18,7 +18,7 @@ Public Module Extensions
             Dim addressCapture As String = System.Text.RegularExpressions.Regex.Match(address, ".+(?<=!)").Value
             Return CInt(addressCapture)
         Else
-            Return CInt(String.Empty)
+            Return 0
         End If
     End Function
 End Module
