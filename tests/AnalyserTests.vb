@@ -138,7 +138,7 @@ Public Class AnalyserTests
 
     <Fact>
     Public Sub PrintWritesTheGridAsAnHtmlFile()
-        TestDb.Accounts("AX-100=Cash", "AX-200=Bank")
+        TestDb.Accounts("AX-100=Cash", "AX-150=R&D", "AX-200=Bank")
         Dim host As ExcelHost.Host = Nothing
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "velvatix-ax-" & Guid.NewGuid.ToString("N") & ".htm")
         Using frm = Analyse(host, Formula("AX-100", "AX-200", "ACCNT_CODE", "ACCNT_NAME"))
@@ -150,6 +150,8 @@ Public Class AnalyserTests
         End Using
         Dim html = IO.File.ReadAllText(file)
         Assert.Matches("AX-100[\s\S]*Cash[\s\S]*AX-200[\s\S]*Bank", html)
+        ' Cell text is written as HTML text.
+        Assert.Contains(">R&amp;D</TD>", html)
         IO.File.Delete(file)
     End Sub
 

@@ -64,11 +64,12 @@ Public Class GridEXExporter
             Case Janus.Windows.GridEX.CellLayoutMode.ColumnSetLayout
                 BuildColumnSetLayout(_RName, _GridEx.RootTable, HTMLStream, _SelectionOnly, _headerHtml)
         End Select
-        ' A write failure only shows its message. The launch step below still runs.
+        ' A write failure shows its message and ends the export before the launch step.
         Try
             My.Computer.FileSystem.WriteAllText(OutputFile, HTMLStream.ToString, False)
         Catch ex As Exception
             MessageBox.Show(ex.Message)
+            Exit Sub
         End Try
 
         If LaunchBrowser Then
@@ -260,7 +261,7 @@ Public Class GridEXExporter
                                 End If
                             Next
                             HTMLStream.Append(GetGroupStyle(row.Group, "&nbsp;", True, True, 1).HTMLOutput)
-                            HTMLStream.Append(GetGroupStyle(row.Group, row.Group.HeaderCaption + ": " + row.GroupCaption, , , row.Table.Groups.Count - row.Group.Index + VisibleColumnCount).HTMLOutput)
+                            HTMLStream.Append(GetGroupStyle(row.Group, row.Group.HeaderCaption + ": " + row.GroupCaption, , , row.Table.Groups.Count - row.Group.Index - 1 + VisibleColumnCount).HTMLOutput)
                             HTMLStream.Append(CloseRow)
                         Case RowType.Record
                             HTMLStream.Append(OpenRow)
@@ -505,8 +506,8 @@ Public Class GridEXExporter
                                         If colset.Visible And colset.Position >= 0 Then
                                             For ir = 0 To colset.ColumnCount - 1
                                                 col = colset(r, ir)
-                                                cell = row.Cells(col)
-                                                If ir = 0 OrElse col IsNot colset(r, ir - 1) Then
+                                                If Not IsNothing(col) Then cell = row.Cells(col)
+                                                If Not IsNothing(col) AndAlso (ir = 0 OrElse col IsNot colset(r, ir - 1)) Then
                                                     If r = 0 OrElse col IsNot colset(r - 1, ir) Then
                                                         ' The bottom border is drawn only when the column
                                                         ' ends above the last set row. For example, with 3
@@ -534,8 +535,8 @@ Public Class GridEXExporter
                                         If colset.Visible And colset.Position >= 0 Then
                                             For ir = 0 To colset.ColumnCount - 1
                                                 col = colset(r, ir)
-                                                cell = row.Cells(col)
-                                                If ir = 0 OrElse col IsNot colset(r, ir - 1) Then
+                                                If Not IsNothing(col) Then cell = row.Cells(col)
+                                                If Not IsNothing(col) AndAlso (ir = 0 OrElse col IsNot colset(r, ir - 1)) Then
                                                     If r = 0 OrElse col IsNot colset(r - 1, ir) Then
                                                         HTMLStream.Append(GetTotalStyle(cell, FirstColumn).HTMLOutput())
                                                         FirstColumn = False
@@ -596,7 +597,11 @@ Public Class GridEXExporter
                 Next
                 str += Chr(34)
             End If
-            str += ">" + Me.InnerText + "</TD>" + vbCrLf
+            If Me.InnerText = "&nbsp;" Then
+                str += ">&nbsp;</TD>" + vbCrLf
+            Else
+                str += ">" + System.Web.HttpUtility.HtmlEncode(Me.InnerText) + "</TD>" + vbCrLf
+            End If
             Return str
         End Function
     End Class
@@ -783,7 +788,7 @@ Public Class GridEXExporter
             If cell.Row.Table.RowHeight > -1 Then .Height = cell.Row.Table.RowHeight
             .ColSpan = IIf(cell.Column.ColSpan = -1, 1, cell.Column.ColSpan) + IIf(FirstColumn, cell.Column.Table.Groups.Count, 0)
             .RowSpan = IIf(cell.Column.RowSpan = -1, 1, cell.Column.RowSpan)
-            .NoWrap = cell.Column.WordWrap
+            .NoWrap = Not cell.Column.WordWrap
         End With
         Return TC
     End Function
@@ -906,8 +911,8 @@ Public Class GridEXExporter
         Dim ConditionStyle As GridEXFormatStyle = Nothing
         For Each fc As Object In cell.Row.Table.FormatConditions
             Dim condition As GridEXFormatCondition = CType(fc, GridEXFormatCondition)
-            If Not IsNothing(condition.TargetColumn) And isPreviewRow Then Exit For
-            If Not IsNothing(condition.TargetColumn) AndAlso (cell.Column IsNot condition.TargetColumn) Then Exit For
+            If Not IsNothing(condition.TargetColumn) And isPreviewRow Then Continue For
+            If Not IsNothing(condition.TargetColumn) AndAlso (cell.Column IsNot condition.TargetColumn) Then Continue For
             ' The tested value comes from the condition's own column, which may differ from the
             ' cell being styled.
             Dim valuecell As GridEXCell = cell.Row.Cells(condition.Column.Key)
@@ -1028,9 +1033,9 @@ Public Class GridEXExporter
         ' Catch handles this.
         Dim rKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(ClassName + "\\shell\\open\\command", False)
         Dim vTempString As String = CType(rKey.GetValue(""), String)
+        rKey.Close()
         ' "%1" is removed so that the caller can append the quoted file path itself.
         vTempString = vTempString.Replace("%1", "")
-        rKey.Close()
         Return vTempString
     End Function
 
