@@ -446,14 +446,14 @@ Public Module GridExDecor
         For Each col As Janus.Windows.GridEX.GridEXColumn In Gridex1.RootTable.Columns
             col.HideWhenGrouped = Janus.Windows.GridEX.InheritableBoolean.False
             ' Only columns whose format is "c" are touched. In the checks below, the first pattern
-            ' that matches wins, so a key matching both patterns gets strFormatAmount1.
+            ' that matches wins, so a key matching both patterns gets strFormatAmount2.
             If col.FormatString = "c" Then
-                If col.Key.MatchesRegExp("AMOUNT|BASE_AMOUNT|BaseAmount", True) Then
-                    col.FormatString = strFormatAmount1
-                    col.TotalFormatString = strFormatAmount1
-                ElseIf col.Key.MatchesRegExp("OTHER_AMT|OtherAmount", True) Then
+                If col.Key.MatchesRegExp("OTHER_AMT|OtherAmount", True) Then
                     col.FormatString = strFormatAmount2
                     col.TotalFormatString = strFormatAmount2
+                ElseIf col.Key.MatchesRegExp("AMOUNT|BASE_AMOUNT|BaseAmount", True) Then
+                    col.FormatString = strFormatAmount1
+                    col.TotalFormatString = strFormatAmount1
                 Else
                     col.FormatString = strFormatBusAmount
                     col.TotalFormatString = strFormatBusAmount
@@ -478,12 +478,12 @@ Public Module GridExDecor
             ' Picks columns by data type rather than by a "c" format. Otherwise this repeats the
             ' rules of DecorateCurrencyColumnFormat.
             If col.DataTypeCode = TypeCode.Double OrElse col.DataTypeCode = TypeCode.Decimal Then
-                If col.Key.MatchesRegExp("AMOUNT|BASE_AMOUNT|BaseAmount", True) Then
-                    col.FormatString = strFormatAmount1
-                    col.TotalFormatString = strFormatAmount1
-                ElseIf col.Key.MatchesRegExp("OTHER_AMT|OtherAmount", True) Then
+                If col.Key.MatchesRegExp("OTHER_AMT|OtherAmount", True) Then
                     col.FormatString = strFormatAmount2
                     col.TotalFormatString = strFormatAmount2
+                ElseIf col.Key.MatchesRegExp("AMOUNT|BASE_AMOUNT|BaseAmount", True) Then
+                    col.FormatString = strFormatAmount1
+                    col.TotalFormatString = strFormatAmount1
                 Else
                     col.FormatString = strFormatBusAmount
                     col.TotalFormatString = strFormatBusAmount
