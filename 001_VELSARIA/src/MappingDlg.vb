@@ -13,7 +13,7 @@ Public Class MappingDlg
         Me.QueryLink2.LinkSource = linkSource
 
         Me.TopMost = True
-        Me.Opacity = 90
+        Me.Opacity = 0.9
         ' The panel goes through a Control-typed local, and whatever Localize leaves there is
         ' assigned back to KryptonPanel1.
         Dim kpnl As Control = Me.KryptonPanel1
@@ -72,7 +72,7 @@ Public Class MappingDlg
         ' the whole text.
         Dim sheetName As String = Regex.Match(CurrentAddress, ".+(?=\!)").Value.Trim
         Dim cellAddress As String = Regex.Replace(CurrentAddress, ".+(?<=\!)", String.Empty)
-        If Not Regex.IsMatch(cellAddress, "[\$]{0,1}[A-Za-z]{1,3}[\$]{0,1}[0-9]{1,5}") Then Return cellAddress
+        If Not Regex.IsMatch(cellAddress, "[\$]{0,1}[A-Za-z]{1,3}[\$]{0,1}[0-9]{1,5}") Then Return CurrentAddress
         ' The lookbehind rejects a column preceded by "$" or another letter, so "$B7" and "$AB7"
         ' are not taken as relative.
         Dim normalAddressStatus As String = "(?<![\$A-Za-z])[A-Za-z]{1,3}[0-9]{1,5}"
