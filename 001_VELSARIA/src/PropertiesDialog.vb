@@ -16,6 +16,7 @@ Public Class PropertiesDialog
         ' Starts collapsed so only the top-level categories appear.
         dlg.PropertyGrid1.CollapseAllGridItems()
         dlg.ShowDialog()
+        dlg.Dispose()
     End Sub
 
 End Class
