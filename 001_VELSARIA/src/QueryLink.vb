@@ -205,7 +205,7 @@ Public Class QueryLink
                                     Exit For
                                 End If
                             Next
-                        ElseIf CType(Me._linkSource, IList).Count > 0 AndAlso TypeOf Me._linkSource(0) Is IInfo Then
+                        ElseIf CType(Me._linkSource, IList).Count > 0 AndAlso TypeOf CType(Me._linkSource, IList)(0) Is IInfo Then
                             For Each _item As IInfo In Me._linkSource
                                 If _item.Code.Equals(theItem.TrimEnd) Then
                                     theText = _item.Description
@@ -226,6 +226,11 @@ Public Class QueryLink
                 ' Opens the value selector. The returned value replaces the text, and a changed
                 ' text refreshes the description through TextChanged.
                 Case "Query"
+                    ' No selection for a missing, read-only or disabled text box.
+                    If LinkTextBox Is Nothing Then Exit Sub
+                    If Me._linkTextBox.ReadOnly Then Exit Sub
+                    If Not Me._linkTextBox.Enabled Then Exit Sub
+
                     'set parent form top most to false 
                     'so the value selector may show above parent form
                     Dim formTopmost As Control = Me.TopLevelControl
@@ -235,10 +240,6 @@ Public Class QueryLink
                         CType(formTopmost, MappingDlg).TopMost = False
                     End If
 
-                    ' No selection for a missing, read-only or disabled text box.
-                    If LinkTextBox Is Nothing Then Exit Sub
-                    If Me._linkTextBox.ReadOnly Then Exit Sub
-                    If Not Me._linkTextBox.Enabled Then Exit Sub
                     If Not Me._linkSource Is Nothing Then
                         ' A runtime list gets the current text as its starting value; a source
                         ' code lookup starts empty.
