@@ -140,6 +140,12 @@ Public Class AddinEventTests
                                End Sub, Sub() Assert.True(host.DoubleClick("A14"))))
         Assert.Equal("T/ACCNT_CODE", opened)
         Assert.Equal("ACCNT_CODE->ACCNT_CODE;ACCNT_NAME->ACCNT_NAME", config.Range("C14").Value)
+        ' Double-click again: the first pair is cleared, so only the second one is written.
+        Assert.Empty(Answering(Sub(f)
+                                   Ctl(Of ComboBox)(f, "txtM1").Text = ""
+                                   Ctl(Of Button)(f, "btnOK").PerformClick()
+                               End Sub, Sub() Assert.True(host.DoubleClick("A14"))))
+        Assert.Equal("ACCNT_NAME->ACCNT_NAME", config.Range("C14").Value)
     End Sub
 
     <Fact>

@@ -49,6 +49,7 @@ Public Class RelationshipDlg
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
         _rel = String.Format("{0}->{1}", txtMaster.Text.Trim(), txtDetail.Text.Trim())
+        _rel_fields = String.Empty
         ' A pair is written only when both of its sides are set.
         If (Not String.IsNullOrEmpty(txtM1.Text) AndAlso Not String.IsNullOrEmpty(txtD1.Text)) Then
             _rel_fields = String.Format("{0}->{1}", txtM1.Text.Trim(), txtD1.Text.Trim())
@@ -62,6 +63,7 @@ Public Class RelationshipDlg
         If (Not String.IsNullOrEmpty(txtM4.Text) AndAlso Not String.IsNullOrEmpty(txtD4.Text)) Then
             _rel_fields &= ";" & String.Format("{0}->{1}", txtM4.Text.Trim(), txtD4.Text.Trim())
         End If
+        _rel_fields = _rel_fields.TrimStart(";"c)
         Me.DialogResult = DialogResult.OK
     End Sub
 
