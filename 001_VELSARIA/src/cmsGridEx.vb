@@ -284,7 +284,7 @@ Public Class cmsGridEx
             End Using
 
         Catch ex As Exception
-
+            TextLogger.Log(ex)
         End Try
 
     End Sub
