@@ -57,13 +57,14 @@ Public Class FolderLink
             Catch ex As Exception
             End Try
         Else
-            Dim bro As New System.Windows.Forms.FolderBrowserDialog
-            ' The dialog opens at the path already typed in the box.
-            bro.SelectedPath = Me.FolderTextBox.Text
-            bro.ShowNewFolderButton = True
+            Using bro As New System.Windows.Forms.FolderBrowserDialog
+                ' The dialog opens at the path already typed in the box.
+                bro.SelectedPath = Me.FolderTextBox.Text
+                bro.ShowNewFolderButton = True
 
-            ' Cancel leaves the text unchanged; focus goes back to the box either way.
-            If bro.ShowDialog = Windows.Forms.DialogResult.OK Then Me.FolderTextBox.Text = bro.SelectedPath
+                ' Cancel leaves the text unchanged; focus goes back to the box either way.
+                If bro.ShowDialog = Windows.Forms.DialogResult.OK Then Me.FolderTextBox.Text = bro.SelectedPath
+            End Using
             Me.FolderTextBox.Focus()
         End If
     End Sub
