@@ -129,12 +129,15 @@ Friend Class velvatixIdentity
     End If
     Dim directoryEntry As DirectoryEntry = New DirectoryEntry(path, user, pass, AuthenticationTypes.ServerBind)
     Try
-      Dim ds As DirectorySearcher = New DirectorySearcher(directoryEntry)
-      Dim SearchResults = ds.FindOne
-      pDirectoryEntry = SearchResults
-      Return SearchResults IsNot Nothing
+      Using ds As DirectorySearcher = New DirectorySearcher(directoryEntry)
+        Dim SearchResults = ds.FindOne
+        pDirectoryEntry = SearchResults
+        Return SearchResults IsNot Nothing
+      End Using
     Catch ex As Exception
       Return False
+    Finally
+      directoryEntry.Dispose()
     End Try
 
   End Function
@@ -150,8 +153,6 @@ Friend Class velvatixIdentity
       End If
     End If
 
-    Dim domain_name As String = String.Concat(domain, "\", username)
-    Dim directoryEntry As DirectoryEntry = New DirectoryEntry(_path, domain_name, password)
     Dim result As SearchResult = Nothing
 
     If AuthenticateUserAD(domain, username, password, _path, result) Then
@@ -172,9 +173,9 @@ Friend Class velvatixIdentity
       End If
 
       If properties.Contains("UserName") Then
-        py._Name = StrUtilities.Nz(result.GetDirectoryEntry.Properties("UserName").Value, Regex.Match(username, "(?<=cn\=)[^,]+").Value)
+        py._Name = StrUtilities.Nz(result.GetDirectoryEntry.Properties("UserName").Value, Regex.Match(username, "[^\\]+", RegexOptions.RightToLeft).Value)
       Else
-        py._Name = Regex.Match(username, "(?<=cn\=)[^,]+").Value
+        py._Name = Regex.Match(username, "[^\\]+", RegexOptions.RightToLeft).Value
       End If
 
       If properties.Contains("EmployeeCode") Then
@@ -205,11 +206,12 @@ Friend Class velvatixIdentity
       'Bind to the native AdsObject to force authentication.
       Dim obj As Object = entry.NativeObject
 
-      Dim search As DirectorySearcher = New DirectorySearcher(entry)
+      Using search As DirectorySearcher = New DirectorySearcher(entry)
 
-      search.Filter = "(SAMAccountName=" & EscapeLdapFilterValue(username) & ")"
-      search.PropertiesToLoad.Add("cn")
-      pDirectoryEntry = search.FindOne()
+        search.Filter = "(SAMAccountName=" & EscapeLdapFilterValue(username) & ")"
+        search.PropertiesToLoad.Add("cn")
+        pDirectoryEntry = search.FindOne()
+      End Using
 
       If (pDirectoryEntry Is Nothing) Then
 
@@ -218,6 +220,8 @@ Friend Class velvatixIdentity
 
     Catch ex As Exception
       Throw New Exception("Error authenticating user. " & ex.Message)
+    Finally
+      entry.Dispose()
     End Try
 
     Return True
