@@ -158,7 +158,7 @@ Partial Public Class AddinModule
             End If
         ElseIf cmd.MatchesRegExp("^arji$", True) Then
             If doRefresh Then
-                SendCmd(New velvatixCmdArgs With {._shortCut = "ARJI", ._bo = obj}, AddressOf RefreshUICallBack)
+                SendCmd(New velvatixCmdArgs With {._shortCut = "ARJIUI", ._bo = obj}, AddressOf RefreshUICallBack)
             Else
                 SendCmd(New velvatixCmdArgs With {._shortCut = "ARJIUI", ._bo = obj})
             End If
