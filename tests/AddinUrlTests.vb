@@ -343,6 +343,10 @@ Public Class AddinUrlTests
         Assert.Equal("1 records of type velvatix.BO.CATEGORY has been imported", host.Application.StatusBar)
         Dim back = CATEGORY.GetCATEGORY("UCAT1")
         Assert.Equal({"From the link", "Set by command", "8"}, {back.Descriptn, back.Header, back.Len})
+        ' A value naming the first and the tenth parameter gets each one's value.
+        Command("UUPDT", "", "lanletec://Update?velvatix.BO.CATEGORY&LookupCategory=[P1]&Descriptn=P1 P10&Header=Set by command&Len=8&show=N")
+        LanletecCmd(host, "lanletec://RunCmd?c=UUPDT&P1=UCAT3&P10=tenth")
+        Assert.Equal("UCAT3 tenth", CATEGORY.GetCATEGORY("UCAT3").Descriptn)
         LanletecCmd(host, "lanletec://RunCmd?c=UUPDS&P1=UCAT2&P2=Suspended")
         Assert.Equal("Selected command is suspended", host.Application.StatusBar)
         LanletecCmd(host, "lanletec://RunCmd?c=UUPDC&P1=UCAT2&P2=Closed")

@@ -49,19 +49,23 @@ Partial Public Class AddinModule
                 Dim c As New DataColumn(pair.Key, GetType(String))
                 If Dic.ContainsKey(param) Then
                     c.DefaultValue = Dic(param)
-                ElseIf Dic.ContainsKey(param.ToLower) Then
-                    c.DefaultValue = Dic(param.ToLower)
+                ElseIf Dic.ContainsKey(param.ToUpper) Then
+                    c.DefaultValue = Dic(param.ToUpper)
                 End If
                 data1.Columns.Add(c)
             ElseIf pair.Value.MatchesRegExp("P10|P[0-9]", True) Then
                 Dim matchs As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(pair.Value, "P10|P[0-9]")
                 Dim c As New DataColumn(pair.Key, GetType(String))
                 Dim defaultValue As String = pair.Value
-                For Each match As System.Text.RegularExpressions.Match In matchs
+                Dim replaced As Boolean = False
+                For i As Integer = matchs.Count - 1 To 0 Step -1
+                    Dim match As System.Text.RegularExpressions.Match = matchs(i)
                     If Dic.ContainsKey(match.Value.ToUpper) Then
-                        defaultValue = defaultValue.Replace(match.Value.ToUpper, Dic(match.Value.ToUpper)).Trim
+                        defaultValue = defaultValue.Remove(match.Index, match.Length).Insert(match.Index, Dic(match.Value.ToUpper))
+                        replaced = True
                     End If
                 Next
+                If replaced Then defaultValue = defaultValue.Trim
                 c.DefaultValue = defaultValue
                 data1.Columns.Add(c)
             Else
@@ -102,12 +106,13 @@ Partial Public Class AddinModule
         Next
         ' ''Xoa duoc dau bang phia truoc Parameters. Vd [=P10]
         matchs = System.Text.RegularExpressions.Regex.Matches(query, "(?<=\=)[Pp]10|(?<=\=)[Pp][0-9]")
-        For Each match As System.Text.RegularExpressions.Match In matchs
+        For i As Integer = matchs.Count - 1 To 0 Step -1
+            Dim match As System.Text.RegularExpressions.Match = matchs(i)
             Dim param As String = match.Value
             If Dic.ContainsKey(param) Then
-                query = query.Replace("=" & param, "=" & Dic(param))
+                query = query.Remove(match.Index, match.Length).Insert(match.Index, Dic(param))
             ElseIf Dic.ContainsKey(param.ToUpper) Then
-                query = query.Replace("=" & param, "=" & Dic(param.ToUpper))
+                query = query.Remove(match.Index, match.Length).Insert(match.Index, Dic(param.ToUpper))
             End If
         Next
         Dim params1 As New Dictionary(Of String, String)

@@ -728,9 +728,15 @@ Partial Public Class NonUIActionRunner
                 coll = Regex.Matches(value, "P10|P[0-9]")
                 Dim dc As New DataColumn(kv.Key, GetType(String))
                 Dim v As String = value
-                For Each m As Match In coll
-                    If ExtraData.ContainsKey(m.Value.ToUpper) Then v = v.Replace(m.Value.ToUpper, ExtraData(m.Value.ToUpper)).Trim
+                Dim replaced As Boolean = False
+                For i As Integer = coll.Count - 1 To 0 Step -1
+                    Dim m As Match = coll(i)
+                    If ExtraData.ContainsKey(m.Value.ToUpper) Then
+                        v = v.Remove(m.Index, m.Length).Insert(m.Index, ExtraData(m.Value.ToUpper))
+                        replaced = True
+                    End If
                 Next
+                If replaced Then v = v.Trim
                 dc.DefaultValue = v
                 dt.Columns.Add(dc)
             Else
