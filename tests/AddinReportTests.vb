@@ -121,8 +121,10 @@ Public Class AddinReportTests
         Dim sheet = host.Application.ActiveSheet
         ' List: the list definition in the comment of A5 is extracted below it.
         sheet.Range("A5").AddComment("=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F=LIST100,T=LIST199,K=CA\ACCNT_CODE,E=,O=CA\ACCNT_CODE,E=,O=CA\ACCNT_NAME,"",A5)")
+        sheet.Range("A20").Value = "Kept" ' unrelated data further down, first use: only the cell below is cleared
         api.List("A5")
         Assert.Equal({"LIST100", "Listed", "LIST150", "Listed too", Nothing}, {CStr(sheet.Range("A7").Value)?.Trim, sheet.Range("B7").Value, CStr(sheet.Range("A8").Value)?.Trim, sheet.Range("B8").Value, sheet.Range("A9").Value})
+        Assert.Equal("Kept", sheet.Range("A20").Value)
         ' Recal: the range is recalculated in manual mode.
         host.Application.Calculation = Excel.XlCalculation.xlCalculationManual
         sheet.Range("A1").Value = 7

@@ -460,8 +460,12 @@ Partial Public Class AddinModule
 
         ' Retry is the signal from the analyser to build a pivot from its table.
         If form.DialogResult = System.Windows.Forms.DialogResult.Retry Then
-            Dim range = FillRaw(form.dt, "A1")
-            CreatePivot(range)
+            Try
+                Dim range = FillRaw(form.dt, "A1")
+                CreatePivot(range)
+            Catch ex As Exception
+                VELSARIA.ConfirmDialog.ShowError(ex)
+            End Try
 
         End If
 

@@ -53,9 +53,11 @@ Partial Public Class AddinModule
             ' A1:C11.
             Rng = sh.Range(sh.Cells(rngH.Row, rngH.Column), sh.Cells(rngH.Row + r, rngH.Column + c - 1))
         Catch ex As Exception
-            ' On failure only the fill cell is returned, and the added sheet stays in the
-            ' workbook.
-            Rng = rngH
+            ' On failure the added sheet is removed and the error is passed on.
+            ExcelApp.DisplayAlerts = False
+            sh.Delete()
+            ExcelApp.DisplayAlerts = True
+            Throw
         End Try
 
         Return Rng
@@ -66,13 +68,13 @@ Partial Public Class AddinModule
             Dim pc As Excel.PivotCache
             Dim wb As Excel.Workbook = ExcelApp.ActiveWorkbook
             ' The source is passed as "Sheet!address" text. Any error in building the cache or the
-            ' wizard is swallowed, so nothing is reported.
+            ' wizard is shown to the user.
             pc = wb.PivotCaches.Add(Excel.XlPivotTableSourceType.xlDatabase, r.Worksheet.Name & "!" & r.Address)
 
             pc.CreatePivotTable("").PivotTableWizard()
 
         Catch ex As Exception
-
+            VELSARIA.ConfirmDialog.ShowError(ex)
         End Try
 
     End Sub
@@ -206,6 +208,8 @@ Partial Public Class AddinModule
                     ' elsewhere are logged and shown on the status bar.
                     VELSARIA.ConfirmDialog.ShowError(ex)
                     Exit Sub
+                Finally
+                    ExcelApp.Cursor = Excel.XlMousePointer.xlDefault
                 End Try
 
                 RunURLCommand(Cmd, Arg, String.Empty, dtA)
@@ -262,10 +266,12 @@ Partial Public Class AddinModule
                     Dim k As Excel.Range
 
                     ' The block cleared starts one row below the definition. It extends right to
-                    ' the end of the filled run, then down, so rows left from a longer earlier
-                    ' list go before refilling.
-                    k = ExcelApp.Range(offset, offset.End(Excel.XlDirection.xlToRight))
-                    Dim k1 As Excel.Range = ExcelApp.Range(k, k.End(Excel.XlDirection.xlDown))
+                    ' the end of the filled run, then down, only where the adjacent cell is filled,
+                    ' so rows left from a longer earlier list go before refilling.
+                    k = offset
+                    If ExcelApp.WorksheetFunction.CountA(offset.Offset(0, 1)) > 0 Then k = ExcelApp.Range(offset, offset.End(Excel.XlDirection.xlToRight))
+                    Dim k1 As Excel.Range = k
+                    If ExcelApp.WorksheetFunction.CountA(offset.Offset(1, 0)) > 0 Then k1 = ExcelApp.Range(k, k.End(Excel.XlDirection.xlDown))
                     k1.ClearContents()
                     dtV = velsariaA.Extract()
                     FillDataTable(dtV, offset.Worksheet, offset.AddressLocal, True)
@@ -285,9 +291,10 @@ Partial Public Class AddinModule
             Dim rng As Excel.Range = ExcelApp.Range(range)
             rng.Calculate()
             SendMsg("Range recalculated")
-            ExcelApp.Cursor = Excel.XlMousePointer.xlDefault
         Catch ex As Exception
             SendMsg(ex.Message)
+        Finally
+            ExcelApp.Cursor = Excel.XlMousePointer.xlDefault
         End Try
 
     End Sub

@@ -335,11 +335,13 @@ Partial Public Class AddinModule
             Dim DataRange As Excel.Range
             Try
                 ' The cleared block runs down from the first data cell through the contiguous
-                ' filled cells, then right to the end of the contiguous columns. ClearContents
-                ' removes values but keeps formats. A failure is only logged, and extraction
-                ' continues.
-                SelectedCells = ExcelApp.Range(TopCell, TopCell.End(Excel.XlDirection.xlDown))
-                DataRange = ExcelApp.Range(SelectedCells, SelectedCells.End(Excel.XlDirection.xlToRight))
+                ' filled cells, then right to the end of the contiguous columns, only where the
+                ' adjacent cell is filled. ClearContents removes values but keeps formats. A
+                ' failure is only logged, and extraction continues.
+                SelectedCells = TopCell
+                If ExcelApp.WorksheetFunction.CountA(TopCell.Offset(1, 0)) > 0 Then SelectedCells = ExcelApp.Range(TopCell, TopCell.End(Excel.XlDirection.xlDown))
+                DataRange = SelectedCells
+                If ExcelApp.WorksheetFunction.CountA(TopCell.Offset(0, 1)) > 0 Then DataRange = ExcelApp.Range(SelectedCells, SelectedCells.End(Excel.XlDirection.xlToRight))
                 DataRange.ClearContents()
             Catch ex As Exception
                 TextLogger.Log(ex)

@@ -64,6 +64,8 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Text shown in the status bar; False gives it back to Excel.</summary>
         Public Property StatusBar As Object = False
         Public Property ScreenUpdating As Boolean = True
+        Public Property DisplayAlerts As Boolean = True
+        Public ReadOnly Property WorksheetFunction As New WorksheetFunction
 
         ''' <summary>The cell whose formula is being calculated.</summary>
         Public ReadOnly Property Caller As Object
@@ -296,6 +298,14 @@ Namespace Microsoft.Office.Interop.Excel
             _name = System.IO.Path.GetFileName(_path)
             Save()
         End Sub
+    End Class
+
+    ''' <summary>Excel's worksheet functions that the add-in calls.</summary>
+    Public Class WorksheetFunction
+        ''' <summary>The number of filled cells in the ranges.</summary>
+        Public Function CountA(ParamArray args As Object()) As Double
+            Return args.OfType(Of Range)().Sum(Function(r) r.Worksheet.CellsIn(r).Where(Function(c) c.Formula IsNot Nothing OrElse Not IsNothing(c.Value) AndAlso CStr(c.Value) <> "").Count())
+        End Function
     End Class
 
     ''' <summary>The sheets of a workbook (Workbook.Sheets and Workbook.Worksheets).</summary>

@@ -65,6 +65,12 @@ Namespace Microsoft.Office.Interop.Excel
             Book.App.Workbooks.Active = Book
         End Sub
 
+        ''' <summary>Removes the sheet from its workbook.</summary>
+        Public Sub Delete()
+            Book.Worksheets.List.Remove(Me)
+            If Book.ActiveSheet Is Me Then Book.ActiveSheet = Book.Worksheets.List.FirstOrDefault()
+        End Sub
+
         Public Sub Calculate()
             If EnableCalculation Then Cells.Calculate()
         End Sub
