@@ -68,16 +68,28 @@ Public Class ALOGInfo
         ' The pattern yields the text before the first colon and the text after each colon, so
         ' "A:B:C:D" gives four tokens. Fewer than four tokens throws on Tokens(3), and any
         ' extra colon shifts the fields.
-        Dim Tokens As MatchCollection = Regex.Matches(IDObject.ToString,
-                                                "(?<=[\:])[^\:]*|^[^\:]*")
-        'Tokens(0),Tokens(1) , etc.
+        Dim Source As String
+        Dim TimeStamp As Date
+        Dim DataKey As String
+        Dim [Operator] As String
+        Dim Other As ALOGInfo = TryCast(IDObject, ALOGInfo)
+        If Other IsNot Nothing Then
+            Source = Other._source.Trim
+            TimeStamp = Other._timeStamp
+            DataKey = Other._dataKey.Trim
+            [Operator] = Other._operator.Trim
+        Else
+            Dim Tokens As MatchCollection = Regex.Matches(IDObject.ToString,
+                                                    "(?<=[\:])[^\:]*|^[^\:]*")
+            'Tokens(0),Tokens(1) , etc.
 
-        Dim Source As String = Tokens(0).Value.Trim
-        ' CDate parses with the current culture, so the token must be in a date format that
-        ' culture accepts.
-        Dim TimeStamp As Date = CDate(Tokens(1).Value)
-        Dim DataKey As String = Tokens(2).Value.Trim
-        Dim [Operator] As String = Tokens(3).Value.Trim
+            Source = Tokens(0).Value.Trim
+            ' CDate parses with the current culture, so the token must be in a date format that
+            ' culture accepts.
+            TimeStamp = CDate(Tokens(1).Value)
+            DataKey = Tokens(2).Value.Trim
+            [Operator] = Tokens(3).Value.Trim
+        End If
 
         'Default Compare => Value of properties
 
