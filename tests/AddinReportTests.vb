@@ -44,6 +44,13 @@ Public Class AddinReportTests
         ' Row 1 of <#Config> stays empty; the variable Title in P10:Q10 is on its last used row.
         host.Application.Range("Report!A1").Value = "<#Title>"
         host.Application.Range("'<#Config>'!P10:Q10").Value = {"Title", "Accounts"}
+        ' The user table A is the audit log of a category, whose entry is stored as plain XML.
+        Dim audited = velvatix.BO.CATEGORY.NewCATEGORY("RTAUD")
+        audited.Descriptn = "Audited"
+        velvatix.BO.ALOG.Log(audited, "Create")
+        host.Application.Range("Report!A6:B6").Value = {"<#A.Activity>", "<#A.Descriptn>"}
+        host.Application.Range("Report!A6:B6").Name = "__A__"
+        host.Application.Range("'<#Config>'!A11:B11").Value = {"A", "USER TABLE(Audit;velvatix.BO.CATEGORY;RTAUD)"}
         Dim messages = Answering(Sub() Assert.True(host.Click("Run")))
         Assert.Empty(messages)
         Dim report = host.Application.ActiveWorkbook
@@ -52,6 +59,7 @@ Public Class AddinReportTests
         Assert.Equal({"Report"}, report.Worksheets.Cast(Of Excel.Worksheet).Select(Function(s) s.Name))
         Assert.Equal("Accounts", sheet.Range("A1").Value)
         Assert.Equal({"RT100", "First", "RT200", "Second", Nothing}, {sheet.Range("A2").Value, sheet.Range("B2").Value, sheet.Range("A3").Value, sheet.Range("B3").Value, sheet.Range("A4").Value})
+        Assert.Equal({"Create", "Audited"}, {sheet.Range("A7").Value, sheet.Range("B7").Value})
     End Sub
 
     <Fact>

@@ -15,7 +15,7 @@ Public Class ALOGInfoList
 
     ''' <summary>
     ''' This field is shared by all lists. It holds the DTB of whichever list was constructed
-    ''' last, and only GetLogForRecord(String, String) reads it.
+    ''' last; no query reads it.
     ''' </summary>
     Private Shared _DTB As String = String.Empty
 
@@ -48,7 +48,11 @@ Public Class ALOGInfoList
             ' The dynamic columns come from the attributes of the first entry only. With no
             ' matching entries, First throws, the catch logs it, and the table keeps just the
             ' four fixed columns.
-            Dim info As XElement = XElement.Parse(Compressor.Decompress(infoList.First.AuditData))
+            Dim firstData As String = infoList.First.AuditData
+            If firstData.StartsWith("H4sIA") Then
+                firstData = Compressor.Decompress(firstData)
+            End If
+            Dim info As XElement = XElement.Parse(firstData)
 
             '=========================================================================
             'check the original list of objects according to those possible attributes
@@ -90,12 +94,13 @@ Public Class ALOGInfoList
 
                     Dim xel As XElement = XElement.Parse(x)
 
-                    ' An attribute missing from this entry throws on .Value. The catch leaves
-                    ' that column and the later ones empty, keeps the values already set, and
+                    ' An attribute missing from this entry leaves only that column empty, and
                     ' the row is still added.
                     For Each attr As XAttribute In AttrList
-                        DR(attr.Name.ToString) _
-                            = xel.Attribute(attr.Name).Value
+                        Dim entryAttr As XAttribute = xel.Attribute(attr.Name)
+                        If entryAttr IsNot Nothing Then
+                            DR(attr.Name.ToString) = entryAttr.Value
+                        End If
                     Next
                 Catch ex As Exception
                     'do nothing, in DR those attributes not present in other ALOGInfo, must be empty
@@ -169,7 +174,7 @@ Public Class ALOGInfoList
     Public Shared Function GetLogForRecord(ByVal Source As String, ByVal pKey As String) As ALOGInfoList
         Dim SqlText As String = New XElement("Script", vbLf & "                         SELECT * FROM velvatix_AUDLOG WHERE [SOURCE] = '", SqlValue(Source),
             "' AND [DATA_KEY] = '", SqlValue(pKey),
-            "' AND DTB='", SqlValue(_DTB),
+            "' AND DTB='", SqlValue(Context.velvatixContext.CurrentBECode),
             "'" & vbLf & "                     ").Value
         Return GetLog(SqlText)
     End Function
