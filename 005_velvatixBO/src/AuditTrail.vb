@@ -38,7 +38,7 @@ Public Class AuditTrail
                 curAudit = audInfo.AudNd
             Case GetType(BO.LA.CN).ToString
                 curAudit = audInfo.AudCn
-            Case GetType(BO.LA.CN).ToString
+            Case GetType(BO.LA.CV).ToString
                 curAudit = audInfo.AudCv
             Case GetType(BO.LA.DC).ToString
                 curAudit = audInfo.AudDc

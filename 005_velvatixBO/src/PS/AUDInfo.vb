@@ -484,7 +484,7 @@ Namespace PS
                 ret = Me.AudNd
             Case GetType(velvatix.BO.LA.CN).ToString
                 ret = Me.AudCn
-            Case GetType(velvatix.BO.LA.CN).ToString
+            Case GetType(velvatix.BO.LA.CV).ToString
                 ret = Me.AudCv
             Case GetType(velvatix.BO.LA.DC).ToString
                 ret = Me.AudDc
