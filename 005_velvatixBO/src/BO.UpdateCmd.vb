@@ -370,7 +370,7 @@ Public Class UpdateCmd
                 If CType(myObj, Csla.Core.BusinessBase).IsSavable Then
                     ' ApplyEdit commits any open edit level before saving.
                     CType(myObj, Csla.Core.BusinessBase).ApplyEdit()
-                    CType(myObj, Csla.Core.ISavable).Save()
+                    myObj = CType(myObj, Csla.Core.ISavable).Save()
                     ' A record is logged as "Create" or "Amend" only when its type is under
                     ' audit.
                     If AuditTrail.Audit(myObj) Then
