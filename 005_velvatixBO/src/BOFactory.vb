@@ -259,7 +259,7 @@ Public Class BOFactory
             If Not myPropertyInfo.CanRead Then Continue For
             If myPropertyInfo.Name.MatchesRegExp("BrokenRules", True) Then Continue For
             If myPropertyInfo.PropertyType.ToString.MatchesRegExp("Info$", True) Then
-                lstSubInfos = GetVariables(myPropertyInfo.PropertyType, myPropertyInfo.Name)
+                lstSubInfos = GetVariables(myPropertyInfo.PropertyType, If(String.IsNullOrEmpty(root), myPropertyInfo.Name, root & "." & myPropertyInfo.Name))
                 rslt.AddRange(lstSubInfos)
             Else
                 _ReturnedInfo = New SimpleInfo With {._Code = If(String.IsNullOrEmpty(root), myPropertyInfo.Name, root & "." & myPropertyInfo.Name), ._Description = myPropertyInfo.PropertyType.ToString}
