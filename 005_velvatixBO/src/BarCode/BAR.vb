@@ -312,7 +312,7 @@ Public Class BAR
       Return _quietZone.ToInteger()
     End Get
     Set(ByVal Value As Int32)
-      If Not _quietZone.Equals(Value) Then
+      If _quietZone.ToInteger() <> Value Then
         _quietZone = CStr(Value)
         PropertyHasChanged("QuietZone")
       End If
@@ -325,7 +325,7 @@ Public Class BAR
       Return _moduleSize.ToInteger()
     End Get
     Set(ByVal Value As Int32)
-      If Not _moduleSize.Equals(Value) Then
+      If _moduleSize.ToInteger() <> Value Then
         _moduleSize = CStr(Value)
         PropertyHasChanged("ModuleSize")
       End If
@@ -338,7 +338,7 @@ Public Class BAR
       Return _marginSize.ToInteger()
     End Get
     Set(ByVal Value As Int32)
-      If Not _marginSize.Equals(Value) Then
+      If _marginSize.ToInteger() <> Value Then
         _marginSize = CStr(Value)
         PropertyHasChanged("MarginSize")
       End If
