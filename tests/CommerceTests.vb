@@ -61,6 +61,9 @@ Public Class CommerceTests
         ' Codes already issued are skipped, their numbers are not reused.
         Dim again = profile.GenerateListOfBarCodes(dic, 3, 6)
         Assert.Equal({"LB0008"}, again.Select(Function(b) b.BarCode).ToArray)
+        ' A four-letter year token writes the four-digit year.
+        Dim dated = NewProfile(Key("YR"), "14", "{YYYY}-{0:00}")
+        Assert.Equal(Now.Year & "-01", dated.GenerateListOfBarCodes(dic, 1).Single.BarCode)
     End Sub
 
     ''' <summary>A price book definition whose first selection is the customer, exact or as a pattern.</summary>

@@ -637,7 +637,7 @@ Public Class BAR
           _left = CInt(StrUtilities.DNz(xpsmData.@_left, CStr(0)).Trim())
           _right = CInt(StrUtilities.DNz(xpsmData.@_right, CStr(0)).Trim())
           _formula = StrUtilities.DNz(xpsmData.@_formula, String.Empty).Trim()
-          _seqStep = CInt(StrUtilities.DNz(xpsmData.@_seqStep, String.Empty).Trim())
+          _seqStep = CInt(StrUtilities.DNz(xpsmData.@_seqStep, CStr(0)).Trim())
           _lastSeq = CInt(StrUtilities.DNz(xpsmData.@_lastSeq, String.Empty).Trim())
         Catch ex As Exception
           TextLogger.Log(ex)

@@ -406,9 +406,9 @@ Namespace BarCode
                 _left = CInt(StrUtilities.DNz(_xData.@_left, CStr(0)).Trim())
                 _right = CInt(StrUtilities.DNz(_xData.@_right, CStr(0)).Trim())
                 _formula = StrUtilities.DNz(_xData.@_formula, String.Empty).Trim()
-                ' A missing or non-numeric seqStep makes CInt throw, so label position, alignment
-                ' and updatedBy are then left unset.
-                _seqStep = CInt(StrUtilities.DNz(_xData.@_seqStep, String.Empty).Trim())
+                ' A missing seqStep is read as 1; a non-numeric seqStep makes CInt throw, so label
+                ' position, alignment and updatedBy are then left unset.
+                _seqStep = CInt(StrUtilities.DNz(_xData.@_seqStep, CStr(1)).Trim())
                 _labelPosition = StrUtilities.DNz(_xData.@_labelPosition, String.Empty).Trim()
                 _alignment = StrUtilities.DNz(_xData.@_alignment, String.Empty).Trim()
                 ' Quiet zone, error correction level, module size, PDF compaction and character
@@ -568,10 +568,12 @@ Namespace BarCode
         ''' </summary>
         Private Function CropBitmap(ByVal img As System.Drawing.Image, ByVal cropX As Integer, ByVal cropY As Integer, ByVal cropWidth As Integer, ByVal cropHeight As Integer) As System.Drawing.Image
             Try
-                Dim orig As System.Drawing.Bitmap = New System.Drawing.Bitmap(img)
                 Dim cropped As System.Drawing.Bitmap
-                Dim rect As System.Drawing.Rectangle = New System.Drawing.Rectangle(cropX, cropY, cropWidth, cropHeight)
-                cropped = orig.Clone(rect, orig.PixelFormat)
+                Using orig As System.Drawing.Bitmap = New System.Drawing.Bitmap(img)
+                    Dim rect As System.Drawing.Rectangle = New System.Drawing.Rectangle(cropX, cropY, cropWidth, cropHeight)
+                    cropped = orig.Clone(rect, orig.PixelFormat)
+                End Using
+                img.Dispose()
                 Return cropped
             Catch ex As Exception
                 TextLogger.Log(ex)
@@ -637,25 +639,25 @@ Namespace BarCode
                 ' Dictionary values are applied first, so a column named like a date token wins
                 ' and the token is gone before the date checks run.
                 If dic.ContainsKey(_code) Then
-                    thecode = Regex.Replace(thecode, _s, dic(_code))
+                    thecode = thecode.Replace(_s, dic(_code))
                 End If
 
                 ' Only the first branch whose pattern matches the token applies, so the order of
                 ' these checks decides which date or period part is written.
-                If _code.MatchesRegExp("YY", True) Then
-                    thecode = Regex.Replace(thecode, _s, String.Format("{0:yy}", Now))
-                ElseIf _code.MatchesRegExp("YYYY", True) Then
+                If _code.MatchesRegExp("YYYY", True) Then
                     thecode = Regex.Replace(thecode, _s, String.Format("{0:yyyy}", Now))
-                ElseIf _code.MatchesRegExp("MM", True) Then
-                    thecode = Regex.Replace(thecode, _s, String.Format("{0:MM}", Now))
-                ElseIf _code.MatchesRegExp("MMM", True) Then
-                    thecode = Regex.Replace(thecode, _s, String.Format("{0:MMM}", Now))
+                ElseIf _code.MatchesRegExp("YY", True) Then
+                    thecode = Regex.Replace(thecode, _s, String.Format("{0:yy}", Now))
                 ElseIf _code.MatchesRegExp("MMMM", True) Then
                     thecode = Regex.Replace(thecode, _s, String.Format("{0:MMMM}", Now))
-                ElseIf _code.MatchesRegExp("DD", True) Then
-                    thecode = Regex.Replace(thecode, _s, String.Format("{0:dd}", Now))
+                ElseIf _code.MatchesRegExp("MMM", True) Then
+                    thecode = Regex.Replace(thecode, _s, String.Format("{0:MMM}", Now))
+                ElseIf _code.MatchesRegExp("MM", True) Then
+                    thecode = Regex.Replace(thecode, _s, String.Format("{0:MM}", Now))
                 ElseIf _code.MatchesRegExp("DDD", True) Then
                     thecode = Regex.Replace(thecode, _s, String.Format("{0:ddd}", Now))
+                ElseIf _code.MatchesRegExp("DD", True) Then
+                    thecode = Regex.Replace(thecode, _s, String.Format("{0:dd}", Now))
                 ElseIf _code.MatchesRegExp("CP", True) Then
                     ' Period and year are padded to two digits, e.g. period 3 becomes "03".
                     thecode = Regex.Replace(thecode, _s, String.Format("{0:00}", SmartPeriod.CurrentPeriod().Period))
