@@ -139,6 +139,7 @@ Public Class BARInfoList
         ' _DTB is set before Fetch because DataPortal_Fetch filters rows by _DTB.
         If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
             _DTB = velvatixContext.CurrentBECode
+            _BARDic = Nothing
             _list = Csla.DataPortal.Fetch(Of BARInfoList)(New BARInfoList.FilterCriteria())
 
             '' force Bcformat
@@ -209,10 +210,11 @@ Public Class BARInfoList
         ' check runs before GetBARInfoList updates _DTB, so an entity change rebuilds both the
         ' list and this dictionary.
         If _BARDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
-            _BARDic = New Dictionary(Of String, BARInfo)
+            Dim d As New Dictionary(Of String, BARInfo)
             For Each item As BARInfo In GetBARInfoList()
-                _BARDic.Add(item.Code, item)
+                d.Add(item.Code, item)
             Next
+            _BARDic = d
         End If
         Return _BARDic
     End Function
