@@ -534,12 +534,12 @@ Public Class BRC
         Dim cSQL As String
         Dim xsqlString As New XElement("SqlText")
         xsqlString.Add("UPDATE velvatix_BARCODE")
-        xsqlString.Add(velvatix.Helper.Context.velvatixContext.CurrentBECode)
+        xsqlString.Add(_DTB)
         xsqlString.Add(" SET STATUS='CLOSED' WHERE [PROFILE] = '")
         xsqlString.Add(Replace(Me._profile, "'", "''"))
         xsqlString.Add("' AND BAR_CODE ='")
         xsqlString.Add(Replace(Me._barCode, "'", "''"))
-        xsqlString.Add("'")
+        xsqlString.Add("'; SELECT @@ROWCOUNT")
         cSQL = xsqlString.Value.Trim
         Return velvatix.Helper.SQLCommander.GetScalarInteger(cSQL, "") > 0
     End Function
