@@ -136,6 +136,7 @@ Namespace BarCode
         ''' </summary>
         Private Sub New()
             ' require use of factory method
+            If _DTB <> Context.velvatixContext.CurrentBECode() Then InvalidateCache()
             _DTB = Context.velvatixContext.CurrentBECode()
         End Sub
 
@@ -146,7 +147,8 @@ Namespace BarCode
         Public Shared Function GetBRCInfo(ByVal pProfile As String, ByVal pBarCode As String) As BRCInfo
             Dim RetVal As BRCInfo = BRCInfo.EmptyBRCInfo(pProfile, pBarCode)
             Dim Id = RetVal.ToString
-            ContainsID(Id, RetVal)
+            Dim Found As BRCInfo = Nothing
+            If ContainsID(Id, Found) Then RetVal = Found
             Return RetVal
         End Function
 
@@ -190,13 +192,13 @@ Namespace BarCode
             Return dic
         End Function
         ''' <summary>
-        ''' The table name uses _DTB as it stands when this is called. Filtered results are not
+        ''' The table name uses the current business entity. Filtered results are not
         ''' cached. A null profile matches only empty PROFILE values.
         ''' </summary>
         Public Shared Function GetBRCInfoListByProfileCode(ByVal pProfile As String) As BRCInfoList
             Dim Sql As String =
                                 New XElement("SqlText",
-                                            "SELECT * FROM velvatix_BARCODE", _DTB, " WHERE PROFILE=@Profile").Value.Trim
+                                            "SELECT * FROM velvatix_BARCODE", Context.velvatixContext.CurrentBECode(), " WHERE PROFILE=@Profile").Value.Trim
             Dim crit As New FilterCriteria
             crit._sqlText = Sql
             crit._parameters.Add("@Profile", If(pProfile, String.Empty))
@@ -206,7 +208,7 @@ Namespace BarCode
         Public Shared Function GetBRCInfoListByProfileCodeAndMasterItem(ByVal pProfile As String, ByVal masterItem As String) As BRCInfoList
             Dim Sql As String =
                                 New XElement("SqlText",
-                                            "SELECT * FROM velvatix_BARCODE", _DTB, " WHERE PROFILE=@Profile AND MASTER_ITEM=@MasterItem").Value.Trim
+                                            "SELECT * FROM velvatix_BARCODE", Context.velvatixContext.CurrentBECode(), " WHERE PROFILE=@Profile AND MASTER_ITEM=@MasterItem").Value.Trim
             Dim crit As New FilterCriteria
             crit._sqlText = Sql
             crit._parameters.Add("@Profile", If(pProfile, String.Empty))
