@@ -25,10 +25,11 @@ Namespace BarCode
             ' Returns the number of records saved. Items that are not savable are skipped and not
             ' counted.
             PostRevision = 0
-            For Each Item As BRC In Me
+            For i As Integer = 0 To Me.Count - 1
+                Dim Item As BRC = Me(i)
                 If Item.IsSavable Then
                     ' A Save that throws ends the loop; records saved before it stay saved.
-                    Item.Save()
+                    Me(i) = DirectCast(Item.Save(), BRC)
                     PostRevision = PostRevision + 1
                 End If
             Next
