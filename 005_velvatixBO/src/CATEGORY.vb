@@ -117,7 +117,7 @@ Partial Public Class CATEGORY
         End Get
         Set(ByVal Value As String)
             CanWriteProperty("Len", True)
-            If Not _len.Equals(CObj(Value)) Then
+            If Not Me.Len.Equals(If(Value, String.Empty)) Then
                 If String.IsNullOrEmpty(Value) Then
                     _len = 0
                 Else
