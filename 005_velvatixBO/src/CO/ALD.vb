@@ -164,12 +164,14 @@ Namespace CO
             Set(value As Boolean)
                 ' Setting a flag to its current value does nothing and does not mark the object
                 ' dirty.
+                CanWriteProperty("PostingOption", True)
                 If Not Post.Equals(value) Then
                     If value Then
                         _postingOption = "P"
                     Else
                         _postingOption = String.Empty
                     End If
+                    PropertyHasChanged("PostingOption")
                     ' All four flags derive from the same field, so every one of them is notified
                     ' on any change.
                     PropertyHasChanged("Post")
@@ -184,12 +186,14 @@ Namespace CO
                 Return _postingOption.Equals("H", StringComparison.OrdinalIgnoreCase)
             End Get
             Set(value As Boolean)
+                CanWriteProperty("PostingOption", True)
                 If Not Hold.Equals(value) Then
                     If value Then
                         _postingOption = "H"
                     Else
                         _postingOption = String.Empty
                     End If
+                    PropertyHasChanged("PostingOption")
                     PropertyHasChanged("Post")
                     PropertyHasChanged("Hold")
                     PropertyHasChanged("Rough")
@@ -202,12 +206,14 @@ Namespace CO
                 Return _postingOption.Equals("R", StringComparison.OrdinalIgnoreCase)
             End Get
             Set(value As Boolean)
+                CanWriteProperty("PostingOption", True)
                 If Not Rough.Equals(value) Then
                     If value Then
                         _postingOption = "R"
                     Else
                         _postingOption = String.Empty
                     End If
+                    PropertyHasChanged("PostingOption")
                     PropertyHasChanged("File")
                     PropertyHasChanged("Post")
                     PropertyHasChanged("Rough")
@@ -220,12 +226,14 @@ Namespace CO
                 Return _postingOption.Equals("F", StringComparison.OrdinalIgnoreCase)
             End Get
             Set(value As Boolean)
+                CanWriteProperty("PostingOption", True)
                 If Not File.Equals(value) Then
                     If value Then
                         _postingOption = "F"
                     Else
                         _postingOption = String.Empty
                     End If
+                    PropertyHasChanged("PostingOption")
                     PropertyHasChanged("Post")
                     PropertyHasChanged("File")
                     PropertyHasChanged("Rough")
