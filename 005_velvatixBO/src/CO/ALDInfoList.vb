@@ -86,7 +86,7 @@ Namespace CO
         ''' </summary>
         Public Shared Function GetALDInfo(ByVal pAldCode As String, ByVal pSequence As String) As ALDInfo
             Dim Retinfo As ALDInfo = ALDInfo.EmptyALDInfo(pAldCode, pSequence)
-            ContainsID(Retinfo.ToString, Retinfo)
+            If Not ContainsID(Retinfo.ToString, Retinfo) Then Retinfo = ALDInfo.EmptyALDInfo(pAldCode, pSequence)
             Return Retinfo
         End Function
 
