@@ -706,8 +706,14 @@ Public Class ALT
         ' entity as the source.
         Dim cm As ALT = Me.Clone
         Dim t As String = ID.Trim
-        ' The new code is not checked for duplicates here. Because saving goes through the
-        ' insert-or-update procedure, a row already holding this code is written over.
+        ' The new code is checked for duplicates under the copy's entity. Because saving goes
+        ' through the insert-or-update procedure, a row already holding this code would be
+        ' written over.
+        Dim cmd As New ExistsCommand(t)
+        cmd._DTB = cm._DTB
+        If DataPortal.Execute(cmd).Exists Then
+            Throw New System.Security.SecurityException(String.Format(SatResourceProxy.ResStr("NOACCESS"), SatResourceProxy.ResStr("ALT")))
+        End If
         cm._altCode = t
         ' Marks the copy new so that saving takes the insert path.
         cm.MarkNew()
