@@ -421,11 +421,11 @@ Namespace CO
     ''' on top of whatever the cloned line already holds.
     ''' </summary>
     Private Sub Decorate_OffsetLine(ByVal oline As JILine)
-      If Not String.IsNullOrEmpty(ConvCode) Then
-        If ConvCode.Equals("-") Then
+      If Not String.IsNullOrEmpty(OfsConvCode) Then
+        If OfsConvCode.Equals("-") Then
           oline.ConvCode = String.Empty
         Else
-          oline.ConvCode = ConvCode
+          oline.ConvCode = OfsConvCode
         End If
       End If
 
