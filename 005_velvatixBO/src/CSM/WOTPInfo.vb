@@ -620,6 +620,7 @@ Namespace CSM
                 ' the new code.
                 _DTB = velvatixContext.CurrentBECode()
                 _list = DataPortal.Fetch(Of WOTPInfoList)(New FilterCriteria())
+                _wotpDic = Nothing
             End If
             Return _list
         End Function
@@ -715,10 +716,11 @@ Namespace CSM
             ' case-sensitively. Add throws if two presets in the list share a code, so a duplicate
             ' code stops every lookup.
             If _wotpDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode() Then
-                _wotpDic = New Dictionary(Of String, WOTPInfo)
+                Dim d As New Dictionary(Of String, WOTPInfo)
                 For Each item As WOTPInfo In GetWOTPInfoList()
-                    _wotpDic.Add(item.Code, item)
+                    d.Add(item.Code, item)
                 Next
+                _wotpDic = d
             End If
             Return _wotpDic
         End Function
