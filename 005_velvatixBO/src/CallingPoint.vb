@@ -23,8 +23,10 @@ Public Class CallingPoint
     ''' resource changes are not picked up.
     ''' </summary>
     Private Shared _list As List(Of SimpleInfo) = Nothing
+    Private Shared ReadOnly _listLock As New Object()
 
     Public Shared Function GetCallingPoints() As List(Of SimpleInfo)
+        SyncLock _listLock
         If _list Is Nothing Then
             _list = New List(Of SimpleInfo)
             ' The order of these adds is the order the list returns. Only nine points are
@@ -67,6 +69,7 @@ Public Class CallingPoint
                       ._LookUp = "",
                       ._Description = SatResourceProxy.ResStr(Str_AfterPosting)})
         End If
+        End SyncLock
         Return _list
     End Function
 End Class
