@@ -23,7 +23,7 @@ Public Class ColumnSetRepository
         If String.IsNullOrEmpty(ColumnSetString) Then Return
         Try
             Me.SaveToRepositoryWithLookup(LayoutId, ColumnSetString, False, _
-            String.Format("{0:hhmmss}", Now))
+            String.Format("{0:HHmmss}", Now))
             Me.WriteUpdatedDate(LayoutId)
 
         Catch ex As Exception
