@@ -138,7 +138,7 @@ Partial Public Class DBO
 
                 ' Placeholders are filled only when the current entity code is not "***";
                 ' otherwise the stored script runs unchanged.
-                If DBNScript.MatchesRegExp("\{XXX\}|\{LLL\}|\{AAA\}|\{UUU\}|", True) AndAlso CurrentBECode() <> "***" Then
+                If DBNScript.MatchesRegExp("\{XXX\}|\{LLL\}|\{AAA\}|\{UUU\}", True) AndAlso CurrentBECode() <> "***" Then
                     ' DBO defined for an entity
                     DBNScript = DBNScript.Replace("{XXX}", CurrentBECode())
                     ' {LLL} is the ledger code with every "A" turned into "L", so ledger "A" gives
