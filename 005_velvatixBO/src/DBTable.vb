@@ -11,6 +11,7 @@ Partial Public Class DBTable
         _name = tableinfo.Code
         _schema = tableinfo.LookUp
         _conID = pConID
+        _spName = _name
     End Sub
     Private Function GetODBCDriverName() As String
         Dim dd As New DataDiscovery(myConnection)
@@ -30,7 +31,7 @@ Partial Public Class DBTable
     Private _pkeys As List(Of String)
     Private _myColumns As List(Of DBColumn)
     ''' <summary>
-    ''' Field initializers run before the constructor body, so this starts as String.Empty. It does
+    ''' Set from the table name in the constructor. It does
     ''' not follow later changes to _name.
     ''' </summary>
     Public _spName As String = _name
@@ -55,15 +56,17 @@ join INFORMATION_SCHEMA.KEY_COLUMN_USAGE as kcu
    and kcu.TABLE_SCHEMA = tc.TABLE_SCHEMA 
    and kcu.TABLE_NAME = tc.TABLE_NAME 
    AND kcu.TABLE_NAME = '{@TableName}'	
+   AND kcu.TABLE_SCHEMA = '{@TableSchema}'
 where tc.CONSTRAINT_TYPE in ( 'PRIMARY KEY', 'UNIQUE' ) 
 order by kcu.TABLE_SCHEMA, kcu.TABLE_NAME, tc.CONSTRAINT_TYPE, kcu.CONSTRAINT_NAME, kcu.ORDINAL_POSITION
                                 </Script>
-            ' The match is on table name only, so a table of that name in any schema adds rows.
+            ' The match is on table name and schema (dbo when no schema is known).
             ' UNIQUE constraint columns are included along with primary key columns, and a column
             ' in several constraints appears more than once.
             Dim cmd As String = cmdtext.Value.Trim
             'Append to cmd current table name clause
             cmd = cmd.Replace("{@TableName}", _name.Replace("'", "''"))
+            cmd = cmd.Replace("{@TableSchema}", If(String.IsNullOrEmpty(_schema), "dbo", _schema).Replace("'", "''"))
             Dim dt As DataTable = SQLCommander.Extract(cmd, myConnection, 0)
             If Not dt.Rows Is Nothing Then
                 For Each dr As Object In dt.Rows
@@ -208,14 +211,14 @@ END
         End If
         ' pkeys comes from MyPrimaryKeys, which includes UNIQUE columns. The WHERE clause uses
         ' only columns flagged _isPrimaryKey.
-        Dim pkeys As String = String.Join(",", MyPrimaryKeys.ToArray)
+        Dim pkeys As String = String.Join(",", (From k In MyPrimaryKeys Select k.BoxBracket).ToArray)
         Dim inser As String = String.Join("," & Environment.NewLine, (From col In insand Select col._colName.BoxBracket).ToArray)
         Dim inserv As String = String.Join("," & Environment.NewLine, (From col In insand Select col.GetSPVariableScript).ToArray)
         ' Key columns are left out of SET, so the update never changes a row's key.
-        Dim upda As String = String.Join("," & Environment.NewLine, (From col In insand Where Not MyPrimaryKeys.Contains(col._colName) Select col.GetUpdatingScript).ToArray)
+        Dim upda As String = String.Join("," & Environment.NewLine, (From col In insand Where Not col._isPrimaryKey Select col.GetUpdatingScript).ToArray)
         Dim spwhere = String.Join(" AND ", (From col In ins Select col.GetUpdatingScript).ToArray)
         Dim valu As String = String.Join("," & Environment.NewLine, (From col In insand Select col.GetSPValues).ToArray)
-        Dim spname As String = MySP_InsertUpdate()
+        Dim spname As String = MySP_InsertUpdate().Replace("]", "]]").Replace("'", "''")
 
 
         Dim criptext As XElement = <Install>
@@ -228,15 +231,15 @@ AS
 
 SET NOCOUNT ON
 
-IF EXISTS(SELECT <%= pkeys %> FROM [dbo].[<%= _name %>] WHERE <%= spwhere %>)
+IF EXISTS(SELECT <%= pkeys %> FROM [dbo].[<%= _name.Replace("]", "]]").Replace("'", "''") %>] WHERE <%= spwhere %>)
 BEGIN
-	UPDATE [dbo].[<%= _name %>] SET
+	UPDATE [dbo].[<%= _name.Replace("]", "]]").Replace("'", "''") %>] SET
 		<%= upda %>
 	WHERE <%= spwhere %>
 END
 ELSE
 BEGIN
-	INSERT INTO [dbo].[<%= _name %>] (
+	INSERT INTO [dbo].[<%= _name.Replace("]", "]]").Replace("'", "''") %>] (
 		<%= inser %>
 	) VALUES (
 		<%= valu %>
@@ -259,7 +262,7 @@ END                </Install>
         Dim upda As String = String.Join("," & Environment.NewLine, (From col In insand Where Not MyPrimaryKeys.Contains(col._colName) Select col.GetUpdatingScript).ToArray)
         Dim spwhere = String.Join(" AND ", (From col In ins Select col.GetUpdatingScript).ToArray)
         Dim valu As String = String.Join("," & Environment.NewLine, (From col In insand Select col.GetSPValues).ToArray)
-        Dim spname As String = MySP_Insert()
+        Dim spname As String = MySP_Insert().Replace("]", "]]").Replace("'", "''")
 
 
         Dim criptext As XElement = <Install>
@@ -271,7 +274,7 @@ END                </Install>
         AS
 
         SET NOCOUNT ON
-        INSERT INTO [dbo].[<%= _name %>] (<%= inser %>) 
+        INSERT INTO [dbo].[<%= _name.Replace("]", "]]").Replace("'", "''") %>] (<%= inser %>) 
         VALUES (<%= valu %>)
         ' 
         END                </Install>
@@ -291,10 +294,10 @@ END                </Install>
         Dim pkeys As String = String.Join(",", MyPrimaryKeys.ToArray)
         Dim inser As String = String.Join("," & Environment.NewLine, (From col In insand Select col._colName.BoxBracket).ToArray)
         Dim inserv As String = String.Join("," & Environment.NewLine, (From col In insand Select col.GetSPVariableScript).ToArray)
-        Dim upda As String = String.Join("," & Environment.NewLine, (From col In insand Where Not MyPrimaryKeys.Contains(col._colName) Select col.GetUpdatingScript).ToArray)
+        Dim upda As String = String.Join("," & Environment.NewLine, (From col In insand Where Not col._isPrimaryKey Select col.GetUpdatingScript).ToArray)
         Dim spwhere = String.Join(" AND ", (From col In ins Select col.GetUpdatingScript).ToArray)
         Dim valu As String = String.Join("," & Environment.NewLine, (From col In insand Select col.GetSPValues).ToArray)
-        Dim spname As String = MySP_Update()
+        Dim spname As String = MySP_Update().Replace("]", "]]").Replace("'", "''")
 
 
         Dim criptext As XElement = <Install>
@@ -306,7 +309,7 @@ END                </Install>
         AS
 
         SET NOCOUNT ON
-        UPDATE [dbo].[<%= _name %>] SET <%= upda %>
+        UPDATE [dbo].[<%= _name.Replace("]", "]]").Replace("'", "''") %>] SET <%= upda %>
         WHERE <%= spwhere %>
         ' 
         END                </Install>
