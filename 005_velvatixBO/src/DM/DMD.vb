@@ -18,17 +18,16 @@ Public Class DMD
 
     Shared _DMDInfo As DMD = Nothing
     ''' <summary>
-    ''' Shared by every instance: the constructor overwrites it, and GetIdValue, CompareTo and
-    ''' ExecuteFetch all read this one value rather than a per-object copy.
+    ''' Held by each instance: the constructor sets it, and GetIdValue, CompareTo and
+    ''' ExecuteFetch all read this object's own value.
     ''' </summary>
-    Shared _DTB As String = String.Empty
+    Private _DTB As String = String.Empty
 
 
     Public Shared Function GetDMDInfo() As DMD
         ' The cached object is replaced whenever the current business unit code differs from the
         ' one it was loaded for, so switching units never returns another unit's settings.
-        If _DMDInfo Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
-            _DTB = Context.velvatixContext.CurrentBECode
+        If _DMDInfo Is Nothing OrElse _DMDInfo._DTB <> Context.velvatixContext.CurrentBECode Then
             _DMDInfo = GetDMD()
         End If
         Return _DMDInfo
@@ -173,9 +172,9 @@ Public Class DMD
             Return _overwrite.ToUpper.Trim = "Y"
         End Get
         Set(ByVal value As Boolean)
-            ' Compares against exactly "Y", so a loaded lowercase "y" set to True is rewritten as
-            ' "Y" and marks the object dirty.
-            If ((_overwrite = "Y") <> value) Then
+            ' Compares against the getter's reading, so a loaded lowercase or padded "y" set to
+            ' False is cleared and marks the object dirty.
+            If (Overwrite <> value) Then
                 If value Then
                     _overwrite = "Y"
                 Else
