@@ -58,7 +58,7 @@ Namespace DM
         ''' </summary>
         Public Shared Sub ClearDuplicatedLink(ByRef trace As String)
             Dim Sql = <Script>
-                      SELECT MIN(ID) AS DOL_ID, REFERENCE, Count(DOC_ID) as DUBS
+                      SELECT MIN(ID) AS DOL_ID, REFERENCE, Count(DOC_ID) as DUBS, DOC_ID
                       FROM   velvatix_DOCLINK
                       WHERE  (DTB = '<%= Replace(velvatix.Helper.Context.velvatixContext.CurrentBECode, "'", "''") %>')
                       GROUP BY DOC_ID, REFERENCE
@@ -69,7 +69,7 @@ Namespace DM
 
             ' The dubs query is enumerated twice, once by Count and once by the loop. Both passes
             ' read the same in-memory table.
-            Dim dubs = From row As DataRow In dt.Rows Select New With {.dolId = row.Field(Of Integer)(0), .Ref = row.Field(Of String)(1), .dubs = row.Field(Of Integer)(2)}
+            Dim dubs = From row As DataRow In dt.Rows Select New With {.dolId = row.Field(Of Integer)(0), .Ref = row.Field(Of String)(1), .dubs = row.Field(Of Integer)(2), .docId = row.Field(Of Integer)(3)}
             If dubs.Count = 0 Then
                 trace = "NoDub"
                 Return
@@ -78,7 +78,7 @@ Namespace DM
                 trace &= String.Format("{0} - duplicated : {1},{2}", dol.Ref.Trim, dol.dubs, Environment.NewLine)
                 Sql = <Script>
                   DELETE FROM velvatix_DOCLINK
-                  WHERE  (DTB = '<%= Replace(velvatix.Helper.Context.velvatixContext.CurrentBECode, "'", "''") %>') AND [ID] &gt; <%= dol.dolId %> AND [REFERENCE] = '<%= Replace(dol.Ref, "'", "''") %>' 
+                  WHERE  (DTB = '<%= Replace(velvatix.Helper.Context.velvatixContext.CurrentBECode, "'", "''") %>') AND [ID] &gt; <%= dol.dolId %> AND [DOC_ID] = <%= dol.docId %> AND [REFERENCE] = '<%= Replace(dol.Ref, "'", "''") %>' 
                       </Script>.Value
                 SQLCommander.RunInsertUpdate(Sql, "", 0)
             Next
