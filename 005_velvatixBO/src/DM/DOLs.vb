@@ -540,14 +540,16 @@ End Class
     ''' Keyed by Id as text, matching what Code returns.
     ''' </summary>
     Private Shared _dolDic As Dictionary(Of String, DOLInfo)
+    Private Shared _dolDicList As DOLInfoList
 
     Private Shared Function GetDolDic() As Dictionary(Of String, DOLInfo)
 
-        ' Checks the same entity condition as GetDOLInfoList, so the dictionary is rebuilt from
+        ' Compares against the list GetDOLInfoList returns, so the dictionary is rebuilt from
         ' the list whenever the list is reloaded for another entity.
-        If (_dolDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode) Then
-            Dim lst As DOLInfoList = DOLInfoList.GetDOLInfoList
+        Dim lst As DOLInfoList = DOLInfoList.GetDOLInfoList
+        If (_dolDic Is Nothing OrElse _dolDicList IsNot lst) Then
             _dolDic = New Dictionary(Of String, DOLInfo)
+            _dolDicList = lst
             For Each itm As DOLInfo In lst
                 ' Dictionary.Add throws if two rows share an Id.
                 _dolDic.Add(itm.Id, itm)
