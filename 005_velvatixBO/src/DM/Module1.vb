@@ -456,6 +456,7 @@ Namespace DM
                                       <_showUi><%= _showUi %></_showUi>
                                       <_useAdf><%= _useAdf %></_useAdf>
                                       <_useDuplex><%= _useDuplex %></_useDuplex>
+                                      <_suspend><%= _suspend %></_suspend>
                                   </>.ToString
 
             cm.Parameters.AddWithValue("@PSM_DATA", Compressor.Compress(cData.ToString))
