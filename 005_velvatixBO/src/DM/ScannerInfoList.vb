@@ -10,6 +10,7 @@ Namespace DM
         Private Shared _list As ScannerInfoList
         Private Shared _scannerDic As Dictionary(Of String, ScannerInfo)
         Private Shared _DTB As String = String.Empty
+        Private Shared _dicDTB As String = String.Empty
         Private Const _SUNTB As String = "SCN"
         Private Shared _lockObj As New Object()
 
@@ -161,11 +162,12 @@ Namespace DM
         Private Shared Function GetScannerDic() As Dictionary(Of String, ScannerInfo)
             ' The lookup is rebuilt when the business unit changes. Two profiles with the same
             ' Code make Add throw.
-            If _scannerDic Is Nothing Or _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode Then
+            If _scannerDic Is Nothing Or _dicDTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode Then
                 _scannerDic = New Dictionary(Of String, ScannerInfo)
                 For Each sum As ScannerInfo In GetScannerInfoList()
                     _scannerDic.Add(sum.Code, sum)
                 Next
+                _dicDTB = _DTB
             End If
 
             Return _scannerDic
