@@ -574,7 +574,7 @@ FROM SA]]></s>.Value.ToString & _
                     r("DUE_DATE") = SmartDate.StringToDate(.DueDate).ToSunDate
                     r("ALLOC_REF") = .AllocRef
                     r("ALLOC_DATE") = SmartDate.StringToDate(.AllocDate).ToSunDate
-                    r("ALLOC_PERIOD") = SmartPeriod.StringToPeriod(.EntryDate).toSunPeriod
+                    r("ALLOC_PERIOD") = SmartPeriod.StringToPeriod(.AllocPeriod).toSunPeriod
                     r("ASSET_IND") = .AssetInd
                     r("ASSET_CODE") = .AssetCode
                     r("ASSET_SUB") = .AssetSub
@@ -1934,19 +1934,19 @@ FROM SA]]></s>.Value.ToString & _
         Dim _fields As New List(Of String)
 
         ' Collects distinct trimmed TRANS_REF values. A null becomes an empty string and is
-        ' collected like any other value.
+        ' skipped.
         For Each row As DataRow In dt.Rows
             Dim _tRef = StrUtilities.DNz(row.Item("TRANS_REF"), String.Empty).Trim
-            If Not _fields.Contains(_tRef) Then
+            If _tRef.Length > 0 AndAlso Not _fields.Contains(_tRef) Then
                 _fields.Add(_tRef)
             End If
         Next
 
-        sTransRef = String.Join(",", _fields.ToArray)
+        sTransRef = If(_fields.Count > 0, String.Join(",", _fields.ToArray), "NULL")
 
         Dim _qd2 = SQLBuilder.QDFactory.BuildSOD_QD(False)
         ' The filter value carries its own IN (...) text. References 101 and 102 give "IN
-        ' (101,102)", and no SOH rows give "IN ()".
+        ' (101,102)", and no SOH rows give "IN (NULL)".
         _qd2.AddFilter("SOD\TRANS_REF", "", String.Format("IN ({0})", sTransRef), "")
         Dim dt2 = _qd2.Extract
         dt2.TableName = "SOD"
