@@ -180,6 +180,8 @@ Namespace EAM
 
         Public Shared Sub DeleteBOM(ByVal pBomId As String)
             DataPortal.Delete(New Criteria(pBomId))
+            BOMInfoList.InvalidateCache()
+            BOMDETInfoList.InvalidateCache()
         End Sub
 
         Public Overrides Function Save() As BOM
