@@ -44,6 +44,7 @@ Namespace EAM
         ''' </summary>
         Private Shared _list As NORMInfoList
         Private Shared _normDic As Dictionary(Of String, NORMInfo)  'LOADCODES
+        Private Shared _normDicDTB As String = String.Empty
         Private Shared _DTB As String = String.Empty
 
         ''' <summary>
@@ -79,12 +80,12 @@ Namespace EAM
         Public Shared Function ContainsCode(ByVal Target As Object, ByVal e As Csla.Validation.RuleArgs) As Boolean
             Dim tmpString As String = CallByName(Target, e.PropertyName, CallType.Get)
             ' Empty input passes here so that only the Required rule reports it. Non-numeric text
-            ' makes CInt throw instead of failing the rule.
+            ' fails the rule like an unknown code.
             If String.IsNullOrEmpty(tmpString) Then Return True 'let Required deal with nullity
-            Dim ID As Integer = CInt(tmpString)
+            Dim ID As Integer = 0
 
             Dim Info As NORMInfo = Nothing
-            If (ContainsCode(ID, Info)) Then
+            If (Integer.TryParse(tmpString, ID) AndAlso ContainsCode(ID, Info)) Then
 
                 Return True
             Else
@@ -218,11 +219,12 @@ Namespace EAM
             ' The dictionary is rebuilt when it is empty or the business entity changed.
             ' Dictionary.Add throws ArgumentException if two records share a Code, so codes must
             ' be unique within one entity.
-            If _normDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+            If _normDic Is Nothing OrElse _normDicDTB <> velvatixContext.CurrentBECode Then
                 _normDic = New Dictionary(Of String, NORMInfo)
                 For Each b As NORMInfo In GetNORMInfoList()
                     _normDic.Add(b.Code, b)
                 Next
+                _normDicDTB = velvatixContext.CurrentBECode
             End If
             Return _normDic
         End Function
