@@ -232,10 +232,10 @@ Namespace EAM
             End Get
             Set(ByVal value As Boolean)
                 CanWriteProperty(True)
-                ' String.Equals with a Boolean argument never matches, so every assignment stores
-                ' the value and marks the object dirty. Only "Y" or an empty string is ever
+                ' Only an assignment that changes the switch stores the value and marks the
+                ' object dirty. Only "Y" or an empty string is ever
                 ' stored, never "N".
-                If Not _calculateMeter1Average.Equals(value) Then
+                If CalculateMeter1Average <> value Then
                     ' True is stored as "Y" and False as an empty string.
                     _calculateMeter1Average = If(value, "Y", String.Empty)
                     PropertyHasChanged()
@@ -253,7 +253,7 @@ Namespace EAM
             End Get
             Set(ByVal value As Boolean)
                 CanWriteProperty(True)
-                If Not _calculateMeter2Average.Equals(value) Then
+                If CalculateMeter2Average <> value Then
                     _calculateMeter2Average = If(value, "Y", String.Empty)
                     PropertyHasChanged()
                 End If
@@ -614,7 +614,7 @@ Namespace EAM
 
 #Region " Factory Methods "
 
-        Private Shared _sunDB As String = String.Empty
+        Private _sunDB As String = String.Empty
 
         Private Sub New()  'Use Factory method to create object.
             _sunDB = velvatixContext.CurrentBECode
