@@ -61,6 +61,7 @@ Namespace EAM
         Private Sub New()
             ' Every construction, including the one DataPortal makes for a fetch, records the
             ' current business entity code in the shared _DTB.
+            If _DTB <> Context.velvatixContext.CurrentBECode Then InvalidateCache()
             _DTB = Context.velvatixContext.CurrentBECode
         End Sub
 
