@@ -57,6 +57,7 @@ Public Class AssetTests
         Dim bom = RoundTrip(Of EAM.BOM)("T2BOM1", "Descriptn=Pump spares", "Status=ACTIVE")
         Assert.Equal({"Boiler pump", "BP-9", "Torque wrench", "Seal kit", "Pump spares", "ACTIVE"}, {equ.Descriptn, equ.SerialNumber, tool.ToolName, jpm.JmDesc1, bom.Descriptn, bom.Status})
         Assert.Equal({12.5D, 2D}, {CDec(tool.ToolRate), CDec(jpm.Quantity)})
+        Assert.Equal("Pump overhaul", RoundTrip(Of EAM.JOP)("T2JOB1", "Descriptn=Pump overhaul").Descriptn)
     End Sub
 
     ''' <summary>A report's PayPlan user table: the contract's amount split by its payment terms into receivable journal lines.</summary>

@@ -472,7 +472,7 @@ Public Class JOP
                 cm.CommandText = "SELECT * FROM velvatix_EAM_JOBPLAN WHERE DTB=@DTB AND JP_NUM = @JP_NUM"
                 ' AddWithValue with Nothing leaves the parameter without a value and the command
                 ' fails, so Nothing is sent as an empty string.
-                cm.Parameters.AddWithValue("@DTB", If(_DTB, String.Empty))
+                cm.Parameters.AddWithValue("@DTB", If(velvatixContext.CurrentBECode(), String.Empty))
                 cm.Parameters.AddWithValue("@JP_NUM", If(criteria._jpNum, String.Empty))
                 Using dr As New SafeDataReader(cm.ExecuteReader() )
                     ' Only the first matching row is read.
@@ -534,7 +534,7 @@ Public Class JOP
     End Sub
 
     Private Sub AddInsertParameters(cm As SqlCommand)
-        cm.Parameters.AddWithValue("@DTB", _DTB)
+        cm.Parameters.AddWithValue("@DTB", If(velvatixContext.CurrentBECode(), String.Empty))
         ' Text values are trimmed on write, so stored values carry no leading or trailing spaces.
         cm.Parameters.AddWithValue("@JP_NUM", _JpNum.Trim)
         cm.Parameters.AddWithValue("@DESCRIPTN", _Descriptn.Trim)
@@ -574,7 +574,7 @@ Public Class JOP
                 ' Only the job plan row is deleted. No task, labour, material or tool rows are
                 ' touched here.
                 cm.CommandText = "DELETE velvatix_EAM_JOBPLAN WHERE DTB=@DTB AND JP_NUM = @JP_NUM"
-                cm.Parameters.AddWithValue("@DTB", If(_DTB, String.Empty))
+                cm.Parameters.AddWithValue("@DTB", If(velvatixContext.CurrentBECode(), String.Empty))
                 cm.Parameters.AddWithValue("@JP_NUM", If(criteria._jpNum, String.Empty))
                 cm.ExecuteNonQuery()
             End Using
