@@ -25,6 +25,7 @@ Public Class JPMInfoList
     ''' One shared cache per process; GetJPMInfoList replaces it whenever the current code changes.
     ''' </summary>
     Private Shared _list As JPMInfoList
+    Private Shared _listDTB As String = String.Empty
     Private Shared _lockObj As New Object
 
     ''' <summary>
@@ -99,9 +100,10 @@ Public Class JPMInfoList
     Public Shared Function GetJPMInfoList() As JPMInfoList
         ' Reloads when nothing is cached yet or the current code differs from the one the cache
         ' was loaded for.
-        If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+        If _list Is Nothing OrElse _listDTB <> velvatixContext.CurrentBECode Then
             _DTB = velvatixContext.CurrentBECode
             _list = DataPortal.Fetch(Of JPMInfoList)(New FilterCriteria)
+            _listDTB = _DTB
         End If
         Return _list
     End Function
@@ -112,7 +114,7 @@ Public Class JPMInfoList
     Public Shared Function GetJPMInfoListByJobPlanNum(ByVal jpNum As String) As JPMInfoList
         Dim SqlText As String =
         <Script>
-            <![CDATA[SELECT * FROM velvatix_EAM_JOBMATERIAL WHERE DTB=']]><%= If(_DTB, "").Replace("'", "''") %><![CDATA[']]>
+            <![CDATA[SELECT * FROM velvatix_EAM_JOBMATERIAL WHERE DTB=']]><%= If(velvatixContext.CurrentBECode, "").Replace("'", "''") %><![CDATA[']]>
             <![CDATA[ AND JP_NUM=']]><%= If(jpNum, "").Replace("'", "''") %><![CDATA[']]>
         </Script>.Value.Trim
 
