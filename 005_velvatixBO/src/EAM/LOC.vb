@@ -502,6 +502,7 @@ Partial Public Class LOC
     End Function
     Public Shared Sub DeleteLOC(ByVal pLocation As String)
         DataPortal.Delete(New Criteria(pLocation))
+        LOCInfoList.InvalidateCache()
     End Sub
   
     ''' <summary>
@@ -660,8 +661,8 @@ Partial Public Class LOC
             cm.Parameters.AddWithValue("@UPDATE_BY", Context.velvatixContext.CurrentUserCode)
             cm.Parameters.AddWithValue("@UPDATE_DATE", Now)
         Else
-            cm.Parameters.AddWithValue("@ENTRY_BY", _updateBy)
-            cm.Parameters.AddWithValue("@ENTRY_DATE", _updateDate.Date)
+            cm.Parameters.AddWithValue("@ENTRY_BY", _entryBy)
+            cm.Parameters.AddWithValue("@ENTRY_DATE", _entryDate.Date)
             cm.Parameters.AddWithValue("@UPDATE_BY", Context.velvatixContext.CurrentUserCode)
             cm.Parameters.AddWithValue("@UPDATE_DATE", Now)
         End If
