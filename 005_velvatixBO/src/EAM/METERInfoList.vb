@@ -194,7 +194,7 @@ Public Class METERInfoList
 #Region "Shared Method"
     ''' <summary>
     ''' This value is shared by every list and is overwritten each time a list is constructed. The
-    ''' equipment query appends it to the table name, so it reflects the most recently built list.
+    ''' equipment query refreshes it from the current business entity before appending it to the table name.
     ''' </summary>
     Shared _DTB As String = String.Empty
     Private Sub New()
@@ -209,6 +209,7 @@ Public Class METERInfoList
         Dim sql As XElement
         ' Single quotes are doubled so the value stays inside the string literal, e.g. AB'1
         ' becomes AB''1. Nothing is searched as an empty string.
+        _DTB = Context.velvatixContext.CurrentBECode()
         sql = <Script>SELECT * FROM velvatix_EAM_METER<%= _DTB %> WHERE EQU_NO='<%= If(EquNo, String.Empty).Replace("'", "''") %>'</Script>
         Return DataPortal.Fetch(Of METERInfoList)(New FilterCriteria(sql))
     End Function
