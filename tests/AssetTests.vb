@@ -26,6 +26,7 @@ Public Class AssetTests
         Dim task = wo.Tasks.AddNew()
         task.Descriptn = "Drain the line"
         task.OutLabCost = "40"
+        task.WoExtDesc1 = "Seal kit ordered"
         wo = wo.Save()
         Dim back = EAM.WO.GetWO("T2WO01")
         Assert.Equal("Replace pump seal", back.Descriptn)
@@ -33,6 +34,9 @@ Public Class AssetTests
         Assert.Equal("Drain the line", back.Tasks(0).Descriptn)
         Assert.Equal("T2WO01", back.Tasks(0).WoNum)
         Assert.Equal(40D, CDec(back.OutLabCost))
+        back.Tasks(0).Descriptn = "Drain and flush the line"
+        back.Save()
+        Assert.Equal("Seal kit ordered", EAM.WO.GetWO("T2WO01").Tasks(0).WoExtDesc1)
     End Sub
 
     <Fact>

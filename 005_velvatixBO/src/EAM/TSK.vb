@@ -838,7 +838,7 @@ Partial Public Class TSK
     Public Function CompareTo(ByVal IDObject As Object) As Integer Implements IComparable.CompareTo
         Dim ID As String = _woNum.Trim
         Dim idObj As String = IDObject.ToString
-        Dim idNew As String = idObj.Trim
+        Dim idNew As String = idObj.Split(":"c)(0).Trim
 
         ' String comparison follows the project's Option Compare setting.
         If ID < idNew Then
@@ -973,7 +973,9 @@ Partial Public Class TSK
     End Function
 
     Friend Shared Function NewChildTSK(ByVal pWoNum As String, ByVal pTaskNum As String) As TSK
-        Return New TSK(pTaskNum)
+        Dim obj As TSK = New TSK(pTaskNum)
+        obj._woNum = pWoNum
+        Return obj
     End Function
 
     Friend Shared Function GetChildTSK(ByVal dr As SafeDataReader, Optional ByVal SuppressValidation As Boolean = False) As TSK
@@ -1249,9 +1251,26 @@ Partial Public Class TSK
         _pointNum = dr.GetString("POINT_NUM").TrimEnd
 
         _convCode = dr.GetString("CONV_CODE").TrimEnd
-        ' Extension fields, notes and work type are not read here.
+        ' Work type is not read here.
         _convRate.Text = dr.GetDecimal("CONV_RATE")
         _vendor = dr.GetString("VENDOR").TrimEnd
+
+        _woExtDesc1 = dr.GetString("WO_EXT_DESC1").TrimEnd
+        _woExtDesc2 = dr.GetString("WO_EXT_DESC2").TrimEnd
+        _woExtDesc3 = dr.GetString("WO_EXT_DESC3").TrimEnd
+        _woExtDesc4 = dr.GetString("WO_EXT_DESC4").TrimEnd
+        _woExtDesc5 = dr.GetString("WO_EXT_DESC5").TrimEnd
+        _woExtDate1.Text = dr.GetInt32("WO_EXT_DATE1")
+        _woExtDate2.Text = dr.GetInt32("WO_EXT_DATE2")
+        _woExtDate3.Text = dr.GetInt32("WO_EXT_DATE3")
+        _woExtDate4.Text = dr.GetInt32("WO_EXT_DATE4")
+        _woExtDate5.Text = dr.GetInt32("WO_EXT_DATE5")
+        _woExtVal1 = dr.GetDecimal("WO_EXT_VAL1")
+        _woExtVal2 = dr.GetDecimal("WO_EXT_VAL2")
+        _woExtVal3 = dr.GetDecimal("WO_EXT_VAL3")
+        _woExtVal4 = dr.GetDecimal("WO_EXT_VAL4")
+        _woExtVal5 = dr.GetDecimal("WO_EXT_VAL5")
+        _woNotes = dr.GetString("WO_NOTES").TrimEnd
 
     End Sub
 
@@ -1464,9 +1483,9 @@ Partial Public Class TSK
 
 
     Protected Overrides Sub PropertyHasChanged(ByVal propertyName As String)
-        MyBase.PropertyHasChanged(propertyName)
-
+        RemoveHandler Me.PropertyChanged, AddressOf WPL_PropertyChanged
         AddHandler Me.PropertyChanged, AddressOf WPL_PropertyChanged
+        MyBase.PropertyHasChanged(propertyName)
 
     End Sub
 
