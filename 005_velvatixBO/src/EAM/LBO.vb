@@ -765,13 +765,14 @@ Namespace EAM
 #End Region
 
         ''' <summary>
-        ''' Every property change lands here before the base notification, and a handler for
-        ''' WPL_PropertyChanged is added on each call. The dependent-field rules below therefore run
+        ''' Every property change lands here before the base notification, and the handler for
+        ''' WPL_PropertyChanged is attached once. The dependent-field rules below therefore run
         ''' through this event rather than from each setter.
         ''' </summary>
         Protected Overrides Sub PropertyHasChanged(ByVal propertyName As String)
-            MyBase.PropertyHasChanged(propertyName)
+            RemoveHandler PropertyChanged, AddressOf WPL_PropertyChanged
             AddHandler PropertyChanged, AddressOf WPL_PropertyChanged
+            MyBase.PropertyHasChanged(propertyName)
         End Sub
 
         ''' <summary>

@@ -1212,8 +1212,9 @@ Namespace EAM
     ''' </summary>
     Protected Overrides Sub PropertyHasChanged(ByVal propertyName As String)
 
-        MyBase.PropertyHasChanged(propertyName)
+        RemoveHandler PropertyChanged, AddressOf WPL_PropertyChanged
         AddHandler PropertyChanged, AddressOf WPL_PropertyChanged
+        MyBase.PropertyHasChanged(propertyName)
 
     End Sub
 

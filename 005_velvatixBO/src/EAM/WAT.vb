@@ -808,8 +808,9 @@ Partial Public Class WAT
     ''' tool data, line cost, rate and amount consistent with each other.
     ''' </summary>
     Protected Overloads Overrides Sub PropertyHasChanged(ByVal propertyName As String)
-        MyBase.PropertyHasChanged(propertyName)
+        RemoveHandler PropertyChanged, AddressOf WPL_PropertyChanged
         AddHandler PropertyChanged, AddressOf WPL_PropertyChanged
+        MyBase.PropertyHasChanged(propertyName)
     End Sub
 
     Private Sub WPL_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)

@@ -2330,8 +2330,9 @@ Namespace EAM
         ''' <param name="propertyName"></param>
         ''' <remarks></remarks>
         Protected Overrides Sub PropertyHasChanged(ByVal propertyName As String)
-            MyBase.PropertyHasChanged(propertyName)
+            RemoveHandler PropertyChanged, AddressOf WO_PropertyChanged
             AddHandler PropertyChanged, AddressOf WO_PropertyChanged
+            MyBase.PropertyHasChanged(propertyName)
         End Sub
 
         Private Sub WO_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)

@@ -665,10 +665,11 @@ Partial Public Class WPT
 
     ''  calculate if nec.
     Protected Overrides Sub PropertyHasChanged(ByVal propertyName As String)
-        MyBase.PropertyHasChanged(propertyName)
-        ' This handler drives the tool lookup in WPL_PropertyChanged, and it is attached after the
-        ' base change notification runs.
+        ' This handler drives the tool lookup in WPL_PropertyChanged. It is attached once, before
+        ' the base change notification runs.
+        RemoveHandler Me.PropertyChanged, AddressOf WPL_PropertyChanged
         AddHandler Me.PropertyChanged, AddressOf WPL_PropertyChanged
+        MyBase.PropertyHasChanged(propertyName)
     End Sub
 
 

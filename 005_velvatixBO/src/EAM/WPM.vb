@@ -865,12 +865,13 @@ Partial Public Class WPM
     End Function
 
     ''' <summary>
-    ''' After the base notification, change events are routed to WPL_PropertyChanged, which keeps
-    ''' the description in step with the item.
+    ''' Change events are routed to WPL_PropertyChanged, which keeps the description in step with
+    ''' the item.
     ''' </summary>
     Protected Overrides Sub PropertyHasChanged(ByVal propertyName As String)
-        MyBase.PropertyHasChanged(propertyName)
+        RemoveHandler Me.PropertyChanged, AddressOf WPL_PropertyChanged
         AddHandler Me.PropertyChanged, AddressOf WPL_PropertyChanged
+        MyBase.PropertyHasChanged(propertyName)
     End Sub
 
     Private Sub WPL_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
