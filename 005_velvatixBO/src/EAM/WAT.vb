@@ -636,7 +636,7 @@ Partial Public Class WAT
 
     Private Overloads Sub DataPortal_Delete(ByVal criteria As Criteria)
         Dim cn As ConnectionManager = ConnectionManager.GetManager
-        Dim sql As String = <Script>DELETE velvatix_EAM_WAT<%= _DTB %> WHERE LINE_NO=<%= _lineNo %></Script>.Value
+        Dim sql As String = <Script>DELETE velvatix_EAM_WAT<%= _DTB %> WHERE LINE_NO=<%= criteria._lineNo %></Script>.Value
         Using cn
             Using cm As SqlCommand = cn.Connection.CreateSQLCommand
                 cm.CommandText = sql.Trim

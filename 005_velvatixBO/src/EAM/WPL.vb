@@ -568,7 +568,7 @@ Namespace EAM
         Private Overloads Sub DataPortal_Delete(ByVal criteria As Criteria)
             Using cn As ConnectionManager = ConnectionManager.GetManager
                 Dim scriptString As String
-                scriptString = <Script>DELETE velvatix_EAM_WPL<%= _DTB %> WHERE LINE_NO=<%= _lineNo %></Script>.Value
+                scriptString = <Script>DELETE velvatix_EAM_WPL<%= _DTB %> WHERE LINE_NO=<%= criteria._lineNo %></Script>.Value
                 Using cm As SqlCommand = CreateSQLCommand(cn.Connection)
                     cm.CommandText = scriptString.Trim
                     cm.ExecuteNonQuery()
@@ -707,8 +707,9 @@ Namespace EAM
 
 #Region " Business & UI method "
         Protected Overrides Sub PropertyHasChanged(ByVal propertyName As String)
-            MyBase.PropertyHasChanged(propertyName)
+            RemoveHandler PropertyChanged, AddressOf WPL_PropertyChanged
             AddHandler PropertyChanged, AddressOf WPL_PropertyChanged
+            MyBase.PropertyHasChanged(propertyName)
         End Sub
 
         ''' <summary>
