@@ -383,6 +383,7 @@ Public Module XlsExtensions
 			result = reader.ReadToDataTable(Args.GetDictionary)
 			Args._bo = result
 		Catch ex As Exception
+			TextLogger.Log(ex)
 		End Try
 		Return result
 	End Function
@@ -419,6 +420,8 @@ Public Class BandReader
 			_maxRow = rg.Top + rg.RowCount - 1
 			_maxCol = rg.Left + rg.ColCount - 1
 		Catch ex As Exception
+			TextLogger.Log("Can not read named range: {0}", nameRange)
+			TextLogger.Log(ex)
 
 		End Try
 	End Sub
