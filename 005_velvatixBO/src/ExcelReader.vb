@@ -377,10 +377,9 @@ Partial Public Class ExcelReader
         ElseIf TypeOf theValue Is Double Then
             Dim isDate As Boolean
             Dim hasCurrency As Boolean
-            ' The formatted text is thrown away; this call is made only for its isDate and
-            ' hasCurrency flags.
+            ' The formatted text is thrown away; this call is made only for its isDate flag.
             TFlxNumberFormat.FormatValue(theValue, _xls.GetFormat(inw).Format, New TUIColor, _xls, isDate, hasCurrency).ToString()
-            If isDate OrElse hasCurrency Then
+            If isDate Then
                 TextLogger.Debug("Return date {0}", Date.FromOADate(theValue).ToString("yyyy-MM-dd"))
                 ' A date-formatted serial number becomes a yyyy-MM-dd string instead of a Double.
                 Return Date.FromOADate(theValue).ToString("yyyy-MM-dd")
