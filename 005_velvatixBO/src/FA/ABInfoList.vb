@@ -42,11 +42,13 @@ Public Class ABInfoList
     End Function
 
     ''' <summary>
-    ''' Every new instance, including empty ones, resets _DTB to the current entity, and
+    ''' A new instance sets _DTB to the current entity only while nothing is cached, and
     ''' DataPortal_Fetch filters by it.
     ''' </summary>
     Private Sub New()
-        _DTB = Context.velvatixContext.CurrentBECode
+        If _list Is Nothing Then
+            _DTB = Context.velvatixContext.CurrentBECode
+        End If
     End Sub
 
     '-----------------------------------------------------------------
