@@ -462,6 +462,7 @@ Namespace FA
 		Public Shared Sub DeleteAD(ByVal assetCode As String, ByVal page As String)
 			
 			DataPortal.Delete(New Criteria(assetCode, page))
+			ADInfoList.InvalidateCache()
 		End Sub
 		
 		Public Overrides Function Save() As AD
