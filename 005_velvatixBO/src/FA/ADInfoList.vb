@@ -389,7 +389,7 @@ Public Class ADInfoList
     End Function
 
     Public Shared Function GetDescription(ByVal ADCode As String) As String
-        Return IIf(GetADInfo(ADCode) Is Nothing, String.Empty, GetADInfo(ADCode).Description)
+        Return If(GetADInfo(ADCode) Is Nothing, String.Empty, GetADInfo(ADCode).Description)
     End Function
 
     Public Shared Function ContainsID(ByVal ID As String, Optional ByRef RetInfo As ADInfo = Nothing) As Boolean
