@@ -54,6 +54,7 @@ Namespace FA
         End Function
 
         Private Sub New()
+            If (_DTB <> velvatixContext.CurrentBECode) Then InvalidateCache()
             _DTB = velvatixContext.CurrentBECode
         End Sub
         Public Shared Function EmptyList() As ARInfoList
@@ -113,6 +114,7 @@ Namespace FA
                 SyncLock _lockObj
                     _DTB = velvatixContext.CurrentBECode
                     _list = DataPortal.Fetch(Of ARInfoList)(New FilterCriteria)
+                    _arDic = Nothing
                 End SyncLock
             End If
             Return _list
