@@ -576,10 +576,10 @@ Namespace FA
             ' Accepts a single method letter from the list above, case-sensitive, or a blank or
             ' whitespace-only value meaning no method. "SD" and "s" fail.
             ValidationRules.AddRule(New Csla.Validation.RuleHandler(AddressOf Csla.Validation.CommonRules.RegExMatch),
-                    New Csla.Validation.CommonRules.RegExRuleArgs("BaseMeth", "^[S,D,B,M,T,J]$|^[\s]*$"))
+                    New Csla.Validation.CommonRules.RegExRuleArgs("BaseMeth", "^[SDBMTJ]$|^[\s]*$"))
 
             ValidationRules.AddRule(New Csla.Validation.RuleHandler(AddressOf Csla.Validation.CommonRules.RegExMatch),
-                    New Csla.Validation.CommonRules.RegExRuleArgs("OtherMeth", "^[S,D,B,M,T,J]$|^[\s]*$"))
+                    New Csla.Validation.CommonRules.RegExRuleArgs("OtherMeth", "^[SDBMTJ]$|^[\s]*$"))
 
         End Sub
 
@@ -728,9 +728,8 @@ Namespace FA
                         _lookup = row.LOOKUP.TrimEnd
                         _updated = row.UPDATED.TrimEnd
 
-                        ' A parse or conversion failure is logged and swallowed. Fields assigned
-                        ' before the failing line keep their new values, later ones keep what they
-                        ' held, and the object is returned without error.
+                        ' A parse or conversion failure is logged and rethrown, so no partly
+                        ' loaded object is returned.
                         Try
                             Dim theElement As XElement = XElement.Parse(CStr(_data))
                             _assetCode = Nz(theElement.@_assetCode, String.Empty).Trim
@@ -743,16 +742,16 @@ Namespace FA
                             _baseMeth = Nz(theElement.@_baseMeth, String.Empty).Trim
                             ' A missing attribute falls back to 0, so an absent percentage loads
                             ' as zero and BasePerc then shows an empty string.
-                            _basePerc = CType(Nz(theElement.@_basePerc, 0).Trim, Decimal)
-                            _basePostFinVal.Text = Nz(theElement.@_basePostFinVal, 0).Trim
+                            _basePerc = Decimal.Parse(Nz(theElement.@_basePerc, 0).Trim, System.Globalization.CultureInfo.InvariantCulture)
+                            _basePostFinVal.Float = Decimal.Parse(Nz(theElement.@_basePostFinVal, 0).Trim, System.Globalization.CultureInfo.InvariantCulture)
 
                             _tableCode = Nz(theElement.@_tableCode, String.Empty).Trim
                             _tableCol = Nz(theElement.@_tableCol, String.Empty).Trim
                             _convCode = Nz(theElement.@_convCode, String.Empty).Trim
 
                             _otherMeth = Nz(theElement.@_otherMeth, String.Empty).Trim
-                            _otherPerc = CType(Nz(theElement.@_otherPerc, 0).TrimEnd, Decimal)
-                            _otherPostFinVal = CType(Nz(theElement.@_otherPostFinVal, 0).Trim, Decimal)
+                            _otherPerc = Decimal.Parse(Nz(theElement.@_otherPerc, 0).TrimEnd, System.Globalization.CultureInfo.InvariantCulture)
+                            _otherPostFinVal = Decimal.Parse(Nz(theElement.@_otherPostFinVal, 0).Trim, System.Globalization.CultureInfo.InvariantCulture)
 
                             _otherCode = Nz(theElement.@_otherCode, String.Empty).Trim
                             _otherCol = Nz(theElement.@_otherCol, String.Empty).Trim
@@ -771,6 +770,7 @@ Namespace FA
 
                         Catch ex As Exception
                             TextLogger.Log(ex)
+                            Throw
                         End Try
 
                     Next
