@@ -376,6 +376,7 @@ Namespace FA
                 _name = StrUtilities.Nz(aXMLTrn.@_name, String.Empty).TrimEnd
                 _startPerd = StrUtilities.Nz(aXMLTrn.@_startPerd, String.Empty).TrimEnd
                 _endPerd = StrUtilities.Nz(aXMLTrn.@_endPerd, String.Empty).TrimEnd
+                _lastPerd = StrUtilities.Nz(aXMLTrn.@_lastPerd, String.Empty).TrimEnd
                 _bsAc = StrUtilities.Nz(aXMLTrn.@_bsAc, String.Empty).TrimEnd
                 _plAc = StrUtilities.Nz(aXMLTrn.@_plAc, String.Empty).TrimEnd
                 _baseMeth = StrUtilities.Nz(aXMLTrn.@_baseMeth, String.Empty).TrimEnd
