@@ -363,7 +363,7 @@ Public Class DI
         ' checked.
         If _actualDepn.Count = 0 Then Exit Function
         Dim AclDpList = (From _lq In _actualDepn Where _lq.AssetInd = "I" OrElse _lq.AssetInd = "V" Select New With {.AccntCode = _lq.AccntCode, .ConvCode = _lq.ConvCode, .Amount = _lq.Amount, .OtherAmt = _lq.OtherAmt}).ToList
-        For Each accConv In (From bv In AclDpList Select New With {.accnt = bv.AccntCode, .conv = bv.ConvCode}).Distinct
+        For Each accConv In (From bv In AclDpList Select New With {Key .accnt = bv.AccntCode, Key .conv = bv.ConvCode}).Distinct
             Dim tAccnt As String = accConv.accnt
             Dim tConv As String = accConv.conv
             ' Amounts and other-currency amounts are summed over every ledger line with this
@@ -373,7 +373,7 @@ Public Class DI
         Next
         ' Only lines marked D count as accumulated depreciation.
         Dim AlADList = (From _lq In _actualDepn Where _lq.AssetInd = "D" Select New With {.AccntCode = _lq.AccntCode, .ConvCode = _lq.ConvCode, .Amount = _lq.Amount, .OtherAmt = _lq.OtherAmt}).ToList
-        For Each accConv In (From dv In AlADList Select New With {.accnt = dv.AccntCode, .conv = dv.ConvCode}).Distinct()
+        For Each accConv In (From dv In AlADList Select New With {Key .accnt = dv.AccntCode, Key .conv = dv.ConvCode}).Distinct()
             Dim tAccnt As String = accConv.accnt
             Dim tConv As String = accConv.conv
             Dim AccConvOAmtSum = Aggregate dv In AlADList Where dv.AccntCode = tAccnt AndAlso dv.ConvCode = tConv Into AMT = Sum(dv.Amount), OAMT = Sum(dv.OtherAmt)
