@@ -43,7 +43,7 @@ Public Class MD
             ExceptionThower.BusinessRuleStop("This function is not relevant to Budget Ledger.")
         End If
 
-        Dim T_ISList As String = If(AssetCodes.Count <> 0, String.Join(",", AssetCodes.ToArray), "''")
+        Dim T_ISList As String = If(AssetCodes.Count <> 0, String.Join(",", AssetCodes.Select(Function(c) "'" & If(c, "").Replace("'", "''") & "'").ToArray), "''")
         Dim T_SQL As String = String.Empty
         Dim RecAffect As Integer
 
