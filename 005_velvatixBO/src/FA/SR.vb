@@ -1071,11 +1071,12 @@ Public Class SR
     End Function
 
     ''' <summary>
-    ''' The copy keeps the same code and all sixty ratios.
+    ''' The copy takes the given code and keeps all sixty ratios.
     ''' </summary>
     Public Function CloneSR(ByVal ratioCode As String) As SR
 
         Dim cmdCopy As SR = Me.Clone
+        cmdCopy._ratioCode = ratioCode
         ' Marking the copy new makes its save go through DataPortal_Insert.
         cmdCopy.MarkNew()
         ' Rules are checked again so the copy reports its own broken rules rather than the state
@@ -1266,12 +1267,12 @@ Public Class SR
         ' 330 characters. The capacity of 335 leaves room to spare, but it does not limit the
         ' length.
         Dim sb As New StringBuilder(335)
-        ' PadRight only pads and never cuts. A name longer than 30 characters lengthens the record
-        ' and moves every ratio after it.
+        ' PadRight only pads and never cuts. A name longer than 30 characters would lengthen the
+        ' record and move every ratio after it, so such a record is refused below.
         sb.Append(_ratioName.PadRight(30))
         ' "00000" zero-fills to five digits, so 42 becomes "00042". A value above 99999 prints
-        ' more than five digits and pushes the following fields out of position. Nothing in the
-        ' rules caps a ratio at 99999.
+        ' more than five digits and would push the following fields out of position, so the
+        ' record is refused below.
         sb.AppendFormat("{0:00000}", _ratio1)
         sb.AppendFormat("{0:00000}", _ratio2)
         sb.AppendFormat("{0:00000}", _ratio3)
@@ -1332,6 +1333,9 @@ Public Class SR
         sb.AppendFormat("{0:00000}", _ratio58)
         sb.AppendFormat("{0:00000}", _ratio59)
         sb.AppendFormat("{0:00000}", _ratio60)
+        If sb.Length <> 330 Then
+            Throw New Validation.ValidationException(String.Format(SatResourceProxy.ResStr("INVALID"), SatResourceProxy.ResStr(STR_SR)))
+        End If
         ' Stored without PropertyHasChanged, so this does not make the object dirty. After a save,
         ' RatioData holds the whole 330-character record, including the name.
         _ratioData = sb.ToString()
