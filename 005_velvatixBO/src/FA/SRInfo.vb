@@ -143,10 +143,10 @@ Public Class SRInfo
             Dim foundNonZeroFraction As Boolean = False
             Dim seq As Integer = prd.Period
             ' Searches for the first positive weight, starting at the index equal to the current
-            ' period and wrapping seq back into 1..MaxNumOfPeriod on each pass.
+            ' period and wrapping the weight index back into 1..MaxNumOfPeriod on each pass.
             While Not foundNonZeroFraction AndAlso seq < (velvatix.BO.LA.LDInfo.MaxNumOfPeriod * 2)
-                seq = (seq - 1) Mod velvatix.BO.LA.LDInfo.MaxNumOfPeriod + 1
-                If ratioInfo.RatioData()(seq) > 0 Then
+                Dim idx As Integer = (seq - 1) Mod velvatix.BO.LA.LDInfo.MaxNumOfPeriod
+                If ratioInfo.RatioData()(idx) > 0 Then
                     foundNonZeroFraction = True
                 Else
                     seq += 1
