@@ -60,7 +60,7 @@ Public Class CDPlan
     End Sub
     Private Sub FillCDPlan()
         'create all periods
-        For _counter As Integer = 0 To _end - _start - 1
+        For _counter As Integer = 0 To _end - _start
             Me.Add(New CDPlanLine With {._period = (_start + _counter)})
         Next
 
