@@ -95,10 +95,10 @@ Public Class FieldReader
 
         ' When xls is Nothing, _xls stays Nothing and ReadOffset cannot be used.
         _xls = xls
-        ' The first workbook name for which MatchesRegExp(pNameRange) holds supplies the sheet and
+        ' The first workbook name that pNameRange matches as a whole supplies the sheet and
         ' bounds. With no match the defaults stay: sheet 0, row 1, column 1, one by one.
         For Each nr As TXlsNamedRange In xls.GetNameRanges
-            If nr.Name.MatchesRegExp(pNameRange, True) Then
+            If nr.Name.MatchesRegExp("^(?:" & pNameRange & ")$", True) Then
                 _nameRange = nr.Name
                 _sheetNo = nr.SheetIndex
                 _startCol = nr.Left
@@ -143,8 +143,9 @@ Public Class FieldReader
         If xfV Is Nothing Then Return Val
         If TypeOf xfV Is TFormula Then
             Dim frm As TFormula = CType(xfV, TFormula)
-            Val = frm.Result.ToString
-        ElseIf TypeOf xfV Is Double Then
+            xfV = frm.Result
+        End If
+        If TypeOf xfV Is Double Then
             ' The formatted text is not kept. The call sets HasDate and HasTime from the cell's
             ' number format.
             TFlxNumberFormat.FormatValue(xfV, _xls.GetFormat(Wfm).Format, clr, _xls, HasDate, HasTime).ToString()
