@@ -99,6 +99,7 @@ Public Class FlexcelRepository
                 Me.WriteUpdatedDate(key)
             Catch ex As Exception
                 TextLogger.Log(ex)
+                Throw
             End Try
 
         End Using
