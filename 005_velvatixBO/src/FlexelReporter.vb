@@ -189,9 +189,11 @@ Partial Public Class FlexelReporter
         _templateDictionary = Nothing
     End Sub
     Public Shared Sub InvalidateTemplateCached(TemplateID As String)
-        If GetTemplateDictionary.ContainsKey(TemplateID) Then
-            GetTemplateDictionary.Remove(TemplateID)
-        End If
+        SyncLock _thelock
+            If GetTemplateDictionary.ContainsKey(TemplateID) Then
+                GetTemplateDictionary.Remove(TemplateID)
+            End If
+        End SyncLock
     End Sub
 #Region "TemplateFile Caching"
     Private Shared _templateDictionary As Dictionary(Of String, XlsFile) = Nothing
@@ -208,12 +210,18 @@ Partial Public Class FlexelReporter
     End Function
     Private Function GetTemplateCloneFromCache() As XlsFile
         If Not Context.velvatixContext.IsWebClient Then
-            GetTemplateDictionary.Clear()
+            SyncLock _thelock
+                GetTemplateDictionary.Clear()
+            End SyncLock
         End If
         Dim tmpDictionary As Dictionary(Of String, XlsFile) = GetTemplateDictionary()
-        Dim theReturnTemplate As XlsFile
-        If tmpDictionary.ContainsKey(TemplateID) Then
-            theReturnTemplate = tmpDictionary.Item(TemplateID)
+        Dim theReturnTemplate As XlsFile = Nothing
+        Dim isCached As Boolean
+        SyncLock _thelock
+            isCached = tmpDictionary.TryGetValue(TemplateID, theReturnTemplate)
+        End SyncLock
+        If isCached Then
+            _isXLSXTemplate = FlexcelRepository.GetTemplateName(TemplateID).EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase)
         Else
             SyncLock _theaddlock
                 Dim tmpTemplateName As String
@@ -233,9 +241,11 @@ Partial Public Class FlexelReporter
                 Else
                     theReturnTemplate.Open(tmpTemplateName)
                 End If
-                If Not GetTemplateDictionary.ContainsKey(TemplateID) Then
-                    GetTemplateDictionary.Add(TemplateID, theReturnTemplate)
-                End If
+                SyncLock _thelock
+                    If Not GetTemplateDictionary.ContainsKey(TemplateID) Then
+                        GetTemplateDictionary.Add(TemplateID, theReturnTemplate)
+                    End If
+                End SyncLock
             End SyncLock
         End If
         If theReturnTemplate Is Nothing Then
@@ -506,8 +516,8 @@ Partial Public Class FlexelReporter
                         If _names.Contains(_itemCode) Then
                             Dim maxName As String = (From c As String In _names Where c.StartsWith(_itemCode) Order By c Descending Take 1).First()
                             _itemCode = StrUtilities.GuessNextString(maxName)
-                            _names.Add(_itemCode)
                         End If
+                        _names.Add(_itemCode)
                         _report.SetValue(String.Format("{0}_F", _itemCode), _itemFrom)
                         _report.SetValue(String.Format("{0}_T", _itemCode), _itemTo)
                     Next
@@ -1209,7 +1219,8 @@ Partial Public Class FlexelReporter
     Private Sub _report_GetImageData(sender As Object, e As FlexCel.Report.GetImageDataEventArgs) Handles _report.GetImageData
         Try
             Dim tmpImgConverter As New System.Drawing.ImageConverter
-            tmpImgConverter.ConvertFrom(e.ImageData)
+            Using tmpImg As System.Drawing.Image = TryCast(tmpImgConverter.ConvertFrom(e.ImageData), System.Drawing.Image)
+            End Using
         Catch ex As Exception
             e.ImageData = Nothing
         End Try
@@ -1367,7 +1378,8 @@ Partial Public Class FlexelReporter
             Dim returnDataTable As DataTable = LanletecAPI.GetDataTable(dataSource)
             If Not returnDataTable Is Nothing Then
                 CType(sender, FlexCelReport).AddTable(e.TableName, returnDataTable, TDisposeMode.DoNotDispose)
-                AddTableTo_Tag_Imp(theDataTable)
+                returnDataTable.TableName = e.TableName
+                AddTableTo_Tag_Imp(returnDataTable)
                 Exit Sub
             End If
         ElseIf dataSource.MatchesRegExp("^Settings$") Then
