@@ -94,7 +94,6 @@ Public Class CellInfo
                 o._cellDataType = CellDataType.Text
 
         End Select
-        o._cellDataType = CellDataType.Date
         Return o
     End Function
     Private _isReadonly As Boolean
@@ -1104,7 +1103,7 @@ Public Class CellInfo
     Private Function CheckCellValidationInList(_Xls As XlsFile, inputText As String, ByRef message As String) As Boolean
         inputText = Nz(inputText, String.Empty)
         If _validationInfo.ExplicitList Then
-            Dim str As String = System.Text.RegularExpressions.Regex.Replace(_validationInfo.FirstFormula, "[\=,\""]", String.Empty)
+            Dim str As String = System.Text.RegularExpressions.Regex.Replace(_validationInfo.FirstFormula, "[\=\""]", String.Empty)
             If str.Contains(",") Then
                 Dim lst = str.Split(","c).Select(Function(sz) sz.Trim)
                 If lst.Contains(inputText) Then
