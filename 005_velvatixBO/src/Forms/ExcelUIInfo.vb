@@ -123,9 +123,8 @@ Public Class ExcelUIInfo
         If _shape Is Nothing Then
             If _image IsNot Nothing Then
                 Try
-                    Using lStream As New System.IO.MemoryStream(_image)
-                        _shape = System.Drawing.Image.FromStream(lStream)
-                    End Using
+                    Dim lStream As New System.IO.MemoryStream(_image)
+                    _shape = System.Drawing.Image.FromStream(lStream)
                 Catch ex As Exception
                     velvatix.Helper.TextLogger.Log(ex)
 
