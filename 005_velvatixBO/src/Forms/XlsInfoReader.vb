@@ -77,7 +77,7 @@ Public Class XlsInfoReader
 
         For r As Integer = nr.Top To nr.Bottom
             For c As Integer = nr.Left To nr.Right
-                Dim info As CellInfo = GetSingleCellInfo(nr.SheetIndex, r, c + 1)
+                Dim info As CellInfo = GetSingleCellInfo(nr.SheetIndex, r, c)
                 If info IsNot Nothing AndAlso info.CanAccessCellInfo() Then
                     list.Add(info)
                 End If
@@ -709,7 +709,9 @@ Public Class XlsInfoReader
 
                 If String.IsNullOrEmpty(pNameRange) Then
                     Dim shape As TUIImage = _xls.RenderObject(i)
-                    listReturned.Add(ReadShape(shape, shapProp))
+                    If shape IsNot Nothing Then
+                        listReturned.Add(ReadShape(shape, shapProp))
+                    End If
                 Else
                     Dim nr As TXlsNamedRange = _xls.GetNamedRange(pNameRange, 0)
                     If shapProp.Anchor.Col1 >= nr.Left AndAlso shapProp.Anchor.Row1 >= nr.Top _
