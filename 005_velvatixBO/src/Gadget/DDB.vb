@@ -434,7 +434,7 @@ Public Class DDB
             Dim ddbKey = String.Format("{0:0000}", pgNo.ToInteger)
             ' UC parts never consult the older format.
             If Not args.IsUCPart AndAlso KeyDuplicated(decoratedDCode, ddbKey) Then '35
-                res = GetDDB35(id, decoratedDCode)
+                res = GetDDB35(ddbKey, decoratedDCode)
             ElseIf KeyDuplicatedV45(decoratedDCode, id) Then '45
                 res = GetDDB45(id, decoratedDCode)
             End If
