@@ -80,10 +80,9 @@ Namespace Gadget
 #End Region
 
         ''' <summary>
-        ''' Captures the database and user that DataPortal_Fetch filters by.
+        ''' Captures the user that DataPortal_Fetch filters by.
         ''' </summary>
         Private Sub New()
-            _DTB = Context.velvatixContext.CurrentBECode()
             _user = Context.velvatixContext.CurrentUserCode()
         End Sub
 #Region " Methods "
@@ -109,6 +108,7 @@ Namespace Gadget
             ' The list is rebuilt when none is cached or the current database differs from the one
             ' last fetched.
             If _list Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode() Then
+                If _DTB <> Context.velvatixContext.CurrentBECode() Then ApplicationContext.ClientContext("_DDB35InfoList_") = Nothing
                 _DTB = Context.velvatixContext.CurrentBECode()
                 _list = DataPortal.Fetch(Of DDBInfoList)(New FilterCriteria)
                 ApplicationContext.ClientContext("_DDBInfoList_") = _list
@@ -119,6 +119,7 @@ Namespace Gadget
         Public Shared Function GetDDB35InfoList() As DDBInfoList
             Dim _list = DirectCast(ApplicationContext.ClientContext("_DDB35InfoList_"), DDBInfoList)
             If _list Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode() Then
+                If _DTB <> Context.velvatixContext.CurrentBECode() Then ApplicationContext.ClientContext("_DDBInfoList_") = Nothing
                 _DTB = Context.velvatixContext.CurrentBECode()
                 Dim mycriteria As New FilterCriteria
                 ' Only DDB rows are loaded. The default criteria load both DDB and DD4.
@@ -319,6 +320,7 @@ Namespace Gadget
             ' Fetches run one at a time because they write the shared database code's filter
             ' state.
             SyncLock _lockObj
+                _DTB = Context.velvatixContext.CurrentBECode()
                 ' The list must be writable while loading. Read-only is restored before returning.
                 RaiseListChangedEvents = False
                 IsReadOnly = False
