@@ -132,8 +132,8 @@ Public Class GadgetInfoList
             Dim lst As New List(Of String)
             Dim iinfo As GadgetInfo
             For Each gad As velvatix_RFMSC In result
-                If Not lst.Contains(gad.KEY_FIELDS) Then
-                    iinfo = GadgetInfo.GetGadgetInfo(gad)
+                iinfo = GadgetInfo.GetGadgetInfo(gad)
+                If Not lst.Contains(iinfo.GadgetId) Then
                     Me.Add(iinfo)
                     lst.Add(iinfo.GadgetId)
                 End If
