@@ -270,6 +270,7 @@ Partial Public Class ADHInfo
         Else
             Dim lockedBy As String = String.Empty
             If LOCK.LockObject(Me, lockedBy) Then
+                Try
                 Dim xScript As XElement
                 Dim sql As String
                 ' The XML literal only holds the SQL text and .Value returns it with the
@@ -284,7 +285,9 @@ Partial Public Class ADHInfo
                 _advStatus = "APPR"
                 _approvedBy = Context.velvatixContext.CurrentUserCode()
                 _approvedDate.Text = Today.ToSunDate
+                Finally
                 LOCK.UnLock(Me)
+                End Try
             Else
                 ' lockedBy is filled by LockObject with the current holder so the message can name
                 ' them.
@@ -316,6 +319,7 @@ Partial Public Class ADHInfo
         Else
             Dim lockedBy As String = String.Empty
             If LOCK.LockObject(Me, lockedBy) Then
+                Try
                 Dim xScript As XElement
                 Dim sql As String
                 xScript = <Script>UPDATE velvatix_HR_ADVHDR SET ADV_STATUS='CHKD' ,VERIFIED_BY='<%= Replace(Context.velvatixContext.CurrentUserCode(), "'", "''") %>', VERIFIED_DATE=<%= Today.ToSunDate %> WHERE DTB='<%= Replace(Context.velvatixContext.CurrentBECode(), "'", "''") %>' AND ADV_NO='<%= Replace(_advNo, "'", "''") %>'</Script>
@@ -324,7 +328,9 @@ Partial Public Class ADHInfo
                 _advStatus = "CHKD"
                 _verifiedBy = Context.velvatixContext.CurrentUserCode()
                 _verifiedDate.Text = Today.ToSunDate
+                Finally
                 LOCK.UnLock(Me)
+                End Try
             Else
                 ExceptionThower.BusinessRuleStop("Entry is locked for editing by {0}. Please wait until he/she finish", lockedBy)
             End If

@@ -2331,8 +2331,11 @@ INSERT INTO velvatix_HR_EMPL_CONTRACT_VER SELECT * FROM velvatix_HR_EMPL_CONTRAC
         ' example, "ok" added to "x" stores "ok,x". GetFullStatus recombines "Released" with the
         ' current suspend flag.
         Dim stm As String = <Script>UPDATE velvatix_HR_EMPL_CONTRACT SET CTR_STATUS='<%= GetFullStatus() %>', UPDATED_BY='<%= velvatixContext.CurrentUserCode %>', NOTES='<%= Replace(Left(pNotes & "," & _notes, 1000), "'", "''") %>' WHERE DTB='<%= _DTB %>' AND substring(CTR_NO,1,23)=N'<%= Replace(_ctrNo, "'", "''") %>' AND NOT CTR_STATUS ='<%= GetFullStatus() %>'</Script>.Value.Trim
-        SQLCommander.RunInsertUpdate(stm, "")
-        LOCK.UnLock(Me)
+        Try
+          SQLCommander.RunInsertUpdate(stm, "")
+        Finally
+          LOCK.UnLock(Me)
+        End Try
       Else
         ExceptionThower.BusinessRuleStop("Contract is locked for editing by {0}. Please wait until he/she finish", msg)
       End If
