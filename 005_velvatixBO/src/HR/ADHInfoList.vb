@@ -175,13 +175,15 @@ Public Class ADHInfoList
     ''' Add throws if two rows share an advance number.
     ''' </summary>
     Private Shared Function GetADHDic() As Dictionary(Of String, ADHInfo)
-        If _adhDic Is Nothing OrElse Not _DTB = Context.velvatixContext.CurrentBECode Then
-            _adhDic = New Dictionary(Of String, ADHInfo)
+        Dim dic As Dictionary(Of String, ADHInfo) = _adhDic
+        If dic Is Nothing OrElse Not _DTB = Context.velvatixContext.CurrentBECode Then
+            dic = New Dictionary(Of String, ADHInfo)
             For Each info As ADHInfo In ADHInfoList.GetADHInfoList()
-                _adhDic.Add(info.Code, info)
+                dic.Add(info.Code, info)
             Next
+            _adhDic = dic
         End If
-        Return _adhDic
+        Return dic
     End Function
 
 #Region " IQueryWorkSheet "
