@@ -42,10 +42,12 @@ Public Class ADHList
         If errors.Count > 0 Then ExceptionThower.Invalid(String.Join(Environment.NewLine, errors.ToArray()))
 
         Dim res As New List(Of String)()
-        For Each itm As ADH In Me
+        For i As Integer = 0 To Count - 1
             ' The number is read from the object Save returns, because CSLA returns a new
-            ' instance.
-            Dim advNo As String = itm.Save().AdvNo
+            ' instance; that instance replaces the one held in the list.
+            Dim saved As ADH = Me(i).Save()
+            Me(i) = saved
+            Dim advNo As String = saved.AdvNo
             res.Add(advNo)
         Next
         Return res
