@@ -556,12 +556,18 @@ Public Class CDDInfoList
         ' Reload happens when nothing is cached or the current business entity changed since the
         ' last load. The entity code is stored before the fetch because DataPortal_Fetch filters
         ' on _DTB.
-        If (_list Is Nothing _
+        Dim result As CDDInfoList = _list
+        If (result Is Nothing _
              Or _DTB <> Context.velvatixContext.CurrentBECode) Then
             ' The whole reload is serialized on _lockObj.
             SyncLock (_lockObj)
+                result = _list
+                If (result Is Nothing _
+                     Or _DTB <> Context.velvatixContext.CurrentBECode) Then
+                _list = Nothing
+                _cddDic = Nothing
                 _DTB = Context.velvatixContext.CurrentBECode
-                _list = Csla.DataPortal.Fetch(Of CDDInfoList)(New FilterCriteria())
+                result = Csla.DataPortal.Fetch(Of CDDInfoList)(New FilterCriteria())
 
                 ' The three aggregate queries below run once per reload and are merged into the
                 ' cached items. Candidates with no interview rows keep zero counts and a zero
@@ -621,7 +627,7 @@ Public Class CDDInfoList
 
                 ' This writes into items of a read-only list through Friend fields, so counts and
                 ' rating are only current as of the last reload.
-                For Each cddInfo As CDDInfo In _list
+                For Each cddInfo As CDDInfo In result
                     If KeyValue.ContainsKey(cddInfo.CddCode) Then
                         cddInfo._interviews = KeyValue.Item(cddInfo.CddCode)
                     End If
@@ -633,9 +639,11 @@ Public Class CDDInfoList
                     End If
                 Next
 
+                _list = result
+                End If
             End SyncLock
         End If
-        Return _list
+        Return result
 
     End Function
     ''' <summary>
