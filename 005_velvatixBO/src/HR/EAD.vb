@@ -726,6 +726,7 @@ Namespace HR
         ' interleave with another user's edit. When the lock fails, the holder's name comes back
         ' in _lockedBy.
         If LOCK.LockObject(Me, _lockedBy) Then
+          Try
           Dim pSCM As String = _
                   <Script>UPDATE velvatix_HR_APPRDET<%= velvatixContext.CurrentBECode %>
                           SET UPDATED_BY='DONE', UPDATED=<%= Now.ToSunDate %>
@@ -734,7 +735,9 @@ Namespace HR
           ' The field is set to match the row just written, so isLocked and
           ' CheckStatusBeforeEditing see the new state without a refetch.
           _updatedBy = "DONE"
+          Finally
           LOCK.UnLock(Me)
+          End Try
         Else
           ExceptionThower.BusinessRuleStop("Entry is locked for editing by {0}. Please wait until he/she finish", _lockedBy)
         End If
