@@ -222,6 +222,7 @@ End Class
 Public Class EADInfoList : Inherits ReadOnlyListBase(Of EADInfoList, EADInfo) : Implements IQueryWorkSheet
   Private Shared _list As EADInfoList
   Private Shared _eadDic As Dictionary(Of String, EADInfo)
+  Private Shared _eadDicDTB As String = String.Empty
   Private Shared _DTB As String = String.Empty 'cache the database name
   Private Shared _lockObj As New Object
   Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
@@ -306,16 +307,15 @@ Public Class EADInfoList : Inherits ReadOnlyListBase(Of EADInfoList, EADInfo) : 
 
   Public Shared Function GetEADInfoList() As EADInfoList
     ' Reload when nothing is cached or the current business entity has changed. The check runs
-    ' outside the lock, so two threads can both fetch, and the last assignment wins.
-    If _list Is Nothing Or _DTB <> Context.velvatixContext.CurrentBECode Then
-      SyncLock _lockObj
+    ' inside the lock, so a caller waits for a reload in progress.
+    SyncLock _lockObj
+      If _list Is Nothing Or _DTB <> Context.velvatixContext.CurrentBECode Then
         ' Record the entity code before fetching, because the fetch builds the table name from it.
         _DTB = Context.velvatixContext.CurrentBECode
         _list = DataPortal.Fetch(Of EADInfoList)(New FilterCriteria)
-      End SyncLock
-    End If
-
-    Return _list
+      End If
+      Return _list
+    End SyncLock
   End Function
   ''' <summary>
   ''' The list and dictionary are both rebuilt on next access.
@@ -341,7 +341,13 @@ Public Class EADInfoList : Inherits ReadOnlyListBase(Of EADInfoList, EADInfo) : 
     If String.IsNullOrEmpty(TempStr) Then
       Return True
     End If
-    Dim pLineNo As Integer = CType(TempStr, Integer)
+    Dim pLineNo As Integer
+    Try
+      pLineNo = CType(TempStr, Integer)
+    Catch ex As Exception When TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+      e.Description = String.Format(SatResourceProxy.ResStr("NOSUCHITEM"), SatResourceProxy.ResStr("EAD"), TempStr)
+      Return False
+    End Try
     If ContainsCode(pLineNo) Then
       Return True
     Else
@@ -386,7 +392,8 @@ Public Class EADInfoList : Inherits ReadOnlyListBase(Of EADInfoList, EADInfo) : 
   Private Shared Function GetEADDic() As Dictionary(Of String, EADInfo)
     ' The dictionary is keyed by String, but integer line numbers are added and looked up, so both
     ' convert to their text form (5 becomes "5"). A repeated line number makes Add throw.
-    If _eadDic Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
+    If _eadDic Is Nothing OrElse _eadDicDTB <> Context.velvatixContext.CurrentBECode Then
+      _eadDicDTB = Context.velvatixContext.CurrentBECode
       _eadDic = New Dictionary(Of String, EADInfo)
       For Each _eadInfo As EADInfo In EADInfoList.GetEADInfoList
         _eadDic.Add(_eadInfo.LineNo, _eadInfo)
