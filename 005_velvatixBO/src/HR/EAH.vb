@@ -649,12 +649,15 @@ Partial Public Class EAH
         ' returned in BoLock is named in the message.
         Dim isGranted As Boolean = LOCK.LockObject(Me, BoLock)
         If isGranted Then
-            Dim SQLRectifying As String = <Script>UPDATE velvatix_HR_APPRHDR<%= Helper.Context.velvatixContext.CurrentBECode %> 
+            Dim SQLRectifying As String = <Script>UPDATE velvatix_HR_APPRHDR<%= _DTB %> 
 SET APPR_STATUS='DONE' WHERE APPRAISAL_NO=<%= _appraisalNo %></Script>.Value.Trim
             ' Only the stored row changes. This instance keeps its old status until it is fetched
             ' again.
-            SQLCommander.RunInsertUpdate(SQLRectifying)
-            LOCK.UnLock(Me)
+            Try
+                SQLCommander.RunInsertUpdate(SQLRectifying)
+            Finally
+                LOCK.UnLock(Me)
+            End Try
         Else
             Dim msg As String = "Entry is locked for editing by {0}. Please wait until he/she finish"
             ExceptionThower.BusinessRuleStop(msg, BoLock)
@@ -663,7 +666,7 @@ SET APPR_STATUS='DONE' WHERE APPRAISAL_NO=<%= _appraisalNo %></Script>.Value.Tri
     Public Sub MarkedAsUnDone()
         ' Reopening takes no lock and only affects a row that is currently DONE, so running it on
         ' an open appraisal changes nothing.
-        Dim SQLRectifying As String = <Script>UPDATE velvatix_HR_APPRHDR<%= Helper.Context.velvatixContext.CurrentBECode %> 
+        Dim SQLRectifying As String = <Script>UPDATE velvatix_HR_APPRHDR<%= _DTB %> 
 SET APPR_STATUS='' WHERE APPRAISAL_NO=<%= _appraisalNo %> AND APPR_STATUS='DONE'</Script>.Value.Trim
         SQLCommander.RunInsertUpdate(SQLRectifying)
     End Sub
