@@ -263,6 +263,7 @@ Namespace HR
 
 	Public Shared Sub DeleteEAS(ByVal pLineId As Integer)
 		DataPortal.Delete(New Criteria(pLineId))
+		EASInfoList.InvalidateCache()
 	End Sub
 
 	''' <summary>
