@@ -21,7 +21,7 @@ Namespace HR
         Private _ctrNo, _version As String
 
         ' Cac thuoc tinh cua ECE
-        Private _emplCode As String
+        Private _emplCode As String = String.Empty
         ''' <summary>
         ''' There are 39 numeric values, numbered 01 to 39. The numbers match the ELC_VALUEnn
         ''' columns and parameters.
@@ -48,7 +48,7 @@ Namespace HR
         ''' <summary>
         ''' Free-text values, numbered 0 to 9, matching NC_ELC0 to NC_ELC9.
         ''' </summary>
-        Private _ncElc0, _ncElc1, _ncElc2, _ncElc3, _ncElc4, _ncElc5, _ncElc6, _ncElc7, _ncElc8, _ncElc9 As String
+        Private _ncElc0 As String = String.Empty, _ncElc1 As String = String.Empty, _ncElc2 As String = String.Empty, _ncElc3 As String = String.Empty, _ncElc4 As String = String.Empty, _ncElc5 As String = String.Empty, _ncElc6 As String = String.Empty, _ncElc7 As String = String.Empty, _ncElc8 As String = String.Empty, _ncElc9 As String = String.Empty
 
 #End Region
 
@@ -1447,12 +1447,12 @@ Namespace HR
             Using _cnn As ConnectionManager = ConnectionManager.GetManager
                 Using _cm As SqlCommand = _cnn.Connection.CreateSQLCommand
                     Dim _id As String = String.Empty
-                    ' The key is rebuilt from this object's _ctrNo and _version with the same
-                    ' layout as on insert. It is matched exactly on CTR_NO, so only the row for
-                    ' this one version is removed. Fetch and KeyDuplicated match on the
-                    ' 23-character prefix instead.
-                    ClassSchema(Of ELC).SetSubData("_ctrNo", _ctrNo, _id)
-                    ClassSchema(Of ELC).SetSubData("_version", _version, _id)
+                    ' The key is rebuilt from the criteria's contract number and this object's
+                    ' _version with the same layout as on insert. It is matched exactly on
+                    ' CTR_NO, so only the row for this one version is removed. Fetch and
+                    ' KeyDuplicated match on the 23-character prefix instead.
+                    ClassSchema(Of ELC).SetSubData("_ctrNo", criteria._ctrNo, _id)
+                    ClassSchema(Of ELC).SetSubData("_version", Nz(_version, String.Empty), _id)
                     _cm.CommandText = <SqlText>DELETE velvatix_HR_EMPL_CONTRACT_EXT WHERE DTB=@DTB AND CTR_NO=@CTR_NO</SqlText>.Value.Trim
                     _cm.Parameters.AddWithValue("@DTB", If(_DTB, String.Empty))
                     _cm.Parameters.AddWithValue("@CTR_NO", If(_id, String.Empty))
