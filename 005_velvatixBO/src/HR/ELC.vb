@@ -1155,19 +1155,18 @@ Partial Public Class ELC
 
   ''' <summary>
   ''' The batch deletes every version of the contract from the main table because it matches on the
-  ''' 23-character prefix. The extension row is matched on the full key from ContractNo(). That key
-  ''' is built from this instance's _ctrNo and _version, not from the criteria.
+  ''' 23-character prefix. The extension rows are matched on the same prefix, taken from the
+  ''' criteria.
   ''' </summary>
   Private Sub DataPortal_Delete(ByVal criteria As Criteria)
     Using ctx As ConnectionManager = ConnectionManager.GetManager
       Using cm As SqlClient.SqlCommand = ctx.Connection.CreateSQLCommand
         ' The XML literal is used as a multi-line string. Values in <%= %> become part of the SQL
-        ' text, while @CTR_NO and @CONTRACT_NO are real parameters.
+        ' text, while @CTR_NO is a real parameter.
         cm.CommandText = <SqlText>DELETE velvatix_HR_EMPL_CONTRACT WHERE DTB='<%= _DTB %>' AND substring(CTR_NO,1,23)=@CTR_NO 
-DELETE velvatix_HR_EMPL_CONTRACT_EXT WHERE DTB='<%= _DTB %>' AND CTR_NO=@CONTRACT_NO
+DELETE velvatix_HR_EMPL_CONTRACT_EXT WHERE DTB='<%= _DTB %>' AND substring(CTR_NO,1,23)=@CTR_NO
 </SqlText>.Value.Trim
         cm.Parameters.AddWithValue("@CTR_NO", If(criteria._ctrNo, String.Empty))
-        cm.Parameters.AddWithValue("@CONTRACT_NO", If(ContractNo(), String.Empty))
         cm.ExecuteNonQuery()
 
       End Using
@@ -2265,6 +2264,7 @@ INSERT INTO velvatix_HR_EMPL_CONTRACT_VER SELECT * FROM velvatix_HR_EMPL_CONTRAC
                          </Script>.Value.Trim
       SQLCommander.RunInsertUpdate(Statment, "")
     Catch ex As Exception
+      Throw
     End Try
     ' The version goes up by one and is capped at 99 so it always fits two digits. For example,
     ' "07" becomes "08", and "99" stays "99".
