@@ -614,7 +614,8 @@ Namespace HR
                 Return _dag
             End Get
             Set(ByVal value As String)
-                ' Unlike the other setters, this one does not call CanWriteProperty.
+                ' Like the other setters, this one calls CanWriteProperty.
+                CanWriteProperty(True)
                 If value Is Nothing Then value = String.Empty
                 If Not _dag.Equals(value) Then
                     ' The comparison uses the untrimmed value but stores the trimmed one. So if
@@ -956,7 +957,7 @@ Namespace HR
             cm.Parameters.AddWithValue("@GENDER", _gender.Trim)
             cm.Parameters.AddWithValue("@DOB", _dob.DBValue)
             cm.Parameters.AddWithValue("@POB", _pob.Trim)
-            cm.Parameters.AddWithValue("@MARITAL_STATUS", _maritalStatus)
+            cm.Parameters.AddWithValue("@MARITAL_STATUS", _maritalStatus.Trim)
             cm.Parameters.AddWithValue("@ETHNIC", _ethnic.Trim)
             cm.Parameters.AddWithValue("@NATIONALITY", _nationality.Trim)
             cm.Parameters.AddWithValue("@ID_CARD_NO", _idCardNo.Trim)
