@@ -134,6 +134,7 @@ Namespace HR
             If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
                 SyncLock _lockObj
                     _DTB = velvatixContext.CurrentBECode
+                    _emplDic = Nothing
                     _list = DataPortal.Fetch(Of EMPInfoList)(New FilterCriteria())
                 End SyncLock
             End If
