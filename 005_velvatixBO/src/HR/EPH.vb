@@ -22,7 +22,7 @@ Namespace HR
         Implements IGenPartObject
         Implements IComparable
 #Region " Factory Methods "
-        <NonSerialized()> Private _DTB As String = String.Empty
+        Private _DTB As String = String.Empty
         ' the key
         Public Const STR_EPH As String = "EPH"
         Private _ephCode As String = String.Empty
