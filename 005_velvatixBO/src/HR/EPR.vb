@@ -1582,9 +1582,10 @@ Partial Public Class EPR
                 ' Rules are checked only when every field was read without error.
                 .CheckRules()
             Catch ex As Exception
-                ' A failure is logged and swallowed. The caller gets the object with whatever
-                ' fields were set before the failure, and its rules are left unchecked.
+                ' A failure is logged and passed on to the caller, so no partially filled
+                ' object is returned.
                 TextLogger.Log(ex)
+                Throw
             End Try
         End With
         Return retval
