@@ -476,9 +476,10 @@ Partial Public Class EPRInfo
     End Function
 
     Friend Shared Function EmptyEPRInfo(Optional ByVal pJrnalNo As Integer = 0, Optional ByVal pJrnalLine As Integer = 0) As EPRInfo
-        ' The record comes back with journal number and line both 0 and every other field at its
-        ' default. Its Code is therefore "00000_00000" and its identity key is "0:0".
-        Return New EPRInfo() With {._jrnalNo = 0, ._jrnalLine = 0}
+        ' The record comes back with the given journal number and line (both 0 by default) and
+        ' every other field at its default. With the defaults its Code is "00000_00000" and its
+        ' identity key is "0:0".
+        Return New EPRInfo() With {._jrnalNo = pJrnalNo, ._jrnalLine = pJrnalLine}
     End Function
 End Class
 End Namespace
