@@ -123,6 +123,7 @@ Namespace HR
                 SyncLock _lockObj
                     _DTB = Helper.Context.velvatixContext.CurrentBECode()
                     _list = Csla.DataPortal.Fetch(Of EVTInfoList)(New FilterCriteria)
+                    _evtDic = Nothing
                 End SyncLock
             End If
             Return _list
@@ -220,16 +221,20 @@ Namespace HR
 
             ' A duplicate code in the loaded list makes Add throw, so codes must be unique per
             ' company after trimming.
-            If _evtDic Is Nothing OrElse _DTB <> Helper.Context.velvatixContext.CurrentBECode() Then
-                _evtDic = New Dictionary(Of String, EVTInfo)
+            Dim vDic As Dictionary(Of String, EVTInfo) = _evtDic
+            If vDic Is Nothing OrElse _DTB <> Helper.Context.velvatixContext.CurrentBECode() Then
+                SyncLock _lockObj
+                    vDic = New Dictionary(Of String, EVTInfo)
 
-                For Each vEVTInfo As EVTInfo In GetEVTInfoList()
-                    _evtDic.Add(vEVTInfo.Code, vEVTInfo)
-                Next
+                    For Each vEVTInfo As EVTInfo In GetEVTInfoList()
+                        vDic.Add(vEVTInfo.Code, vEVTInfo)
+                    Next
 
+                    _evtDic = vDic
+                End SyncLock
             End If
 
-            Return _evtDic
+            Return vDic
 
         End Function
 
