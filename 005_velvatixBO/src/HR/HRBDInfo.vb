@@ -51,7 +51,7 @@ Namespace HR
         Public ReadOnly Property AbbrOnly() As Boolean
             Get
                 ' Only "Y", in any case, counts as true. An empty or missing value is false.
-                Return _abbrOnly.Equals("Y", StringComparison.OrdinalIgnoreCase)
+                Return String.Equals(_abbrOnly, "Y", StringComparison.OrdinalIgnoreCase)
             End Get
         End Property
 
@@ -240,7 +240,7 @@ Namespace HR
             Get
                 ' RemoveEmptyEntries runs before Trim, so "A;;B" gives {"A","B"}. A blank entry
                 ' such as "A, ,B" survives as "" and gives {"A","","B"}.
-                Return _eventTypesRequiredRefChecking.Split(New String() {",", "|", ";"}, StringSplitOptions.RemoveEmptyEntries).Select(Function(str) str.Trim()).ToArray()
+                Return If(_eventTypesRequiredRefChecking, String.Empty).Split(New String() {",", "|", ";"}, StringSplitOptions.RemoveEmptyEntries).Select(Function(str) str.Trim()).ToArray()
             End Get
         End Property
         '<TimeSheet AllowDuplicationOfTimeSheetNo="Y" /> 
@@ -249,7 +249,7 @@ Namespace HR
             Get
                 ' Only "Y", in any case, allows duplicate time sheet numbers. Anything else
                 ' requires them to be unique.
-                Return _allowDuplicationOfTimeSheetNo.Equals("Y", StringComparison.OrdinalIgnoreCase)
+                Return String.Equals(_allowDuplicationOfTimeSheetNo, "Y", StringComparison.OrdinalIgnoreCase)
             End Get
         End Property
 
@@ -500,16 +500,16 @@ Namespace HR
             ' There is one shared cache for the last business entity code used. A call under a
             ' different code reloads it, and switching back and forth between two entities fetches
             ' on every switch.
-            If ((_info Is Nothing) OrElse (_DTB.Equals(velvatixContext.CurrentBECode) = False)) Then
-                SyncLock _lockObj
+            SyncLock _lockObj
+                If ((_info Is Nothing) OrElse (_DTB.Equals(velvatixContext.CurrentBECode) = False)) Then
                     ' _DTB is set before the fetch because DataPortal_Fetch filters on this shared
                     ' field. Moving this line below the fetch would load the previous entity's
                     ' settings.
                     _DTB = velvatixContext.CurrentBECode.DNz(String.Empty)
                     _info = DataPortal.Fetch(Of HRBDInfo)(New Criteria())
-                End SyncLock
-            End If
-            Return _info
+                End If
+                Return _info
+            End SyncLock
         End Function
 
         Private Sub DataPortal_Fetch(ByVal criteria As Criteria)
@@ -567,8 +567,8 @@ Namespace HR
                         _toPeriod = xDoc.@_toPeriod.DNz(String.Empty).Trim()
                         ' The date bounds are kept as SmartDate so that an empty value can stand
                         ' for an open side in ContainsValidDate.
-                        _fromDate.Text = xDoc.@_fromDate.DNz(CStr(New SmartDate(True).DBValue)).Trim()
-                        _toDate.Text = xDoc.@_toDate.DNz(CStr(New SmartDate(False).DBValue)).Trim()
+                        _fromDate.Text = xDoc.@_fromDate.DNz(String.Empty).Trim()
+                        _toDate.Text = xDoc.@_toDate.DNz(String.Empty).Trim()
 
                         ' A missing attribute yields "True" rather than "N", so hierarchy
                         ' discovery by code is on by default. Only an explicit "N", in any case,
