@@ -30,35 +30,35 @@ Partial Public Class HRQ
     ''' </summary>
     Private _DTB As String
     Private _reqId As String
-    Private _reqNo As String
+    Private _reqNo As String = String.Empty
     Private _reqDate As velvatix.Helper.SmartDate
     Private _dueDate As velvatix.Helper.SmartDate
-    Private _wloId As String
-    Private _wrkLocation As String
+    Private _wloId As String = String.Empty
+    Private _wrkLocation As String = String.Empty
     Private _qty As SmartInt32
-    Private _reqReason1 As String
-    Private _reqReason2 As String
-    Private _reqReason3 As String
-    Private _reqReason4 As String
-    Private _wrkTime As String
-    Private _ageFrom As String
-    Private _ageTo As String
-    Private _gender As String
-    Private _education As String
-    Private _skill As String
-    Private _experience As String
-    Private _lang As String
-    Private _it As String
-    Private _extReq1 As String
-    Private _extReq2 As String
-    Private _extReq3 As String
-    Private _extReq4 As String
-    Private _submitBy As String
-    Private _approvedBy As String
+    Private _reqReason1 As String = String.Empty
+    Private _reqReason2 As String = String.Empty
+    Private _reqReason3 As String = String.Empty
+    Private _reqReason4 As String = String.Empty
+    Private _wrkTime As String = String.Empty
+    Private _ageFrom As String = String.Empty
+    Private _ageTo As String = String.Empty
+    Private _gender As String = String.Empty
+    Private _education As String = String.Empty
+    Private _skill As String = String.Empty
+    Private _experience As String = String.Empty
+    Private _lang As String = String.Empty
+    Private _it As String = String.Empty
+    Private _extReq1 As String = String.Empty
+    Private _extReq2 As String = String.Empty
+    Private _extReq3 As String = String.Empty
+    Private _extReq4 As String = String.Empty
+    Private _submitBy As String = String.Empty
+    Private _approvedBy As String = String.Empty
     Private _apprDate As velvatix.Helper.SmartDate
-    Private _updatedBy As String
+    Private _updatedBy As String = String.Empty
     Private _updated As velvatix.Helper.SmartDate
-    Private _userData As String
+    Private _userData As String = String.Empty
 
 
 #Region " Business Properties and Methods "
@@ -729,7 +729,7 @@ Partial Public Class HRQ
     ''' values go out through DBValue.
     ''' </summary>
     Private Sub AddInsertParameters(ByVal cm As SqlCommand)
-        cm.Parameters.AddWithValue("@DTB", _DTB)
+        cm.Parameters.AddWithValue("@DTB", If(_DTB, String.Empty))
         cm.Parameters.AddWithValue("@REQ_ID", _reqId.Trim.ToInteger)
         cm.Parameters.AddWithValue("@REQ_NO", _reqNo.Trim)
         cm.Parameters.AddWithValue("@REQ_DATE", _reqDate.DBValue)
