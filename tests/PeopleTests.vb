@@ -80,8 +80,10 @@ Public Class PeopleTests
         Dim ehr = RoundTrip(Of HR.EHR)("0", Function(x) CStr(x.PageNo), "EmplCode=T2E05", "BloodGroup=O")
         Dim hrq = RoundTrip(Of HR.HRQ)("0", Function(x) x.ReqId, "ReqNo=RQ05", "Qty=2")
         Dim itv = RoundTrip(Of HR.ITV)("0", Function(x) CStr(x.LineNo), "CddCode=T2C05", "IvPlace=Room 5")
-        Assert.Equal({"T2E05", "T2E05", "O", "RQ05", "T2C05", "Room 5"}, {elc.EmplCode, ehr.EmplCode, ehr.BloodGroup, hrq.ReqNo, itv.CddCode, itv.IvPlace})
+        Dim ins = RoundTrip(Of HR.INS)("0", Function(x) CStr(x.LineNo), "EmplCode=T2E05", "InsRegNo=IR05")
+        Assert.Equal({"T2E05", "T2E05", "O", "RQ05", "T2C05", "Room 5", "T2E05", "IR05"}, {elc.EmplCode, ehr.EmplCode, ehr.BloodGroup, hrq.ReqNo, itv.CddCode, itv.IvPlace, ins.EmplCode, ins.InsRegNo})
         Assert.Equal({1500D, 2D}, {CDec(elc.BaseSalary), CDec(hrq.Qty)})
+        Assert.True(HR.INSInfoList.ContainsCode(CStr(ins.LineNo)))
     End Sub
 
     Private Shared Sub NewEmployee(code As String)

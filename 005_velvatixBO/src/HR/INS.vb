@@ -19,7 +19,7 @@ Public Class INS
   Implements IDocLink
 
 #Region " Business Properties "
-  Private _DTB As String
+  Private _DTB As String = velvatixContext.CurrentBECode
   
   Private _lineNo As Integer
   ''' <summary>
@@ -498,7 +498,7 @@ Public Class INS
     Implements IComparable.CompareTo
     ' IDObject must not be Nothing, because ToString is called on it. Both sides are trimmed, so
     ' "A12 " and "A12" compare as equal.
-    Dim strComparison As String = IDObject.ToString
+    Dim strComparison As String = If(TypeOf IDObject Is INS, DirectCast(IDObject, INS)._insRegNo, IDObject.ToString)
     Dim stripped As String
     stripped = strComparison.Trim
     ' The ordering is by registration number, not by line number, so sorting does not follow the
@@ -693,7 +693,7 @@ Public Class INS
     End Using
   End Sub
   Private Sub AddInsertParameters(ByVal cm As SqlCommand)
-    cm.Parameters.AddWithValue("@DTB", _DTB)
+    cm.Parameters.AddWithValue("@DTB", If(_DTB, String.Empty))
     cm.Parameters.AddWithValue("@LINE_NO", _lineNo)
     cm.Parameters.AddWithValue("@INS_REG_NO", _insRegNo.Trim)
     cm.Parameters.AddWithValue("@INS_TYPE", _insType.Trim)
