@@ -344,7 +344,7 @@ Namespace HR
             Dim da As New ObjectAdapter
 
             For Each Info As INSInfo In GetINSInfoList()
-                If Info.Code >= Code_From AndAlso Info.Code <= Code_To Then
+                If Info.LineNo >= Code_From.ToInteger AndAlso Info.LineNo <= Code_To.ToInteger Then
                     ' Each row is filled from the full INS object for that line, so the file
                     ' carries that object's columns, not only those of INSInfo.
                     da.Fill(dt, Global.velvatix.BO.HR.INS.GetBO(Info.ToString))
@@ -418,6 +418,7 @@ Namespace HR
                     ' _DTB must be set before the fetch, because DataPortal_Fetch filters rows by
                     ' it.
                     _DTB = Context.velvatixContext.CurrentBECode
+                    _insDic = Nothing
                     Dim fulllist As INSInfoList = Csla.DataPortal.Fetch(Of INSInfoList)(New FilterCriteria)
                     ' The cache keeps only records whose employee code EMPInfoList.ContainsCode
                     ' accepts, so lookups and validation ignore the rest.

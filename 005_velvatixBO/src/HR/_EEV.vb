@@ -19,7 +19,7 @@ Public Class EEVInfoList
         Dim daParent As New Csla.Data.ObjectAdapter
 
         For Each itm As EEVInfo In GetEEVInfoListByEmpl(velvatixContext.EmplCode)
-            If itm.Code >= Code_From AndAlso itm.Code <= Code_To Then daParent.Fill(ParentTable, EEV.GetBO(itm.ToString))
+            If itm.Code.ToInteger >= Code_From.ToInteger AndAlso itm.Code.ToInteger <= Code_To.ToInteger Then daParent.Fill(ParentTable, EEV.GetBO(itm.ToString))
         Next
 
         Try
