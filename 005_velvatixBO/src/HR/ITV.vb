@@ -802,7 +802,7 @@ Partial Public Class ITV
         IvStatus = "Finished"
         SetNotes(msg)
         ApplyEdit()
-        Save()
+        SaveAndRefresh()
     End Sub
 
     Public Sub MarkedAsCanceled(ByVal msg As String)
@@ -810,7 +810,13 @@ Partial Public Class ITV
         IvStatus = "Cancel"
         SetNotes(msg)
         ApplyEdit()
-        Save()
+        SaveAndRefresh()
+    End Sub
+
+    Private Sub SaveAndRefresh()
+        Dim saved As ITV = Save()
+        _lineNo = saved._lineNo
+        MarkOld()
     End Sub
 
    
