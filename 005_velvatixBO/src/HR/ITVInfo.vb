@@ -407,7 +407,7 @@ End Class
         Dim listDt As DataTable = New DataTable(GetType(ITV).ToString)
         Dim adp As Csla.Data.ObjectAdapter = New Csla.Data.ObjectAdapter
         For Each itvItem As ITVInfo In GetITVInfoList()
-            If itvItem.Code >= Code_From AndAlso itvItem.Code <= Code_To Then
+            If itvItem.LineNo >= Val(Code_From) AndAlso itvItem.LineNo <= Val(Code_To) Then
                 adp.Fill(listDt, ITV.GetBO(itvItem.ToString))
             End If
         Next
@@ -531,17 +531,19 @@ End Class
 
         ' Reload when nothing is cached or the business unit changed; the fetch runs under the
         ' shared lock so concurrent callers do not each build a list.
-        If _list Is Nothing Or _DTB <> velvatixContext.CurrentBECode Then
-            SyncLock _lockObj
+        Dim result As ITVInfoList
+        SyncLock _lockObj
+            result = _list
+            If result Is Nothing Or _DTB <> velvatixContext.CurrentBECode Then
                 ' The business unit must be stored before the fetch, because DataPortal_Fetch
                 ' filters rows on the shared _DTB value.
                 _DTB = velvatixContext.CurrentBECode
-                _list = Csla.DataPortal.Fetch(Of ITVInfoList)(New FilterCriteria())
-            End SyncLock
+                result = Csla.DataPortal.Fetch(Of ITVInfoList)(New FilterCriteria())
+                _list = result
+            End If
+        End SyncLock
 
-        End If
-
-        Return _list
+        Return result
 
     End Function
 
@@ -598,7 +600,7 @@ End Class
                     returnList.Add(ivInfo)
                 End If
 
-            ElseIf ivInfo.Interviewer.Trim.Equals(empCode) AndAlso (String.IsNullOrEmpty(pCddCode) OrElse ivInfo.CddCode.Trim.Equals(pCddCode.Trim)) Then
+            ElseIf ivInfo.Interviewer.Trim.Equals(empCode.Trim) AndAlso (String.IsNullOrEmpty(pCddCode) OrElse ivInfo.CddCode.Trim.Equals(pCddCode.Trim)) Then
                 returnList.Add(ivInfo)
             End If
         Next
