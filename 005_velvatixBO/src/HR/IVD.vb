@@ -610,11 +610,11 @@ Namespace HR
             cm.Parameters.AddWithValue("@RESULT4", _result4.Trim)
             cm.Parameters.AddWithValue("@RESULT5", _result5.Trim)
             cm.Parameters.AddWithValue("@INTERVIEWER", _interviewer.Trim)
-            ' The audit columns always take the current user code and today's date. UserData is
-            ' not sent; USER_DATA also receives the user code.
+            ' The audit columns always take the current user code and today's date. USER_DATA
+            ' receives the UserData value.
             cm.Parameters.AddWithValue("@UPDATED_BY", velvatixContext.CurrentUserCode)
             cm.Parameters.AddWithValue("@UPDATED", Today.ToSunDate)
-            cm.Parameters.AddWithValue("@USER_DATA", velvatixContext.CurrentUserCode)
+            cm.Parameters.AddWithValue("@USER_DATA", _userData.Trim)
         End Sub
 
         ''' <summary>
