@@ -616,7 +616,7 @@ Namespace HR
                 Using cm As SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
                     cm.CommandText = <Script>SELECT * FROM velvatix_HR_TIMESHEET<%= _DTB %> WHERE LINE_NO=<%= criteria._lineNo %></Script>.Value
                     Using dr As New Csla.Data.SafeDataReader(cm.ExecuteReader)
-                        dr.Read()
+                        If Not dr.Read() Then ExceptionThower.BusinessRuleStop("Timesheet Entry {0} not found", criteria._lineNo.ToString)
                         Fetch(dr)
                     End Using
                 End Using
@@ -927,8 +927,11 @@ Namespace HR
                     sql = <Script>UPDATE velvatix_HR_TIMESHEET<%= Context.velvatixContext.CurrentBECode %> 
 SET TS_STATUS='<%= pStatus %>', APPR_DATE=<%= Date.Today.ToSunDate %>, APPR_BY='<%= Replace(Context.velvatixContext.CurrentUserCode(), "'", "''") %>',APPR_NOTES='<%= Replace(notes, "'", "''") %>'
 WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS &lt;&gt;'<%= pStatus %>'</Script>.Value.Trim
-                    SQLCommander.RunInsertUpdate(sql, "", 0)
-                    LOCK.UnLock(Me)
+                    Try
+                        SQLCommander.RunInsertUpdate(sql, "", 0)
+                    Finally
+                        LOCK.UnLock(Me)
+                    End Try
                 Else
                     ExceptionThower.BusinessRuleStop("Entry is locked for editing by {0}. Please wait until he/she finish", lockedBy)
                 End If
@@ -948,8 +951,11 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS &lt;&gt;'<%= pStatus %>'</Script>.V
                     sql = <Script>UPDATE velvatix_HR_TIMESHEET<%= Context.velvatixContext.CurrentBECode %> 
 SET TS_STATUS='Reject', APPR_DATE=<%= Date.Today.ToSunDate %>, APPR_BY='<%= Replace(Context.velvatixContext.CurrentUserCode(), "'", "''") %>',APPR_NOTES='<%= Replace(notes, "'", "''") %>'
 WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS=''</Script>.Value.Trim
-                    SQLCommander.RunInsertUpdate(sql, "", 0)
-                    LOCK.UnLock(Me)
+                    Try
+                        SQLCommander.RunInsertUpdate(sql, "", 0)
+                    Finally
+                        LOCK.UnLock(Me)
+                    End Try
                 Else
                     ExceptionThower.BusinessRuleStop("Entry is locked for editing by {0}. Please wait until he/she finish", lockedBy)
                 End If
@@ -975,12 +981,15 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
         Public Sub ZClear()
             Dim lockedBy As String = String.Empty
             If LOCK.LockObject(Me, lockedBy) Then
-                _tsStatus = String.Empty
-                _apprDate.Date = Date.Today
-                _apprBy = Context.velvatixContext.CurrentUserCode
-                Me.MarkDirty()
-                Me.Save()
-                LOCK.UnLock(Me)
+                Try
+                    _tsStatus = String.Empty
+                    _apprDate.Date = Date.Today
+                    _apprBy = Context.velvatixContext.CurrentUserCode
+                    Me.MarkDirty()
+                    Me.Save()
+                Finally
+                    LOCK.UnLock(Me)
+                End Try
             Else
                 ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", lockedBy)
             End If
@@ -1032,17 +1041,19 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
 
         ''' <summary>
         ''' Shared across all instances and all companies in the process. It starts False, so line
-        ''' numbers come from MAX+1 until CheckTableIsIdentity finds an identity column; once True
-        ''' it is never set back.
+        ''' numbers come from MAX+1 until CheckTableIsIdentity finds an identity column; a check for
+        ''' another company sets it again from that company's table.
         ''' </summary>
         Private Shared _isIdentity As Boolean
+        Private Shared _identityBECode As String
         Public Shared Sub CheckTableIsIdentity()
             Dim sql As String
-            If _isIdentity Then Exit Sub
+            If _isIdentity AndAlso _identityBECode = Context.velvatixContext.CurrentBECode Then Exit Sub
             sql = <Script>SELECT OBJECTPROPERTY(object_id('velvatix_HR_TIMESHEET<%= Context.velvatixContext.CurrentBECode %>'), 'TableHasIdentity')</Script>.Value.Trim
             ' OBJECTPROPERTY returns 1 only when the current company's table has an identity
-            ' column; 0, or NULL when the table is not found, leaves the flag unchanged.
-            If SQLCommander.GetScalarInteger(sql, "") = 1 Then _isIdentity = True
+            ' column; 0, or NULL when the table is not found, sets the flag False.
+            _isIdentity = (SQLCommander.GetScalarInteger(sql, "") = 1)
+            _identityBECode = Context.velvatixContext.CurrentBECode
         End Sub
 #End Region
 
