@@ -473,9 +473,9 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
             Dim dt As New DataTable(GetType(TSH).ToString)
             Dim adapter As New Csla.Data.ObjectAdapter
             For Each info As TSHInfo In GetTSHInfoList()
-                ' Code is the line number as text, so both bounds are compared as strings, not
-                ' numbers. For example, "10" falls before "9".
-                If info.Code < Code_From OrElse info.Code > Code_To Then Continue For
+                ' Both bounds are compared as numbers against the line number. For example, "9"
+                ' falls before "10".
+                If info.LineNo < Val(Code_From) OrElse info.LineNo > Val(Code_To) Then Continue For
                 adapter.Fill(dt, TSH.GetBO(info.ToString()))
             Next
             ' These columns hold CSLA object state, not timesheet data. The first removal that
@@ -522,9 +522,8 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
             Return result
         End Function
         Private Sub New()
-            ' The business entity code in use is recorded so that later calls can detect a switch
-            ' and drop the cache.
-            _DTB = Context.velvatixContext.CurrentBECode()
+            ' A switch of business entity drops the cache and records the code now in use.
+            If _DTB <> Context.velvatixContext.CurrentBECode() Then InvalidateCache()
         End Sub
 
 #Region " Factory Methods "
@@ -631,8 +630,8 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
 
         Public Shared Function ContainsCode(ByVal Target As Object, ByVal e As Csla.Validation.RuleArgs) As Boolean
             ' The property named by the rule is read through late binding. An empty value passes
-            ' here because the missing-value check is a separate rule. A non-numeric value makes
-            ' CInt throw instead of failing the rule.
+            ' here because the missing-value check is a separate rule. A non-numeric value fails
+            ' the rule.
             Dim codeValue As String = CallByName(Target, e.PropertyName, CallType.Get)
 
             If String.IsNullOrEmpty(codeValue) Then
@@ -640,7 +639,8 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
                 Return True
             Else
                 Dim tempInfo As TSHInfo = Nothing
-                If ContainsCode(CInt(codeValue), tempInfo) Then
+                Dim lineNoValue As Integer
+                If Integer.TryParse(codeValue, lineNoValue) AndAlso ContainsCode(lineNoValue, tempInfo) Then
                     Return True
                 Else
                     e.Description = String.Format(SatResourceProxy.ResStr("NOSUCHITEM"), ResStr("TSH"), codeValue)
@@ -693,10 +693,11 @@ WHERE LINE_NO='<%= _lineNo %>' AND TS_STATUS like 'Approved%'</Script>.Value.Tri
             ' in the table must be unique.
             If _tshDic Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode() Then
                 Dim list As TSHInfoList = GetTSHInfoList()
-                _tshDic = New Dictionary(Of String, TSHInfo)
+                Dim dic As New Dictionary(Of String, TSHInfo)
                 For Each item As TSHInfo In GetTSHInfoList()
-                    _tshDic.Add(item.Code, item)
+                    dic.Add(item.Code, item)
                 Next
+                _tshDic = dic
             End If
             Return _tshDic
         End Function
