@@ -778,10 +778,11 @@ Namespace HR
 		Private Sub DataPortal_Delete(ByVal criteria As Criteria)
 			Using cm As ContextManager(Of HRMDataContext) = ContextManager(Of HRMDataContext).GetDataContext
                 With cm.DataContext
-                    ' Rows must match on business entity, on this object's _site and on the code.
-                    ' When DeleteWLO runs, this is a fresh instance whose _site was never loaded.
+                    ' Rows must match on business entity and on the code, and on this object's
+                    ' _site when one is loaded. When DeleteWLO runs, this is a fresh instance whose
+                    ' _site was never loaded, so the site is not filtered, as in fetch.
                     ' Every matching row is removed, and none are when nothing matches.
-                    Dim del = From _WLO In .velvatix_HR_WLOs Where _WLO.DTB = _DTB AndAlso _WLO.SITE = _site AndAlso _WLO.WLO_ID = criteria._wloId
+                    Dim del = From _WLO In .velvatix_HR_WLOs Where _WLO.DTB = _DTB AndAlso (_site = String.Empty OrElse _WLO.SITE = _site) AndAlso _WLO.WLO_ID = criteria._wloId
                     .velvatix_HR_WLOs.DeleteAllOnSubmit(del)
                     .SubmitChanges()
                 End With
