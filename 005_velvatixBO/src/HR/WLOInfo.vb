@@ -599,6 +599,7 @@ End Class
                 ' Must be set before Fetch, because the fetch filter reads _DTB.
                 _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode()
                 _list = Csla.DataPortal.Fetch(Of WLOInfoList)(New FilterCriteria)
+                _wloDic = Nothing
             End SyncLock
         End If
 
@@ -703,19 +704,21 @@ End Class
     ''' </summary>
     Private Shared Function GetWLODic() As Dictionary(Of String, WLOInfo)
 
-        If _wloDic Is Nothing OrElse Not _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode() Then
+        Dim dic As Dictionary(Of String, WLOInfo) = _wloDic
+        If dic Is Nothing OrElse Not _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode() Then
 
             Dim oList As WLOInfoList = WLOInfoList.GetWLOInfoList
-            _wloDic = New Dictionary(Of String, WLOInfo)
+            dic = New Dictionary(Of String, WLOInfo)
             For Each Item As WLOInfo In oList
                 ' Dictionary.Add throws on a repeated key, so codes must be unique within one
                 ' business entity.
-                _wloDic.Add(Item.Code, Item)
+                dic.Add(Item.Code, Item)
             Next
+            _wloDic = dic
 
         End If
 
-        Return _wloDic
+        Return dic
 
     End Function
 
