@@ -87,9 +87,9 @@ Public Class EEVInfoList
 
     Private Shared _lockObj As New Object
     Private Sub New()
-        ' Every new instance, including those built by ApplyDAG, BuildList and the data portal,
-        ' resets the shared _DTB to the current company.
-        _DTB = velvatixContext.CurrentBECode
+        ' A new instance, including those built by ApplyDAG, BuildList and the data portal,
+        ' sets the shared _DTB to the current company while no list is cached.
+        If _list Is Nothing Then _DTB = velvatixContext.CurrentBECode
     End Sub
     Public Shared Function GetEEVInfo(ByVal pPageNo As Integer) As EEVInfo
         Dim RetInfo As EEVInfo = EEVInfo.EmptyEEVInfo(pPageNo)
@@ -173,6 +173,7 @@ Public Class EEVInfoList
     Public Shared Function GetEEVInfoListByEmpl(ByVal pEmplCode As String) As EEVInfoList
         If _DTB <> velvatixContext.CurrentBECode Then
             InvalidateCache()
+            _DTB = velvatixContext.CurrentBECode
         End If
         Dim selectText As String = <Script>SELECT * FROM velvatix_HR_EVENT WHERE DTB='<%= If(_DTB, String.Empty).Replace("'", "''") %>' AND EMPL_CODE='<%= If(pEmplCode, String.Empty).Replace("'", "''") %>'</Script>.Value.Trim
         Dim crit As New FilterCriteria
@@ -218,8 +219,9 @@ Public Class EEVInfoList
         ' An empty value passes this rule.
         If String.IsNullOrEmpty(code) Then Return True
         Dim RetInfo As EEVInfo = Nothing
-        ' A value that is not numeric makes CInt throw instead of failing the rule.
-        If ContainsCode(CInt(code), RetInfo) Then
+        ' A value that is not numeric fails the rule.
+        Dim pageNo As Integer
+        If Integer.TryParse(code, pageNo) AndAlso ContainsCode(pageNo, RetInfo) Then
             Return True
         Else
             e.Description = String.Format(velvatix.Helper.SatResourceProxy.ResStr("NOSUCHITEM"), velvatix.Helper.SatResourceProxy.ResStr("EEV"), code)
