@@ -527,10 +527,9 @@ Public Function CompareTo(ByVal IDObject As Object) As Integer Implements ICompa
 		Private Sub DataPortal_Delete(ByVal criteria As Criteria)
 			Using ctx As  ConnectionManager = ConnectionManager.GetManager
 				Using cm As SqlCommand = ctx.Connection.CreateSQLCommand
-					' Scoped by the context's entity code at call time, unlike fetch and save,
-					' which use the code captured at construction.
+					' Scoped by the entity code captured at construction, like fetch and save.
 					cm.CommandText = <SqlText>DELETE velvatix_HR_EMPL_CERTIFICATE WHERE DTB=@DTB AND CER_NO=@CER_NO</SqlText>.Value.Trim
-					cm.Parameters.AddWithValue("@DTB", If(velvatixContext.CurrentBECode, String.Empty))
+					cm.Parameters.AddWithValue("@DTB", If(_DTB, String.Empty))
 					cm.Parameters.AddWithValue("@CER_NO", If(criteria._cerNo, String.Empty))
 					cm.ExecuteNonQuery
 				End Using
