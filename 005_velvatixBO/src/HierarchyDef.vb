@@ -880,7 +880,7 @@ Public Class HierarchyDef
                 cm.CommandText = "DELETE velvatix_RFMSC WHERE VELVATIX_DB=@VELVATIX_DB AND VELVATIX_TB=@VELVATIX_TB AND KEY_FIELDS=@KEY_FIELDS"
                 cm.Parameters.AddWithValue("@VELVATIX_DB", _DTB)
                 cm.Parameters.AddWithValue("@VELVATIX_TB", STR_HIE)
-                cm.Parameters.AddWithValue("@KEY_FIELDS", If(_hierarchyDef, String.Empty))
+                cm.Parameters.AddWithValue("@KEY_FIELDS", If(criteria._hierarchyDef, String.Empty))
                 cm.ExecuteNonQuery()
             End Using
         End Using
