@@ -488,6 +488,7 @@ Public Class HierarchyDefInfoList
     Private Shared _list As HierarchyDefInfoList
     Private Shared _hierarchydefDic As Dictionary(Of String, HierarchyDefInfo)
     Private Shared _DTB As String = String.Empty
+    Private Shared _dicDTB As String = String.Empty
     Private Shared _lockObj As Object = New Object
 
     Public Shared Function TransferOut(Code_From As String, Code_To As String, FileName As String) As Integer
@@ -660,8 +661,9 @@ Public Class HierarchyDefInfoList
         ' The dictionary is rebuilt when the entity changes. Duplicate keys in the list make Add
         ' throw, so each KEY_FIELDS value must be unique per entity. Lookups are exact: a key must
         ' match the stored text after its trailing spaces were trimmed.
-        If _hierarchydefDic Is Nothing OrElse Not _DTB = velvatixContext.CurrentBECode Then
+        If _hierarchydefDic Is Nothing OrElse Not _dicDTB = velvatixContext.CurrentBECode Then
             _hierarchydefDic = New Dictionary(Of String, HierarchyDefInfo)
+            _dicDTB = velvatixContext.CurrentBECode
             For Each item As HierarchyDefInfo In GetHierarchyDefInfoList()
                 _hierarchydefDic.Add(CType(item, Helper.IInfo).Code, item)
             Next
