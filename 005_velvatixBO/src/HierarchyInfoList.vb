@@ -14,11 +14,13 @@ Imports velvatix.BO.DataAccess
 Public Class HierarchyInfoList
     Inherits ReadOnlyListBase(Of HierarchyInfoList, HierarchyInfo)
     ''' <summary>
-    ''' Shared across the process: the cached list and the business-entity code it was loaded for.
+    ''' Shared across the process: the cached list, the business-entity code it was loaded for,
+    ''' and the code last used to build table names.
     ''' _lockObj serializes every fetch of this class.
     ''' </summary>
     Private Shared _list As HierarchyInfoList
     Private Shared _DTB As String = String.Empty
+    Private Shared _listDTB As String = String.Empty
     Private Shared _lockObj As New Object
 
 #Region "Export Import"
@@ -94,9 +96,11 @@ Public Class HierarchyInfoList
     Public Shared Function GetHierarchyInfoList() As HierarchyInfoList
         ' Reloads when the cache is empty or when the current business-entity code differs from
         ' the one the cache was built for.
-        If _list Is Nothing Or Not _DTB = Context.velvatixContext.CurrentBECode Then
-            _DTB = Context.velvatixContext.CurrentBECode
+        If _list Is Nothing Or Not _listDTB = Context.velvatixContext.CurrentBECode Then
+            Dim beCode As String = Context.velvatixContext.CurrentBECode
+            _DTB = beCode
             _list = DataPortal.Fetch(Of HierarchyInfoList)(New FilterCriteria(String.Empty))
+            _listDTB = beCode
         End If
         Return _list
     End Function
@@ -106,7 +110,7 @@ Public Class HierarchyInfoList
     Public Shared Function GetHierarchyInfoListByType(ByVal hDef As String) As HierarchyInfoList
         ' Single quotes in hDef are doubled so the value stays a single SQL string literal. The
         ' result is fetched fresh and is not cached.
-        Dim s As String = <SqlText>SELECT * FROM velvatix_HIERARCHY<%= _DTB %> AND H_TYPE='<%= Replace(hDef, "'", "''") %>'</SqlText>.Value.Trim
+        Dim s As String = <SqlText>SELECT * FROM velvatix_HIERARCHY<%= _DTB %> WHERE H_TYPE='<%= Replace(hDef, "'", "''") %>'</SqlText>.Value.Trim
         Return GetHierarchyInfoListByScript(s)
     End Function
 
@@ -218,14 +222,17 @@ Public Class HierarchyInfoList
 
 #Region " Customization "
     Private Shared _hierarchyDic As Dictionary(Of String, HierarchyInfo)
+    Private Shared _hierarchyDicSource As HierarchyInfoList
 
     Private Shared Function GetHierarchyDic() As Dictionary(Of String, HierarchyInfo)
-        If _hierarchyDic Is Nothing OrElse Not _DTB = Context.velvatixContext.CurrentBECode Then
+        Dim src As HierarchyInfoList = GetHierarchyInfoList()
+        If _hierarchyDic Is Nothing OrElse src IsNot _hierarchyDicSource Then
             ' Add throws on a duplicate HCode, so codes must be unique within the list.
             _hierarchyDic = New Dictionary(Of String, HierarchyInfo)
-            For Each Info As HierarchyInfo In GetHierarchyInfoList()
+            For Each Info As HierarchyInfo In src
                 _hierarchyDic.Add(Info.Code, Info)
             Next
+            _hierarchyDicSource = src
         End If
         Return _hierarchyDic
     End Function
