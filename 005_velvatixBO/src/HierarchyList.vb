@@ -48,8 +48,8 @@ Public Class HierarchyList
     End Function
 
     ''' <summary>
-    ''' Only dirty items are saved. Any exception is logged and not rethrown, so the caller is never
-    ''' told that a save failed.
+    ''' Only dirty items are saved. Any exception is logged and rethrown, so the caller is told
+    ''' that a save failed.
     ''' </summary>
     Public Overrides Sub SaveItem(ByVal index As Integer)
 
@@ -61,6 +61,7 @@ Public Class HierarchyList
 
         Catch ex As Exception
             TextLogger.Log(ex)
+            Throw
         End Try
     End Sub
 #Region " Data Access "
