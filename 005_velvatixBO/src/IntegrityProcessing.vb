@@ -57,13 +57,13 @@ IF EXISTS (SELECT [D_BASE] FROM [SALFMSC] WHERE ([D_BASE] = ']]>)
             mainScript.Add(SafeValue(Entity))
             mainScript.Add(<![CDATA[') AND ([A_B] = ']]>)
             mainScript.Add(SafeValue(Ledger))
-            mainScript.Add(<![CDATA[']))
+            mainScript.Add(<![CDATA['))
 	BEGIN
 		UPDATE    SALFMSC
 		SET              HIGH_JRNAL = ']]>)
             ' Written as seven-digit zero-padded text; for example, 42 becomes "0000042".
             mainScript.Add(String.Format("{0:0000000}", maxJournalNo))
-            mainScript.Add(<![CDATA[']
+            mainScript.Add(<![CDATA['
 		WHERE     ([D_BASE] =  ']]>)
             mainScript.Add(SafeValue(Entity))
             mainScript.Add(<![CDATA[') AND ([A_B] = ']]>)
