@@ -81,6 +81,7 @@ Public Class LedgerTests
         Assert.Equal("K", velvatixContext.CurrentLDG)
         Assert.ThrowsAny(Of Exception)(Sub() BD.SwitchLedger("J"))
         Assert.Equal("K", velvatixContext.CurrentLDG)
+        Assert.Throws(Of Csla.Validation.ValidationException)(Sub() BD.DeleteBD("H"))
     End Sub
 
     <Fact>

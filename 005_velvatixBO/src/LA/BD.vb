@@ -150,7 +150,7 @@ Namespace LA
   End Function
   Public Shared Sub DeleteBD(ByVal Code As String)
     ' The hold ledger is refused before the data check runs.
-    If Code = "BUDGET" Then
+    If Code = "H" Then
       ExceptionThower.BusinessRuleStop("Deleting Hold Ledger is not allowed")
       Return
     End If
