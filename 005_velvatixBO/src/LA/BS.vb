@@ -204,6 +204,7 @@ Public Class BS : Inherits Csla.BusinessBase(Of BS)
 
     Public Shared Sub DeleteBS(ByVal budAccnt As String, ByVal anal1 As String, ByVal anal1Value As String, ByVal anal2 As String, ByVal anal2Value As String)
         Csla.DataPortal.Delete(New Criteria(budAccnt, anal1, anal1Value, anal2, anal2Value))
+        BSInfoList.InvalidateCache()
     End Sub
 
     Public Overrides Function Save() As BS
@@ -647,13 +648,15 @@ Public Class BSInfoList
         ' The list is cached in a shared field for the whole process. It is reloaded when it was
         ' invalidated or when the current business entity code differs from the one it was loaded
         ' for.
-        If _list Is Nothing OrElse Not _DTB = Context.velvatixContext.CurrentBECode Then
-            ' _DTB is set before the fetch because ExecuteFetch reads this shared field to pick
-            ' the database.
-            _DTB = Context.velvatixContext.CurrentBECode
-            _list = Csla.DataPortal.Fetch(Of BSInfoList)(New FilterCriteria)
-        End If
-        Return _list
+        SyncLock GetType(BSInfoList)
+            If _list Is Nothing OrElse Not _DTB = Context.velvatixContext.CurrentBECode Then
+                ' _DTB is set before the fetch because ExecuteFetch reads this shared field to pick
+                ' the database.
+                _DTB = Context.velvatixContext.CurrentBECode
+                _list = Csla.DataPortal.Fetch(Of BSInfoList)(New FilterCriteria)
+            End If
+            Return _list
+        End SyncLock
     End Function
     Public Shared Sub InvalidateCache()
         ' Only clears the reference. The reload happens lazily on the next GetBSInfoList call.
