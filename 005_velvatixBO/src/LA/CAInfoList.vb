@@ -63,9 +63,9 @@ Public Class CAInfoList
                     Continue For
                 End If
 
-                ' The dictionary holds every account of the current company, so only codes unknown
-                ' to that company are removed.
-                If Not CAInfoList.GetCADic.ContainsKey(accntCode.ToString.Trim) Then
+                ' Codes unknown to the current company, or outside the user's data-access group,
+                ' are removed.
+                If Not CAInfoList.ContainsCode(accntCode.ToString.Trim) Then
                     rowsToRemove.Add(dr)
                 End If
             Next
@@ -107,7 +107,9 @@ Public Class CAInfoList
     Private Sub New()
         ' Constructing any instance, including the filtered copies, resets the shared company
         ' code.
-        _DTB = velvatixContext.CurrentBECode()
+        SyncLock _lockObj
+            _DTB = velvatixContext.CurrentBECode()
+        End SyncLock
     End Sub
 
     Public Shared Function GetCAInfo(ByVal CACode As String) As CAInfo
@@ -178,19 +180,22 @@ Public Class CAInfoList
     End Function
 
     Private Shared Function GetCAInfoList_Full() As CAInfoList
-        If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
-            SyncLock _lockObj
+        SyncLock _lockObj
+            If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
                 _DTB = velvatixContext.CurrentBECode
+                _caDic = Nothing
                 _list = DataPortal.Fetch(Of CAInfoList)(New FilterCriteria())
-            End SyncLock
-        End If
+            End If
 
-        Return _list
+            Return _list
+        End SyncLock
     End Function
 
     Public Shared Sub InvalidateCache()
-        _caDic = Nothing
-        _list = Nothing
+        SyncLock _lockObj
+            _caDic = Nothing
+            _list = Nothing
+        End SyncLock
     End Sub
 
     Public Shared Function ContainsCode(ByVal Code As String, _
@@ -286,16 +291,18 @@ Public Class CAInfoList
     End Sub
 
     Private Shared Function GetCADic() As Dictionary(Of String, CAInfo)
-        If _caDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
-            Dim f = GetCAInfoList_Full()
+        SyncLock _lockObj
+            If _caDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+                Dim f = GetCAInfoList_Full()
 
-            _caDic = New Dictionary(Of String, CAInfo)
-            For Each info In f
-                ' Add throws if two accounts share a code.
-                _caDic.Add(info.AccntCode, info)
-            Next
-        End If
-        Return _caDic
+                _caDic = New Dictionary(Of String, CAInfo)
+                For Each info In f
+                    ' Add throws if two accounts share a code.
+                    _caDic.Add(info.AccntCode, info)
+                Next
+            End If
+            Return _caDic
+        End SyncLock
     End Function
 End Class
 End Namespace
