@@ -97,6 +97,9 @@ Public Class LedgerTests
         Assert.Equal({"Reference journal", "Petty cash", "Test currency", "*", "/", "Client one", "LRD100", "30"},
                      {jd.JournalName, ca.AccntName, cn.ConvName, cv.Operator, dc.Operator, cl.Address1, cl.AccntCode, cl.PaymentTerms})
         Assert.Equal({1.5D, 2D}, {cv.Rate, dc.Rate})
+        Assert.True(velvatix.BO.LA.CL.Exists("LRCL1"))
+        velvatix.BO.LA.CL.DeleteCL("LRCL1")
+        Assert.False(velvatix.BO.LA.CL.Exists("LRCL1"))
     End Sub
 
     <Fact>

@@ -532,6 +532,7 @@ Namespace LA
 
     Public Shared Sub DeleteCL(ByVal adbCode As String)
       DataPortal.Delete(New Criteria(adbCode))
+      CLInfoList.InvalidateCache()
     End Sub
 
     ''' <summary>
@@ -906,7 +907,7 @@ SELECT * FROM SSRFADD WHERE SUN_DB = '<%= vDtb %>' AND ADD_CODE in (<%= clntCode
       ' Ledger accounts are reached through each customer's ACCNT_CODE rather than the customer
       ' code.
       Dim accText = <script>
-SELECT * FROM SSRFACC WHERE SUN_DB = '<%= vDtb %>' AND ACCNT_CODE in (SELECT DISTINCT ACCNT_CODE FROM SSRFADB WHERE ADB_CODE in (<%= clntCodeArray %>))
+SELECT * FROM SSRFACC WHERE SUN_DB = '<%= vDtb %>' AND ACCNT_CODE in (SELECT DISTINCT ACCNT_CODE FROM SSRFADB WHERE SUN_DB = '<%= vDtb %>' AND ADB_CODE in (<%= clntCodeArray %>))
                       </script>.Value.Trim
       vTb = velvatix.BO.SecureSQLCommander.Extract(accText, GetType(CA).ToString, "")
       vTb.TableName = "AC"
@@ -915,7 +916,7 @@ SELECT * FROM SSRFACC WHERE SUN_DB = '<%= vDtb %>' AND ACCNT_CODE in (SELECT DIS
       ' Bank rows are matched where BANK_CODE equals a customer's ACCNT_CODE, so only accounts
       ' that are also bank codes return rows.
       Dim bkText = <script>
-SELECT * FROM SSRFBKA WHERE SUN_DB = '<%= vDtb %>' AND BANK_CODE in (SELECT DISTINCT ACCNT_CODE FROM SSRFADB WHERE ADB_CODE in (<%= clntCodeArray %>))
+SELECT * FROM SSRFBKA WHERE SUN_DB = '<%= vDtb %>' AND BANK_CODE in (SELECT DISTINCT ACCNT_CODE FROM SSRFADB WHERE SUN_DB = '<%= vDtb %>' AND ADB_CODE in (<%= clntCodeArray %>))
                       </script>.Value.Trim
       vTb = velvatix.BO.SecureSQLCommander.Extract(bkText, GetType(BK).ToString, "")
       vTb.TableName = "BK"
