@@ -506,7 +506,9 @@ Namespace LA
       Private Overloads Sub FetchObject(ByVal dr As SafeDataReader)
           With dr
               ' The method reads only the first row of the result set.
-              .Read()
+              If Not .Read() Then
+                  Throw New InvalidOperationException("Currency record not found.")
+              End If
               ' SafeDataReader returns an empty string for a database null, so Trim is always
               ' applied to a string. Values are kept without padding, which the setters' Equals
               ' checks then compare against.
