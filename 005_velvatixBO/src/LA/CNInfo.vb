@@ -343,19 +343,24 @@ Namespace LA
         Private Shared _list As CNInfoList
         Private Shared _lockObj As New Object
         Private Shared _cnDic As Dictionary(Of String, CNInfo)
+        Private Shared _dicList As CNInfoList
 
         Private Shared Function GetCNDic() As Dictionary(Of String, CNInfo)
-            ' This depends on GetCNInfoList having already updated _DTB. The dictionary is rebuilt
-            ' from whatever list is current. Dictionary.Add throws if two rows share a code after
+            ' The dictionary is rebuilt whenever the current list is not the one it was built
+            ' from. Dictionary.Add throws if two rows share a code after
             ' trimming, so codes must be unique per entity.
-            If _cnDic Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
-                Dim cnList As CNInfoList = CNInfoList.GetCNInfoList
-                _cnDic = New Dictionary(Of String, CNInfo)
-                For Each info As CNInfo In cnList
-                    _cnDic.Add(info.Code, info)
-                Next
-            End If
-            Return _cnDic
+            Dim cnList As CNInfoList = CNInfoList.GetCNInfoList
+            SyncLock _lockObj
+                If _cnDic Is Nothing OrElse _dicList IsNot cnList Then
+                    Dim dic As New Dictionary(Of String, CNInfo)
+                    For Each info As CNInfo In cnList
+                        dic.Add(info.Code, info)
+                    Next
+                    _cnDic = dic
+                    _dicList = cnList
+                End If
+                Return _cnDic
+            End SyncLock
         End Function
 
 #End Region
@@ -381,7 +386,7 @@ Namespace LA
         Private _lookup As String = String.Empty
         Public ReadOnly Property LookUp As String Implements velvatix.Helper.IInfo.LookUp
             Get
-                Return _currName
+                Return _lookup
             End Get
         End Property
 
