@@ -414,14 +414,14 @@ Namespace LA
         Public Function MyGooggelMapsURL() As String
             Dim myUrl As String = "http://maps.google.com/maps?q="
             If Not String.IsNullOrEmpty(_im) Then
-                myUrl &= _im.Trim
+                myUrl &= Uri.EscapeDataString(_im.Trim)
             Else
                 Dim sb As New System.Text.StringBuilder
                 sb.Append(myUrl)
-                If Not String.IsNullOrEmpty(_street) Then sb.Append(_street.Replace(" ", "+") & ",+")
-                If Not String.IsNullOrEmpty(_townCity) Then sb.Append(_townCity.Replace(" ", "+") & ",+")
-                If Not String.IsNullOrEmpty(_country) Then sb.Append(_country.Replace(" ", "+") & ",+")
-                If Not String.IsNullOrEmpty(_zipPostCode) Then sb.Append(_zipPostCode & ",+")
+                If Not String.IsNullOrEmpty(_street) Then sb.Append(Uri.EscapeDataString(_street).Replace("%20", "+") & ",+")
+                If Not String.IsNullOrEmpty(_townCity) Then sb.Append(Uri.EscapeDataString(_townCity).Replace("%20", "+") & ",+")
+                If Not String.IsNullOrEmpty(_country) Then sb.Append(Uri.EscapeDataString(_country).Replace("%20", "+") & ",+")
+                If Not String.IsNullOrEmpty(_zipPostCode) Then sb.Append(Uri.EscapeDataString(_zipPostCode) & ",+")
                 myUrl = sb.ToString
             End If
             Return myUrl

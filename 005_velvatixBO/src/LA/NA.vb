@@ -286,7 +286,7 @@ Public Class NA
     End Function
 
     ''' <summary>
-    ''' If Comment2 has text, it is the whole query, trimmed, with its spaces left as they are.
+    ''' If Comment2 has text, it is the whole query, trimmed and escaped.
     ''' Otherwise Address2 to Address5 are joined and Address1 and Address6 are left out. For
     ''' example, Address2 "12 High St" and Address3 "Leeds" give "...maps?q=12+High+St,+Leeds,+",
     ''' which ends in ",+". If every field is empty, the URL ends in "q=".
@@ -294,14 +294,14 @@ Public Class NA
     Public Function MyGooggelMapsURL() As String
         Dim url As String = "http://maps.google.com/maps?q="
         If Not String.IsNullOrEmpty(_comment2) Then
-            url = url & _comment2.Trim()
+            url = url & Uri.EscapeDataString(_comment2.Trim())
         Else
             Dim bld As System.Text.StringBuilder = New System.Text.StringBuilder
             bld.Append(url)
-            If Not String.IsNullOrEmpty(_address2) Then bld.Append(_address2.Replace(" ", "+") & ",+")
-            If Not String.IsNullOrEmpty(_address3) Then bld.Append(_address3.Replace(" ", "+") & ",+")
-            If Not String.IsNullOrEmpty(_address4) Then bld.Append(_address4.Replace(" ", "+") & ",+")
-            If Not String.IsNullOrEmpty(_address5) Then bld.Append(_address5 & ",+")
+            If Not String.IsNullOrEmpty(_address2) Then bld.Append(Uri.EscapeDataString(_address2).Replace("%20", "+") & ",+")
+            If Not String.IsNullOrEmpty(_address3) Then bld.Append(Uri.EscapeDataString(_address3).Replace("%20", "+") & ",+")
+            If Not String.IsNullOrEmpty(_address4) Then bld.Append(Uri.EscapeDataString(_address4).Replace("%20", "+") & ",+")
+            If Not String.IsNullOrEmpty(_address5) Then bld.Append(Uri.EscapeDataString(_address5) & ",+")
             url = bld.ToString()
         End If
         Return url
