@@ -204,7 +204,7 @@ Partial Public Class CV
     Private _rate2 As New SmartFloat
     Public Property Rate2() As String
         Get
-            Return String.Format(_rate2.Float, "{0:#,###.#########}")
+            Return String.Format("{0:#,###.#########}", _rate2.Float)
         End Get
         Set(ByVal Value As String)
             If Not _rate2.Equals(Value) Then
@@ -216,7 +216,7 @@ Partial Public Class CV
     Private _rate3 As New SmartFloat
     Public Property Rate3() As String
         Get
-            Return String.Format(_rate3.Float, "{0:#,###.#########}")
+            Return String.Format("{0:#,###.#########}", _rate3.Float)
         End Get
         Set(ByVal Value As String)
             CanWriteProperty("Rate3", True)
@@ -229,7 +229,7 @@ Partial Public Class CV
     Private _rate4 As New SmartFloat
     Public Property Rate4() As String
         Get
-            Return String.Format(_rate4.Float, "{0:#,###.#########}")
+            Return String.Format("{0:#,###.#########}", _rate4.Float)
         End Get
         Set(ByVal Value As String)
             CanWriteProperty("Rate4", True)
@@ -242,7 +242,7 @@ Partial Public Class CV
     Private _rate5 As New SmartFloat
     Public Property Rate5() As String
         Get
-            Return String.Format(_rate5.Float, "{0:#,###.#########}")
+            Return String.Format("{0:#,###.#########}", _rate5.Float)
         End Get
         Set(ByVal Value As String)
             CanWriteProperty("Rate5", True)
@@ -255,7 +255,7 @@ Partial Public Class CV
     Private _rate6 As New SmartFloat
     Public Property Rate6() As String
         Get
-            Return String.Format(_rate6.Float, "{0:#,###.#########}")
+            Return String.Format("{0:#,###.#########}", _rate6.Float)
         End Get
         Set(ByVal Value As String)
             CanWriteProperty("Rate6", True)
@@ -351,8 +351,8 @@ Partial Public Class CV
             Return _euroRate
         End Get
         Set(ByVal Value As String)
-            If Not _euroRate.Equals(Value) Then
-                Dim mySF As New SmartFloat(Value)
+            Dim mySF As New SmartFloat(Value)
+            If Not _euroRate.Equals(CDec(mySF.Float)) Then
                 _euroRate = mySF.Float
                 PropertyHasChanged("ReportingRate")
             End If
