@@ -76,12 +76,14 @@ Public Class CVInfoList
         Next
 
         ' Remove throws if a column is absent, so the report relies on CV exposing all six.
+        If BL_dset.Tables.Count > 0 Then
         BL_dset.Tables(0).Columns.Remove("IsNew")
         BL_dset.Tables(0).Columns.Remove("IsValid")
         BL_dset.Tables(0).Columns.Remove("IsSavable")
         BL_dset.Tables(0).Columns.Remove("IsDeleted")
         BL_dset.Tables(0).Columns.Remove("IsDirty")
         BL_dset.Tables(0).Columns.Remove("BrokenRulesCollection")
+        End If
 
         ' The dataset name "DocumentElement" becomes the XML root the stylesheet sees.
         Dim xmlDoc As New System.Xml.XmlDataDocument(BL_dset)
@@ -113,16 +115,15 @@ Public Class CVInfoList
 
         ' The cache holds one business entity at a time; switching entity discards it and fetches
         ' that entity's rates.
-        If (_list Is Nothing) OrElse (Not _DTB = velvatixContext.CurrentBECode) Then
-            SyncLock _lockObj
+        SyncLock _lockObj
+            If (_list Is Nothing) OrElse (Not _DTB = velvatixContext.CurrentBECode) Then
                 ' _DTB is set before the fetch because ExecuteFetch filters by it.
                 _DTB = velvatixContext.CurrentBECode
                 _list = DataPortal.Fetch(Of CVInfoList)(New FilterCriteria())
-            End SyncLock
+            End If
 
-        End If
-
-        Return _list
+            Return _list
+        End SyncLock
 
     End Function
 
@@ -133,13 +134,12 @@ Public Class CVInfoList
     Public Shared Function ContainsCode(ByVal ID As String, _
                                        Optional ByRef RetInfo As CVInfo = Nothing) As Boolean
 
-        ' The query matches the trimmed ID but the loop below needs an exact match, so an ID with
-        ' surrounding spaces returns False. RetInfo is only set on success.
+        ' The query and the loop below both match the trimmed ID. RetInfo is only set on success.
         Dim q = From info As CVInfo In GetCVInfoList
                 Where info.ToString = ID.Trim
 
         For Each info As CVInfo In q
-            If info.ToString = ID Then
+            If info.ToString = ID.Trim Then
                 RetInfo = info
                 Return True
             End If
