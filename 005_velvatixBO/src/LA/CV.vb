@@ -380,9 +380,9 @@ Partial Public Class CV
         ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("DecPlaces", "^[0-9]{0,1}$"))
 
         ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "Operator")
-        ' Operator must be exactly one character from the class *, comma or /. Any longer string
+        ' Operator must be exactly one character, * or /. Any longer string
         ' fails.
-        ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("Operator", "^[\*,\/]$"))
+        ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("Operator", "^[\*\/]$"))
 
 
 #End Region

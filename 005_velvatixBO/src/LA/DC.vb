@@ -238,7 +238,7 @@ Namespace LA
             ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "Operator")
             ' Operator must be exactly one character from the set in the pattern. The DCInfo
             ' converters branch only on "*" and "/".
-            ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("Operator", "^[\*,\/]$"))
+            ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("Operator", "^[\*\/]$"))
         End Sub
 
         Protected Overrides Sub AddBusinessRules()
