@@ -78,6 +78,7 @@ Public Class ESRInfoList
       ' These are set before the fetch because DataPortal_Fetch filters on these shared fields.
       _DTB = Context.velvatixContext.CurrentBECode
       _LDG = Context.velvatixContext.CurrentLDG
+      _list = Nothing
       _list = DataPortal.Fetch(Of ESRInfoList)(New FilterCriteria())
     End If
 
