@@ -868,7 +868,7 @@ Namespace LA
         ' && NOTE : Mark LQs from ProcessingList
         For Each _LQ In Me._processingList
             ' Only partial allocations
-            If (Not _LQ.Allocation = STR_A Or _LQ.Allocation = STR_P Or _LQ.Allocation = STR_C Or _LQ.Allocation = STR_W) Then
+            If Not (_LQ.Allocation = STR_A Or _LQ.Allocation = STR_P Or _LQ.Allocation = STR_C Or _LQ.Allocation = STR_W) Then
 
                 ' Both paths stamp the item with the same _ref. Payment items are marked as paid
                 ' and all other types as allocated.
