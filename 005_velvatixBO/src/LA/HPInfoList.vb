@@ -32,6 +32,7 @@ Public Class HPInfoList
 
 #Region "New Design"
     Private Sub New()
+        If _DTB <> Context.velvatixContext.CurrentBECode Then _list = Nothing
         _DTB = Context.velvatixContext.CurrentBECode
     End Sub
 #End Region
