@@ -61,7 +61,7 @@ Public Class CD
         End Get
         Set(ByVal value As String)
             If _depnOption.Equals(StrUtilities.Nz(value, String.Empty)) Then Exit Property
-            _depnOption = value
+            _depnOption = StrUtilities.Nz(value, String.Empty)
             PropertyHasChanged("DepnOption")
         End Set
     End Property
@@ -72,7 +72,7 @@ Public Class CD
         End Get
         Set(ByVal value As String)
             If _BsAc.Equals(StrUtilities.Nz(value, String.Empty)) Then Exit Property
-            _BsAc = value
+            _BsAc = StrUtilities.Nz(value, String.Empty)
             PropertyHasChanged("BSAC")
         End Set
     End Property
@@ -82,7 +82,7 @@ Public Class CD
         End Get
         Set(ByVal value As String)
             If _PlAc.Equals(StrUtilities.Nz(value, String.Empty)) Then Exit Property
-            _PlAc = value
+            _PlAc = StrUtilities.Nz(value, String.Empty)
             PropertyHasChanged("PLAC")
         End Set
     End Property
@@ -119,13 +119,13 @@ Public Class CD
         ' historic.
         If DepnOption.Equals("S", StringComparison.OrdinalIgnoreCase) = True Then
             For Each assetCode As String In AssetCodes
-                ' A failing asset is logged and skipped. Each failure overwrites trace, so it
-                ' holds only the last message.
+                ' A failing asset is logged and skipped. Each failure appends its message to
+                ' trace.
                 Try
                     Me.CalculateDepnSingle(assetCode, _depnJ)
                 Catch ex As Exception
                     velvatix.Helper.TextLogger.Log(ex)
-                    trace = Environment.NewLine
+                    trace += Environment.NewLine
                     trace += ex.Message
                 End Try
             Next
@@ -135,7 +135,7 @@ Public Class CD
                     Me.CalculateDepnHistoric(assetCode, _depnJ)
                 Catch ex As Exception
                     velvatix.Helper.TextLogger.Log(ex)
-                    trace = Environment.NewLine
+                    trace += Environment.NewLine
                     trace += ex.Message
                 End Try
             Next
@@ -394,7 +394,7 @@ Public Class CD
 
         ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "DepnPeriod", 0)
         ' An empty option passes this rule.
-        ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.RegExMatch, New Csla.Validation.CommonRules.RegExRuleArgs("DepnOption", "^[H,S]$|^[/s]*$"))
+        ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.RegExMatch, New Csla.Validation.CommonRules.RegExRuleArgs("DepnOption", "^[HS]$|^\s*$"))
 
         ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "BSAC", 0)
         ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "PLAC", 0)
