@@ -45,6 +45,23 @@ Public Class LedgerTests
     End Sub
 
     <Fact>
+    Public Sub PostingWritesTheCorrespondentAccountForAHolderSetInLowercase()
+        TestSession.LogIn()
+        TestDb.Accounts("LC1000=Cash", "LC2000=Sales")
+        AddJournalType("LCT")
+        Dim holder = JCA.GetJCA
+        holder.AccountHolder = "t1"
+        holder.Save()
+        Try
+            Dim no = NewJournal("LCT", "LC1000 D 80", "LC2000 C 80").Post()
+            Assert.Equal({"LC2000", "LC1000"}, J.GetJ(no, "A"c).Lines.Cast(Of JLine).Select(Function(l) l.AnalT1))
+        Finally
+            holder.AccountHolder = ""
+            holder.Save()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PostingRefusesAnUnbalancedJournalOrAnUnknownAccount()
         TestSession.LogIn()
         TestDb.Accounts("LR1000=Cash", "LR2000=Sales")

@@ -33,7 +33,7 @@ Public Class JCA
             '----No change
             If _newAccountHolder.Equals(value, StringComparison.OrdinalIgnoreCase) Then Return
             'so it must be either T0, T1,...., okay bad guy you can stay sayter
-            If value.MatchesRegExp("T[0-9]|^\s*$", True) Then
+            If value.MatchesRegExp("^T[0-9]$|^\s*$", True) Then
                 _newAccountHolder = value
             Else
                 ExceptionThower.BusinessRuleStop("Holder for correspondent account must be in range T0->T9")
@@ -100,14 +100,14 @@ Public Class JCA
 #Region "Single line setter"
 
     ''' <summary>
-    ''' Only the exact stored values T0 to T9 select a field; any other value writes nothing. A
+    ''' Only the stored values T0 to T9, in either case, select a field; any other value writes nothing. A
     ''' non-empty field is overwritten only with ClearOldValue. The line is marked touched in every
     ''' case except Nothing.
     ''' </summary>
     Private Shared Sub SetJCA(ByVal Line As JLine, ByVal Value As String, Optional ByVal ClearOldValue As Boolean = False)
         If Line Is Nothing Then Return
         Value = StrUtilities.Nz(Value, String.Empty)
-        Select Case GetJCA._accountHolder
+        Select Case GetJCA._accountHolder.ToUpper()
             Case "T0"
                 If (String.IsNullOrEmpty(Line.AnalT0) OrElse ClearOldValue) Then Line.AnalT0 = Value
             Case "T1"
@@ -135,7 +135,7 @@ Public Class JCA
     Private Shared Sub SetJCA(ByVal Line As JILine, ByVal Value As String, Optional ByVal ClearOldValue As Boolean = False)
         If Line Is Nothing Then Return
         Value = StrUtilities.Nz(Value, String.Empty)
-        Select Case GetJCA._accountHolder
+        Select Case GetJCA._accountHolder.ToUpper()
             Case "T0"
                 If (String.IsNullOrEmpty(Line.AnalT0) OrElse ClearOldValue) Then Line.AnalT0 = Value
             Case "T1"
@@ -163,7 +163,7 @@ Public Class JCA
     Private Shared Sub SetJCA(ByVal Line As LQ, ByVal Value As String, Optional ByVal ClearOldValue As Boolean = False)
         If Line Is Nothing Then Return
         Value = StrUtilities.Nz(Value, String.Empty)
-        Select Case GetJCA._accountHolder
+        Select Case GetJCA._accountHolder.ToUpper()
             Case "T0"
                 If (String.IsNullOrEmpty(Line.AnalT0) OrElse ClearOldValue) Then Line.AnalT0 = Value
             Case "T1"

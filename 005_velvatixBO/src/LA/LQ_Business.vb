@@ -429,11 +429,11 @@ Namespace LA
 
         ''' <summary>
         ''' Returns the analysis code that holds the correspondent account, chosen by the JCA
-        ''' AccountHolder setting "T0" to "T9". Any other setting gives an empty string. It reads
+        ''' AccountHolder setting "T0" to "T9", in either case. Any other setting gives an empty string. It reads
         ''' through the public AnalTn properties, so without account access it returns "Hidden".
         ''' </summary>
         Friend Function GetCorrespondentAccount() As String
-            Dim anT As String = JCA.GetJCA.AccountHolder
+            Dim anT As String = JCA.GetJCA.AccountHolder.ToUpper()
 
             If anT = "T0" Then
                 Return AnalT0
