@@ -59,12 +59,10 @@ Public Class JI
 
     Public Sub AddLines(ByVal lines As IEnumerable(Of JILine), Optional ByVal ignoreZerolines As Boolean = True)
 
-        Dim LineCount = Me.Count  'Get current count
-
         For i As Integer = 0 To lines.Count - 1
             Dim Line As JILine = lines.ElementAtOrDefault(i)
             If ignoreZerolines AndAlso Line.IsZero Then Continue For
-            Line._jrnalLine = LineCount + i + 1
+            Line._jrnalLine = Me.Count + 1
             Line.JrnalSrce = _JrnalSource
             Me.Add(Line)
         Next
@@ -117,7 +115,7 @@ Public Class JI
         ' The ledger is replaced only when a non-empty code different from the current one is
         ' given.
         If Not String.IsNullOrEmpty(LedgerCode) AndAlso Not _LDG.Equals(LedgerCode) Then retJI._LDG = LedgerCode
-        If Not String.IsNullOrEmpty(BusinessEntity) AndAlso Not _LDG.Equals(BusinessEntity) Then retJI._DTB = BusinessEntity
+        If Not String.IsNullOrEmpty(BusinessEntity) AndAlso Not _DTB.Equals(BusinessEntity) Then retJI._DTB = BusinessEntity
         Return retJI
     End Function
 
@@ -1189,6 +1187,7 @@ Public Class JI
         Catch ex As Exception
             TextLogger.Log(ex)
             TextLogger.Flush()
+            Throw
         End Try
 
 
@@ -1403,7 +1402,7 @@ Public Class JI
         Dim j As JI = MyBase.Save
         ' Extended descriptions are saved after the journal itself. A failure there raises an
         ' error even though the journal lines have already been written.
-        Save_ESR()
+        j.Save_ESR()
         Return j
     End Function
 
