@@ -1231,7 +1231,7 @@ Partial Public Class JILine
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "TransDate", 0)
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "Period", 0)
         ' D_C must be a single letter after the setter has mapped and upper-cased it.
-        ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("D_C", "^[D,C]$"), 0)
+        ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("D_C", "^[DC]$"), 0)
         ' AssetInd accepts I, D or V, or an empty or all-whitespace value.
         ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("AssetInd", "^[I,D,V]$|^[\s]*$"), 0)
     End Sub
@@ -1272,8 +1272,8 @@ Partial Public Class JILine
 
     Private Sub Fetch(ByVal dr As DataRow, Optional ByVal SuppressValidation As Boolean = False)
         Try
-            ' Each column name must exist in the row, otherwise the indexer throws and the rest of
-            ' the load is skipped.
+            ' Each column name must exist in the row, otherwise the indexer throws, the error is
+            ' logged and rethrown.
             _importkey = DNz(dr("IMPORT_KEY"), String.Empty).Trim
             _jrnalType = DNz(dr("JrnalType"), String.Empty).Trim
             _treference = DNz(dr("Treference"), String.Empty).TrimEnd
@@ -1362,6 +1362,7 @@ Partial Public Class JILine
         Catch ex As Exception
             TextLogger.Log("Fetch JI Line from datarow failed.Do you remember to decorate LILineInfo.BuildQD?")
             TextLogger.Log(ex.Message)
+            Throw
         End Try
         ' Data-row loads can defer validation; CheckRules later re-runs the rules with suppression
         ' cleared.
@@ -1384,8 +1385,8 @@ Partial Public Class JILine
             ' _convCode is read before OtherAmt is assigned below, because the OtherAmt setter
             ' rounds by currency.
             _convCode = Nz(xele.@ConvCode, String.Empty).Trim
-            ' CDec throws on non-numeric text, which lands in the catch below and stops the rest
-            ' of the load.
+            ' CDec throws on non-numeric text, which lands in the catch below, is logged and
+            ' rethrown.
             _convRate = CDec(Nz(xele.@ConvRate, CStr(0)).Trim)
 
             Dim alloc As String = Nz(xele.@Allocation, String.Empty).Trim
@@ -1470,6 +1471,7 @@ Partial Public Class JILine
 
         Catch ex As Exception
             TextLogger.Log(ex)
+            Throw
         End Try
         ' XML loads always validate immediately and cannot be suppressed.
         ValidationRules.CheckRules()
@@ -1754,7 +1756,7 @@ Partial Public Class JILine
             D_C = "D"
         ElseIf _amount.Float < 0 Then
             D_C = "C"
-        ElseIf _memoAmt.Float <= 0 Then
+        ElseIf _memoAmt.Float >= 0 Then
             D_C = "D"
         Else
             D_C = "C"
