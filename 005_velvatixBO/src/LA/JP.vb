@@ -574,10 +574,10 @@ Namespace LA
      ValidationRules.AddRule(AddressOf CommonRules.StringRequired, field.FieldName)
     End If
     If Not String.IsNullOrEmpty(field.RegexPattern) Then
-     ' The DC pattern rule is registered under the name "D_C", so its broken rule is reported
-     ' under that name rather than DC.
+     ' The DC pattern rule is registered under the property name "DC", so its broken rule is
+     ' reported under that name.
      If field.FieldName = "DC" Then
-      ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("D_C", field.RegexPattern))
+      ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("DC", field.RegexPattern))
      Else
       ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs(field.FieldName, field.RegexPattern))
      End If
@@ -626,6 +626,7 @@ Namespace LA
   End Function
 
   Public Shared Sub DeleteJP(ByVal pPresetCode As String, ByVal lineNo As String)
+   JPLInfoList.InvalidateCache()
    DataPortal.Delete(New Criteria(pPresetCode, lineNo))
   End Sub
 
@@ -889,7 +890,7 @@ Namespace LA
 #Region "IGenPartObject"
 
   ''' <summary>
-  ''' This checks the cached list, not the table. The cache is cleared on every Save.
+  ''' This checks the cached list, not the table. The cache is cleared on every Save and DeleteJP.
   ''' </summary>
   Public Shared Function Exists(ByVal ID As String) As Boolean
    Dim fields As String() = {System.Text.RegularExpressions.Regex.Match(ID, "(?<=[\:])[^\:]*|^[^\:]*").ToString(), _
