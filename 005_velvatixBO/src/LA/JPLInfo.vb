@@ -320,8 +320,10 @@ Partial Public Class JPLInfo
         ElseIf Regex.IsMatch(DueDate, "^[\+,\-][0-9]+$") Then
             ' A bare "+n" or "-n" is stored as relative text, not as a date.
             line.DueDate = DueDate
-        ElseIf Regex.IsMatch(TransDate, "T") Then
-            line.TransDate = Today.ToSunDate
+        ElseIf Regex.IsMatch(DueDate, "T") Then
+            line.DueDate = Today.ToSunDate
+        Else
+            line.DueDate = Me.DueDate
         End If
 
     End Sub
@@ -476,9 +478,9 @@ Partial Public Class JPLInfo
 
         If Me.OtherAmt.Contains("..") Then
             line.OtherAmt = "."
-        ElseIf Me.Amount.MatchesRegExp("^[J,j,T,t,P,p]$", True) Then
+        ElseIf Me.OtherAmt.MatchesRegExp("^[J,j,T,t,P,p]$", True) Then
             line.OtherAmt = Me.OtherAmt
-        ElseIf Me.Amount.MatchesRegExp("[U,u]", True) Then
+        ElseIf Me.OtherAmt.MatchesRegExp("[U,u]", True) Then
             line.OtherAmt = "U"
         ElseIf System.Text.RegularExpressions.Regex.IsMatch(Me.OtherAmt, regexDecimalNumber) Then
             line.OtherAmt = Me.OtherAmt
@@ -597,8 +599,8 @@ Partial Public Class JPLInfo
             Dim Bline As JLine = line.GetBaseLine(line.Treference, linkLineNo)
             If Bline Is Nothing Then Exit Sub
             line.Descriptn = Bline.AccntCode
-        ElseIf Me.Description.MatchesRegExp(regexFormular, True) Then
-            Dim FormulaValue As String = Regex.Replace(Me.Description, regexFormular, String.Empty)
+        ElseIf Me.LineDescription.MatchesRegExp(regexFormular, True) Then
+            Dim FormulaValue As String = Regex.Replace(Me.LineDescription, regexFormular, String.Empty)
             line.Descriptn = _ev.Parse(FormulaValue).value.ToString
         Else
             line.Descriptn = Me.TwoDot2OneDot(Me.LineDescription)
@@ -745,6 +747,7 @@ Partial Public Class JPLInfo
             ' amounts, are evaluated by _ev against this line. The functions are added here, after
             ' the period step, and removed after the last preset.
             _ev.AddEnvironmentFunctions(line)
+            Try
 
             Me.ApplyTransDatePreset(line)
             Me.ApplyDescriptnPreset(line)
@@ -773,7 +776,9 @@ Partial Public Class JPLInfo
             ' "*" in AccntType1 marks this line as a base line for other lines.
             If Me.AccntType1 = "*" Then line._isBaseLine = True
 
-            _ev.RemoveEnvironmentFunctions(line)
+            Finally
+                _ev.RemoveEnvironmentFunctions(line)
+            End Try
         Catch ex As Exception
             TextLogger.Log(ex)
         End Try
