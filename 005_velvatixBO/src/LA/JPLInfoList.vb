@@ -8,6 +8,7 @@ Namespace LA
     Private Shared _list As JPLInfoList
     Private Shared _DTB As String = String.Empty
     Private Shared _lockObj As New Object
+    Private _beCode As String = String.Empty
 
     Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
         ' get all journal presets in the code range
@@ -84,20 +85,23 @@ Namespace LA
 #Region " BO Properties "
     Private Sub New()
         _DTB = Helper.Context.velvatixContext.CurrentBECode
+        _beCode = _DTB
     End Sub
 
     Public Shared Function GetJPLInfoList() As JPLInfoList
 
         ' The cache holds one business unit's presets and reloads when the current business-unit
         ' code changes, so switching units never returns another unit's lines.
-        If _list Is Nothing OrElse _DTB <> Helper.Context.velvatixContext.CurrentBECode Then
+        Dim cached As JPLInfoList = _list
+        If cached Is Nothing OrElse cached._beCode <> Helper.Context.velvatixContext.CurrentBECode Then
             SyncLock _lockObj
                 ' Set before fetching because DataPortal_Fetch filters on _DTB.
                 _DTB = Helper.Context.velvatixContext.CurrentBECode
-                _list = Csla.DataPortal.Fetch(Of JPLInfoList)(New FilterCriteria)
+                cached = Csla.DataPortal.Fetch(Of JPLInfoList)(New FilterCriteria)
+                _list = cached
             End SyncLock
         End If
-        Return _list
+        Return cached
     End Function
 
     Public Shared Function GetJPInfoListByJrnalType(ByVal pJrnalType As String) As List(Of JPLInfo)
@@ -119,7 +123,7 @@ Namespace LA
         Dim ret As JPLInfo = JPLInfo.EmptyJPInfo(jrnalType)
         Dim filteredDocs = (From info As JPLInfo In JPLInfoList.GetJPLInfoList _
             Where info.JrnalType.Equals(jrnalType, StringComparison.OrdinalIgnoreCase) _
-            Order By LineNo
+            Order By info.LineNo
         )
 
         Dim Count_LineNo As Integer = filteredDocs.Count
