@@ -196,6 +196,7 @@ Namespace LA
             End Get
             Set(value As String)
                 CanWriteProperty("MaxPeriod", True)
+                If value Is Nothing Then value = String.Empty
                 If Not _maxPeriod.Equals(value) Then
                     ' Input is trimmed and zero-padded to three digits, so "12" is stored as
                     ' "012". The validator then rejects "000" just like an empty value.
@@ -568,8 +569,8 @@ Namespace LA
                                                        e As Validation.RuleArgs) As Boolean
             With DirectCast(target, LD)
                 Dim val As Decimal = ._convTolerance.Float
-                ' Exactly 100 is accepted; only larger values fail.
-                If val > 100 Then 'tolerance cannot be bigger that 100%
+                ' 100 or more fails, since the stored field holds at most 99.999.
+                If val >= 100 Then 'tolerance cannot be bigger that 100%
                     e.Description = SatResourceProxy.ResStr("TOLERANCEOVER100")
                     Return False
                 End If
