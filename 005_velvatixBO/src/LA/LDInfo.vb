@@ -316,7 +316,7 @@ Namespace LA
             Dim ld As LDInfo = LDInfo.GetLDInfo()
             ' This runs before the override check, so even users who may override closing cannot
             ' pass a period above the ledger maximum. It throws instead of returning False.
-            If SPeriod.Period > ld._maxPeriod.Int Then Throw New Exception(SatResourceProxy.ResStr("PERIOD_TOO_BIG"))
+            If SPeriod.Period > MaxNumOfPeriod() Then Throw New Exception(SatResourceProxy.ResStr("PERIOD_TOO_BIG"))
 
             ' get group type of this user
             Dim userGroup As OGInfo = GetUserGroupInfo()
@@ -443,21 +443,21 @@ Namespace LA
         Public Shared Function GetLDInfo() As LDInfo
             Try
 
-                    ' This test runs outside the lock, so two threads can both fetch, and the
-                    ' later result stays in the cache.
-                    If _ld Is Nothing OrElse _sunDB <> velvatixContext.CurrentBECode Then
-                        ' The unit code is written before the fetch so the cache key and data are
-                        ' set together inside the lock.
-                        SyncLock _lockObj
+                    ' The test, the fetch and the read all run inside the lock, so the cache key
+                    ' and data are always seen together.
+                    SyncLock _lockObj
+                        If _ld Is Nothing OrElse _sunDB <> velvatixContext.CurrentBECode Then
+                            ' The data is cleared before the unit code is written, so a failed
+                            ' fetch leaves nothing cached and the next call loads again.
+                            _ld = Nothing
                             _sunDB = velvatixContext.CurrentBECode
                             _ld = DataPortal.Fetch(Of LDInfo)(New LDInfo.Criteria(_sunDB))
-                        End SyncLock
-                    End If
-                    Return _ld
+                        End If
+                        Return _ld
+                    End SyncLock
             Catch ex As Exception
-            ' On any failure callers get a fresh instance with default fields, and it is not
-            ' stored in the cache.
-            Return New LDInfo
+            ' On any failure the error is passed on to the caller; nothing is stored in the cache.
+            Throw
             End Try
         End Function
 
