@@ -47,6 +47,7 @@ Public Class LEX
 	Private _afterImportAction As String = String.Empty
 	Private _forceConvCodeForLoan As String = String.Empty
 	Private Shared _LEXInfo As LEX
+	Private Shared _LEXInfoDTB As String = String.Empty
 
     Private _data As Object = String.Empty
     Private Shared _DTB As String = String.Empty
@@ -542,7 +543,7 @@ Public Class LEX
 	End Sub
 
 	Private Sub New()
-		' This writes the shared company code that Fetch, Insert and GetLEX all read. The code in
+		' This writes the shared company code that Fetch and Insert read. The code in
 		' force when the instance is built decides which company's row is loaded and saved.
 		_DTB = velvatixContext.CurrentBECode
 	End Sub
@@ -567,11 +568,11 @@ Public Class LEX
 
 	Public Shared Function GetLEX() As LEX
 		' The cache is one shared instance for the process. It is fetched again when it is empty
-		' or when the current company code no longer matches the one recorded by the last
-		' constructor call. Any later constructor call, BlankLEX included, also overwrites that
-		' shared code.
-		If _LEXInfo Is Nothing OrElse velvatixContext.CurrentBECode <> _DTB Then
+		' or when the current company code no longer matches the one it was fetched for.
+		' Constructor calls, BlankLEX included, do not change that recorded code.
+		If _LEXInfo Is Nothing OrElse velvatixContext.CurrentBECode <> _LEXInfoDTB Then
 			_LEXInfo = DataPortal.Fetch(Of LEX)(New Criteria())
+			_LEXInfoDTB = velvatixContext.CurrentBECode
 		End If
 		Return _LEXInfo
 	End Function
