@@ -658,7 +658,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _updated.Text.Equals(Value) Then
                 _updated.Text = Value
                 PropertyHasChanged("Updated")
 
@@ -675,7 +675,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _jrnalType.Equals(Value) Then
                 _jrnalType = Value
                 PropertyHasChanged("JrnalType")
             End If
@@ -690,7 +690,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _jrnalSrce.Equals(Value) Then
                 _jrnalSrce = Value
                 PropertyHasChanged("JrnalSrce")
             End If
@@ -705,7 +705,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _treference.Equals(Value) Then
                 _treference = Value
                 PropertyHasChanged("Treference")
             End If
@@ -720,7 +720,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _period.Equals(Value) Then
                 _period = Value
                 PropertyHasChanged("Period")
             End If
@@ -736,7 +736,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _transDate.Equals(Value) Then
                 _transDate = Value
                 PropertyHasChanged("TransDate")
             End If
@@ -751,7 +751,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _entryDate.Equals(Value) Then
                 _entryDate = Value
                 PropertyHasChanged("EntryDate")
             End If
@@ -766,7 +766,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _dueDate.Equals(Value) Then
                 _dueDate = Value
                 PropertyHasChanged("DueDate")
             End If
@@ -781,7 +781,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _descriptn.Equals(Value) Then
                 _descriptn = Value
                 PropertyHasChanged("Descriptn")
             End If
@@ -796,7 +796,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _accntCode.Equals(Value) Then
                 _accntCode = Value
                 PropertyHasChanged("AccntCode")
             End If
@@ -811,7 +811,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _assetCode.Equals(Value) Then
                 _assetCode = Value
                 PropertyHasChanged("AssetCode")
             End If
@@ -827,7 +827,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _assetSub.Equals(Value) Then
                 _assetSub = Value
                 PropertyHasChanged("AssetSub")
             End If
@@ -843,7 +843,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _assetInd.Equals(Value) Then
                 _assetInd = Value
                 PropertyHasChanged("AssetInd")
             End If
@@ -859,7 +859,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _convCode.Equals(Value) Then
                 _convCode = Value
                 PropertyHasChanged("ConvCode")
             End If
@@ -875,7 +875,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _otherAmt.Equals(Value) Then
                 _otherAmt = Value
                 PropertyHasChanged("OtherAmt")
             End If
@@ -891,7 +891,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _amount.Equals(Value) Then
                 _amount = Value
                 PropertyHasChanged("Amount")
             End If
@@ -907,7 +907,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _dc.Equals(Value) Then
                 _dc = Value
                 PropertyHasChanged("D_C")
             End If
@@ -923,7 +923,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT0.Equals(Value) Then
                 _analT0 = Value
                 PropertyHasChanged("AnalT0")
             End If
@@ -939,7 +939,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT1.Equals(Value) Then
                 _analT1 = Value
                 PropertyHasChanged("AnalT1")
             End If
@@ -955,7 +955,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT2.Equals(Value) Then
                 _analT2 = Value
                 PropertyHasChanged("AnalT2")
             End If
@@ -971,7 +971,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT3.Equals(Value) Then
                 _analT3 = Value
                 PropertyHasChanged("AnalT3")
             End If
@@ -987,7 +987,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT4.Equals(Value) Then
                 _analT4 = Value
                 PropertyHasChanged("AnalT4")
             End If
@@ -1003,7 +1003,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT5.Equals(Value) Then
                 _analT5 = Value
                 PropertyHasChanged("AnalT5")
             End If
@@ -1019,7 +1019,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT6.Equals(Value) Then
                 _analT6 = Value
                 PropertyHasChanged("AnalT6")
             End If
@@ -1035,7 +1035,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT7.Equals(Value) Then
                 _analT7 = Value
                 PropertyHasChanged("AnalT7")
             End If
@@ -1051,7 +1051,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT8.Equals(Value) Then
                 _analT8 = Value
                 PropertyHasChanged("AnalT8")
             End If
@@ -1067,7 +1067,7 @@ Public Class LILine
             If Value Is Nothing Then
                 Value = String.Empty
             End If
-            If Not _lookUp.Equals(Value) Then
+            If Not _analT9.Equals(Value) Then
                 _analT9 = Value
                 PropertyHasChanged("AnalT9")
             End If
