@@ -331,7 +331,9 @@ Namespace LA
         If String.IsNullOrEmpty(_jrnalType) OrElse String.IsNullOrEmpty(_jrnalType.Trim) Then
           .AddSelectedField(GetDefaultFieldOf("JrnalType"))
         ElseIf _jrnalType.MatchesRegExp("^=", True) Then
-          .AddSelectedField(GetExpressionFieldOf("JrnalType"))
+          Dim jrnalTypeField As SQLBuilder.Field = GetDefaultFieldOf("JrnalType")
+          jrnalTypeField.Expression = Regex.Replace(_jrnalType, "^=", String.Empty)
+          .AddSelectedField(jrnalTypeField)
         Else
           .AddSelectedField(New SQLBuilder.Field("", _jrnalType, "JrnalType", "", False))
         End If
@@ -640,9 +642,14 @@ Namespace LA
       If pJILines Is Nothing Then Return 0
 
       If Not String.IsNullOrEmpty(KeyTo) Then
-        ' A KeyTo that sorts before KeyFrom as text is raised to KeyFrom, so the range is never
-        ' reversed. This compares the raw keys, before BuildQD pads them.
-        If KeyTo < KeyFrom Then KeyTo = KeyFrom
+        ' A KeyTo that sorts before KeyFrom is raised to KeyFrom, so the range is never
+        ' reversed. Keys that are both whole numbers compare as numbers, others as text.
+        Dim numFrom, numTo As Integer
+        If Integer.TryParse(KeyFrom, numFrom) AndAlso Integer.TryParse(KeyTo, numTo) Then
+          If numTo < numFrom Then KeyTo = KeyFrom
+        ElseIf KeyTo < KeyFrom Then
+          KeyTo = KeyFrom
+        End If
       Else
         ' An empty KeyTo means the single key KeyFrom.
         KeyTo = KeyFrom
@@ -1254,6 +1261,10 @@ Namespace LA
       _docNumPref2 = Nz(xml...<_docNumPref2>.Value, String.Empty).Trim
       _docNumPref3 = Nz(xml...<_docNumPref3>.Value, String.Empty).Trim
       _docNumPref4 = Nz(xml...<_docNumPref4>.Value, String.Empty).Trim
+      _docNumber1 = Nz(xml...<_docNumber1>.Value, String.Empty).Trim
+      _docNumber2 = Nz(xml...<_docNumber2>.Value, String.Empty).Trim
+      _docNumber3 = Nz(xml...<_docNumber3>.Value, String.Empty).Trim
+      _docNumber4 = Nz(xml...<_docNumber4>.Value, String.Empty).Trim
       _extDate0 = Nz(xml...<_extDate0>.Value, String.Empty).Trim
       _extDate1 = Nz(xml...<_extDate1>.Value, String.Empty).Trim
       _extDate2 = Nz(xml...<_extDate2>.Value, String.Empty).Trim
