@@ -190,7 +190,7 @@ Namespace LA
 
             Me._amount.Float = Math.Abs(originalAmount) * sign
             Me._reportAmt.Float = Math.Abs(originalReportAmt) * sign
-            Me._otherAmt.Float = splOtherAmt * sign
+            Me._otherAmt.Float = Math.Abs(splOtherAmt) * sign
             Me.MarkDirty()
 
             CType(Me.Parent, LQList).Add(nLine)
@@ -577,6 +577,7 @@ Namespace LA
 SELECT COUNT(*) FROM  <%= dbSpace %> WHERE [JRNAL_NO] = <%= _jrnalNo %> AND [JRNAL_LINE] = <%= _jrnalLine %> AND ([ALLOC_IN_PROGRESS] = 'Y' OR [IN_USE_FLAG] = 'Y') AND [HOLD_OP_ID] &lt;&gt; '<%= SqlText(velvatix.Helper.Context.velvatixContext.CurrentUserCode) %>'
                                      </Script>
             Sqlz = Script.Value
+            Dim heldSql As String = Sqlz
             Dim foo As Boolean = SQLCommander.GetScalarInteger(Sqlz, "") > 0
 
             ' When another operator holds the row, the line is marked in memory as held by "N/A".
@@ -588,15 +589,20 @@ SELECT COUNT(*) FROM  <%= dbSpace %> WHERE [JRNAL_NO] = <%= _jrnalNo %> AND [JRN
             End If
 
             ' The in-memory flags are set before the UPDATE is sent, so this object treats the row
-            ' as its own from here on.
+            ' as its own from here on, unless another operator took the row first.
             _allocInProgress = "Y"
             _holdOpId = velvatix.Helper.Context.velvatixContext.CurrentUserCode
 
             Script = <Script>
-UPDATE  <%= dbSpace %> SET [ALLOC_IN_PROGRESS] = 'Y',  HOLD_OP_ID = '<%= SqlText(_holdOpId) %>' WHERE [JRNAL_NO] = <%= _jrnalNo %> AND [JRNAL_LINE] = <%= _jrnalLine %></Script>
+UPDATE  <%= dbSpace %> SET [ALLOC_IN_PROGRESS] = 'Y',  HOLD_OP_ID = '<%= SqlText(_holdOpId) %>' WHERE [JRNAL_NO] = <%= _jrnalNo %> AND [JRNAL_LINE] = <%= _jrnalLine %> AND (CASE WHEN ([ALLOC_IN_PROGRESS] = 'Y' OR [IN_USE_FLAG] = 'Y') AND [HOLD_OP_ID] &lt;&gt; '<%= SqlText(_holdOpId) %>' THEN 1 ELSE 0 END) = 0</Script>
             Sqlz = Script.Value
 
             SQLCommander.RunInsertUpdate(Sqlz, "", 0)
+            If SQLCommander.GetScalarInteger(heldSql, "") > 0 Then
+                _inUseFlag = "Y"
+                _holdOpId = "N/A"
+                Return False
+            End If
             Return True
         End Function
 
@@ -868,6 +874,7 @@ UPDATE  <%= dbSupace %> SET [IN_USE_FLAG] = 'Y',  HOLD_OP_ID = '<%= SqlText(opCo
                 Return _jrnalSrce
             End Get
             Set(ByVal value As String)
+                _jrnalSrce = value
                 PropertyHasChanged("JrnalSrce")
             End Set
         End Property
