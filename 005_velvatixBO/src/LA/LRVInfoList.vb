@@ -313,6 +313,8 @@ Namespace LA
                             line2.AccntCode = itm.GetConverter.LossAcctNonReal
                         End If
 
+                        result.AddLine(line2)
+
                     End If
 
                 End If
