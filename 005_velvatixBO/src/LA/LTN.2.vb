@@ -391,7 +391,7 @@ Public Class LTNInfoList
         Dim adapter As New ObjectAdapter
         Dim LTNInfo As LTNInfo
         For Each LTNInfo In GetLTNInfoList()
-            If LTNInfo.Code < Code_From OrElse LTNInfo.Code > Code_To Then Continue For
+            If LTNInfo.LineId < Code_From.ToInteger OrElse LTNInfo.LineId > Code_To.ToInteger Then Continue For
             ' Loads the full editable object for each row, so the export carries all of its
             ' properties.
             adapter.Fill(dt, LTN.GetBO(LTNInfo.ToString))
@@ -435,11 +435,11 @@ Public Class LTNInfoList
     #Region "Factory Methods"
 
     ''' <summary>
-    ''' Creating any instance overwrites the shared _DTB with the current entity code, and the cache
-    ''' checks compare against that value.
+    ''' Creating an instance while no list is cached sets the shared _DTB to the current entity code,
+    ''' and the cache checks compare against that value.
     ''' </summary>
     Private Sub New()
-        _DTB = Helper.Context.velvatixContext.CurrentBECode
+        If _list Is Nothing Then _DTB = Helper.Context.velvatixContext.CurrentBECode
     End Sub
 
     Public Shared Function GetLTNInfo(ByVal pLineId As String) As LTNInfo
@@ -465,6 +465,7 @@ Public Class LTNInfoList
                 ' table name; setting it afterwards would load the previous entity's table.
                 _DTB = Helper.Context.velvatixContext.CurrentBECode
                 _list = DataPortal.Fetch(Of LTNInfoList)(New FilterCriteria())
+                _ltnDic = Nothing
             End SyncLock
         End If
         Return _list
