@@ -1360,8 +1360,11 @@ Namespace LA
                     ' status and notes are written. The approval notes replace whatever ExtDesc1
                     ' held.
                     MarkDirty()
-                    Save()
-                    LOCK.UnLock(Me)
+                    Try
+                        Save()
+                    Finally
+                        LOCK.UnLock(Me)
+                    End Try
                 Else
                     ExceptionThower.BusinessRuleStop( _
                           "Record is locked for editing by {0}. Please wait until he/she finish", owner)
@@ -1382,8 +1385,11 @@ Namespace LA
                 ' currently LOCKED.
                 Me.TxnStatus = ""
                 MarkDirty()
-                Save()
-                LOCK.UnLock(Me)
+                Try
+                    Save()
+                Finally
+                    LOCK.UnLock(Me)
+                End Try
 
             Else
                 ExceptionThower.BusinessRuleStop( _
