@@ -53,7 +53,7 @@ Public Class NAInfo
 
     Public ReadOnly Property Address2() As String
         Get
-            Return _address2
+            Return StrUtilities.VNI2UniCode(_address2)
         End Get
     End Property
 
