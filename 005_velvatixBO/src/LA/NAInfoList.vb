@@ -48,15 +48,16 @@ Public Class NAInfoList
     Public Shared Function GetNAInfoList() As NAInfoList
         ' The cached list belongs to one business entity and is reloaded whenever the current
         ' entity code differs from _DTB.
-        If _list Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
-            SyncLock _lockObj
+        SyncLock _lockObj
+            If _list Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
                 ' Set _DTB before the fetch, because ExecuteFetch passes _DTB as @SUN_DB;
                 ' reversing these lines would load the previous entity's records.
                 _DTB = Context.velvatixContext.CurrentBECode
                 _list = Csla.DataPortal.Fetch(Of NAInfoList)(New FilterCriteria())
-            End SyncLock
-        End If
-        Return _list
+                _naDic = Nothing
+            End If
+            Return _list
+        End SyncLock
     End Function
     Public Shared Function GetDebtorsWithTrans() As NAInfoList
         ' Clear both caches when the business entity has changed, so GetNAInfoList below reloads
