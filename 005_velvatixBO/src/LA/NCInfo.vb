@@ -338,8 +338,8 @@ Public Class NCInfoList
 
 #Region " Analytical Rule "
     Public Shared Function LiveOrEmptyCode(Of T, R As AnalRuleArg)(ByVal Target As T, ByVal e As R) As Boolean
-        ' CStr of Nothing gives an empty string, so a null property passes as blank.
-        Dim Code As String = CStr(CallByName(Target, e.PropertyName, CallType.Get)).TrimEnd()
+        ' CStr of Nothing gives Nothing, which is replaced by an empty string, so a null property passes as blank.
+        Dim Code As String = If(CStr(CallByName(Target, e.PropertyName, CallType.Get)), String.Empty).TrimEnd()
         Dim Cat As String = e.AnalysisCategory
         If String.IsNullOrEmpty(Code) Then
             Return True
@@ -434,10 +434,13 @@ Public Class NCInfoList
 
 #Region " Dictionary "
    Private Shared _ncDic As Dictionary(Of String, Dictionary(Of String, NCInfo))
+   Private Shared _ncDicDTB As String = String.Empty
    Private Shared Function GetNCDicByCategory(ByVal pCategory As String) As Dictionary(Of String, NCInfo)
+      SyncLock (_lockObj)
       ' The per-category dictionaries are dropped when the business entity changes.
-      If _ncDic Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
+      If _ncDic Is Nothing OrElse _ncDicDTB <> Context.velvatixContext.CurrentBECode Then
          _ncDic = New Dictionary(Of String, Dictionary(Of String, NCInfo))
+         _ncDicDTB = Context.velvatixContext.CurrentBECode
       End If
 
       ' Keys use the category exactly as passed, so "prj" and "PRJ" get separate entries holding
@@ -454,6 +457,7 @@ Public Class NCInfoList
          Return newdic
       End If
       Return _ncDic.Item(pCategory)
+      End SyncLock
    End Function
 #End Region
 
