@@ -73,6 +73,7 @@ Public Class NDInfoList
             SyncLock _lockObj
                 ' _DTB must be set before the fetch, because DataPortal_Fetch filters rows on it.
                 _DTB = velvatixContext.CurrentBECode
+                _ndDic = Nothing
                 _list = DataPortal.Fetch(Of NDInfoList)(New FilterCriteria)
             End SyncLock
         End If
