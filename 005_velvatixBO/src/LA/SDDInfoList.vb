@@ -76,14 +76,14 @@ Public Class SDDInfoList
 
     Public Shared Function GetSDDInfoList() As SDDInfoList
         '  Cache the list per business entity
-        If (_list Is Nothing) OrElse _DTB <> velvatixContext.CurrentBECode Then
-            SyncLock _lockObj
+        SyncLock _lockObj
+            If (_list Is Nothing) OrElse _DTB <> velvatixContext.CurrentBECode Then
                 ' _DTB must be set before the fetch, because DataPortal_Fetch filters rows on it.
                 _DTB = velvatixContext.CurrentBECode
                 _list = DataPortal.Fetch(Of SDDInfoList)(New FilterCriteria())
-            End SyncLock
-        End If
-        Return _list
+            End If
+            Return _list
+        End SyncLock
     End Function
 
     Public Shared Sub InvalidateCache()
