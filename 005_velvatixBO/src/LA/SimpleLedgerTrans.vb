@@ -302,7 +302,7 @@ Public Class SimpleLedgerTrans
         ValidationRules.AddRule(AddressOf LDInfo.ContainsValidPeriod, "Period")
         ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "Amount")
         ' Requires exactly one character from the class.
-        ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.RegExMatch, New Csla.Validation.CommonRules.RegExRuleArgs("D_C", "^[D,C]$"))
+        ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.RegExMatch, New Csla.Validation.CommonRules.RegExRuleArgs("D_C", "^[DC]$"))
         ValidationRules.AddRule(Of SimpleLedgerTrans, AnalRuleArg)(AddressOf TValidator, New AnalRuleArg("AnalT0", "T0"))
         ValidationRules.AddRule(Of SimpleLedgerTrans, AnalRuleArg)(AddressOf TValidator, New AnalRuleArg("AnalT1", "T1"))
         ValidationRules.AddRule(Of SimpleLedgerTrans, AnalRuleArg)(AddressOf TValidator, New AnalRuleArg("AnalT2", "T2"))
