@@ -145,13 +145,14 @@ Imports System.ComponentModel
     End Function
 
     Public Shared Function GetLOOKUPInfoList() As LOOKUPInfoList
+        Dim FullList As LOOKUPInfoList = GetLOOKUPInfoList_Full()
         Dim RetList As New LOOKUPInfoList
         ' ReadOnlyListBase rejects Add while IsReadOnly is True, so it is opened here and closed
         ' again after filling.
         RetList.RaiseListChangedEvents = False
         RetList.IsReadOnly = False
 
-        For Each li In GetLOOKUPInfoList_Full()
+        For Each li In FullList
             ' The cached full list is unfiltered; access rights of the current user are applied on
             ' each call.
             If DAG.CanAccess(li.DataAccessGroup) Then
