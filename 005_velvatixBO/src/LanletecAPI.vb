@@ -20,14 +20,15 @@ Public Class LanletecAPI
                         Dim latterO As Object = RunClassMethod(formerO, segmentStr(i))
                         If latterO Is Nothing Then
                             args.SetOutput(formerO)
-                            Exit For
+                            Return
                         End If
                         If latterO.GetType.IsPrimitive OrElse TypeOf latterO Is SmartDate OrElse TypeOf latterO Is SmartTime OrElse TypeOf latterO Is SmartInt32 OrElse TypeOf latterO Is SmartDuration OrElse TypeOf latterO Is SmartFloat OrElse TypeOf latterO Is SmartPeriod Then
                             args.SetOutput(latterO)
-                            Exit For
+                            Return
                         End If
                         formerO = latterO
                     Next
+                    args.SetOutput(formerO)
                 End If
 
             End If
@@ -128,6 +129,7 @@ Public Class LanletecAPI
                                 Return TryCast(formerO, IEnumerable)
                             End If
                             If latterO.GetType.IsPrimitive OrElse TypeOf latterO Is SmartDate OrElse TypeOf latterO Is SmartTime OrElse TypeOf latterO Is SmartInt32 OrElse TypeOf latterO Is SmartDuration OrElse TypeOf latterO Is SmartFloat OrElse TypeOf latterO Is SmartPeriod Then
+                                If dt Is Nothing Then dt = New DataTable("API_Table")
                                 dt.Columns.Clear()
                                 dt.Columns.Add("Value")
                                 dt.Rows.Add(latterO.ToString)
@@ -136,7 +138,7 @@ Public Class LanletecAPI
                             formerO = latterO
                         Next
                         If dt IsNot Nothing Then
-                            Return TryCast(dt, IEnumerable)
+                            Return dt.AsEnumerable
                         End If
                         If formerO IsNot Nothing Then
                             Return TryCast(formerO, IEnumerable)
