@@ -24,7 +24,7 @@ Public Class LayoutRepository
         Try
             Dim comptext = Compressor.Compress(layout)
             Me.SaveToRepositoryWithLookup(LayoutId, comptext, False, _
-            String.Format("{0:hhmmss}", Now))
+            String.Format("{0:HHmmss}", Now))
             Me.WriteUpdatedDate(LayoutId)
         Catch ex As Exception
             TextLogger.Log(ex)
