@@ -20,7 +20,7 @@ Public Class List2Table
         properties = List2Table.GetProperties(_obj.GetType)
         If properties.Count > 0 Then
             For Each _NameInfo As KeyValuePair(Of String, PropertyInfo) In properties
-                Dim _newCol As New DataColumn(_NameInfo.Key, _NameInfo.Value.PropertyType)
+                Dim _newCol As New DataColumn(_NameInfo.Key, If(Nullable.GetUnderlyingType(_NameInfo.Value.PropertyType), _NameInfo.Value.PropertyType))
                 ' The value is set as the default, not written to the row, so it must be in place
                 ' before NewRow.
                 _newCol.DefaultValue = _NameInfo.Value.GetValue(_obj , Nothing )
@@ -47,7 +47,7 @@ Public Class List2Table
         If properties.Count > 0 Then
 
             For Each _NameInfo As KeyValuePair(Of String, PropertyInfo) In properties
-                dt.Columns.Add(_NameInfo.Key, _NameInfo.Value.PropertyType)
+                dt.Columns.Add(_NameInfo.Key, If(Nullable.GetUnderlyingType(_NameInfo.Value.PropertyType), _NameInfo.Value.PropertyType))
             Next
 
             For Each o As Object In list
