@@ -919,6 +919,7 @@ Namespace Mail
         Private Function GenerateMSGO(pReceipient As Receipient, Optional Params As Dictionary(Of String, String) = Nothing, Optional data As DataTable = Nothing) As MSGO
             TextLogger.Debug("Generate mail for receipient {0}", pReceipient.Email)
             Dim fileList As New List(Of Integer)
+            _xls = Nothing
             Dim bodyFile As String = RunToHtmlFile(pReceipient, fileList, Params, data)
 
             TextLogger.Debug("Html body file has been generated: {0}. Creating mail message", bodyFile)
