@@ -131,29 +131,29 @@ Public Class MCTInfo
         Dim Mtcs As MatchCollection = Regex.Matches(mailBody, "\{[A-Za-z0-9,_,\.]+\}")
         Dim strMtcs As List(Of String) = (From m As Match In Mtcs Let v = m.Value.ToLower Select v).ToList
 
-    ' The presence check ignores case but these patterns do not: only upper-case {P1} to {P20} are
-    ' replaced.
-    If strMtcs.Contains("{p10}") Then mailBody = Regex.Replace(mailBody, "\{P10\}", pReceipient.P10)
+    ' The presence check and these patterns both ignore case, so {P1} to {P20} are replaced in any
+    ' case.
+    If strMtcs.Contains("{p10}") Then mailBody = Regex.Replace(mailBody, "\{P10\}", pReceipient.P10, RegexOptions.IgnoreCase)
 
-    If strMtcs.Contains("{p1}") Then mailBody = Regex.Replace(mailBody, "\{P1\}", pReceipient.P1)
-    If strMtcs.Contains("{p2}") Then mailBody = Regex.Replace(mailBody, "\{P2\}", pReceipient.P2)
-    If strMtcs.Contains("{p3}") Then mailBody = Regex.Replace(mailBody, "\{P3\}", pReceipient.P3)
-    If strMtcs.Contains("{p4}") Then mailBody = Regex.Replace(mailBody, "\{P4\}", pReceipient.P4)
-    If strMtcs.Contains("{p5}") Then mailBody = Regex.Replace(mailBody, "\{P5\}", pReceipient.P5)
-    If strMtcs.Contains("{p6}") Then mailBody = Regex.Replace(mailBody, "\{P6\}", pReceipient.P6)
-    If strMtcs.Contains("{p7}") Then mailBody = Regex.Replace(mailBody, "\{P7\}", pReceipient.P7)
-    If strMtcs.Contains("{p8}") Then mailBody = Regex.Replace(mailBody, "\{P8\}", pReceipient.P8)
-    If strMtcs.Contains("{p9}") Then mailBody = Regex.Replace(mailBody, "\{P9\}", pReceipient.P9)
-    If strMtcs.Contains("{p11}") Then mailBody = Regex.Replace(mailBody, "\{P11\}", pReceipient.P11)
-    If strMtcs.Contains("{p12}") Then mailBody = Regex.Replace(mailBody, "\{P12\}", pReceipient.P12)
-    If strMtcs.Contains("{p13}") Then mailBody = Regex.Replace(mailBody, "\{P13\}", pReceipient.P13)
-    If strMtcs.Contains("{p14}") Then mailBody = Regex.Replace(mailBody, "\{P14\}", pReceipient.P14)
-    If strMtcs.Contains("{p15}") Then mailBody = Regex.Replace(mailBody, "\{P15\}", pReceipient.P15)
-    If strMtcs.Contains("{p16}") Then mailBody = Regex.Replace(mailBody, "\{P16\}", pReceipient.P16)
-    If strMtcs.Contains("{p17}") Then mailBody = Regex.Replace(mailBody, "\{P17\}", pReceipient.P17)
-    If strMtcs.Contains("{p18}") Then mailBody = Regex.Replace(mailBody, "\{P18\}", pReceipient.P18)
-    If strMtcs.Contains("{p19}") Then mailBody = Regex.Replace(mailBody, "\{P19\}", pReceipient.P19)
-    If strMtcs.Contains("{p20}") Then mailBody = Regex.Replace(mailBody, "\{P20\}", pReceipient.P20)
+    If strMtcs.Contains("{p1}") Then mailBody = Regex.Replace(mailBody, "\{P1\}", pReceipient.P1, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p2}") Then mailBody = Regex.Replace(mailBody, "\{P2\}", pReceipient.P2, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p3}") Then mailBody = Regex.Replace(mailBody, "\{P3\}", pReceipient.P3, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p4}") Then mailBody = Regex.Replace(mailBody, "\{P4\}", pReceipient.P4, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p5}") Then mailBody = Regex.Replace(mailBody, "\{P5\}", pReceipient.P5, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p6}") Then mailBody = Regex.Replace(mailBody, "\{P6\}", pReceipient.P6, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p7}") Then mailBody = Regex.Replace(mailBody, "\{P7\}", pReceipient.P7, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p8}") Then mailBody = Regex.Replace(mailBody, "\{P8\}", pReceipient.P8, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p9}") Then mailBody = Regex.Replace(mailBody, "\{P9\}", pReceipient.P9, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p11}") Then mailBody = Regex.Replace(mailBody, "\{P11\}", pReceipient.P11, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p12}") Then mailBody = Regex.Replace(mailBody, "\{P12\}", pReceipient.P12, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p13}") Then mailBody = Regex.Replace(mailBody, "\{P13\}", pReceipient.P13, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p14}") Then mailBody = Regex.Replace(mailBody, "\{P14\}", pReceipient.P14, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p15}") Then mailBody = Regex.Replace(mailBody, "\{P15\}", pReceipient.P15, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p16}") Then mailBody = Regex.Replace(mailBody, "\{P16\}", pReceipient.P16, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p17}") Then mailBody = Regex.Replace(mailBody, "\{P17\}", pReceipient.P17, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p18}") Then mailBody = Regex.Replace(mailBody, "\{P18\}", pReceipient.P18, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p19}") Then mailBody = Regex.Replace(mailBody, "\{P19\}", pReceipient.P19, RegexOptions.IgnoreCase)
+    If strMtcs.Contains("{p20}") Then mailBody = Regex.Replace(mailBody, "\{P20\}", pReceipient.P20, RegexOptions.IgnoreCase)
 
     ' Runs without a presence check, so KeyCols must not be Nothing even when the template has no
     ' key token.
@@ -205,16 +205,16 @@ Public Class MCTInfo
 
 	  If dic IsNot Nothing Then
 		  For Each kvp As KeyValuePair(Of String, String) In dic
-      ' The key goes into the pattern unescaped and the value is a replacement pattern, so "." in
-      ' a key matches any character and "$" in a value acts as a substitution.
-      If strMtcs.Contains("{" & kvp.Key.ToLower & "}") Then mailBody = Regex.Replace(mailBody, "\{" & kvp.Key & "\}", kvp.Value, RegexOptions.IgnoreCase)
+      ' The key is escaped in the pattern and "$" in the value is doubled, so both are taken
+      ' literally.
+      If strMtcs.Contains("{" & kvp.Key.ToLower & "}") Then mailBody = Regex.Replace(mailBody, "\{" & Regex.Escape(kvp.Key) & "\}", kvp.Value.Replace("$", "$$"), RegexOptions.IgnoreCase)
 		  Next
 	  End If
 
     If strMtcs.Contains("{userid}") Then mailBody = Regex.Replace(mailBody, "\{UserId\}", Helper.Context.velvatixContext.CurrentUserCode, RegexOptions.IgnoreCase)
     If strMtcs.Contains("{useremplcode}") Then mailBody = Regex.Replace(mailBody, "\{UserEmplCode\}", Helper.Context.velvatixContext.EmplCode, RegexOptions.IgnoreCase)
-    ' hh is the 12-hour clock with no AM/PM marker: 14:05:09 is written as "02:05:09".
-    If strMtcs.Contains("{t}") Then mailBody = Regex.Replace(mailBody, "\{t\}", String.Format("{0:yyyy-MM-dd hh:mm:ss}", Now), RegexOptions.IgnoreCase)
+    ' HH is the 24-hour clock: 14:05:09 is written as "14:05:09".
+    If strMtcs.Contains("{t}") Then mailBody = Regex.Replace(mailBody, "\{t\}", String.Format("{0:yyyy-MM-dd HH:mm:ss}", Now), RegexOptions.IgnoreCase)
     If strMtcs.Contains("{d}") Then mailBody = Regex.Replace(mailBody, "\{d\}", String.Format("{0:yyyy-MM-dd}", Now), RegexOptions.IgnoreCase)
 
     Return mailBody
