@@ -85,6 +85,7 @@ Public Class MCTInfoList : Inherits ReadOnlyListBase(Of MCTInfoList, MCTInfo)
     If _list Is Nothing Or _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode Then execute_fetch = True
     If execute_fetch Then
       _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
+      _mctDic = Nothing
       _list = DataPortal.Fetch(Of MCTInfoList)(New FilterCriteria())
     End If
     Return _list
@@ -170,8 +171,9 @@ Public Class MCTInfoList : Inherits ReadOnlyListBase(Of MCTInfoList, MCTInfo)
 
   Private Shared Function GetMCTDic() As Generic.Dictionary(Of String, MCTInfo)
     If _mctDic Is Nothing OrElse _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode Then
+      Dim items As MCTInfoList = GetMCTInfoList()
       _mctDic = New Generic.Dictionary(Of String, MCTInfo)
-      For Each item As MCTInfo In GetMCTInfoList()
+      For Each item As MCTInfo In items
         ' Add throws on a duplicate code.
         _mctDic.Add(item.Code, item)
       Next
