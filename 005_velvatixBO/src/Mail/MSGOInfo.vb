@@ -53,9 +53,8 @@ Namespace Mail
             If _createDate = Nothing Then
                 Return ""
             Else
-                ' hh is the 12-hour clock and no AM/PM marker is written, so 14:05:09 shows as
-                ' 02:05:09.
-                Return String.Format("{0:yyyy-MM-dd hh:mm:ss}", _createDate)
+                ' HH is the 24-hour clock, so 14:05:09 shows as 14:05:09.
+                Return String.Format("{0:yyyy-MM-dd HH:mm:ss}", _createDate)
             End If
 
         End Get
@@ -85,7 +84,7 @@ Namespace Mail
             If _apprDate = Nothing Then
                 Return ""
             Else
-                Return String.Format("{0:yyyy-MM-dd hh:mm:ss}", _apprDate)
+                Return String.Format("{0:yyyy-MM-dd HH:mm:ss}", _apprDate)
             End If
 
         End Get
@@ -100,7 +99,7 @@ Namespace Mail
             If _sentDate = Nothing Then
                 Return ""
             Else
-                Return String.Format("{0:yyyy-MM-dd hh:mm:ss}", _sentDate)
+                Return String.Format("{0:yyyy-MM-dd HH:mm:ss}", _sentDate)
             End If
         End Get
     End Property
