@@ -21,13 +21,15 @@ Namespace Mail
     Private Shared _DTB As String = String.Empty
     Private Shared _SITE As String = String.Empty
     Private Shared _list As MSGOInfoList
+    Private Shared _listAll As MSGOInfoList
+    Private Shared _listSent As MSGOInfoList
     Private Shared _msgoDic As Dictionary(Of String, MSGOInfo)
 #End Region
 
     Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
     End Function
     ''' <summary>
-    ''' The cache is cleared first so the unfiltered query runs. Afterwards _list holds that full
+    ''' The cache is cleared first so the unfiltered query runs. Afterwards _listAll holds that full
     ''' list until the next InvalidateCache.
     ''' </summary>
     Public Shared Function GetMyReportDataset() As List(Of DataTable)
@@ -68,11 +70,12 @@ Namespace Mail
         Return GetMSGOInfo(pMsgId).Description
     End Function
     Public Shared Function GetMSGOInfoList() As MSGOInfoList
-        ' GetMSGOInfoList, GetMSGOInfoList_All and GetMSGOInfoList_Sent share _list. Whichever
-        ' runs first fills it, and the others return that same list until InvalidateCache or a BE
-        ' code change.
+        ' GetMSGOInfoList, GetMSGOInfoList_All and GetMSGOInfoList_Sent each keep their own list,
+        ' refilled after InvalidateCache or a BE code change.
         If _list Is Nothing Or _DTB <> Context.velvatixContext.CurrentBECode Then
+            If _DTB <> Context.velvatixContext.CurrentBECode Then InvalidateCache()
             _DTB = Context.velvatixContext.CurrentBECode
+            _SITE = Context.velvatixContext.MySite
             Dim Condi As String = String.Empty
             ' With this permission every sender at the site is listed; without it, only the
             ' current user's messages. Pending here means any status other than Sent.
@@ -95,8 +98,10 @@ Namespace Mail
     End Function
     Public Shared Function GetMSGOInfoList_All() As MSGOInfoList
         ' No status filter is applied, so pending and sent messages come together.
-        If _list Is Nothing Or _DTB <> Context.velvatixContext.CurrentBECode Then
+        If _listAll Is Nothing Or _DTB <> Context.velvatixContext.CurrentBECode Then
+            If _DTB <> Context.velvatixContext.CurrentBECode Then InvalidateCache()
             _DTB = Context.velvatixContext.CurrentBECode
+            _SITE = Context.velvatixContext.MySite
             Dim Condi As String = String.Empty
             If velvatix.UsrMan.Permission.isPermited("velvatix.BO.Mail.MSGO.CanReadOtherUserMail") Then
                 Dim SqlStr1 As XElement = <Script>SELECT MSG_ID,MSG_TYPE,ENTER_BY,CREATE_DATE,TITLE,RECEIPIENT,MSG_STATUS,APPR_BY,APPR_DATE,NOTES,SENT_DATE FROM velvatix_MSGOUT<%= _DTB %> 
@@ -109,14 +114,16 @@ Namespace Mail
             End If
             Dim criteria As New FilterCriteria()
             criteria._sqlText = Condi
-            _list = DataPortal.Fetch(Of MSGOInfoList)(criteria)
+            _listAll = DataPortal.Fetch(Of MSGOInfoList)(criteria)
         End If
-        Return _list
+        Return _listAll
     End Function
     Public Shared Function GetMSGOInfoList_Sent() As MSGOInfoList
         ' Only rows with status Sent are listed.
-        If _list Is Nothing Or _DTB <> Context.velvatixContext.CurrentBECode Then
+        If _listSent Is Nothing Or _DTB <> Context.velvatixContext.CurrentBECode Then
+            If _DTB <> Context.velvatixContext.CurrentBECode Then InvalidateCache()
             _DTB = Context.velvatixContext.CurrentBECode
+            _SITE = Context.velvatixContext.MySite
             Dim Condi As String = String.Empty
             If velvatix.UsrMan.Permission.isPermited("velvatix.BO.Mail.MSGO.CanReadOtherUserMail") Then
                 Dim SqlStr1 As XElement = <Script>SELECT MSG_ID,MSG_TYPE,ENTER_BY,CREATE_DATE,TITLE,RECEIPIENT,MSG_STATUS,APPR_BY,APPR_DATE,NOTES,SENT_DATE FROM velvatix_MSGOUT<%= _DTB %> 
@@ -129,12 +136,14 @@ Namespace Mail
             End If
             Dim criteria As New FilterCriteria()
             criteria._sqlText = Condi
-            _list = DataPortal.Fetch(Of MSGOInfoList)(criteria)
+            _listSent = DataPortal.Fetch(Of MSGOInfoList)(criteria)
         End If
-        Return _list
+        Return _listSent
     End Function
     Public Shared Sub InvalidateCache()
         _list = Nothing
+        _listAll = Nothing
+        _listSent = Nothing
         _msgoDic = Nothing
     End Sub
     ''' <summary>
