@@ -102,6 +102,7 @@ Public Class MailLogInfoList
     End Function
     Public Shared Function GetMailLogInfoListByMcd(ByVal pMcdCode As String) As MailLogInfoList
         ' Not cached: every call runs a new query.
+        If _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode Then _list = Nothing
         Return DataPortal.Fetch(Of MailLogInfoList)(New FilterCriteria(pMcdCode))
     End Function
 
