@@ -364,7 +364,7 @@ Namespace Mail
 
         Private Shared Function Convert2EmailAddress(originalList As String) As String
             Dim s = originalList
-            Dim receipients() As String = s.Split(","c, "|"c, ";"c)
+            Dim receipients() As String = s.Split(","c, "|"c, ";"c).Select(Function(x) x.Trim()).ToArray()
             Dim receipientList As New List(Of String)
             Dim namedList As New List(Of String)
             For Each r As String In receipients
