@@ -51,7 +51,7 @@ Public Class CDInfo
 
     Public ReadOnly Property Description() As String Implements Helper.IInfo.Description
         Get
-            Return _formula
+            Return _descriptn
         End Get
     End Property
 
