@@ -46,6 +46,9 @@ Public Class SupplyTests
         Assert.Equal("LOT7", ia(0).LotNo)
         Assert.Equal(CInt(batch), CInt(ia(0).BatchNo))
         Assert.Equal(12D, PB.IB.GetIB(item, loc).Physical)
+        ' A key with no balance row read in between leaves the item's cached balance as it is.
+        Dim dyn = {PB.IBDynamicInfo.GetIBDynamicInfo(item, loc, True), PB.IBDynamicInfo.GetIBDynamicInfo(item, loc & "X"), PB.IBDynamicInfo.GetIBDynamicInfo(item, loc)}
+        Assert.Equal({12D, 0D, 12D}, dyn.Select(Function(d) d.Physical))
     End Sub
 
     <Fact>

@@ -138,9 +138,11 @@ Namespace PB
         If AskServer Then _info = Nothing
 
         ' Only the last key is cached, so alternating between two keys fetches every time. When no
-        ' row is found the Shared key is not updated, so the next call for that key fetches again.
+        ' row is found the Shared key is left empty, so the next call for any key fetches again.
         If _info Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode OrElse _itemCode <> itemCode OrElse _location <> location Then
             _DTB = Context.velvatixContext.CurrentBECode
+            _itemCode = String.Empty
+            _location = String.Empty
             _info = DataPortal.Fetch(Of IBDynamicInfo)(New Criteria(itemCode, location))
         End If
         Return _info
