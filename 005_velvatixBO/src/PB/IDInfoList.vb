@@ -64,13 +64,15 @@ Public Class IDInfoList
             End If
         Next
 
-        ' If no code is in range, no table exists and this throws.
-        ds.Tables(0).Columns.Remove("IsNew")
-        ds.Tables(0).Columns.Remove("IsValid")
-        ds.Tables(0).Columns.Remove("IsSavable")
-        ds.Tables(0).Columns.Remove("IsDeleted")
-        ds.Tables(0).Columns.Remove("IsDirty")
-        ds.Tables(0).Columns.Remove("BrokenRulesCollection")
+        ' If no code is in range, no table exists and the report is empty.
+        If ds.Tables.Count > 0 Then
+            ds.Tables(0).Columns.Remove("IsNew")
+            ds.Tables(0).Columns.Remove("IsValid")
+            ds.Tables(0).Columns.Remove("IsSavable")
+            ds.Tables(0).Columns.Remove("IsDeleted")
+            ds.Tables(0).Columns.Remove("IsDirty")
+            ds.Tables(0).Columns.Remove("BrokenRulesCollection")
+        End If
         Dim dxml As New System.Xml.XmlDataDocument(ds)
         Using xw As IO.StreamWriter = IO.File.CreateText(FileName)
             XslLoader.Transform(dxml, Nothing, xw)
