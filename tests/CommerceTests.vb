@@ -250,5 +250,13 @@ Public Class CommerceTests
         Dim uc = RoundTrip(Of PB.UC)("BOX:EA", "ConvertOperator=*", "Factor=12")
         Assert.Equal({"Spare parts", "SP{0:0000}", "EA", "Brake pad", "Front brake pad, ceramic", "EA", "PBS100", "*"}, {irt.ItemTemplateName, irt.ItemCodeFormat, irt.UnitStock, ir.Descriptn, ir.LongDescriptn, ir.UnitStock, ir.SalesAcc, uc.ConvertOperator})
         Assert.Equal(12D, CDec(uc.Factor))
+        ' An item numbered at insert from its template's stored format keeps its long description.
+        Dim tpl As PB.IRTInfo = Nothing
+        RoundTrip(Of PB.IRT)("PBT02", "ItemTemplateName=Numbered", "ItemCodeFormat=PN{0}", "UnitStock=EA")
+        PB.IRTInfoList.ContainsCode("PBT02", tpl)
+        Dim numbered = PB.IR.NewIR(tpl)
+        numbered.Descriptn = "Numbered part"
+        numbered.LongDescriptn = "Made from the template"
+        Assert.Equal("Made from the template", PB.IR.GetIR(numbered.Save().ItemCode).LongDescriptn)
     End Sub
 End Class

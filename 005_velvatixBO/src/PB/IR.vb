@@ -1305,17 +1305,18 @@ Public Overrides Function Save() As IR
     ApplyEdit()
     ' Clears the cached list before writing, so Exists and later lookups reread from the database.
     IRInfoList.InvalidateCache()
-    ' The long description is written first and separately. Its errors are only logged, so the
-    ' main save still runs. If the main save then fails, the long description stays saved.
-    SaveLongDescrition()
-    Return MyBase.Save
+    ' The long description is written separately after the main save, so it uses the final
+    ' item code. Its errors are logged and passed on to the caller.
+    Dim result As IR = MyBase.Save
+    result.SaveLongDescrition()
+    Return result
 End Function
 
     Private Sub SaveLongDescrition()
         Try
             ' Writes only when the text differs from the snapshot taken at load, so an unchanged
             ' description costs no database call.
-            If Not _longDescriptn.Equals(_oldLongDescriptn) Then
+            If Not String.Equals(_longDescriptn, _oldLongDescriptn) Then
                 Dim id_bo As ID
                 ' The long description is an ID record of type "1" keyed by item code. It is
                 ' created on first use and updated afterwards.
@@ -1328,15 +1329,18 @@ End Function
                 id_bo.Save()
             End If
         Catch ex As System.Exception
-            ' Errors are logged and swallowed so they never block saving the item itself.
+            ' Errors are logged and passed on, so the caller learns the description was not saved.
             TextLogger.Log(ex)
+            Throw
         End Try
     End Sub
 
     Public Function CloneIR(ByVal itemCode As String) As IR
         Dim result As IR = MyBase.Clone
-        ' The clone keeps every field value and only takes the new key.
+        ' The clone keeps every field value and takes the new key. Its snapshot is cleared so the
+        ' long description is written for the new item.
         result._itemCode = itemCode
+        result._oldLongDescriptn = String.Empty
         ' Marking the clone new makes the next save insert a row under the new code instead of
         ' updating the source item.
         result.MarkNew()
