@@ -288,6 +288,7 @@ Public Class LO
 
     Public Shared Sub DeleteLO(ByVal locationCode As String)
         DataPortal.Delete(New Criteria(locationCode))
+        LOInfoList.InvalidateCache()
     End Sub
 
     ''' <summary>
