@@ -246,7 +246,7 @@ Public Class LOInfo
         Dim result As New List(Of LOInfo)
         result.Add(Me)
         For Each loitm As LOInfo In LOInfoList.GetLOInfoList_Full()
-            If loitm.ParentLocationCode = LocationCode Then
+            If loitm.ParentLocationCode = LocationCode AndAlso loitm.LocationCode <> LocationCode Then
                 For Each i As LOInfo In loitm.GetMyDecendants()
                     result.Add(i)
                 Next
