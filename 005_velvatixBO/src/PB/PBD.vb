@@ -173,6 +173,7 @@ Public Class PBD
       Return _isRegex2.Equals("Y", StringComparison.OrdinalIgnoreCase)
     End Get
     Set(ByVal value As Boolean)
+      CanWriteProperty("IsRegex2", True)
       If Not (_isRegex2 = "Y") = value Then
         If value Then
           _isRegex2 = "Y"
@@ -205,6 +206,7 @@ Public Class PBD
       Return _isRegex3.Equals("Y", StringComparison.OrdinalIgnoreCase)
     End Get
     Set(ByVal value As Boolean)
+      CanWriteProperty("IsRegex3", True)
       If Not (_isRegex3 = "Y") = value Then
         If value Then
           _isRegex3 = "Y"
