@@ -779,7 +779,7 @@ Namespace PB
             Public Property Rate2 As Decimal
 
             Public Function Product(ByVal Ext As Boolean) As Decimal
-                Dim _Lw As Integer = 0
+                Dim _Lw As Decimal = 0D
                 ' Thresh0 reports Decimal.MinValue when unset, so the first tier is charged from 0
                 ' upward. Any other Low is used as given.
                 If Low > Decimal.MinValue Then
