@@ -106,6 +106,7 @@ Partial Public Class UCInfo
     Public Shared Function IsConvertable(ByVal pFromUnit As String, ByVal pToUnit As String) As Boolean
         ' Equal units count as convertible even without a stored rule; with no rule in either
         ' direction the result is False.
+        If pFromUnit Is Nothing Then Return False
         If pFromUnit.Equals(pToUnit) OrElse _
             pFromUnit.Trim.Equals(StrUtilities.Nz(pToUnit, String.Empty).Trim) Then Return True
 
