@@ -151,7 +151,7 @@ Namespace PB
             ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "ItemCode")
             ValidationRules.AddRule(AddressOf velvatix.BO.LA.CLInfoList.ContainsCode, "AddressCode")
             ValidationRules.AddRule(AddressOf velvatix.BO.LA.NDInfoList.ContainsCode, "AnalCat")
-            ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("RecordNumber", "[1234]"))
+            ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("RecordNumber", "^[1234]$"))
         End Sub
 
         Protected Overrides Sub AddBusinessRules()
@@ -549,7 +549,7 @@ Namespace PB
 
         Public ReadOnly Property LookUp() As String Implements velvatix.Helper.IInfo.LookUp
             Get
-                Return _recordNumber
+                Return _lookup
             End Get
         End Property
 
