@@ -1729,7 +1729,7 @@ Public Class PBF
     cm.Parameters.AddWithValue("@PBF_DATA", Compressor.Compress(Me._pbfData.Trim))
     cm.Parameters.AddWithValue("@PBF_IMG", Compressor.Compress(Me._pbfImg.Trim))
     cm.Parameters.AddWithValue("@UPDATED", Today.ToSunDate())
-    cm.Parameters.AddWithValue("@UPDATE_TIME", String.Format("{0:hhmmss}", Now))
+    cm.Parameters.AddWithValue("@UPDATE_TIME", String.Format("{0:HHmmss}", Now))
     cm.Parameters.AddWithValue("@UPDATED_BY", velvatixContext.CurrentUserCode())
   End Sub
 
