@@ -303,12 +303,11 @@ Public Class PBF
 
   Private _hideSaveButton As String = String.Empty
   ''' <summary>
-  ''' True only for an exact "Y". The comparison is ordinal and case-sensitive, unlike the other
-  ''' Y/empty flags.
+  ''' True for "Y" in either case, like the other Y/empty flags.
   ''' </summary>
   Public Property HideSaveButton() As Boolean
     Get
-      Return Me._hideSaveButton.Equals("Y")
+      Return Me._hideSaveButton.Equals("Y", StringComparison.OrdinalIgnoreCase)
     End Get
     Set(ByVal value As Boolean)
       If Not Me.HideSaveButton.Equals(value) Then
@@ -1601,8 +1600,7 @@ Public Class PBF
       _saveAction3 = DNz(dataElement.@_saveAction3, String.Empty).Trim
       _saveAction4 = DNz(dataElement.@_saveAction4, String.Empty).Trim
       _saveAction5 = DNz(dataElement.@_saveAction5, String.Empty).Trim
-      ' Only trimmed, not upper-cased. HideSaveButton compares with an exact "Y", so it treats a
-      ' stored lower-case "y" as false.
+      ' Only trimmed, not upper-cased; HideSaveButton compares it ignoring case.
       _hideSaveButton = DNz(dataElement.@_hideSaveButton, String.Empty).Trim
     Catch ex As Exception
     End Try

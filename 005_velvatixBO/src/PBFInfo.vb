@@ -289,7 +289,7 @@ Public Class PBFInfo
     Private _hideSaveButton As String = String.Empty
     Public ReadOnly Property HideSaveButton() As Boolean
         Get
-            Return _hideSaveButton.Equals("Y")
+            Return _hideSaveButton.Equals("Y", StringComparison.OrdinalIgnoreCase)
         End Get
     End Property
 
@@ -969,9 +969,8 @@ Public Class PBFInfo
         Dim _result As New PBFInfo
         With _result
             ._objectClassID = boID
-            ' The pattern is a case-sensitive regex, so its dots match any character and every
-            ' occurrence is removed.
-            ._pbfCode = Regex.Replace(boID, "velvatix.bo", String.Empty)
+            ' The leading namespace prefix and its trailing dot are removed, ignoring case.
+            ._pbfCode = Regex.Replace(boID, "^velvatix\.bo\.", String.Empty, RegexOptions.IgnoreCase)
             ._formGroup = Regex.Match(._pbfCode, "^[^\.]+").Value
             ._pbfCode = ._pbfCode.Replace(".", "_")
             ._permissionId = boID
@@ -1101,8 +1100,8 @@ Public Class PBFInfo
             _saveAction3 = StrUtilities.DNz(_pbfinfo.@_saveAction3, String.Empty).Trim
             _saveAction4 = StrUtilities.DNz(_pbfinfo.@_saveAction4, String.Empty).Trim
             _saveAction5 = StrUtilities.DNz(_pbfinfo.@_saveAction5, String.Empty).Trim
-            ' This flag is only trimmed, not upper-cased, and HideSaveButton compares
-            ' case-sensitively, so a stored "y" does not hide the button.
+            ' This flag is only trimmed, not upper-cased; HideSaveButton compares it ignoring
+            ' case, so a stored "y" also hides the button.
             _hideSaveButton = StrUtilities.DNz(_pbfinfo.@_hideSaveButton, String.Empty).Trim
 
 
