@@ -1059,7 +1059,7 @@ Namespace PCM
                 ' The record is locked before the approval fields change. A lock held by someone
                 ' else stops the approval and names the current holder.
                 If LOCK.LockObject(Me, currentLocker) = True Then
-
+                    Try
                     _apprStatus = "Approved"
                     _apprDate.Text = Today.ToSunDate
                     _apprBy = Context.velvatixContext.CurrentUserCode
@@ -1068,7 +1068,9 @@ Namespace PCM
                     ' and the approval fields are set directly.
                     MarkDirty()
                     Save()
+                    Finally
                     LOCK.UnLock(Me)
+                    End Try
                 Else
                     ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", currentLocker)
                 End If
@@ -1083,13 +1085,16 @@ Namespace PCM
         Public Sub ZClear()
             Dim currentLocker As String = String.Empty
             If LOCK.LockObject(Me, currentLocker) = True Then
-
+                Try
                 _apprStatus = String.Empty
                 _apprDate.Text = Today.ToSunDate
                 _apprBy = Context.velvatixContext.CurrentUserCode
                 _apprNotes = "Clear"
                 MarkDirty()
                 Save()
+                Finally
+                LOCK.UnLock(Me)
+                End Try
             Else
                 ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", currentLocker)
             End If
