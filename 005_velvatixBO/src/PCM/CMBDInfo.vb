@@ -27,6 +27,7 @@ Public Class CMBDInfo
         ''' </summary>
         Private Shared _info As CMBDInfo
         Private Shared _DTB As String = String.Empty
+        Private Shared ReadOnly _infoLock As New Object()
 
         Private _budgetQD As String
         Private _budgetSum As String
@@ -436,14 +437,17 @@ Public Class CMBDInfo
             ' One instance is cached for the whole process and is fetched again when the current
             ' business entity code differs from the one it was loaded for, or after
             ' InvalidateCache.
-            If _info Is Nothing OrElse Not _DTB.equals(Context.velvatixContext.CurrentBECode) Then
-                ' _DTB must be set before the fetch, because DataPortal_Fetch filters on this
-                ' shared field and the Criteria object carries nothing.
-                _DTB = Context.velvatixContext.CurrentBECode
-                _info = Csla.DataPortal.Fetch(Of CMBDInfo)(New Criteria())
-            End If
+            SyncLock _infoLock
+                If _info Is Nothing OrElse Not _DTB.equals(Context.velvatixContext.CurrentBECode) Then
+                    ' _DTB must be set before the fetch, because DataPortal_Fetch filters on this
+                    ' shared field and the Criteria object carries nothing.
+                    _info = Nothing
+                    _DTB = Context.velvatixContext.CurrentBECode
+                    _info = Csla.DataPortal.Fetch(Of CMBDInfo)(New Criteria())
+                End If
 
-            Return _info
+                Return _info
+            End SyncLock
 
 
         End Function
