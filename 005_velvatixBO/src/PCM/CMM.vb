@@ -604,11 +604,11 @@ Namespace PCM
             ' Warning and Information do not block Save.
             For Each f As ClassField In ClassSchema(Of CMM)._fieldList
                 If f.Required Then ValidationRules.AddRule(AddressOf StringRequired, f.FieldName, RuleSeverity.Error)
-                If Not String.IsNullOrEmpty(f.RegexPattern) Then ValidationRules.AddRule(AddressOf RegExMatch, New RegExRuleArgs(f.FieldName, f.RegexPattern), RuleSeverity.Warning)
+                If Not String.IsNullOrEmpty(f.RegexPattern) Then ValidationRules.AddRule(AddressOf RegExMatch, New RegExRuleArgs(f.FieldName, f.RegexPattern) With {.Severity = RuleSeverity.Warning})
                 ' AnalN fields are skipped here because InsertAnalysisValidation already gives
                 ' them a live-code rule.
                 If CATMAPInfoList.ContainsCode(f.FieldName, Nothing) AndAlso Not f.FieldName.MatchesRegExp("AnalN[0-9]", True) Then
-                    ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, f.FieldName, RuleSeverity.Information)
+                    ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, New RuleArgs(f.FieldName) With {.Severity = RuleSeverity.Information})
                 End If
             Next
             MyBase.AddBusinessRules()
@@ -644,11 +644,12 @@ Namespace PCM
 
         Public Shared Function GetCMM(ByVal pPoNo As String, ByVal pPoLine As Integer) As CMM
             Dim bo As CMM = DataPortal.Fetch(Of CMM)(New Criteria(pPoNo, pPoLine))
-            ' BUDGET_CODE is not read from the row; it is derived from the WBS item. Setting it
-            ' through the property raises PropertyChanged and marks the object changed when the
-            ' value differs.
+            ' BUDGET_CODE is not read from the row; it is derived from the WBS item. It is written
+            ' to the field directly, so no PropertyChanged is raised and the object stays clean;
+            ' rules are then re-checked for the new value.
             Dim wbsInfo = bo.GetWbsInfo
-            bo.BudgetCode = bo.GetWbsInfo.WbsCode
+            bo._budgetCode = wbsInfo.WbsCode
+            bo.ValidationRules.CheckRules()
             Return bo
         End Function
 
@@ -1083,8 +1084,11 @@ WHERE DTB='<%= SqlSafe(_DTB) %>' AND SITE='<%= SqlSafe(_SITE) %>' AND PO_NO='<%=
                 ' Needed because the fields above were set directly, and Save throws when the
                 ' object is not dirty.
                 MarkDirty()
-                Save()
-                LOCK.UnLock(Me)
+                Try
+                    Save()
+                Finally
+                    LOCK.UnLock(Me)
+                End Try
             Else
                 ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", strMess)
             End If
@@ -1106,11 +1110,11 @@ SELECT MAX(VERSION) FROM velvatix_WBI_COMMITMENT WHERE DTB='<%= SqlSafe(_DTB) %>
             If String.IsNullOrEmpty(CurrentVersion) Then CurrentVersion = "0001"
             NextVersion = StrUtilities.GuessNextString(CurrentVersion)
 
-            ' Existing snapshot rows for this instance's version are removed first so a repeat run
+            ' Existing snapshot rows for the versions about to be copied are removed first so a repeat run
             ' does not duplicate them. The copy uses SELECT *, so both tables must keep the same
             ' column layout.
             SQLStm = <Script>
-DELETE velvatix_WBI_COMMITMENT_VER WHERE DTB='<%= SqlSafe(_DTB) %>' AND SITE='<%= SqlSafe(_SITE) %>' AND PO_NO='<%= SqlSafe(_poNo) %>' AND VERSION='<%= SqlSafe(_version) %>'
+DELETE velvatix_WBI_COMMITMENT_VER WHERE DTB='<%= SqlSafe(_DTB) %>' AND SITE='<%= SqlSafe(_SITE) %>' AND PO_NO='<%= SqlSafe(_poNo) %>' AND VERSION IN (SELECT VERSION FROM velvatix_WBI_COMMITMENT WHERE DTB='<%= SqlSafe(_DTB) %>' AND SITE='<%= SqlSafe(_SITE) %>' AND PO_NO='<%= SqlSafe(_poNo) %>')
 
 INSERT INTO velvatix_WBI_COMMITMENT_VER SELECT * FROM velvatix_WBI_COMMITMENT WHERE DTB='<%= SqlSafe(_DTB) %>' AND SITE='<%= SqlSafe(_SITE) %>' AND PO_NO='<%= SqlSafe(_poNo) %>'
                          </Script>.Value.Trim
