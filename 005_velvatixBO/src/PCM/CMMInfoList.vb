@@ -15,6 +15,8 @@ Public Class CMMInfoList
     Private Shared _list As CMMInfoList
     Private Shared _DTB As String = String.Empty
     Private Shared _SITE As String = String.Empty
+    Private Shared _listDTB As String = String.Empty
+    Private Shared _listSITE As String = String.Empty
 
     Public Shared Function TransferOut(ByVal Code_From As String, ByVal Code_To As String, ByVal FileName As String) As Integer
         Dim mDT = New DataTable(GetType(CMM).ToString)
@@ -88,7 +90,8 @@ Public Class CMMInfoList
 
         Dim crit As CMMInfo = CMMInfo.EmptyCMMInfo(pPoNo, pPoLine)
         Dim sCrit As String = crit.ToString
-        ContainsID(sCrit, crit)
+        Dim found As CMMInfo = Nothing
+        If ContainsID(sCrit, found) Then crit = found
         Return crit
 
     End Function
@@ -126,9 +129,11 @@ Public Class CMMInfoList
     End Function
     Public Shared Function GetCMMInfoList() As CMMInfoList
 
-        If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+        If _list Is Nothing OrElse _listDTB <> velvatixContext.CurrentBECode OrElse _listSITE <> velvatixContext.MySite Then
             _DTB = velvatixContext.CurrentBECode
             _list = DataPortal.Fetch(Of CMMInfoList)(New FilterCriteria)
+            _listDTB = velvatixContext.CurrentBECode
+            _listSITE = velvatixContext.MySite
             WBIInfoList.InvalidateCache()
             For Each mInfo As CMMInfo In _list
                 Dim wbsInfo As WBIInfo = Nothing
