@@ -1018,10 +1018,13 @@ Namespace PCM
                 _apprStatus = "Approved"
                 _apprDate.Text = Today.ToSunDate
                 _apprBy = Context.velvatixContext.CurrentUserCode
-                _apprNotes = pNotes
-                MarkDirty()
-                Save()
-                LOCK.UnLock(Me)
+                Try
+                    _apprNotes = pNotes
+                    MarkDirty()
+                    Save()
+                Finally
+                    LOCK.UnLock(Me)
+                End Try
             Else
                 ' The user holding the lock is filled into the {0} of the message.
                 ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", LockedBy)
@@ -1037,9 +1040,13 @@ Namespace PCM
                 _apprStatus = String.Empty
                 _apprDate.Text = Today.ToSunDate
                 _apprBy = Context.velvatixContext.CurrentUserCode
-                _apprNotes = "Clear"
-                MarkDirty()
-                Save()
+                Try
+                    _apprNotes = "Clear"
+                    MarkDirty()
+                    Save()
+                Finally
+                    LOCK.UnLock(Me)
+                End Try
             Else
                 ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", LockedBy)
             End If
