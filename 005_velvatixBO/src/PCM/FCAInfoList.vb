@@ -81,6 +81,7 @@ Namespace PCM
 
     #Region "Constructur"
     Private Sub New()
+        If _DTB <> velvatixContext.CurrentBECode Then _list = Nothing
         _DTB = velvatixContext.CurrentBECode
         _SITE = velvatixContext.MySite
     End Sub
