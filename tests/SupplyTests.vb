@@ -109,6 +109,13 @@ Public Class SupplyTests
     End Sub
 
     <Fact>
+    Public Sub StoredForecastLineIsFetchedById()
+        TestSession.LogIn()
+        TestDb.Run(String.Format("INSERT INTO velvatix_WBI_FORECAST (DTB, SITE, ID, REC_TYPE, WBS_ID, REFERENCE_NO) VALUES ('DEM', '{0}', 9001, 'E', '', 'F-9001')", Helper.Context.velvatixContext.MySite))
+        Assert.Equal("F-9001", PCM.FCV.GetFCV("9001").ReferenceNo)
+    End Sub
+
+    <Fact>
     Public Sub PaymentTermsLineWithoutRoundingDatesIsSavedAndReadBack()
         TestSession.LogIn()
         Dim code = Key("MS")

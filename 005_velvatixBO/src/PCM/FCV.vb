@@ -767,10 +767,10 @@ Namespace PCM
         Using cn As ConnectionManager = ConnectionManager.GetManager
             Using cm As SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
                 cm.CommandText = "SELECT * FROM velvatix_WBI_FORECAST WHERE DTB=@DTB AND SITE=@SITE AND REC_TYPE=@REC_TYPE AND ID=@ID"
-                ' DTB and SITE are unset on an object that was never fetched. They are sent as
-                ' empty strings rather than null.
-                cm.Parameters.AddWithValue("@DTB", If(_DTB, String.Empty))
-                cm.Parameters.AddWithValue("@SITE", If(_SITE, String.Empty))
+                ' DTB and SITE are unset on an object that was never fetched. The current
+                ' context's BE code and site are used instead.
+                cm.Parameters.AddWithValue("@DTB", If(_DTB, If(Context.velvatixContext.CurrentBECode, String.Empty)))
+                cm.Parameters.AddWithValue("@SITE", If(_SITE, If(Context.velvatixContext.MySite, String.Empty)))
                 cm.Parameters.AddWithValue("@REC_TYPE", _REC_TYPE)
                 cm.Parameters.AddWithValue("@ID", criteria._id)
 
@@ -929,8 +929,8 @@ Namespace PCM
             Using cm As SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
                 'delete from main table 
                 cm.CommandText = "DELETE velvatix_WBI_FORECAST WHERE DTB=@DTB AND SITE=@SITE AND ID=@ID"
-                cm.Parameters.AddWithValue("@DTB", If(_DTB, String.Empty))
-                cm.Parameters.AddWithValue("@SITE", If(_SITE, String.Empty))
+                cm.Parameters.AddWithValue("@DTB", If(_DTB, If(Context.velvatixContext.CurrentBECode, String.Empty)))
+                cm.Parameters.AddWithValue("@SITE", If(_SITE, If(Context.velvatixContext.MySite, String.Empty)))
                 cm.Parameters.AddWithValue("@ID", criteria._id)
                 cm.ExecuteNonQuery()
 
@@ -1173,9 +1173,12 @@ Namespace PCM
             Me._apprBy = Context.velvatixContext.CurrentUserCode
             If Not String.IsNullOrEmpty(Sample.ApprNotes.Trim) Then Me._apprNotes = Sample.ApprNotes
 
-            Me.MarkDirty()
-            Me.Save()
-            LOCK.UnLock(Me)
+            Try
+                Me.MarkDirty()
+                Me.Save()
+            Finally
+                LOCK.UnLock(Me)
+            End Try
         Else
             ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", KeyOwner)
         End If
@@ -1203,9 +1206,12 @@ Namespace PCM
             rowfc._apprBy = Context.velvatixContext.CurrentUserCode
             If Not String.IsNullOrEmpty(pNotes) Then rowfc._apprNotes = pNotes
 
-            rowfc.MarkDirty()
-            rowfc.Save()
-            LOCK.UnLock(rowfc)
+            Try
+                rowfc.MarkDirty()
+                rowfc.Save()
+            Finally
+                LOCK.UnLock(rowfc)
+            End Try
         Else
             ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", KeyOwner)
         End If
@@ -1225,9 +1231,12 @@ Namespace PCM
             Me._apprBy = Context.velvatixContext.CurrentUserCode
             Me._apprNotes = "Clear"
 
-            Me.MarkDirty()
-            Me.Save()
-            LOCK.UnLock(Me)
+            Try
+                Me.MarkDirty()
+                Me.Save()
+            Finally
+                LOCK.UnLock(Me)
+            End Try
         Else
             ExceptionThower.BusinessRuleStop("Record is locked for editing by {0}. Please wait until he/she finish", KeyOwner)
         End If
