@@ -571,9 +571,9 @@ Namespace PCM
         Dim sValue As String = CallByName(target, e.PropertyName, CallType.Get).ToString
         If String.IsNullOrEmpty(sValue) Then Return True
         ' CInt expects numeric text here. Non-numeric text raises InvalidCastException rather than
-        ' returning False. The bounds accept 0 through 31.
+        ' returning False. The bounds accept 1 through 31.
         Dim myVar As Integer = CInt(sValue)
-        If myVar < 0 OrElse myVar > 31 Then
+        If myVar < 1 OrElse myVar > 31 Then
             e.Description = ResStr("Please enter a valid day of month (1..31)")
             Return False
         Else

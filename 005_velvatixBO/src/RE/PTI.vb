@@ -541,8 +541,8 @@ Namespace RE
             ' An empty rounding date is allowed and skips the range check.
             If String.IsNullOrEmpty(sPropertyValue) Then Return True
             Dim RoundingDate As Integer = CInt(sPropertyValue)
-            ' The check itself accepts 0 through 31.
-            Dim valid As Boolean = RoundingDate >= 0 And RoundingDate <= 31
+            ' The check itself accepts 1 through 31.
+            Dim valid As Boolean = RoundingDate >= 1 And RoundingDate <= 31
             If Not valid Then
                 e.Description = SatResourceProxy.ResStr("Please enter a valid day of month (1..31)")
                 Return False
