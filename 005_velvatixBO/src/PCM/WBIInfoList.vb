@@ -63,6 +63,7 @@ Namespace PCM
         End Function
 
         Private Sub New()
+            If _DTB <> Context.velvatixContext.CurrentBECode() Then InvalidateCache()
             _DTB = Context.velvatixContext.CurrentBECode()
             _SITE = Context.velvatixContext.MySite()
         End Sub
@@ -120,6 +121,7 @@ Namespace PCM
         End Function
         Public Shared Function GetWBIInfoList() As WBIInfoList
             If _list Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode() Then
+                InvalidateCache()
                 _DTB = Context.velvatixContext.CurrentBECode()
                 _list = DataPortal.Fetch(Of WBIInfoList)(New FilterCriteria)
             End If
@@ -156,9 +158,9 @@ Namespace PCM
         Public Shared Function GetChildrenOfWBI(ByVal pWbiId As String, Optional ByVal ignoreDAG As Boolean = False) As WBIInfoList
             Dim sqlText As String = String.Empty
             If String.IsNullOrEmpty(pWbiId) Then
-                sqlText = <Script>SELECT * FROM velvatix_WBI WHERE DTB='<%= SqlQuote(_DTB) %>' AND SITE='<%= SqlQuote(_SITE) %>' ORDER BY WBS_ID ASC</Script>.Value.Trim
+                sqlText = <Script>SELECT * FROM velvatix_WBI WHERE DTB='<%= SqlQuote(Context.velvatixContext.CurrentBECode()) %>' AND SITE='<%= SqlQuote(Context.velvatixContext.MySite()) %>' ORDER BY WBS_ID ASC</Script>.Value.Trim
             Else
-                sqlText = <Script>SELECT * FROM velvatix_WBI WHERE DTB='<%= SqlQuote(_DTB) %>' AND SITE='<%= SqlQuote(_SITE) %>' AND WBS_ID LIKE '<%= SqlQuote(pWbiId) %>.%' ORDER BY WBS_ID ASC</Script>.Value.Trim
+                sqlText = <Script>SELECT * FROM velvatix_WBI WHERE DTB='<%= SqlQuote(Context.velvatixContext.CurrentBECode()) %>' AND SITE='<%= SqlQuote(Context.velvatixContext.MySite()) %>' AND WBS_ID LIKE '<%= SqlQuote(pWbiId) %>.%' ORDER BY WBS_ID ASC</Script>.Value.Trim
             End If
             Return GetWBIInfoListByScript(sqlText, ignoreDAG)
         End Function
