@@ -410,7 +410,7 @@ Namespace PCM
         Friend Shared Function EmptyBIVInfo(Optional ByVal pId As String = "") As BIVInfo
             Dim RetInfo As New BIVInfo
             With RetInfo
-                ._id = pId
+                Integer.TryParse(pId, ._id)
             End With
             Return RetInfo
         End Function
@@ -625,6 +625,7 @@ Namespace PCM
         Private Shared _list As BIVInfoList
         Private Shared _DTB As String = String.Empty
         Private Shared _SITE As String = String.Empty
+        Private Shared _listDTB As String = String.Empty
 
         ''' <summary>
         ''' Never returns Nothing. When no cached entry matches, the result is an empty entry
@@ -647,10 +648,11 @@ Namespace PCM
             ' The list is cached in a shared field and rebuilt only when the list is empty or the
             ' current business entity differs from the one it was built for. Both fetching lists
             ' and InvalidateCache on this class reset it.
-            If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+            If _list Is Nothing OrElse _listDTB <> velvatixContext.CurrentBECode Then
                 _DTB = velvatixContext.CurrentBECode()
                 _list = Csla.DataPortal.Fetch(Of BIVInfoList) _
                  (New FilterCriteria())
+                _listDTB = velvatixContext.CurrentBECode()
 
                 ' The WBS cache is cleared before the lookup so the details copied below come from
                 ' a fresh load. Items whose WbsId has no WBS match keep WbsCode, WbsName and
