@@ -534,7 +534,9 @@ Namespace PCM
             End If
             Me.ApplyEdit()
             WBIInfoList.InvalidateCache()
-            Return MyBase.Save()
+            Dim saved As WBI = MyBase.Save()
+            SetDateForMyParent()
+            Return saved
         End Function
 
         ''' <summary>
@@ -575,8 +577,8 @@ Namespace PCM
             Try
                 If _setParentStartDate OrElse _setParentFinishDate Then
                     Dim parentWBi As WBI = WBI.GetWBI(_wbsId.Family)
-                    If _setParentStartDate Then parentWBi.StartDate = _startDate.Date.ToSunDate
-                    If _setParentFinishDate Then parentWBi.FinishDate = _finishDate.Date.ToSunDate
+                    If _setParentStartDate AndAlso parentWBi._startDate.IsEmpty Then parentWBi.StartDate = _startDate.Date.ToSunDate
+                    If _setParentFinishDate AndAlso parentWBi._finishDate.IsEmpty Then parentWBi.FinishDate = _finishDate.Date.ToSunDate
                     If parentWBi.IsSavable Then
                         parentWBi.Save()
                     End If
