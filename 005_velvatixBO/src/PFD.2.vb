@@ -66,8 +66,8 @@ Partial Public Class PFD
 
     ''' <summary>
     ''' Builds the workbook once and caches it. Returns Nothing when the form is not Excel
-    ''' format or has no data. _xls is assigned before opening, so if opening fails the empty
-    ''' workbook stays cached and is returned on every later call without another attempt.
+    ''' format or has no data. If opening fails, the cache is cleared and Nothing is returned,
+    ''' so a later call tries again.
     ''' </summary>
     Function GetXls() As XlsFile
         If _xls Is Nothing AndAlso Me.ExcelFormat AndAlso Not String.IsNullOrEmpty(_data) Then
@@ -85,8 +85,10 @@ Partial Public Class PFD
                 ' current workflow and id values.
                 SetContextValueToExcel()
             Catch ex As Exception
-                ' Only the form id is logged; the exception text is dropped.
+                ' The form id and the exception are logged.
                 TextLogger.Log("Can not read data of form {0} to Xls.", FormDataId)
+                TextLogger.Log(ex)
+                _xls = Nothing
             End Try
         End If
 
@@ -263,8 +265,8 @@ Partial Public Class PFD
     Public Shared Function TransferIn(ByVal fileName As String, pPbfCode As String, Optional ByVal DoSave As Boolean = True) As PFD
         If fileName.EndsWith(".xml", StringComparison.OrdinalIgnoreCase) Then
             ' The XML path ignores pPbfCode because the code comes from the file. DoSave is
-            ' not passed on, so that path always saves.
-            Return TransferInXML(fileName)
+            ' passed on.
+            Return TransferInXML(fileName, DoSave)
         Else
             ' Starts with id 0. NewPFD throws if a row with id 0 exists.
             Dim pfd As PFD = PFD.NewPFD(0)
