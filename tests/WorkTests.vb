@@ -120,12 +120,16 @@ Public Class WorkTests
         f.Descriptn = "Expense claim"
         f.AccntCode = "WK100"
         f.DocValue1 = "250.5"
+        f.Data = "WKDATA"
         f = f.Save()
         Assert.True(f.FormDataId > 0)
         Dim shown = Assert.IsType(Of PFD)(Screen("PFD", CStr(f.FormDataId)))
         Assert.Equal({"WKFORM", "WKREF1", "Expense claim", "WK100", "DEMO"}, {shown.PbfCode, shown.Reference, shown.Descriptn, shown.AccntCode, shown.UpdatedBy})
         Assert.Equal(250.5D, CDec(shown.DocValue1))
         Assert.Equal({"WKREF1"}, PFDInfoList.GetPFDInfoListByFormCode("WKFORM").Cast(Of PFDInfo).Select(Function(i) i.Reference))
+        f.Descriptn = "Expense claim, amended"
+        f.Save()
+        Assert.Equal("WKDATA", PFD.GetPFD(f.FormDataId).Data)
     End Sub
 
     <Fact>

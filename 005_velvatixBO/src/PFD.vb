@@ -852,10 +852,17 @@ Public Class PFD
             _workStation = System.Web.HttpContext.Current.Request.UserHostAddress
         End If
 
-        ' Compressed in place on this instance. If the base save throws, _data here stays
-        ' compressed.
+        ' Compressed only for the write. Afterwards this instance and the returned one hold
+        ' the uncompressed text again, even if the base save throws.
+        Dim plainData As String = _data
         _data = Compressor.Compress(_data)
-        Dim x = MyBase.Save()
+        Dim x As PFD = Nothing
+        Try
+            x = MyBase.Save()
+        Finally
+            _data = plainData
+        End Try
+        x._data = plainData
         ' Logged only after a successful save.
         ALOG.Log(Me, "SaveForm", "", Nothing)
         Return x
