@@ -87,14 +87,16 @@ Public Class PFDInfoList
 
 
   Public Shared Function GetPFDInfoList() As PFDInfoList
-    If _list Is Nothing Or _DTB <> Context.velvatixContext.CurrentBECode Then
+    If _list Is Nothing Or _listDTB <> Context.velvatixContext.CurrentBECode Then
       _DTB = Context.velvatixContext.CurrentBECode
       _list = Csla.DataPortal.Fetch(Of PFDInfoList)(New FilterCriteria)
+      _listDTB = _DTB
     End If
     Return _list
   End Function
 
   Private Shared _list As PFDInfoList
+  Private Shared _listDTB As String = String.Empty
 
   Public Shared Sub InvalidateCache()
     _list = Nothing
@@ -154,14 +156,21 @@ FROM velvatix_FORM_DATA<%= _DTB %> ORDER BY FORM_DATA_ID DESC</SqlText>.Value.Tr
 #Region " IQueryWorkSheet "
 
   Private Shared _pfdDic As Dictionary(Of String, PFDInfo)
+  Private Shared _pfdDicDTB As String = String.Empty
+  Private Shared _pfdDicLock As New Object
   Private Shared Function GetPFDDic() As Dictionary(Of String, PFDInfo)
-    If _pfdDic Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
-      _pfdDic = New Dictionary(Of String, PFDInfo)
-      For Each i As PFDInfo In GetPFDInfoList()
-        _pfdDic.Add(i.Code, i)
-      Next
-    End If
-    Return _pfdDic
+    SyncLock _pfdDicLock
+      If _pfdDic Is Nothing OrElse _pfdDicDTB <> Context.velvatixContext.CurrentBECode Then
+        Dim dtb As String = Context.velvatixContext.CurrentBECode
+        Dim dic As New Dictionary(Of String, PFDInfo)
+        For Each i As PFDInfo In GetPFDInfoList()
+          dic.Add(i.Code, i)
+        Next
+        _pfdDic = dic
+        _pfdDicDTB = dtb
+      End If
+      Return _pfdDic
+    End SyncLock
   End Function
 
   Function CommandOf(shortcut As String) As String Implements IQueryWorkSheet.CommandOf
