@@ -202,10 +202,10 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL1", True)
-                ' value must be text that CDec accepts, and anything else raises
+                ' value must be empty or text that CDec accepts, and anything else raises
                 ' InvalidCastException.
-                If Not _quantityL1.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL1 = CDec(value)
+                If Not _quantityL1.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL1 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL1")
                 End If
             End Set
@@ -218,8 +218,8 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL2", True)
-                If Not _quantityL2.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL2 = CDec(value)
+                If Not _quantityL2.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL2 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL2")
                 End If
             End Set
@@ -232,8 +232,8 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL3", True)
-                If Not _quantityL3.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL3 = CDec(value)
+                If Not _quantityL3.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL3 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL3")
                 End If
             End Set
@@ -246,8 +246,8 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL4", True)
-                If Not _quantityL4.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL4 = CDec(value)
+                If Not _quantityL4.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL4 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL4")
                 End If
             End Set
@@ -260,8 +260,8 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL5", True)
-                If Not _quantityL5.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL5 = CDec(value)
+                If Not _quantityL5.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL5 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL5")
                 End If
             End Set
@@ -274,8 +274,8 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL6", True)
-                If Not _quantityL6.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL6 = CDec(value)
+                If Not _quantityL6.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL6 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL6")
                 End If
             End Set
@@ -288,8 +288,8 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL7", True)
-                If Not _quantityL7.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL7 = CDec(value)
+                If Not _quantityL7.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL7 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL7")
                 End If
             End Set
@@ -302,8 +302,8 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL8", True)
-                If Not _quantityL8.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL8 = CDec(value)
+                If Not _quantityL8.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL8 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL8")
                 End If
             End Set
@@ -316,8 +316,8 @@ Namespace PI
             End Get
             Set(ByVal value As String)
                 CanWriteProperty("QuantityL9", True)
-                If Not _quantityL9.Equals(StrUtilities.Nz(value, "0")) Then
-                    _quantityL9 = CDec(value)
+                If Not _quantityL9.Equals(CDec(StrUtilities.Nz(value, "0"))) Then
+                    _quantityL9 = CDec(StrUtilities.Nz(value, "0"))
                     PropertyHasChanged("QuantityL9")
                 End If
             End Set
