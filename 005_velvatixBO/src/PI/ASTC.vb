@@ -682,7 +682,7 @@ Public Class ASTC
     ''' </summary>
     Private Sub AddInsertParameters(ByVal cm As SqlCommand, ByVal parent As AST)
 
-        cm.Parameters.AddWithValue("@SUN_DB", _DTB)
+        cm.Parameters.AddWithValue("@SUN_DB", parent._DTB)
 
         cm.Parameters.AddWithValue("@ITEM_CODE", _itemCode)
 
