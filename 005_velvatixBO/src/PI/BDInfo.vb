@@ -40,8 +40,8 @@ Namespace PI
 
 #End Region
         ''' <summary>
-        ''' Holds the business entity code the cached instance belongs to. The fetch also filters on
-        ''' it, so it must be set before any fetch.
+        ''' Holds the business entity code the cached instance belongs to. It is set once the fetch
+        ''' for that entity has returned.
         ''' </summary>
         Private Shared _sunDB As String = String.Empty
 
@@ -273,7 +273,7 @@ Namespace PI
         End Function
 
         Public Shared Function CurrentPeriod(ByVal DBCode As String) As SmartPeriod
-            Return GetBDInfo()._currentPeriod
+            Return GetBDInfo(DBCode)._currentPeriod
         End Function
 
         Public Shared Function MaxNumOfPeriod() As Int32
@@ -305,10 +305,11 @@ Namespace PI
                 ' Refetches when nothing is cached or when the current business entity differs
                 ' from the cached one, so switching entity reloads the setup.
                 If _ld Is Nothing Or _sunDB <> Context.velvatixContext.CurrentBECode() Then
-                    ' Assigned before the fetch because DataPortal_Fetch filters on this shared
-                    ' field.
-                    _sunDB = Context.velvatixContext.CurrentBECode()
-                    _ld = Csla.DataPortal.Fetch(Of BDInfo)(New Criteria())
+                    ' Assigned only after the fetch returns, so the cached code always matches
+                    ' the cached instance.
+                    Dim code As String = Context.velvatixContext.CurrentBECode()
+                    _ld = Csla.DataPortal.Fetch(Of BDInfo)(New Criteria(code))
+                    _sunDB = code
                 End If
                 Return _ld
 
@@ -344,11 +345,11 @@ Namespace PI
 
         Private Overloads Sub DataPortal_Fetch(ByVal criteria As Criteria)
             Using ctx = ContextManager(Of REF_DATADataContext).GetDataContext()
-                ' The matching row must have both SUN_DB and KEY_FIELDS equal to the cached entity
+                ' The matching row must have both SUN_DB and KEY_FIELDS equal to the requested entity
                 ' code, and the LDG table.
                 Dim a = From _row In ctx.DataContext.SSRFMSCs _
-                        Where _row.SUN_DB = _sunDB _
-                        AndAlso _row.KEY_FIELDS = _sunDB _
+                        Where _row.SUN_DB = criteria._DTB _
+                        AndAlso _row.KEY_FIELDS = criteria._DTB _
                         AndAlso _row.SUN_TB = TBL
 
                 For Each _row In a
