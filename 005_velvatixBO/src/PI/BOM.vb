@@ -493,7 +493,7 @@ Namespace PI
             Mo.MvmntRef = MvmntRef
             ' Unlike the per-line date, the header date is taken from the SmartDate's DB value
             ' rather than its text.
-            Mo.MvmntDate = CStr(_mvmntDate.DBValue)
+            If _mvmntDate.IsEmpty Then Mo.MvmntDate = String.Empty Else Mo.MvmntDate = CStr(_mvmntDate.DBValue)
             ' Flags the document as produced by explosion.
             Mo._IsBOM = True
 
