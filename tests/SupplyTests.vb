@@ -52,6 +52,55 @@ Public Class SupplyTests
     End Sub
 
     <Fact>
+    Public Sub HeldMovementPostedFromTheSameObjectReachesTheMovementFile()
+        TestSession.LogIn()
+        Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), ref = Key("REF")
+        StockSetup(mtype, loc, item)
+        Dim m = NewReceipt(mtype, ref, item, loc, "4")
+        m.Hold()
+        m.Mlines(0).Quantity = "5"
+        m.Post()
+        Assert.Equal(5D, CDec(PI.IAList.GetIAListByMvmntRef(ref).Single().Quantity))
+    End Sub
+
+    <Fact>
+    Public Sub PhysicalCountHeaderIsSavedAndFetched()
+        TestSession.LogIn()
+        Dim adj = "ADJPC", code = "PCT1"
+        Dim md = PI.MD.NewMD(adj)
+        md.Descriptn = "Count adjustment"
+        md.Save()
+        Dim pcd = PI.PCD.NewPCD(code)
+        pcd.Descriptn = "Shelf count"
+        pcd.AdjR = adj
+        pcd.AdjI = adj
+        pcd.PcTemplate = "PC"
+        pcd.Save()
+        Assert.Equal(adj, PI.PCDInfoList.GetPCDInfo(code).AdjR)
+        Dim h = PI.PCH.NewPCH(code)
+        h.Notes = "Aisle 3"
+        Dim saved = h.Save()
+        Assert.Equal("Aisle 3", PI.PCH.GetPCH(saved.PcNo).Notes)
+    End Sub
+
+    <Fact>
+    Public Sub SplitOfAnIssueLineKeepsTheSignOfItsAmounts()
+        TestSession.LogIn()
+        Dim mtype = Key("I"), loc = Key("L"), item = Key("I"), ref = Key("REF")
+        StockSetup(mtype, loc, item)
+        Dim md = PI.MD.GetMD(mtype)
+        md.Rit = "I"
+        md.Cost1Ctrl = "Y"
+        md.Save()
+        Dim m = NewReceipt(mtype, ref, item, loc, "10")
+        m.Mlines(0).Cost = 2
+        m.Post()
+        Dim line = PI.IAList.GetIAListByMvmntRef(ref).Single()
+        Dim part = line.Split(3)
+        Assert.Equal({-6D, -14D}, {part.TxnAmount, line.TxnAmount})
+    End Sub
+
+    <Fact>
     Public Sub MovementOfAClosedItemIsRefused()
         TestSession.LogIn()
         Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), ref = Key("REF")

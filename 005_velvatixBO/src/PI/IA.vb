@@ -725,8 +725,8 @@ Partial Public Class IA
         SplittedLine._latValue.Float = (splQty * _latValue.Float / AbsQuantity).RoundBV
         SplittedLine._aveValue.Float = (splQty * _aveValue.Float / AbsQuantity).RoundBV
 
-        SplittedLine._txnAmount.Float = (splQty * _txnAmount.Float / Quantity).RoundOA(SplittedLine._convCode)
-        SplittedLine._amount.Float = (splQty * _amount.Float / Quantity).RoundBA
+        SplittedLine._txnAmount.Float = (splQty * _txnAmount.Float / AbsQuantity).RoundOA(SplittedLine._convCode)
+        SplittedLine._amount.Float = (splQty * _amount.Float / AbsQuantity).RoundBA
 
         _quantity.Float = newQ
         ' This line keeps the difference rather than its own scaled value, so the two lines always
@@ -780,12 +780,12 @@ Partial Public Class IA
         ' The three unit-based values are not rounded here, while the two amounts are. This line
         ' keeps the differences, so the totals are preserved.
         diff._quantity.Float = newQty
-        diff._stdValue.Float = (newQty * _stdValue.Float / Quantity)
-        diff._latValue.Float = (newQty * _latValue.Float / Quantity)
-        diff._aveValue.Float = (newQty * _aveValue.Float / Quantity)
+        diff._stdValue.Float = (newQty * _stdValue.Float / AbsQuantity())
+        diff._latValue.Float = (newQty * _latValue.Float / AbsQuantity())
+        diff._aveValue.Float = (newQty * _aveValue.Float / AbsQuantity())
 
-        diff._txnAmount.Float = (newQty * _txnAmount.Float / Quantity).RoundOA(diff._convCode)
-        diff._amount.Float = (newQty * _amount.Float / Quantity).RoundBA
+        diff._txnAmount.Float = (newQty * _txnAmount.Float / AbsQuantity()).RoundOA(diff._convCode)
+        diff._amount.Float = (newQty * _amount.Float / AbsQuantity()).RoundBA
 
         ' The remainder is stored as a positive number even on an issue; SQuantity restores the
         ' sign from RiInd on save.
@@ -1314,17 +1314,18 @@ Partial Public Class IA
         ' number fitted to 5. Both parts are padded with spaces, giving 20 characters in all.
         Rline.AllocRef = String.Format("{0}{1}", StrUtilities.FitRight(ILine._mvmntRef, 15, " "c), StrUtilities.FitLeft(ILine._mvmntLine, 5, " "c))
 
+        Dim IRatio As Decimal = Qty / ILine.AbsQuantity()
         ' The issue keeps the negative sign used for issues.
         ILine._quantity.Float = (Qty * -1).RoundBV
 
-        ILine._stdValue.Float = ((Qty / ILine.Quantity) * ILine._stdValue.Float).RoundBV
-        ILine._aveValue.Float = ((Qty / ILine.Quantity) * ILine._aveValue.Float).RoundBV
+        ILine._stdValue.Float = ((Qty / ILine.AbsQuantity()) * ILine._stdValue.Float).RoundBV
+        ILine._aveValue.Float = ((Qty / ILine.AbsQuantity()) * ILine._aveValue.Float).RoundBV
         ' An issue interfaced to the ledger keeps its own costing, scaled to Qty. Any other issue
         ' takes over the receipt's values and unit costs, so it is costed at the matched receipt.
         If ILine.IsInterfaced Then
-            ILine._stdValue.Float = ((Qty / ILine.Quantity) * ILine._stdValue.Float).RoundBV
-            ILine._latValue.Float = ((Qty / ILine.Quantity) * ILine._latValue.Float).RoundBV
-            ILine._aveValue.Float = ((Qty / ILine.Quantity) * ILine._aveValue.Float).RoundBV
+            ILine._stdValue.Float = (IRatio * ILine._stdValue.Float).RoundBV
+            ILine._latValue.Float = (IRatio * ILine._latValue.Float).RoundBV
+            ILine._aveValue.Float = (IRatio * ILine._aveValue.Float).RoundBV
         Else
             ILine._stdValue.Float = Rline._stdValue.Float
             ILine._latValue.Float = Rline._latValue.Float
@@ -1690,7 +1691,7 @@ GROUP BY M.LOCATION
         Catch ex As Exception
             ExceptionThower.BusinessRuleStop( _
             "Formular {0} is not correct. Detail error:{1}", _
-            DMD.GetDMDInfo.LAReference, _
+            DMD.GetDMDInfo.ICReference, _
             ex.Message)
         End Try
 

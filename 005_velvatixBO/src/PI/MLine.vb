@@ -2365,7 +2365,7 @@ Partial Public Class MLine
             result.Add(e.value.ToString)
             formulaEvaluator.RemoveEnvironmentFunctions(Me)
         Catch ex As Exception
-            ExceptionThower.BusinessRuleStop("Formular {0} is not correct. Detail error:{1}", DMD.GetDMDInfo.LAReference, ex.Message)
+            ExceptionThower.BusinessRuleStop("Formular {0} is not correct. Detail error:{1}", DMD.GetDMDInfo.ICReference, ex.Message)
         End Try
 
         result.Add("IR#" + _itemCode)
