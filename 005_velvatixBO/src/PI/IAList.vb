@@ -608,7 +608,7 @@ Public Class IAList
             .amt = total.Sum(Function(line As IA) line.MvmntValue), _
             .r = total.Sum(Function(line As IA) line.Received), _
             .i = total.Sum(Function(line As IA) line.Issued), _
-            .Value4 = total.Sum(Function(line As IA) line.Val05), _
+            .Value4 = total.Sum(Function(line As IA) line.Val04), _
             .Value5 = total.Sum(Function(line As IA) line.Val05), _
             .Oth = total.Sum(Function(line As IA) line.TxnAmount)}
         totalline.SetTotalValue(ntal.amt, ntal.Oth, ntal.Value4, ntal.Value5, ntal.r, ntal.i)
