@@ -19,7 +19,6 @@ Namespace PI
             Try
                 _ev.AddEnvironmentFunctions(line)
                 getValue = _ev.Parse(ValCode).value
-                _ev.RemoveEnvironmentFunctions(line)
 
             Catch ex As Exception
 
@@ -27,6 +26,8 @@ Namespace PI
                 ' a real zero result.
                 getValue = 0
 
+            Finally
+                _ev.RemoveEnvironmentFunctions(line)
             End Try
 
         End Function
@@ -64,7 +65,7 @@ Namespace PI
             'make sure its phy.balance movement type
             If Not line.MvmntTypeInfo.PhBalance Then Return velvatix.BO.PI.IARule.NoIA
 
-            ' Only this overload upper-cases the code, so lower-case codes also match here.
+            ' The code is upper-cased, so lower-case codes also match here.
             Select Case line.ItemInfo().AllocMeth.ToUpper()
                 Case "F"
                     Return velvatix.BO.PI.IARule.FIFO
@@ -89,7 +90,7 @@ Namespace PI
             'make sure its phy.balance movement type
             If Not line.MvmntTypeInfo.PhBalance Then Return velvatix.BO.PI.IARule.NoIA
 
-            Select Case line.ItemInfo().AllocMeth
+            Select Case line.ItemInfo().AllocMeth.ToUpper()
                 Case "F"
                     Return velvatix.BO.PI.IARule.FIFO
                 Case "L"
@@ -113,7 +114,7 @@ Namespace PI
 
             Dim iir As IRInfo = IRInfoList.GetIRinfo(line.ItemCode)
 
-            Select Case iir.AllocMeth
+            Select Case iir.AllocMeth.ToUpper()
                 Case "F"
                     Return velvatix.BO.PI.IARule.FIFO
                 Case "L"
@@ -138,7 +139,7 @@ Namespace PI
 
             Dim iir As IRInfo = IRInfoList.GetIRinfo(line.ItemCode)
 
-            Select Case iir.AllocMeth
+            Select Case iir.AllocMeth.ToUpper()
                 Case "F"
                     Return velvatix.BO.PI.IARule.FIFO
                 Case "L"
