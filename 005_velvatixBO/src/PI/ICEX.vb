@@ -32,6 +32,10 @@ Namespace PI
         ''' constructor.
         ''' </summary>
         Shared _DTB As String = String.Empty
+        ''' <summary>
+        ''' The business entity code captured when this instance was constructed.
+        ''' </summary>
+        Private _myDTB As String = String.Empty
 
 #End Region
 
@@ -583,10 +587,11 @@ Namespace PI
 #Region "Factory Methods"
 
         Private Sub New()
-            ' The shared _DTB is the key for the fetch query, the insert and the cache check. It
-            ' is overwritten with the current business entity every time any instance is
-            ' constructed.
+            ' The shared _DTB is the key for the fetch query. It is overwritten with the current
+            ' business entity every time any instance is constructed, so each instance keeps its
+            ' own copy for the insert and the cache check.
             _DTB = velvatixContext.CurrentBECode()
+            _myDTB = _DTB
 
         End Sub
 
@@ -617,10 +622,10 @@ Namespace PI
 
         Public Shared Function GetICEX() As ICEX
             ' The cache belongs to one business entity. It is refetched when the current entity
-            ' code differs from _DTB. Because the constructor run by DataPortal.Fetch sets the
-            ' shared _DTB to the current code, _DTB matches again after a refetch. For example,
-            ' switching from entity X to Y forces one fetch, and later calls for Y hit the cache.
-            If _icexInfo Is Nothing OrElse velvatixContext.CurrentBECode() <> _DTB Then
+            ' code differs from the code the cached instance captured at construction. For
+            ' example, switching from entity X to Y forces one fetch, and later calls for Y hit
+            ' the cache.
+            If _icexInfo Is Nothing OrElse velvatixContext.CurrentBECode() <> _icexInfo._myDTB Then
                 _icexInfo = DataPortal.Fetch(Of ICEX)(New Criteria)
             End If
             Return _icexInfo
@@ -755,7 +760,7 @@ Namespace PI
 
             Using CM = ContextManager(Of REF_DATADataContext).GetDataContext
 
-                Dim KF As String = _DTB
+                Dim KF As String = _myDTB
 
                 ' The attribute names written here must match the names read in DataPortal_Fetch
                 ' exactly. If only one side is renamed, that value silently comes back empty on
@@ -797,7 +802,7 @@ Namespace PI
                 ' The record is stored with the same entity code as database and key fields, and
                 ' ZIE as table. These are the keys DataPortal_Fetch looks up, so a saved record is
                 ' found again by the fetch.
-                CM.DataContext.velvatix_RFMSC_InsertUpdate(_DTB, ZIE, KF, String.Empty, Today.ToSunDate, _data)
+                CM.DataContext.velvatix_RFMSC_InsertUpdate(_myDTB, ZIE, KF, String.Empty, Today.ToSunDate, _data)
 
             End Using
         End Sub
@@ -888,7 +893,7 @@ Namespace PI
         End Function
 
         Function myFullName() As String Implements velvatix.Helper.IGenPartObject.myFullName
-            Return GetType(BD).ToString
+            Return GetType(ICEX).ToString
         End Function
 
         Function myName() As String Implements velvatix.Helper.IGenPartObject.myName
