@@ -709,6 +709,7 @@ Partial Public Class M
             Return String.Empty
         Else
             Dim _msg As String = String.Empty
+            If Not MyBase.IsValid Then _msg = BrokenRulesCollection.ToString & Environment.NewLine
             For Each _line As MLine In _lines
                 If Not _line.IsValid Then _msg = _msg & _line.BrokenRulesCollection.ToString & Environment.NewLine
             Next
@@ -769,6 +770,7 @@ Partial Public Class M
         If Not IsDirty Then Throw New Csla.Validation.ValidationException(SatResourceProxy.ResStr("NOTDIRTY"))
         If Not IsValid Then Throw New Csla.Validation.ValidationException(BrokenRulesMsg())
         If _lines Is Nothing OrElse _lines.Count = 0 Then Throw New Csla.Validation.ValidationException(SatResourceProxy.ResStr(STR_Empty))
+        _hold = False
         BeforePosting()
         Dim _ret As String = String.Empty
         Dim _recalled As Boolean = IsRecalled()
@@ -1040,6 +1042,7 @@ Partial Public Class M
     Public Shared Function NewSystemM() As M
         Dim _new As M = Csla.DataPortal.Create(Of M)(New Criteria())
         _new._mvmntType = "SYSTM"
+        _new.ValidationRules.CheckRules("MvmntType")
         Return _new
     End Function
 
@@ -1173,7 +1176,7 @@ FROM SMMFMOV<%= _DTB %> m LEFT OUTER JOIN SMMFMOV<%= _DTB %>_EXT e  ON m.MVMNT_R
 
     'load record of master table
     Private Sub FetchObject(ByVal dr As Csla.Data.SafeDataReader)
-        dr.Read()
+        If Not dr.Read() Then Throw New Exception(SatResourceProxy.ResStr("Movement not found"))
         _status = dr.GetString("STATUS").Trim
         _batchNo = dr.GetString("BATCH_NO").Trim
         _period.Text = dr.GetInt32("PERIOD")
@@ -1325,7 +1328,10 @@ FROM SMMFMOV<%= _DTB %> m LEFT OUTER JOIN SMMFMOV<%= _DTB %>_EXT e  ON m.MVMNT_R
     Private Sub ExecuteDelete(ByVal cn As SqlClient.SqlConnection, ByVal crit As Criteria)
         Using cmd As SqlClient.SqlCommand = cn.CreateSQLCommand
             cmd.Parameters.AddWithValue("@BATCH_NO", crit.BatchNo())
-            Dim _script As XElement = <Script>DELETE FROM SMMFMOH<%= _DTB %> WHERE [BATCH_NO] = @BATCH_NO</Script>
+            Dim _script As XElement = <Script>DELETE FROM SMMFMOH<%= _DTB %>_EXT 
+            WHERE [MVMNT_REF] IN (SELECT DISTINCT MVMNT_REF FROM SMMFMOH<%= _DTB %> WHERE [BATCH_NO] = @BATCH_NO) 
+            AND MVMNT_LINE IN (SELECT DISTINCT MVMNT_LINE FROM SMMFMOH<%= _DTB %> WHERE [BATCH_NO] = @BATCH_NO)
+                              DELETE FROM SMMFMOH<%= _DTB %> WHERE [BATCH_NO] = @BATCH_NO</Script>
             Dim _cmdTxt As String = _script.Value
             cmd.CommandText = _cmdTxt.Trim
             cmd.ExecuteNonQuery()
