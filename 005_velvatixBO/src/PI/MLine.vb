@@ -144,7 +144,7 @@ Partial Public Class MLine
             Return CInt(StrUtilities.Nz(_batchLine, CStr(0)))
         End Get
         Set(ByVal value As Integer)
-            If Not _batchLine.Equals(value) Then
+            If Not CInt(StrUtilities.Nz(_batchLine, CStr(0))).Equals(value) Then
                 _batchLine = CStr(value)
 
                 PropertyHasChanged("BatchLine")
