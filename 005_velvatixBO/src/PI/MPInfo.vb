@@ -492,16 +492,16 @@ Public Class MPInfo
         If line.SQuantity <> 0 Then Exit Sub
 
         If Regex.IsMatch(Quantity, regexFormular) Then
-            Dim str As String = Regex.Replace(Cost2, regexFormular, String.Empty)
+            Dim str As String = Regex.Replace(Quantity, regexFormular, String.Empty)
             Try
-                line.Cost = ICContext.getValue(str, line)
+                line.Quantity = ICContext.getValue(str, line)
             Catch ex As Exception
                 line.Tips = ex.Message
             End Try
+        Else
+            ' A literal preset is copied as stored.
+            line.Quantity = Quantity
         End If
-
-        ' Runs whether or not the preset is a formula and whether or not its evaluation failed.
-        line.Quantity = Quantity
 
     End Sub
 
@@ -540,8 +540,6 @@ Public Class MPInfo
                 eval.RemoveEnvironmentFunctions(line)
             Catch ex As Exception
             End Try
-        Else
-            If String.IsNullOrEmpty(line.AnalM0) Then line.AnalM0 = TwoDot2OneDot(AnalM0)
         End If
     End Sub
 
