@@ -1242,11 +1242,11 @@ Namespace PI
             Case "Cost3"
                 CalculateValue3()
 
-            Case "Value1"
+            Case "VarianceValue1"
                 CalculateCost1()
-            Case "Value2"
+            Case "VarianceValue2"
                 CalculateCost2()
-            Case "Value3"
+            Case "VarianceValue3"
                 CalculateCost3()
         End Select
     End Sub
@@ -1281,7 +1281,7 @@ Namespace PI
 
     Private Sub CalculateCost2()
         If System.Math.Abs(_varianceQty) > System.Decimal.Zero Then
-            _cost2 = System.Math.Abs(_varianceValue1) / System.Math.Abs(_varianceQty)
+            _cost2 = System.Math.Abs(_varianceValue2) / System.Math.Abs(_varianceQty)
         Else
             _cost2 = System.Decimal.Zero
         End If
@@ -1289,9 +1289,9 @@ Namespace PI
 
     Private Sub CalculateCost3()
         If System.Math.Abs(_varianceQty) > System.Decimal.Zero Then
-            _cost2 = System.Math.Abs(_varianceValue1) / System.Math.Abs(_varianceQty)
+            _cost3 = System.Math.Abs(_varianceValue3) / System.Math.Abs(_varianceQty)
         Else
-            _cost2 = System.Decimal.Zero
+            _cost3 = System.Decimal.Zero
         End If
     End Sub
 #End Region
