@@ -280,7 +280,7 @@ Partial Public Class PCH
     Public Overrides Function Save() As PCH
         ' CloneQD and the description reset run before the IsDirty check, so they take effect even
         ' when Save then throws.
-        _Qd = _Qd.CloneQD(PcCode)     'Enforce consistency
+        _Qd = MyQD.CloneQD(PcCode)     'Enforce consistency
         _Qd.Descriptn = _pcCode 'Force PcCode into description so that old name can be preserved
         If Not IsDirty Then
             Throw New Csla.Validation.ValidationException(ResStr("NOTDIRTY"))
@@ -402,7 +402,7 @@ Partial Public Class PCH
     End Sub
     Private Sub FetchObject(ByVal dr As SafeDataReader)
         ' Only the first returned row is read; one header row per PC_NO and site is expected.
-        dr.Read()
+        If Not dr.Read() Then Throw New KeyNotFoundException("Count header not found")
         _pcNo = dr.GetInt32("PC_NO")
         _periodExtracted.Text = dr.GetString("PERIOD_EXTRACTED").TrimEnd
         _pcCode = dr.GetString("PC_CODE").TrimEnd
@@ -470,21 +470,23 @@ Partial Public Class PCH
         End Using
     End Sub
     Protected Overrides Sub DataPortal_DeleteSelf()
+        If Not IsDirty Then Exit Sub
+        If IsNew Then Exit Sub
         DataPortal_Delete(New Criteria(_pcNo))
     End Sub
     Private Sub DataPortal_Delete(ByVal criteria As Criteria)
         'Supporting data has to be done on its own
-        If Not IsDirty Then Exit Sub
-        If IsNew Then Exit Sub
         Using ctx = ConnectionManager.GetManager
             Dim myScript = New XElement("Script", _
                     "DELETE SMPCHDR", _DTB, _
-                    " WHERE PC_NO=@PC_NO") _
+                    " WHERE PC_NO=@PC_NO", _
+                    " AND SITE=@SITE") _
             .Value
             Using cm = ctx.Connection.CreateSQLCommand
                 With cm
                     .CommandText = myScript.Trim
                     .Parameters.AddWithValue("@PC_NO", criteria._pcCode)
+                    .Parameters.AddWithValue("@SITE", If(_SITE, String.Empty))
                     .ExecuteNonQuery()
                 End With
             End Using
@@ -520,7 +522,8 @@ Partial Public Class PCH
     Shared Function KeyDuplicated(ByVal pPcNo As Integer) As Boolean
 
         Dim mySql1 = New XElement("Script", _
-                            "SELECT COUNT(PC_NO) FROM SMPCHDR", Context.velvatixContext.CurrentBECode).Value.Trim
+                            "SELECT COUNT(PC_NO) FROM SMPCHDR", Context.velvatixContext.CurrentBECode, _
+                            " WHERE PC_NO=", pPcNo).Value.Trim
 
         Dim nCount As Integer = SQLCommander.GetScalarInteger(mySql1)
         Return nCount > 0 ' Duplicated
