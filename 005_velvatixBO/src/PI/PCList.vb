@@ -264,7 +264,8 @@ Namespace PI
     For Each _info As PC In ALS
       _info._SITE = _SITE
       _info._DTB = _DTB
-      _info.Save()
+      Dim _idx As Integer = IndexOf(_info)
+      Me(_idx) = _info.Save()
     Next
     Return ALS.Count
   End Function
