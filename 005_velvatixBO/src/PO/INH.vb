@@ -668,7 +668,7 @@ WHERE [INV_REF] = '<%= Replace(pInvRef, "'", "''") %>'
                 Return CInt(StrUtilities.Nz(_status, 0))
             End Get
             Friend Set(ByVal value As INHStatus)
-                If Not _status.Equals(value) Then
+                If Status <> value Then
                     _status = CInt(value)
                     PropertyHasChanged("Status")
                 End If
