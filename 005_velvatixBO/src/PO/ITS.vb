@@ -122,7 +122,7 @@ Namespace PO
                 CanWriteProperty("LeadTime", True)
                 ' Nothing becomes 0. Any other text is converted implicitly to the integer field.
                 If Value Is Nothing Then Value = 0
-                If Not _leadTime.Equals(Value) Then
+                If Not _leadTime.Equals(CInt(Value)) Then
                     _leadTime = Value
                     PropertyHasChanged("LeadTime")
                 End If
