@@ -144,7 +144,7 @@ Namespace PO
         Private _c3Value As String = String.Empty
 
         ''' <summary>
-        ''' Lookup from calculation code to slot number, built on first validation. It is not
+        ''' Lookup from calculation code to slot number, rebuilt on each validation. It is not
         ''' serialized, so a clone or an object moved across the data portal starts with none and
         ''' rebuilds it from its own slots.
         ''' </summary>
@@ -1409,12 +1409,14 @@ Namespace PO
         ''' </summary>
         Private Function IsCalCodeDefined(ByVal pCalCode As String) As Boolean
             ' Created on first use and again after clone or deserialization, because the field is
-            ' not serialized.
+            ' not serialized. It is emptied on every call so it reflects the current slots.
             If dic Is Nothing Then
                 dic = New Dictionary(Of String, Integer)()
+            Else
+                dic.Clear()
             End If
-            ' The ContainsKey guard keeps Dictionary.Add from throwing on a duplicate code,
-            ' whether it repeats in another slot or was added by an earlier call.
+            ' The ContainsKey guard keeps Dictionary.Add from throwing on a duplicate code
+            ' that repeats in another slot.
             If Not String.IsNullOrEmpty(_cal01) AndAlso Not dic.ContainsKey(_cal01) Then
                 dic.Add(_cal01, 1)
             End If
