@@ -173,7 +173,7 @@ Public Class POBD
         Set(ByVal value As String)
             CanWriteProperty("NextPO", True)
             If value Is Nothing Then value = CInt(0)
-            If Not _nextPO.Equals(value) Then
+            If Not _nextPO.Equals(CInt(value)) Then
                 _nextPO = value
                 PropertyHasChanged("NextPO")
             End If
