@@ -132,7 +132,7 @@ Partial Public Class POH
             aLine._orderDate.Text = aCopy._orderDate.DBValue.ToString
 
             aLine.DelAdvisd = aCopy._delAdvisd
-            POStateMachine.AssignStatusFor_NewPOLine(aLine, Me)
+            POStateMachine.AssignStatusFor_NewPOLine(aLine, aCopy)
             aLine.Recalculate()
         Next
         ' MarkNew makes the save an insert. CheckRules then shows broken rules such as an empty
@@ -661,7 +661,7 @@ WHERE [ORDER_REF] = '<%= SqlText(pOrderRef) %>'
                 _delAdd = value
                 ' Choosing a party code replaces any ad hoc address text with that code's label.
                 ' Both properties are reported as changed.
-                _delAddAdhoc = CLInfoList.GetCLInfo(_delAdd).ToPrintableLabel
+                _delAddAdhoc = NAInfoList.GetNAInfo(_delAdd).ToPrintableLabel
                 PropertyHasChanged("DelAdd")
                 PropertyHasChanged("DelAddress")
             End If
@@ -1230,7 +1230,7 @@ WHERE [ORDER_REF] = '<%= SqlText(pOrderRef) %>'
                 Me.ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, aField.FieldName, 2)
             ElseIf aField.FieldName.MatchesRegExp("^SuppCode$", True) Then
                 Me.ValidationRules.AddRule(AddressOf CLInfoList.ContainsCode, aField.FieldName, 2)
-            ElseIf aField.FieldName.MatchesRegExp("^DelAdd$|^ExSuppCode1[1,2]$", True) Then     'party codes
+            ElseIf aField.FieldName.MatchesRegExp("^DelAdd$|^ExSuppCode[12]$", True) Then     'party codes
                 Me.ValidationRules.AddRule(AddressOf NAInfoList.ContainsCode, aField.FieldName, 2)
             End If
         Next
