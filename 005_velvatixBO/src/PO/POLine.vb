@@ -233,23 +233,23 @@ Partial Public Class POLine
                 ._stockQty.Float = Math.Round(._stockQty.Float, 0)
                 ._purchQty.Float = Math.Round(._purchQty.Float, 0)
             End If
-            If .SValue1 <> SMatchVal Then ._value1.Float = splAmt Else ._value1.Float = (SValue1 * If(MyPDInfo().NoSplitColumn(1), 1, rate)).RoundBV
-            If .SValue2 <> SMatchVal Then ._value2.Float = splAmt Else ._value2.Float = (SValue2 * If(MyPDInfo().NoSplitColumn(2), 1, rate)).RoundBV
-            If .SValue3 <> SMatchVal Then ._value3.Float = splAmt Else ._value3.Float = (SValue3 * If(MyPDInfo().NoSplitColumn(3), 1, rate)).RoundBV
-            If .SValue4 <> SMatchVal Then ._value4.Float = splAmt Else ._value4.Float = (SValue4 * If(MyPDInfo().NoSplitColumn(4), 1, rate)).RoundBV
-            If .SValue5 <> SMatchVal Then ._value5.Float = splAmt Else ._value5.Float = (SValue5 * If(MyPDInfo().NoSplitColumn(5), 1, rate)).RoundBV
-            If .SValue6 <> SMatchVal Then ._value6.Float = splAmt Else ._value6.Float = (SValue6 * If(MyPDInfo().NoSplitColumn(6), 1, rate)).RoundBV
-            If .SValue7 <> SMatchVal Then ._value7.Float = splAmt Else ._value7.Float = (SValue7 * If(MyPDInfo().NoSplitColumn(7), 1, rate)).RoundBV
-            If .SValue8 <> SMatchVal Then ._value8.Float = splAmt Else ._value8.Float = (SValue8 * If(MyPDInfo().NoSplitColumn(8), 1, rate)).RoundBV
-            If .SValue9 <> SMatchVal Then ._value9.Float = splAmt Else ._value9.Float = (SValue9 * If(MyPDInfo().NoSplitColumn(9), 1, rate)).RoundBV
-            If .SValue10 <> SMatchVal Then ._value10.Float = splAmt Else ._value10.Float = (SValue10 * If(MyPDInfo().NoSplitColumn(10), 1, rate)).RoundBV
-            If .SValue11 <> SMatchVal Then ._value11.Float = splAmt Else ._value11.Float = (SValue11 * If(MyPDInfo().NoSplitColumn(11), 1, rate)).RoundBV
-            If .SValue12 <> SMatchVal Then ._value12.Float = splAmt Else ._value12.Float = (SValue12 * If(MyPDInfo().NoSplitColumn(12), 1, rate)).RoundBV
-            If .SValue13 <> SMatchVal Then ._value13.Float = splAmt Else ._value13.Float = (SValue13 * If(MyPDInfo().NoSplitColumn(13), 1, rate)).RoundBV
-            If .SValue14 <> SMatchVal Then ._value14.Float = splAmt Else ._value14.Float = (SValue14 * If(MyPDInfo().NoSplitColumn(14), 1, rate)).RoundBV
-            If .SValue15 <> SMatchVal Then ._value15.Float = splAmt Else ._value15.Float = (SValue15 * If(MyPDInfo().NoSplitColumn(15), 1, rate)).RoundBV
-            If .SValue16 <> SMatchVal Then ._value16.Float = splAmt Else ._value16.Float = (SValue16 * If(MyPDInfo().NoSplitColumn(16), 1, rate)).RoundBV
-            If .SValue17 <> SMatchVal Then ._value17.Float = splAmt Else ._value17.Float = (SValue17 * If(MyPDInfo().NoSplitColumn(17), 1, rate)).RoundBV
+            If _matchVal = 1 Then ._value1.Float = splAmt Else ._value1.Float = (SValue1 * If(MyPDInfo().NoSplitColumn(1), 1, rate)).RoundBV
+            If _matchVal = 2 Then ._value2.Float = splAmt Else ._value2.Float = (SValue2 * If(MyPDInfo().NoSplitColumn(2), 1, rate)).RoundBV
+            If _matchVal = 3 Then ._value3.Float = splAmt Else ._value3.Float = (SValue3 * If(MyPDInfo().NoSplitColumn(3), 1, rate)).RoundBV
+            If _matchVal = 4 Then ._value4.Float = splAmt Else ._value4.Float = (SValue4 * If(MyPDInfo().NoSplitColumn(4), 1, rate)).RoundBV
+            If _matchVal = 5 Then ._value5.Float = splAmt Else ._value5.Float = (SValue5 * If(MyPDInfo().NoSplitColumn(5), 1, rate)).RoundBV
+            If _matchVal = 6 Then ._value6.Float = splAmt Else ._value6.Float = (SValue6 * If(MyPDInfo().NoSplitColumn(6), 1, rate)).RoundBV
+            If _matchVal = 7 Then ._value7.Float = splAmt Else ._value7.Float = (SValue7 * If(MyPDInfo().NoSplitColumn(7), 1, rate)).RoundBV
+            If _matchVal = 8 Then ._value8.Float = splAmt Else ._value8.Float = (SValue8 * If(MyPDInfo().NoSplitColumn(8), 1, rate)).RoundBV
+            If _matchVal = 9 Then ._value9.Float = splAmt Else ._value9.Float = (SValue9 * If(MyPDInfo().NoSplitColumn(9), 1, rate)).RoundBV
+            If _matchVal = 10 Then ._value10.Float = splAmt Else ._value10.Float = (SValue10 * If(MyPDInfo().NoSplitColumn(10), 1, rate)).RoundBV
+            If _matchVal = 11 Then ._value11.Float = splAmt Else ._value11.Float = (SValue11 * If(MyPDInfo().NoSplitColumn(11), 1, rate)).RoundBV
+            If _matchVal = 12 Then ._value12.Float = splAmt Else ._value12.Float = (SValue12 * If(MyPDInfo().NoSplitColumn(12), 1, rate)).RoundBV
+            If _matchVal = 13 Then ._value13.Float = splAmt Else ._value13.Float = (SValue13 * If(MyPDInfo().NoSplitColumn(13), 1, rate)).RoundBV
+            If _matchVal = 14 Then ._value14.Float = splAmt Else ._value14.Float = (SValue14 * If(MyPDInfo().NoSplitColumn(14), 1, rate)).RoundBV
+            If _matchVal = 15 Then ._value15.Float = splAmt Else ._value15.Float = (SValue15 * If(MyPDInfo().NoSplitColumn(15), 1, rate)).RoundBV
+            If _matchVal = 16 Then ._value16.Float = splAmt Else ._value16.Float = (SValue16 * If(MyPDInfo().NoSplitColumn(16), 1, rate)).RoundBV
+            If _matchVal = 17 Then ._value17.Float = splAmt Else ._value17.Float = (SValue17 * If(MyPDInfo().NoSplitColumn(17), 1, rate)).RoundBV
         End With
         With Me
             ' The remainder is found by subtraction rather than by a second multiply. The two
@@ -927,8 +927,9 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
                     Return New EvalVariable(.ItemInfo.AnalI9, GetType(String))
                 Case Else
                     ' Names not listed above are looked up in the table filled by PutVariables.
-                    ' That lookup assumes PutVariables has already run on this instance.
-                    If _knownVariables.ContainsKey(varname) Then
+                    ' The table is filled here first when PutVariables has not yet run on this instance.
+                    If _knownVariables Is Nothing Then PutVariables()
+                    If _knownVariables IsNot Nothing AndAlso _knownVariables.ContainsKey(varname) Then
                         Return New EvalVariable(_knownVariables.Item(varname), Nothing)
                     End If
             End Select
@@ -970,6 +971,7 @@ FROM SPMFDET<%= theBe %> WHERE [TRANS_REF] = '<%= EscapeSql(TransRef()) %>' AND 
         ' supplier has no record.
         _baseCost.Float = 0
         _suppDescr = String.Empty
+        _suppItemCode = String.Empty
         ' Setting the unit through the property raises PurchUnit change handling, which converts
         ' the stock qty again.
         PurchUnit = String.Empty
