@@ -134,6 +134,20 @@ Public Class SupplyTests
     End Sub
 
     <Fact>
+    Public Sub NewRequisitionLineRecalculatesItsAmountsAndRate()
+        TestSession.LogIn()
+        RoundTrip(Of LA.CN)("PRQ", "ConvName=Requisition currency", "UseDaily=True")
+        RoundTrip(Of LA.DC)("PRQ:20250115::", "Operator=*", "Rate=1.5")
+        Dim line = PO.PRD.NewPRD(0)
+        line.ConvCode = "PRQ"
+        line.UnitPrice = "25"
+        line.Quantity = "4"
+        Assert.Equal({100D, 150D}, {CDec(line.TxnAmount), CDec(line.Amount)})
+        line.Amount = "120"
+        Assert.Equal(1.2D, line.ConvRate)
+    End Sub
+
+    <Fact>
     Public Sub BudgetLineIsSavedAndFetched()
         TestSession.LogIn()
         Dim wbsId = Key("W"), code = Key("BC")

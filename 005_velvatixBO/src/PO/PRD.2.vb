@@ -9,6 +9,7 @@ Partial Public Class PRD
         _ncPr0 = String.Empty : _ncPr1 = String.Empty : _ncPr2 = String.Empty : _ncPr3 = String.Empty : _ncPr4 = String.Empty
         _ncPr5 = String.Empty : _ncPr6 = String.Empty : _ncPr7 = String.Empty : _ncPr8 = String.Empty : _ncPr9 = String.Empty
         _updatedBy = String.Empty
+        AddHandler Me.PropertyChanged, AddressOf Prd_PropertyChanged
     End Sub
 
 End Class

@@ -975,8 +975,8 @@ Namespace PO
 
 #Region " Mapped events on PRD "
     ''' <summary>
-    ''' The recalculation handler is attached only here. It is active only on instances that went
-    ''' through deserialization, such as the copy made by Clone.
+    ''' The recalculation handler is attached here too, since deserialization does not run the
+    ''' constructor. This covers instances such as the copy made by Clone.
     ''' </summary>
     Protected Overrides Sub OnDeserialized(ByVal context As System.Runtime.Serialization.StreamingContext)
         MyBase.OnDeserialized(context)
@@ -1015,7 +1015,7 @@ Namespace PO
                 _convRate = myConverter.DefaultRate
                 _amount.Float = myConverter.Convert2BaseAmount(_txnAmount.Float, _convRate)
             Case "Amount"
-                _convRate = myConverter.SpotRate(_txnAmount.Float, _txnAmount.Float)
+                _convRate = myConverter.SpotRate(_amount.Float, _txnAmount.Float)
         End Select
     End Sub
 
