@@ -725,8 +725,8 @@ Partial Public Class PRH
     ''' <summary>
     ''' Fails when nothing has changed or when the header or any line is invalid. Callers must keep
     ''' the returned object, because CSLA's Save returns the saved instance. The header is written
-    ''' first. Then each line in this object's Lines is given the saved header's PrNo, and only
-    ''' savable lines are saved.
+    ''' first. Then each line in the saved header's Lines is given its PrNo, and only savable lines
+    ''' are saved, each replaced in that list by its saved instance.
     ''' </summary>
     Public Overrides Function Save() As PRH
         If Not Me.IsDirty Then Throw New Validation.ValidationException(SatResourceProxy.ResStr("NOTDIRTY"))
@@ -738,13 +738,14 @@ Partial Public Class PRH
         Dim retVal As PRH = MyBase.Save()
 
         'Save Child List
-        If Not Lines Is Nothing Then
-            For Each item As PRD In Lines
+        If Not retVal.Lines Is Nothing Then
+            For i As Integer = 0 To retVal.Lines.Count - 1
+                Dim item As PRD = retVal.Lines(i)
                 ' Store child key before saving
                 item.UpdateChildPrNoBeforeImporting(retVal.PrNo)
                 If item.IsSavable Then
                     item.ApplyEdit()
-                    item.Save()
+                    retVal.Lines(i) = item.Save()
                 End If
             Next
         End If
