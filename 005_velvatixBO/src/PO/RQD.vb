@@ -784,7 +784,7 @@ Namespace PO
                 _convRate = myConverter.DefaultRate
                 _amount.Float = myConverter.Convert2BaseAmount(_txnAmount.Float, _convRate)
             Case "Amount"
-                _convRate = myConverter.SpotRate(_txnAmount.Float, _txnAmount.Float)
+                _convRate = myConverter.SpotRate(_amount.Float, _txnAmount.Float)
         End Select
     End Sub
 
