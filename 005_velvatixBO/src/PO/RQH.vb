@@ -472,15 +472,20 @@ Namespace PO
       RQHInfoList.InvalidateCache()
       Dim r = MyBase.Save()
       If Not Me.Lines Is Nothing Then
+        Dim saved As New List(Of RQD)
         For Each itm As RQD In Lines
           itm.UpdateChildPrNoBeforeImporting(r.RfqNo)
           ' Lines that fail validation are skipped without an error, so the header can be saved
           ' while some lines are not.
           If itm.IsSavable Then
             itm.ApplyEdit()
-            itm.Save()
+            saved.Add(itm.Save())
+          Else
+            saved.Add(itm)
           End If
         Next
+        r.Lines.Clear()
+        r.Lines.AddRange(saved)
       End If
       Return r
     End Function
