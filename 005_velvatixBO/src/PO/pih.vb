@@ -111,7 +111,7 @@ Namespace PO
         ''' <summary>
         ''' Returns a clone set up to be saved as a new invoice. The order ref is reset, status is
         ''' New, the release id is cleared, and every line is re-derived from the transaction type.
-        ''' The invoice ref is taken from the clone unchanged.
+        ''' The invoice ref is reset to [AUTO], so a new number is drawn on save.
         ''' </summary>
         Public Function CopyPIH() As PIH
             Dim newPIH As PIH = MyBase.Clone()
@@ -125,6 +125,7 @@ Namespace PO
             End If
             newPIH.Status = INHStatus.New_
             newPIH._idReleased = String.Empty
+            newPIH._invRef = AutoReference
             For Each line As PILine In newPIH.Lines
                 ' Each line is reset to new before its fields are rewritten, so it saves as an
                 ' insert.
@@ -433,7 +434,7 @@ Namespace PO
                 Return CType(CInt(Nz(_status, CStr(0))), INHStatus)
             End Get
             Friend Set(ByVal Value As INHStatus)
-                If Not _status.Equals(Value) Then
+                If Status <> Value Then
                     _status = Value
                     PropertyHasChanged("Status")
                 End If
@@ -1318,8 +1319,10 @@ Namespace PO
                 ' AnalM0 to AnalM9 are left out of this check.
                 If Not f.FieldName.MatchesRegExp("^AnalM[0-9]$", True) AndAlso CATMAPInfoList.ContainsCode(f.FieldName, Nothing) Then
                     ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, f.FieldName, 2)
-                ElseIf f.FieldName.MatchesRegExp("^SuppCode$|^ExSuppCode1[1,2]$", True) Then
+                ElseIf f.FieldName.MatchesRegExp("^SuppCode$", True) Then
                     ValidationRules.AddRule(AddressOf CLInfoList.ContainsCode, f.FieldName, 2)
+                ElseIf f.FieldName.MatchesRegExp("^ExSuppCode[12]$", True) Then     'party codes
+                    ValidationRules.AddRule(AddressOf NAInfoList.ContainsCode, f.FieldName, 2)
                 End If
             Next
             ' The base rules are added after the schema rules.
@@ -1392,8 +1395,8 @@ Namespace PO
             ' The invoice date becomes the PO order date.
             po.OrderDate = _invDate.DBValue
             po.SuppCode = Me.SuppCode
-            po.ExSuppCode1 = Me.ExSuppAdd1
-            po.ExSuppCode2 = Me.ExSuppAdd2
+            po.ExSuppCode1 = Me.ExSuppCode1
+            po.ExSuppCode2 = Me.ExSuppCode2
             po.ExText1 = Me.ExText1
             po.ExText2 = Me.ExText2
             po.ExText3 = Me.ExText3
