@@ -597,6 +597,7 @@ Namespace PS
         Catch ex As Exception
             ' On any failure the caller gets a new instance whose flags all read false, so no
             ' record type is audited by flag. That instance is not stored in _aud.
+            _aud = Nothing
             Return New AUDInfo
         End Try
 
@@ -620,6 +621,7 @@ Namespace PS
     Private Sub New()
         ' prevent direct creation
 
+        If AUDInfo._DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode Then _aud = Nothing
         AUDInfo._DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
 
     End Sub
