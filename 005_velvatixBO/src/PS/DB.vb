@@ -132,9 +132,11 @@ Public Class DB
             ' saved as blank.
             If String.IsNullOrEmpty(_decimalPlaces.Trim) Then
                 Return "2"
-            Else
+            ElseIf IsNumeric(_decimalPlaces) Then
                 ' CInt accepts surrounding spaces, so " 3" reads back as "3".
                 Return CInt(_decimalPlaces)
+            Else
+                Return _decimalPlaces
             End If
         End Get
         Set(ByVal value As String)
@@ -279,7 +281,7 @@ Public Class DB
         ' format counts as valid.
         ValidationRules.AddRule( _
                     AddressOf CommonRules.RegExMatch, _
-                    New CommonRules.RegExRuleArgs("DateFormat", "[A,B,C]{1}|^\s*$"))
+                    New CommonRules.RegExRuleArgs("DateFormat", "^[ABC]$|^\s*$"))
 
         ValidationRules.AddRule( _
                     AddressOf CommonRules.RegExMatch, _
@@ -360,6 +362,7 @@ Public Class DB
         ' case.
         ReferenceCheck(dbId)
         DataPortal.Delete(New Criteria(dbId))
+        DBInfoList.InvalidateCache()
     End Sub
 
     Public Overrides Function Save() As DB
