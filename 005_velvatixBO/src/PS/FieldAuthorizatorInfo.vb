@@ -86,6 +86,7 @@ Public Class FieldAuthorizatorInfo
 
         _DTB = Context.CurrentBECode
         _og = Role
+        Csla.ApplicationContext.ClientContext("__canReadDic_") = Nothing
 
         vDic = New Dictionary(Of String, String)
         Dim Repository As New RFMSCRepository
