@@ -88,6 +88,7 @@ Public Class FieldAuthorizators
     Public Overloads Sub LoadData(ByVal pOperatorGroup As String, Optional ByVal NeedBuild As Boolean = True)
         _OG = pOperatorGroup
         If NeedBuild Then
+            Me.Clear()
             Me.Build()
         End If
         ' Clears the cache explicitly, because the OG setter below only invalidates when the role
