@@ -78,9 +78,8 @@ Namespace PS
             QDAuthorizatorInfo.OG = pOperatorGroup
             ' now go thru the authorizators to map classes to their relevant user defined ones
             For Each auth In abo
-                ' Sources with no stored mapping keep whatever class name they already had; they
-                ' are not cleared.
-                If QDAuthorizatorInfo.GetMapping().ContainsKey(auth.QDSource) Then auth.ClassName = QDAuthorizatorInfo.GetMapping()(auth.QDSource)
+                ' Sources with no stored mapping have their class name cleared.
+                If QDAuthorizatorInfo.GetMapping().ContainsKey(auth.QDSource) Then auth.ClassName = QDAuthorizatorInfo.GetMapping()(auth.QDSource) Else auth.ClassName = String.Empty
             Next
         End Sub
 
