@@ -380,27 +380,27 @@ Public Class TranslationInfo
                     _temp.Add(dfTran.Key, dfTran.Value)
                 Else
                     If _en.ContainsKey(dfTran.Key) Then
-                        dfTran.Value._translation1 = _en(dfTran.Key)._translation1
+                        _temp(dfTran.Key)._translation1 = _en(dfTran.Key)._translation1
                     ElseIf _en.ContainsKey(dfTran.Key.ToUpper()) Then
-                        dfTran.Value._translation1 = _en(dfTran.Key.ToUpper)._translation1
+                        _temp(dfTran.Key)._translation1 = _en(dfTran.Key.ToUpper)._translation1
                     End If
 
                     If _vi.ContainsKey(dfTran.Key) Then
-                        dfTran.Value._translation2 = _vi(dfTran.Key)._translation2
+                        _temp(dfTran.Key)._translation2 = _vi(dfTran.Key)._translation2
                     ElseIf _vi.ContainsKey(dfTran.Key.ToUpper()) Then
-                        dfTran.Value._translation2 = _vi(dfTran.Key.ToUpper)._translation2
+                        _temp(dfTran.Key)._translation2 = _vi(dfTran.Key.ToUpper)._translation2
                     End If
 
                     If _rus.ContainsKey(dfTran.Key) Then
-                        dfTran.Value._translation3 = _rus(dfTran.Key)._translation3
+                        _temp(dfTran.Key)._translation3 = _rus(dfTran.Key)._translation3
                     ElseIf _rus.ContainsKey(dfTran.Key.ToUpper()) Then
-                        dfTran.Value._translation3 = _rus(dfTran.Key.ToUpper)._translation3
+                        _temp(dfTran.Key)._translation3 = _rus(dfTran.Key.ToUpper)._translation3
                     End If
 
                     If _fr.ContainsKey(dfTran.Key) Then
-                        dfTran.Value._translation4 = _fr(dfTran.Key)._translation4
+                        _temp(dfTran.Key)._translation4 = _fr(dfTran.Key)._translation4
                     ElseIf _fr.ContainsKey(dfTran.Key.ToUpper()) Then
-                        dfTran.Value._translation4 = _fr(dfTran.Key.ToUpper)._translation4
+                        _temp(dfTran.Key)._translation4 = _fr(dfTran.Key.ToUpper)._translation4
                     End If
 
                 End If
