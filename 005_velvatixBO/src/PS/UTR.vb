@@ -65,7 +65,7 @@ Public Class UTR
                     End If
                 Else
                     Dim newEntry As UTR = NewUTR(user)
-                    newEntry._loginTime = Now.ToString("yyyy-MM-dd hh:mm:ss")
+                    newEntry._loginTime = Now
                     newEntry._workStation = My.Computer.Name
                     newEntry.Save()
                 End If
@@ -276,7 +276,7 @@ Public Class UTR
         Using ctx = ContextManager(Of REF_DATADataContext).GetDataContext
             Dim subData As String = String.Empty
 
-            ClassSchema(Of UTR).SetSubData("_loginTime", _loginTime.ToString("yyyy-MM-dd hh:mm:ss"), subData)
+            ClassSchema(Of UTR).SetSubData("_loginTime", _loginTime.ToString("yyyy-MM-dd HH:mm:ss"), subData)
             ClassSchema(Of UTR).SetSubData("_loginAttempt", _loginAttempt, subData)
             ClassSchema(Of UTR).SetSubData("_workStation", _workStation, subData)
             ClassSchema(Of UTR).SetSubData("_currentActivity", _currentActivity, subData)
