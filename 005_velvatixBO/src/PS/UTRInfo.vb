@@ -37,12 +37,12 @@ Public Class UTRInfo
     End Property
 
     ''' <summary>
-    ''' An unparsed time shows as "0001-01-01 12:00:00", because MinValue is hour 0 and hh prints it
-    ''' as 12.
+    ''' An unparsed time shows as "0001-01-01 00:00:00", because MinValue is hour 0 and HH prints it
+    ''' as 00.
     ''' </summary>
     Public ReadOnly Property LoginTime() As String
         Get
-            Return _loginTime.ToString("yyyy-MM-dd hh:mm:ss")
+            Return _loginTime.ToString("yyyy-MM-dd HH:mm:ss")
         End Get
     End Property
 
