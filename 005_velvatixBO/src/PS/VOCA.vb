@@ -50,11 +50,11 @@ Public Class VOCA
     Public Function GetTranslation(Optional ByVal lang As String = "")
         ' An empty lang falls back to the two-letter code of the application culture.
         If String.IsNullOrEmpty(lang) Then lang = My.Application.Culture.TwoLetterISOLanguageName
-        ' FR maps to Translation4, RU to Translation3, VN/VI to Translation2, and EN/US/IV to
+        ' FR/CA map to Translation4, RU to Translation3, VN/VI to Translation2, and EN/US/IV to
         ' Translation1. Any other code returns an empty string, so GetVocabulary leaves that entry
         ' out.
         Select Case lang.ToUpper
-            Case "FR" : Return Me.French
+            Case "FR", "CA" : Return Me.French
             Case "RU" : Return Me.Russian
             Case "VN", "VI" : Return Me.Vietnamese
             Case "EN", "US", "IV" : Return Me.English
@@ -623,7 +623,7 @@ Public Class VOCAs
             tr.Translation3 = Russian
             tr.Translation4 = French
             tr.Translation5 = translation5
-            tr.Save()
+            tr = tr.Save()
             AddNewLine(tr)
         End If
     End Sub
@@ -811,16 +811,16 @@ Public Class VOCAs
     ''' <remarks></remarks>
     Private Sub VOCAs_ListChanged(sender As Object, e As System.ComponentModel.ListChangedEventArgs) Handles Me.ListChanged
         ' Any edit of an item in the list saves it at once. The user vocabulary then receives
-        ' Translation1 for that key, whatever the current culture.
+        ' the translation for the current culture for that key.
         If e.ListChangedType = ComponentModel.ListChangedType.ItemChanged Then
             Dim voc = Item(e.NewIndex)
             If voc.IsSavable Then
                 voc.ApplyEdit()
                 voc.Save()
                 If SatResourceProxy.UserVocabulary.ContainsKey(voc.VocaItem) Then
-                    SatResourceProxy.UserVocabulary.Item(voc.VocaItem) = voc.Translation1
+                    SatResourceProxy.UserVocabulary.Item(voc.VocaItem) = CStr(voc.GetTranslation())
                 Else
-                    SatResourceProxy.UserVocabulary.Add(voc.VocaItem, voc.Translation1)
+                    SatResourceProxy.UserVocabulary.Add(voc.VocaItem, CStr(voc.GetTranslation()))
                 End If
             End If
         End If
