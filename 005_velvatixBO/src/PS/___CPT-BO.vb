@@ -17,6 +17,7 @@ Namespace PS
 
         Private Sub New()
             _DTB = velvatixContext.CurrentBECode()
+            InvalidateCache()
         End Sub
 
         Public Shared Function EmptyAuditList() As AuditList
@@ -337,7 +338,7 @@ Public Class LOCK
 
         If pObj Is Nothing Then Exit Function
 
-        Dim hash As Integer = pObj.GetHashCode
+        Dim hash As Integer = pObj.ToString.GetHashCode
         Dim ClassName = pObj.GetType.ToString
 
         Dim DeleteLockData As XElement = _
