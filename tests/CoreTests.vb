@@ -46,4 +46,16 @@ Public Class CoreTests
         Dim rows = q.Extract().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ACCNT_CODE")).Trim & "=" & CStr(r("ACCNT_NAME"))).OrderBy(Function(x) x)
         Assert.Equal({"QX100=Kept", "QX101=Kept too"}, rows)
     End Sub
+
+    <Fact>
+    Public Sub UploadedWordTemplateIsStampedWithTheFileDateAndTime()
+        TestSession.LogIn()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "T" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".rtf")
+        IO.File.WriteAllText(file, "{\rtf1 stamp}")
+        IO.File.SetLastWriteTime(file, New Date(2020, 1, 2, 10, 20, 30))
+        Dim repo As New RtfRepository()
+        repo.UploadFile(file)
+        IO.File.Delete(file)
+        Assert.Equal("20200102102030", repo.GetTimeStamp(IO.Path.GetFileName(file)).Trim)
+    End Sub
 End Class

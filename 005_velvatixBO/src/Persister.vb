@@ -277,6 +277,7 @@ Public Class RtfRepository
             ' previous one.
             BackupTemplate(key)
             SaveToRepositoryWithLookup(key, xml, False, Nz(_fileTime, String.Format("{0:HHmmss}", Now)))
+            WriteUpdatedDate(key)
             ALOG.Log(GetType(TMPLInfo).ToString(), "Uploaded", String.Format( _
                   "User {0} has uploaded word template '{1}'", Context.velvatixContext.CurrentUserCode(), FileName), "Upload")
         Else
