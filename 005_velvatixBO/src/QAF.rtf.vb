@@ -9,6 +9,8 @@ Public Class QAF_rtf
                 ' First period of the quarter, with three periods per quarter. Period 5 gives (4 \
                 ' 3) * 3 + 1 = 4, written as the four-digit year then 004.
                 Return String.Format("{0:0000}{1:000}", c.Year, ((c.Period - 1) \ 3) * 3 + 1)
+            ElseIf parameters.Length > 1 Then
+                Throw New ArgumentException("QAF tag accept one OR no parameter")
             Else
                 Dim c As smartPeriod = smartPeriod.CurrentPeriod
                 Return String.Format("{0:0000}{1:000}", c.Year, ((c.Period - 1) \ 3) * 3 + 1)
