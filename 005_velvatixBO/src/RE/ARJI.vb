@@ -48,12 +48,11 @@ Public Class ARJI
         MyBase.Items.Add(line)
     End Sub
     Public Sub AddLines(lines As IEnumerable(Of ARJILine), Optional ByVal ignoreZerolines As Boolean = True)
-        Dim idx As Integer = MyBase.Items.Count
         Dim lastIdx As Integer = lines.Count - 1
         For li = 0 To lastIdx
             Dim line As ARJILine = lines.ElementAtOrDefault(li)
             If ignoreZerolines AndAlso line.IsZero Then Continue For
-            line._jrnalLine = idx + li + 1
+            line._jrnalLine = MyBase.Items.Count + 1
             line.JrnalSrce = _JrnalSource
             MyBase.Items.Add(line)
         Next
