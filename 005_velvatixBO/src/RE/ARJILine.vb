@@ -969,9 +969,9 @@ Partial Public Class ARJILine
             _docNumber3.Int = Nz(xele.@_docNumber3, 0).ToInteger
             _docNumber4.Int = Nz(xele.@_docNumber4, 0).ToInteger
         Catch ex As Exception
-            ' Any failure is logged and swallowed. Fields read before the failure keep their
-            ' values, and the rules below still run on whatever was loaded.
+            ' Any failure is logged and rethrown, so a partly loaded line is never returned.
             TextLogger.Log(ex)
+            Throw
         End Try
         ValidationRules.CheckRules()
     End Sub
@@ -1047,10 +1047,11 @@ Partial Public Class ARJILine
             _docNumPref4 = DNz(dr("DocNumPref4"), String.Empty).Trim
 
         Catch ex As Exception
-            ' Load failures are logged but not rethrown, so the caller receives a partly filled
+            ' Load failures are logged and rethrown, so the caller never receives a partly filled
             ' line.
             TextLogger.Log("Fetch JI Line from datarow failed.Do you remember to decorate LILineInfo.BuildQD?")
             TextLogger.Log(ex.Message)
+            Throw
         End Try
 
         ' With SuppressValidation, no rules are checked after loading; CheckRules can run them
