@@ -140,8 +140,11 @@ Public Class ARJInfoTable
     ''' </summary>
     Public Shared Function GetJInfoTable() As DataTable
         If _list Is Nothing OrElse _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode Then
-            _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
-            FillJInfoTable(_list)
+            Dim code As String = velvatix.Helper.Context.velvatixContext.CurrentBECode
+            Dim tbl As DataTable = Nothing
+            FillJInfoTable(tbl)
+            _DTB = code
+            _list = tbl
         End If
         Return _list
     End Function
