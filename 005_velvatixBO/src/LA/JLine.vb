@@ -924,7 +924,7 @@ Public Class JLine
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "AccntCode", 0)
         ValidationRules.AddRule(AddressOf CAInfoList.ContainsLiveCode, "AccntCode", 1)
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "D_C", 0)
-        ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("D_C", "^[D,C]$"), 1)
+        ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("D_C", "^[DC]$"), 1)
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "Period", 0)
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "TransDate", 0)
         ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("AssetInd", "^[I,D,V]$|^[\s]*$"), 0)

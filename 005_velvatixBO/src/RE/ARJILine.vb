@@ -817,9 +817,9 @@ Partial Public Class ARJILine
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "D_C", 0)
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "TransDate", 0)
         ValidationRules.AddRule(AddressOf CommonRules.StringRequired, "Period", 0)
-        ' The character class also admits a single comma. Only one character passes, so the D_C
-        ' setter has to leave the value trimmed and in upper case.
-        ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("D_C", "^[D,C]$"), 0)
+        ' Only one character passes, so the D_C setter has to leave the value trimmed and in upper
+        ' case.
+        ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, New CommonRules.RegExRuleArgs("D_C", "^[DC]$"), 0)
         ValidationRules.AddRule(AddressOf LDInfo.ContainsValidPeriod, "Period", 1)
         ValidationRules.AddRule(AddressOf LDInfo.ContainsValidDate, "TransDate", 1)
         ValidationRules.AddRule(AddressOf CNInfoList.ContainsCode, "ConvCode", 1)

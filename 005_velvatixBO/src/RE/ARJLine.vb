@@ -821,10 +821,10 @@ SELECT COUNT(TREFERENCE) FROM velvatix_ARLDG<%= Context.velvatixContext.CurrentB
             cm.Parameters.AddWithValue("@EXT_DATE2", _extDate2.DBValue)
             cm.Parameters.AddWithValue("@EXT_DATE3", _extDate3.DBValue)
             cm.Parameters.AddWithValue("@EXT_DATE4", _extDate4.DBValue)
-            ' Both timestamps take the time of this call. Neither _lastChangeDatetime nor
-            ' _originatedDatetime is passed.
+            ' The last-change time takes the time of this call. The originated time keeps the
+            ' fetched value, or takes the time of this call when the line has none.
             cm.Parameters.AddWithValue("@LAST_CHANGE_DATETIME", Now)
-            cm.Parameters.AddWithValue("@ORIGINATED_DATETIME", Now)
+            cm.Parameters.AddWithValue("@ORIGINATED_DATETIME", If(_originatedDatetime.Date = Date.MinValue, Now, _originatedDatetime.Date))
         End Sub
 
 
@@ -1714,7 +1714,7 @@ SELECT COUNT(TREFERENCE) FROM velvatix_ARLDG<%= Context.velvatixContext.CurrentB
             ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "D_C", 0)
             ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "TransDate", 0)
             ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "Period", 0)
-            ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.RegExMatch, New Csla.Validation.CommonRules.RegExRuleArgs("D_C", "^[D,C]$"), 0)
+            ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.RegExMatch, New Csla.Validation.CommonRules.RegExRuleArgs("D_C", "^[DC]$"), 0)
             ValidationRules.AddRule(AddressOf Csla.Validation.CommonRules.StringRequired, "Treference", 0)
             ValidationRules.AddRule(Of ARJLine, AnalRuleArg)(AddressOf RValidator, New AnalRuleArg("AnalR0", "R0"))
             ValidationRules.AddRule(Of ARJLine, AnalRuleArg)(AddressOf RValidator, New AnalRuleArg("AnalR1", "R1"))
