@@ -1509,7 +1509,7 @@ Partial Public Class ARLQ
         Dim line As Integer = MC(1).Value.Trim
         ' Lines are compared only within the same journal.
         If _jrnalNo.CompareTo(ref) <> 0 Then
-            Return CInt(Not (_jrnalNo.CompareTo(ref) = 0))
+            Return _jrnalNo.CompareTo(ref)
         End If
         Return _jrnalLine.CompareTo(line)
     End Function
@@ -1753,9 +1753,8 @@ Partial Public Class ARLQ
                 .Add(", " & vbLf & "                                     ALLOC_DATE = ")
                 .Add(Today.ToSunDate)
                 .Add(", ALLOC_PERIOD = ")
-                ' ALLOC_PERIOD comes from this line's own period, while ALLOC_REF comes from the
-                ' list.
-                .Add(_allocPeriod.DBValue)
+                ' ALLOC_PERIOD comes from the list's period, as ALLOC_REF comes from the list.
+                .Add(parent._allocPeriod.DBValue)
                 .Add("," & vbLf & "                                     AMOUNT=")
                 ' Amount and ConvRate are written too, so revaluation results are saved along with
                 ' the allocation.
