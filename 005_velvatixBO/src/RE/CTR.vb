@@ -954,7 +954,7 @@ Partial Public Class CTR
         ' SignedBy is at most 10 characters and Dag at most 5, because PadRight never shortens a
         ' value. The trailing spaces are trimmed away here, and the fetch pads them back.
         Dim signedByDag As String = _signedBy.PadRight(10) & _dag.PadRight(5)
-        cm.Parameters.AddWithValue("@SIGNED_BY", signedByDag.Trim)
+        cm.Parameters.AddWithValue("@SIGNED_BY", signedByDag.TrimEnd)
 
         cm.Parameters.AddWithValue("@CONTR_DATE", _contrDate.DBValue)
         cm.Parameters.AddWithValue("@START_DATE", _startDate.DBValue)
