@@ -590,6 +590,7 @@ Namespace RE
         old_ctr.Save()
       Catch ex As Exception
         TextLogger.Log(ex)
+        Throw
       End Try
       Return result
     End Function
