@@ -91,7 +91,7 @@ Public Class CTRInfoList
 
     Public Shared Function GetCTRInfoList() As CTRInfoList
         ' check the cache timing
-        If (_list Is Nothing) OrElse _DTB <> velvatixContext.CurrentBECode Then
+        If (_list Is Nothing) OrElse _DTB <> velvatixContext.CurrentBECode OrElse _list._SITE <> velvatixContext.MySite Then
             _DTB = velvatixContext.CurrentBECode
             _list = Csla.DataPortal.Fetch(Of CTRInfoList)(New FilterCriteria())
             ' The list is read-only after the fetch, so the posted-transaction flag is set on the
@@ -241,6 +241,8 @@ Public Class CTRInfoList
                 Errors &= String.Format(SatResourceProxy.ResStr("Can not process contract#{0}: {2}{1}"), info.ContractId, Environment.NewLine, ex.Message)
             End Try
         Next
+
+        If Not String.IsNullOrEmpty(Errors) Then Velvatix.Helper.TextLogger.Log("{0}", Errors)
 
         ' With no input, or when every contract fails, the lines of a new ARJ are returned
         ' instead.
