@@ -199,9 +199,11 @@ Public Class EPD
         Dim mc As MatchCollection = System.Text.RegularExpressions.Regex.Matches(ID, "(?<=[\:])[^\:]*|^[^\:]*")
         Dim id1 = mc(0).Value.Trim
         Dim id2 = mc(1).Value.Trim
-        ' Only the key is replaced. MarkNew makes the next save take the insert path, and the
-        ' rules are rechecked against the new key.
+        ' Only the key, and the header code and sub derived from it, are replaced. MarkNew makes
+        ' the next save take the insert path, and the rules are rechecked against the new key.
         obj._ephId = id1
+        obj._ephCode = ClassSchema(Of EPH).GetSubData("_ephCode", id1)
+        obj._ephSub = ClassSchema(Of EPH).GetSubData("_ephSub", id1)
         obj._lineNo = id2
         obj.MarkNew()
         obj.ValidationRules.CheckRules()
