@@ -864,11 +864,12 @@ Private Const bgf As String = "PEV" 'Tableid du velvatix_RFMSC
 
     ''' <summary>
     ''' Fetch filters on this instance's _DTB, the table id and the exact key, and keeps only the
-    ''' first matching row. If no row matches, nothing is thrown: EventType stays empty rather than
-    ''' taking the criteria key, and every other field stays empty.
+    ''' first matching row. If no row matches, a KeyNotFoundException is thrown and no object is
+    ''' returned.
     ''' </summary>
     Private Sub DataPortal_Fetch(ByVal criteria As Criteria)
         Using ctx As ContextManager(Of REF_DATADataContext) = ContextManager(Of REF_DATADataContext).GetDataContext
+            Dim found As Boolean = False
             For Each _EVT As velvatix_RFMSC In (From contact In ctx.DataContext.velvatix_RFMSCs _
                 Where contact.VELVATIX_DB = _DTB _
                 AndAlso contact.VELVATIX_TB = bgf _
@@ -876,9 +877,9 @@ Private Const bgf As String = "PEV" 'Tableid du velvatix_RFMSC
                 ' The key is trimmed on read, which is why NewBO and GetBO trim their input before
                 ' building criteria.
                 _eventType = _EVT.KEY_FIELDS.Trim
+                found = True
 
-                ' A parse failure is logged and swallowed, so the caller still gets an object.
-                ' Fields assigned before the failing line keep their values; the rest stay empty.
+                ' A parse failure is logged and rethrown, so the caller gets no object.
                 Try
                     ' Trailing whitespace in the stored text is removed before parsing.
                     Dim xmlStr As String = _EVT.PSM_DATA.TrimEnd
@@ -924,11 +925,15 @@ Private Const bgf As String = "PEV" 'Tableid du velvatix_RFMSC
                     _evAnalysis9 = Nz(element.@_evAnalysis9, String.Empty).Trim
                 Catch ex As Exception
                     TextLogger.Log(ex)
+                    Throw
                 End Try
                 ' Only the first matching row is used. Any further rows with the same key are
                 ' ignored.
                 Exit For
             Next
+            If Not found Then
+                Throw New System.Collections.Generic.KeyNotFoundException("EVT " & criteria._eventType)
+            End If
         End Using
     End Sub
 
