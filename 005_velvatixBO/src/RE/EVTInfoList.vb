@@ -605,17 +605,25 @@ Public Class EVTInfoList
 #End Region
 
     Private Shared _evtDic As Dictionary(Of String, EVTInfo)
+    Private Shared _evtDicList As EVTInfoList
 
     Private Shared Function GetEVTDic() As Dictionary(Of String, EVTInfo)
-        ' The entity check here relies on _DTB, which GetEVTInfoList updates when it refetches.
-        If _evtDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
-            _evtDic = New Dictionary(Of String, EVTInfo)
-            For Each tRow As EVTInfo In GetEVTInfoList()
-                ' Add throws if two rows share the same trimmed code.
-                _evtDic.Add(tRow.Code, tRow)
-            Next
-        End If
-        Return _evtDic
+        ' The dictionary is rebuilt whenever GetEVTInfoList returns a different list than the one
+        ' it was built from.
+        Dim lst As EVTInfoList = GetEVTInfoList()
+        SyncLock _lockObj
+            Dim dic As Dictionary(Of String, EVTInfo) = _evtDic
+            If dic Is Nothing OrElse _evtDicList IsNot lst Then
+                dic = New Dictionary(Of String, EVTInfo)
+                For Each tRow As EVTInfo In lst
+                    ' Add throws if two rows share the same trimmed code.
+                    dic.Add(tRow.Code, tRow)
+                Next
+                _evtDicList = lst
+                _evtDic = dic
+            End If
+            Return dic
+        End SyncLock
     End Function
     'END TASK-5247 07/28/2016
 End Class
