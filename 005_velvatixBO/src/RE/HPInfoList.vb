@@ -15,6 +15,7 @@ Public Class HPInfoList
     ''' current business entity.
     ''' </summary>
     Private Sub New()
+        If Not _DTB = velvatixContext.CurrentBECode() Then _list = Nothing
         _DTB = velvatixContext.CurrentBECode()
     End Sub
 
