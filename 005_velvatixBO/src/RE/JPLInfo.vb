@@ -349,8 +349,8 @@ Partial Public Class JPLInfo
             line.DueDate = line._transDate.Date.AddDays(PaymentTerms).ToSunDate
         ElseIf Text.RegularExpressions.Regex.IsMatch(DueDate, "^[\+,\-][0-9]+$") Then
             line.DueDate = DueDate
-        ElseIf Text.RegularExpressions.Regex.IsMatch(TransDate, "T") Then
-            line.TransDate = Today.ToSunDate
+        ElseIf Text.RegularExpressions.Regex.IsMatch(DueDate, "T") Then
+            line.DueDate = Today.ToSunDate
         Else
         End If
         Return
@@ -526,9 +526,9 @@ Partial Public Class JPLInfo
             Return
         ElseIf OtherAmt.Contains("..") Then
             line.OtherAmt = "."
-        ElseIf Amount.MatchesRegExp("^[J,j,T,t,P,p]$", True) Then
+        ElseIf OtherAmt.MatchesRegExp("^[J,j,T,t,P,p]$", True) Then
             line.OtherAmt = OtherAmt
-        ElseIf Amount.MatchesRegExp("[U,u]", True) Then
+        ElseIf OtherAmt.MatchesRegExp("[U,u]", True) Then
             line.OtherAmt = "U"
         Else
             If Regex.IsMatch(OtherAmt, regexDecimalNumber) Then
@@ -792,6 +792,7 @@ Partial Public Class JPLInfo
             ' Formula presets from here on are evaluated with this line's environment functions.
             ' The period preset runs before this and uses no formula.
             _ev.AddEnvironmentFunctions(line)
+            Try
             ApplyTransDatePreset(line) '15. Transaktionsdatumpreset wird normalerweise durch Belegdatum besetzt
             ApplyDescriptnPreset(line) '1. Textpreset vor Kontopreset
             ApplyAccountPreset(line) '2. Konto
@@ -807,9 +808,11 @@ Partial Public Class JPLInfo
             If AccntType1 = "*" Then
                 line._IsBaseLine = True
             End If
-            ' This is skipped when an earlier step throws, and the line's environment functions
-            ' then stay registered with the evaluator.
+            ' This also runs when an earlier step throws, so the line's environment functions
+            ' do not stay registered with the evaluator.
+            Finally
             _ev.RemoveEnvironmentFunctions(line)
+            End Try
         Catch ex As Exception
             TextLogger.Log(ex)
         End Try
