@@ -512,14 +512,15 @@ Namespace RE
 
     ''' <summary>
     ''' Acts only when the event is not locked, so an existing lock and its owner are never
-    ''' overwritten. The fields are set in memory before the UPDATE runs.
+    ''' overwritten. The fields are set in memory before the UPDATE runs, and cleared again when
+    ''' the stored row is already locked.
     ''' </summary>
     Sub LockEvent()
       If Not isLocked() Then
         _locked = "Y"
         _lockedBy = velvatix.Helper.Context.velvatixContext.CurrentUserCode
-        Dim lcsql As String = <script>UPDATE velvatix_REM_EVENT SET LOCKED='<%= _locked %>', LOCKED_BY='<%= _lockedBy %>' WHERE LINE_NO = <%= _lineNo %></script>.Value.Trim
-        SQLCommander.RunInsertUpdate(lcsql, "", 0)
+        Dim lcsql As String = <script>UPDATE velvatix_REM_EVENT SET LOCKED='<%= _locked %>', LOCKED_BY='<%= _lockedBy %>' WHERE LINE_NO = <%= _lineNo %> AND NOT ISNULL(LOCKED,'') = 'Y'</script>.Value.Trim
+        If SQLCommander.RunInsertUpdate(lcsql, "", 0) = 0 Then _locked = String.Empty : _lockedBy = String.Empty
       End If
     End Sub
 
@@ -602,9 +603,8 @@ Namespace RE
       Dim dt As New DataTable(GetType(PEV).ToString)
       Dim adapter As New Csla.Data.ObjectAdapter
       For Each itm In GetPEVInfoList()
-        ' Code is text, so this range test compares strings: with the range "1" to "2", line "10"
-        ' falls inside while line "3" does not.
-        If itm.Code >= Code_From AndAlso itm.Code <= Code_To _
+        ' The range bounds are read as line numbers, so this range test compares integers.
+        If itm.LineNo >= Code_From.Trim.ToInteger AndAlso itm.LineNo <= Code_To.Trim.ToInteger _
           Then adapter.Fill(dt, PEV.GetBO(itm.ToString))
       Next
 
@@ -681,6 +681,7 @@ Namespace RE
 #Region "Factriy Methods"
 
     Private Sub New()
+      If Not _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode Then InvalidateCache()
       _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
     End Sub
 
@@ -714,7 +715,7 @@ Namespace RE
     Public Shared Function GetPEVInfoListByPropertyId(pPropertyId As String) As PEVInfoList
       If Not _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode Then InvalidateCache()
       ' Apostrophes in the property id are doubled for the SQL literal.
-      Dim sqlstatement As String = <Script>SELECT * FROM velvatix_REM_EVENT WHERE DTB='<%= _DTB %>' AND PROPERTY_ID='<%= Replace(pPropertyId, "'", "''") %>'</Script>.Value.Trim
+      Dim sqlstatement As String = <Script>SELECT * FROM velvatix_REM_EVENT WHERE DTB='<%= velvatix.Helper.Context.velvatixContext.CurrentBECode %>' AND PROPERTY_ID='<%= Replace(pPropertyId, "'", "''") %>'</Script>.Value.Trim
       Dim lcFilteCrit As FilterCriteria = New FilterCriteria
       lcFilteCrit._SqlText = sqlstatement
       Return DataPortal.Fetch(Of PEVInfoList)(lcFilteCrit)
@@ -793,8 +794,9 @@ Namespace RE
       Dim strValue As String = CallByName(Target, e.PropertyName, CallType.Get)
       If String.IsNullOrEmpty(strValue) Then Return True ' if nothing - don't check rule
       Dim lpInfo As PEVInfo = Nothing
-      ' Non-numeric text makes CInt throw instead of producing a broken-rule description.
-      If ContainsCode(CInt(strValue), lpInfo) Then
+      ' Non-numeric text fails the parse and produces a broken-rule description.
+      Dim lineNo As Integer
+      If Integer.TryParse(strValue, lineNo) AndAlso ContainsCode(lineNo, lpInfo) Then
         Return True
       Else
         e.Description = String.Format(SatResourceProxy.ResStr("NOSUCHITEM"), _
