@@ -1389,6 +1389,7 @@ Partial Public Class PEV
             ' The row is changed only while this object holds the edit lock from LOCK, and the
             ' lock is released after the UPDATE.
             If LOCK.LockObject(Me, _lockedBy) Then
+                Try
                 Dim mySql As String = <Script>UPDATE velvatix_REM_EVENT SET LOCKED='Y', LOCKED_BY=@LOCKED_BY,NOTES=@NOTES WHERE DTB=@DTB AND LINE_NO=@LINE_NO</Script>.Value.Trim
                 Using ctx As ConnectionManager = ConnectionManager.GetManager
                     Using cm As SqlCommand = ctx.Connection.CreateSQLCommand
@@ -1404,7 +1405,9 @@ Partial Public Class PEV
                         cm.ExecuteNonQuery()
                     End Using
                 End Using
-                LOCK.UnLock(Me)
+                Finally
+                    LOCK.UnLock(Me)
+                End Try
             Else
                 ' Reached when LOCK.LockObject refuses the lock; _lockedBy here is the local
                 ' variable set by that call.
