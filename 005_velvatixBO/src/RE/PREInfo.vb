@@ -304,10 +304,11 @@ Public Class PREInfoList
     Public Shared Function GetPREInfoListByPRO(ByVal pPropertyId As String) As PREInfoList
         ' Built outside the data portal, so it is unlocked while filling and then locked again.
         ' Matching is exact and case-sensitive after trimming.
+        Dim sourceList As PREInfoList = GetPREInfoList()
         Dim rVal As New PREInfoList
         rVal.RaiseListChangedEvents = False
         rVal.IsReadOnly = False
-        For Each iInfo As PREInfo In GetPREInfoList()
+        For Each iInfo As PREInfo In sourceList
             If iInfo.PropertyId.Trim().Equals(pPropertyId.Trim()) Then
                 rVal.Add(iInfo)
             End If
