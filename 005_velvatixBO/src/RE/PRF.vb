@@ -227,8 +227,8 @@ Namespace RE
         ''' </summary>
         Friend Sub DeleteSelf(ByVal cn As SqlConnection)
             If IsNew Then Exit Sub
-            ' The DTB key is read from the context at delete time, not from _DTB.
-            Dim DBCode As String = velvatixContext.CurrentBECode
+            ' The DTB key is the one captured when the object was built, held in _DTB.
+            Dim DBCode As String = _DTB
             Dim cmd As String = <Script>
 DELETE FROM velvatix_REM_PROPERTY_FEATURES WHERE DTB=@DTB AND SITE = @SITE 
     AND AUTO_ID = @AUTO_ID</Script>.Value
