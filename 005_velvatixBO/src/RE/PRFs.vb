@@ -92,9 +92,11 @@ Namespace RE
                     item._autoId = String.Format("{0}.{1}.{2}", item.PropertyId, item.FeatureId, item.FeatureType).GetHashCode
                     item.Insert(cn)
                 Else
-                    ' Existing lines also re-derive AutoId, so editing FeatureId or FeatureType
-                    ' changes the key sent.
-                    item._autoId = String.Format("{0}.{1}.{2}", item.PropertyId, item.FeatureId, item.FeatureType).GetHashCode
+                    ' Existing lines keep the AutoId they were loaded with, so editing FeatureId or
+                    ' FeatureType does not change the key sent. It is only derived when missing.
+                    If item._autoId = 0 Then
+                        item._autoId = String.Format("{0}.{1}.{2}", item.PropertyId, item.FeatureId, item.FeatureType).GetHashCode
+                    End If
                     item.Update(cn)
                 End If
             Next
