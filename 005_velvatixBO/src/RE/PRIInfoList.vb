@@ -64,6 +64,7 @@ Public Class PRIInfoList
 #Region " Factory Methods, Constructor "
 
     Private Shared _list As PRIInfoList
+    Private Shared _listDTB As String = String.Empty
     Public Shared _
       Function GetPRIInfo(ByVal pPropertyId As String, ByVal pImageId As Integer) As PRIInfo
         Dim rPRIInfo As PRIInfo = PRIInfo.EmptyPRIInfo(pPropertyId, pImageId)
@@ -93,8 +94,9 @@ Public Class PRIInfoList
     Public Shared Function GetPRIInfoList() As PRIInfoList
         ' The cache is keyed only on the business entity code. A change of site alone keeps the
         ' cached list until InvalidateCache is called.
-        If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+        If _list Is Nothing OrElse _listDTB <> velvatixContext.CurrentBECode Then
             _DTB = velvatixContext.CurrentBECode
+            _listDTB = _DTB
 
             Dim Filter As New FilterCriteria
             _list = DataPortal.Fetch(Of PRIInfoList)(Filter)
