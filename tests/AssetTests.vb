@@ -89,4 +89,21 @@ Public Class AssetTests
                      plan.Rows.Cast(Of DataRow).Select(Function(r) String.Format("{0} {1:0.##} {2}", r("Treference"), r("SAmount"), r("DueDate"))))
         Assert.Equal({"T2C07", "T2C07"}, plan.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ContractId"))))
     End Sub
+
+    <Fact>
+    Public Sub PropertySavedTwiceKeepsItsStatusAndOneRowPerFeature()
+        TestSession.LogIn()
+        Dim pro = RE.PRO.NewPRO("T2PR01")
+        pro.Caption = "Flat 2"
+        pro.Status = "LISTED"
+        pro.Dag = "A1"
+        pro.Features.AddNew().FeatureId = "POOL"
+        pro = pro.Save()
+        Assert.Equal("LISTED", pro.Status)
+        pro.Features(0).FeatureId = "GYM"
+        pro.Save()
+        Dim back = RE.PRO.GetPRO("T2PR01")
+        Assert.Equal({"LISTED", "A1"}, {back.Status, back.Dag})
+        Assert.Equal({"GYM"}, back.Features.Select(Function(f) f.FeatureId))
+    End Sub
 End Class

@@ -385,7 +385,7 @@ Partial Public Class PRO
         ' Nothing ids sent as ''. For example, {"P1", "O'K"} gives 'O''K','P1'.
         Dim cForList As String = String _
             .Join(",", (From id As String In pPropertyIds Order By id Select (String.Format("'{0}'", If(id, String.Empty).Replace("'", "''")))).ToArray)
-        If pPropertyIds.Count = 0 Then cForList = String.Empty
+        If pPropertyIds.Count = 0 Then cForList = "NULL"
 
         Dim res = New List(Of DataTable)()
         Dim sql = String.Empty
@@ -2003,8 +2003,8 @@ SELECT * FROM velvatix_REM_PROPERTY_IMAGES WHERE DTB = '<%= Dtb %>' AND SITE='<%
         ' This is the reverse of the split in DataPortal_Fetch: Status padded to 10, then Dag
         ' padded to 5. For example, Status "LISTED" and Dag "A1" are sent as "LISTED    A1".
         ' Changing either width here means changing the Substring offsets in the fetch too.
-        _status = _status.PadRight(10) & _dag.PadRight(5)
-        cm.Parameters.AddWithValue("@STATUS", _status.Trim)
+        Dim sStatus = _status.PadRight(10) & _dag.PadRight(5)
+        cm.Parameters.AddWithValue("@STATUS", sStatus.Trim)
         cm.Parameters.AddWithValue("@AG_RECV_DATE", _agRecvDate.DBValue)
         cm.Parameters.AddWithValue("@AG_EXPR_DATE", _agExprDate.DBValue)
         cm.Parameters.AddWithValue("@SALE_METHOD", _saleMethod.Trim)
