@@ -446,8 +446,8 @@ SELECT * FROM velvatix_REM_PROPERTY_IMAGES WHERE DTB = '<%= Dtb %>' AND SITE='<%
     ''' <summary>
     ''' A stored LongLat takes priority over the address. Otherwise street, town, state and postcode
     ''' are appended with spaces turned into "+", each followed by ",+". For example, street "1 High
-    ''' St" and town "Leeds" give "...q=1+High+St,+Leeds,+". Spaces in the postcode are not
-    ''' replaced. With no address parts at all, only the base URL is returned.
+    ''' St" and town "Leeds" give "...q=1+High+St,+Leeds,+". With no address parts at all, only
+    ''' the base URL is returned.
     ''' </summary>
     Public Function MyGoogleMapUrl() As String
         Dim url As String = "http://maps.google.com/maps?q="
@@ -463,7 +463,7 @@ SELECT * FROM velvatix_REM_PROPERTY_IMAGES WHERE DTB = '<%= Dtb %>' AND SITE='<%
 
             If Not String.IsNullOrEmpty(_countryState) Then strBuilder.Append(_countryState.Replace(" ", "+") & ",+")
 
-            If Not String.IsNullOrEmpty(_zipPostcode) Then strBuilder.Append(_zipPostcode & ",+")
+            If Not String.IsNullOrEmpty(_zipPostcode) Then strBuilder.Append(_zipPostcode.Replace(" ", "+") & ",+")
 
             url = strBuilder.ToString()
         End If

@@ -585,7 +585,7 @@ Partial Public Class PROInfo
             If Not String.IsNullOrEmpty(_street) Then sb.Append(_street.Replace(" ", "+") & ",+")
             If Not String.IsNullOrEmpty(_townCity) Then sb.Append(_townCity.Replace(" ", "+") & ",+")
             If Not String.IsNullOrEmpty(_countryState) Then sb.Append(_countryState.Replace(" ", "+") & ",+")
-            If Not String.IsNullOrEmpty(_zipPostcode) Then sb.Append(_zipPostcode & ",+")
+            If Not String.IsNullOrEmpty(_zipPostcode) Then sb.Append(_zipPostcode.Replace(" ", "+") & ",+")
             url = sb.ToString
         End If
 
