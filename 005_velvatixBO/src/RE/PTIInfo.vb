@@ -394,8 +394,8 @@ Partial Public Class PTIInfo : Inherits ReadOnlyBase(Of PTIInfo) : Implements IC
         c = arr(0).Trim : l = arr(1).Trim
         ' The code decides first, then the line number. Both compare as strings, so line "10"
         ' sorts before "9".
-        If _code.CompareTo(c) <> 0 Then Return _code.CompareTo(c)
-        Return _lineNo.CompareTo(l)
+        If _code.Trim.CompareTo(c) <> 0 Then Return _code.Trim.CompareTo(c)
+        Return _lineNo.Trim.CompareTo(l)
     End Function
 
 
