@@ -75,7 +75,8 @@ Public Class PTIInfoList : Inherits ReadOnlyListBase(Of PTIInfoList, PTIInfo)
     Public Shared Function GetPTIInfo(ByVal pCode As String, ByVal pLineNo As String) As PTIInfo
         Dim pInfo As PTIInfo = PTIInfo.EmptyPTIInfo(pCode, pLineNo)
         Dim sKey As String = pInfo.ToString
-        ContainsID(sKey, pInfo)
+        Dim found As PTIInfo = Nothing
+        If ContainsID(sKey, found) Then pInfo = found
         Return pInfo
     End Function
 
