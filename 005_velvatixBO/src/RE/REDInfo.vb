@@ -178,7 +178,7 @@ Namespace RE
 
                 Catch ex As Exception
                     TextLogger.Log(ex)
-                    sNewProforNo = sPrefix
+                    Throw
                 End Try
             Else
                 sNewProforNo = sPrefix
@@ -243,6 +243,7 @@ Namespace RE
             If bNeedRefresh Then
                 ' Update _DTB
                 _DTB = velvatixContext.CurrentBECode
+                _info = Nothing
 
                 ' Call the Fetch()
                 _info = Csla.DataPortal.Fetch(Of REDInfo)(New Criteria())
