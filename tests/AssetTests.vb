@@ -50,6 +50,10 @@ Public Class AssetTests
         wo.Descriptn = "Inspect boiler"
         wo.Save()
         Assert.Throws(Of Security.SecurityException)(Function() EAM.WO.NewWO("T2WO02"))
+        Dim rtp = RE.RTP.NewRTP("T2RT1")
+        rtp.Descriptn = "Bedroom"
+        rtp = rtp.Save()
+        Assert.Throws(Of Security.SecurityException)(Function() rtp.CloneRTP("T2RT1"))
     End Sub
 
     <Fact>

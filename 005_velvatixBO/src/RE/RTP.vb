@@ -139,7 +139,7 @@ Public Class RTP
             Catch ex As Exception
                 ' The first failing element aborts the whole import; nothing parsed so far is
                 ' returned.
-                Throw New Exception("Import property " & vXElement.AttributeValue("Code") & " failed. " & ex.Message)
+                Throw New Exception("Import property " & vXElement.AttributeValue("RoomType") & " failed. " & ex.Message, ex)
             End Try
         Next
         Return vList
@@ -302,9 +302,13 @@ Public Class RTP
     Public Function CloneRTP(ByVal ID As String) As RTP
         Dim theClone As RTP = Me.Clone()
         Dim sID As String = ID.Trim()
+        ' As in NewRTP, an existing key throws a SecurityException with the NOACCESS message.
+        If KeyDuplicated(sID) Then
+            Throw New System.Security.SecurityException( _
+                  String.Format(ResStr("NOACCESS"), ResStr("RTP")))
+        End If
         theClone._roomType = sID
-        ' MarkNew makes the next save go through DataPortal_Insert; unlike NewRTP, the new key is
-        ' not checked for duplicates.
+        ' MarkNew makes the next save go through DataPortal_Insert.
         theClone.MarkNew()
         ' Rules are run again because the key changed.
         theClone.ValidationRules.CheckRules()
