@@ -18,6 +18,7 @@ Public Class SINVInfoList
     Private Shared _list As SINVInfoList
     Private Const _SUNTB As String = ""
     Private Shared _DTB As String = String.Empty
+    Private Shared _listDTB As String = String.Empty
     Private Shared _SITE As String = String.Empty
 
 #End Region
@@ -202,8 +203,9 @@ Public Class SINVInfoList
     Public Shared Function GetSINVInfoList() As SINVInfoList
 
         ' Only a change of company code forces a reload. Any other change needs InvalidateCache.
-        If _list Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
+        If _list Is Nothing OrElse _listDTB <> Context.velvatixContext.CurrentBECode Then
             _DTB = Context.velvatixContext.CurrentBECode
+            _listDTB = _DTB
             _list = DataPortal.Fetch(Of SINVInfoList)(New FilterCriteria())
         End If
 
