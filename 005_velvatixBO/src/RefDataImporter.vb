@@ -111,6 +111,7 @@ Partial Public Class RefDataImporter
         If Not (_list Is Nothing) Then
             TextLogger.Flush()
             Dim lstCommitted As List(Of Object) = New List(Of Object)()
+            Dim lstSaved As List(Of Object) = New List(Of Object)()
             ' Each row is saved on its own. A row that throws or breaks rules is logged and
             ' skipped, and the remaining rows still go ahead.
             For Each o As Object In _list
@@ -119,9 +120,10 @@ Partial Public Class RefDataImporter
                     If bo.IsSavable Then
                         ' Commits any open CSLA edit level so that Save is allowed on the object.
                         bo.ApplyEdit()
-                        o.Save()
-                        TextLogger.Debug("TransferIn {0}: {1}", _className, bo.ToString)
+                        Dim saved As Object = o.Save()
+                        TextLogger.Debug("TransferIn {0}: {1}", _className, saved.ToString)
                         lstCommitted.Add(bo)
+                        lstSaved.Add(saved)
                     Else
                         If Not bo.IsDirty Then
                             TextLogger.Debug("TransferIn {0} is not required, because object is not changed {1}", bo.ToString, Environment.NewLine)
@@ -136,9 +138,9 @@ Partial Public Class RefDataImporter
             ' Committed rows are removed after the loop, because changing _list inside its own For
             ' Each would throw. Afterwards _list holds only the rows that were not saved.
             If lstCommitted.Count > 0 Then
-                For Each o In lstCommitted
-                    If audit Then ALOG.Log(o, "TransferIn", String.Empty, _postingForm)
-                    _list.Remove(o)
+                For i As Integer = 0 To lstCommitted.Count - 1
+                    If audit Then ALOG.Log(lstSaved(i), "TransferIn", String.Empty, _postingForm)
+                    _list.Remove(lstCommitted(i))
                 Next
 
             End If
