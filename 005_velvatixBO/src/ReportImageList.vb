@@ -86,10 +86,10 @@ Public Class ReportImageList
 
                                 ' Lookup is the sub-path between the folder and the file name,
                                 ' e.g. folder C:\img and file C:\img\a\b\x.png give "a\b".
-                                row(1) = fname.Replace(SourceIMGFolder, String.Empty).Replace(fn, String.Empty).Trim("\"c)
+                                row(1) = fname.Substring(0, fname.Length - fn.Length).Replace(SourceIMGFolder, String.Empty).Trim("\"c)
                                 row(2) = fn
                                 row(3) = fname
-                                row(4) = fname.MatchesRegExp("(?<=\.)[^\.]+$", True)
+                                row(4) = Regex.Match(fname, "(?<=\.)[^\.]+$", RegexOptions.IgnoreCase).Value
                                 ' The whole file is held in memory for each row.
                                 row(5) = My.Computer.FileSystem.ReadAllBytes(fname)
 
