@@ -222,7 +222,7 @@ Partial Public Class RtfReporter
             If kvp.Key = "L1" Then
                 Dim holder As New DataTable("L1")
                 holder.Columns.Add("SELECTED", GetType(String))
-                Dim values() = kvp.Value.Split(";"c, "|"c)
+                Dim values() = Nz(kvp.Value, String.Empty).Split(";"c, "|"c)
                 For Each s In values
                     holder.Rows.Add(s)
                 Next
