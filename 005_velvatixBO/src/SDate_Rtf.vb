@@ -6,7 +6,7 @@ Public Class SDATE_rtf
 
     Protected Overrides Function Evaluate(ByVal parameters() As EkReportVariable) As Object
         Try
-            If parameters IsNot Nothing AndAlso parameters.Length <= 2 Then
+            If parameters IsNot Nothing AndAlso parameters.Length >= 1 AndAlso parameters.Length <= 2 Then
                 ' String.Format uses the current culture here, so month and day names in a custom
                 ' format follow it.
                 With New SmartDate(parameters(0).Value)
