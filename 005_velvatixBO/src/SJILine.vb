@@ -373,7 +373,7 @@ CREATE TABLE [#SJI_temp] (
     [EXT_DESC_2] [nvarchar] (100)  NULL ,
     [EXT_DESC_3] [nvarchar] (100)  NULL ,
     [EXT_DESC_4] [nvarchar] (100)  NULL 
-	CONSTRAINT [PK_SJI_temp] PRIMARY KEY  CLUSTERED 
+	PRIMARY KEY  CLUSTERED 
 	(
 		[JRNAL_LINE]
 	)  ON [PRIMARY] 
@@ -887,6 +887,7 @@ Public Class SJILine
         Me.OtherAmt *= -1
         Me.Amount *= -1
         Me.ReportAmt *= -1
+        Me.MemoAmt *= -1
         Me.Cv4Amt *= -1
         Me.Cv5Amt *= -1
         Me.Normalize_DC()
