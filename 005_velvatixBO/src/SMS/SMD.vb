@@ -140,6 +140,7 @@ Public Class SMD
             Return _suspend
         End Get
         Set(ByVal value As String)
+            CanWriteProperty("Suspend", True)
             If value Is Nothing Then value = String.Empty
             If Not _suspend.Equals(value) Then
                 _suspend = value
