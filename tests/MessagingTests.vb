@@ -51,6 +51,20 @@ Public Class MessagingTests
     End Sub
 
     <Fact>
+    Public Sub SmsApproveMarksOnlyThisSitesMessageAndTheObject()
+        TestSession.LogIn()
+        Dim profile = SMD.NewSMD("S2")
+        profile.MobileNo = "=0901234568"
+        profile.Save()
+        SMDInfoList.GetSMDInfo("S2").Run(Nothing, Selection("body", "approve me"))
+        Dim sms = SMSO.GetSMSO(Count("SELECT MAX(MSG_ID) FROM velvatix_SMSOUTDEM WHERE MSG_TYPE='S2'"))
+        TestDb.Run(String.Format("INSERT INTO velvatix_SMSOUTDEM (SITE, MSG_ID, MSG_TYPE, MSG_STATUS) VALUES ('ZZ', {0}, 'S2', 'Pending')", sms.MsgId))
+        sms.Approve("ok")
+        Assert.Equal("Approved", sms.MsgStatus)
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM velvatix_SMSOUTDEM WHERE SITE='ZZ' AND MSG_STATUS='Approved'"))
+    End Sub
+
+    <Fact>
     Public Sub DocumentLinkIsSavedAndListed()
         TestSession.LogIn()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "velvatix-dol-" & Guid.NewGuid.ToString("N") & ".txt")

@@ -275,6 +275,8 @@ Namespace SMS
             BO._msgId = newId
             BO._createDate = Now()
             BO._apprDate = Nothing
+            BO._apprBy = String.Empty
+            BO._sentDate = Nothing
             ' Status "Copied" and no approval date mean the copy needs approval before a normal
             ' Send.
             BO._msgStatus = "Copied"
@@ -464,10 +466,14 @@ Namespace SMS
         Public Sub Approve(ByVal notes As String)
             ' Notes are fitted to 100 characters, trailing padding is trimmed, and quotes are
             ' doubled for the SQL literal. They are written as a Unicode (N'') literal.
-            notes = velvatix.Helper.StrUtilities.FitRight(notes, 100, " "c).TrimEnd.Replace("'", "''")
+            notes = velvatix.Helper.StrUtilities.FitRight(notes, 100, " "c).TrimEnd
             Dim cm As String = <Script>UPDATE velvatix_SMSOUT<%= Context.velvatixContext.CurrentBECode %> 
-SET MSG_STATUS='Approved', NOTES=N'<%= notes %>',APPR_BY='<%= Replace(Context.velvatixContext.CurrentUserCode, "'", "''") %>',APPR_DATE=getdate() WHERE MSG_ID=<%= MsgId %></Script>.Value.Trim
+SET MSG_STATUS='Approved', NOTES=N'<%= notes.Replace("'", "''") %>',APPR_BY='<%= Replace(Context.velvatixContext.CurrentUserCode, "'", "''") %>',APPR_DATE=getdate() WHERE SITE='<%= Replace(_SITE, "'", "''") %>' AND MSG_ID=<%= MsgId %></Script>.Value.Trim
             SQLCommander.RunInsertUpdate(cm, "", 0)
+            Me._msgStatus = "Approved"
+            Me._notes = notes
+            Me._apprBy = Context.velvatixContext.CurrentUserCode
+            Me._apprDate = Now()
 
         End Sub
 

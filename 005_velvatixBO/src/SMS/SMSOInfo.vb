@@ -163,7 +163,7 @@ Namespace SMS
             ' Unlike SMSO.Approve, the notes are not fitted to 100 characters and are written as a
             ' non-Unicode literal. Quotes are doubled for the SQL literal.
             Dim cm As String = <Script>UPDATE velvatix_SMSOUT<%= Context.velvatixContext.CurrentBECode %> 
-SET MSG_STATUS='Approved', NOTES='<%= Replace(notes, "'", "''") %>',APPR_BY='<%= Replace(Context.velvatixContext.CurrentUserCode, "'", "''") %>',APPR_DATE=getdate() WHERE MSG_ID=<%= MsgId %></Script>.Value.Trim
+SET MSG_STATUS='Approved', NOTES='<%= Replace(notes, "'", "''") %>',APPR_BY='<%= Replace(Context.velvatixContext.CurrentUserCode, "'", "''") %>',APPR_DATE=getdate() WHERE SITE='<%= Replace(Context.velvatixContext.MySite, "'", "''") %>' AND MSG_ID=<%= MsgId %></Script>.Value.Trim
             SQLCommander.RunInsertUpdate(cm, "", 0)
 
         End Sub
