@@ -39,7 +39,7 @@ Namespace SMS
                 If _createDate = Nothing Then
                     Return ""
                 End If
-                Return String.Format("{0:yyyy-MM-dd hh:mm:ss}", _createDate)
+                Return String.Format("{0:yyyy-MM-dd HH:mm:ss}", _createDate)
             End Get
         End Property
 
@@ -79,7 +79,7 @@ Namespace SMS
                 If _apprDate = Nothing Then
                     Return ""
                 End If
-                Return String.Format("{0:yyyy-MM-dd hh:mm:ss}", _apprDate)
+                Return String.Format("{0:yyyy-MM-dd HH:mm:ss}", _apprDate)
             End Get
         End Property
 
@@ -98,7 +98,7 @@ Namespace SMS
                 If _sentDate = Nothing Then
                     Return ""
                 End If
-                Return String.Format("{0:yyyy-MM-dd hh:mm:ss}", _sentDate)
+                Return String.Format("{0:yyyy-MM-dd HH:mm:ss}", _sentDate)
             End Get
         End Property
 
