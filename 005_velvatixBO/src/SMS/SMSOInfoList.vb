@@ -16,6 +16,8 @@ Namespace SMS
         Private Shared _SMSODic As Dictionary(Of String, SMSOInfo)
         Private Shared _DTB As String = String.Empty
         Private Shared _SITE As String = String.Empty
+        Private Shared _listKind As String = String.Empty
+        Private Shared _DicDTB As String = String.Empty
         Public Shared Function TransferOut(ByVal Code_From As String, _
             ByVal Code_To As String, ByVal FileName As String) As Integer
             Return 0
@@ -51,10 +53,13 @@ Namespace SMS
         End Function
         Public Shared Function GetSMSOInfoList() As SMSOInfoList
             ' The three list getters share this one cache. While it holds a list for the current
-            ' business unit, each returns that list, whichever filter it was built with. Only the
+            ' business unit, the pending and all getters return that list, whichever filter it was
+            ' built with, and the sent getter reloads unless it holds sent messages. Only the
             ' business unit code is compared, so a change of site alone does not reload.
             If _list Is Nothing Or Not _DTB = velvatixContext.CurrentBECode Then
                 _DTB = velvatixContext.CurrentBECode
+                _SITE = velvatixContext.MySite
+                _listKind = "Pending"
                 Dim filter As String = String.Empty
 
                 ' Users with this permission see every sender's messages at the site. Otherwise
@@ -83,6 +88,8 @@ Namespace SMS
         Public Shared Function GetSMSOInfoList_All() As SMSOInfoList
             If _list Is Nothing Or Not _DTB = velvatixContext.CurrentBECode Then
                 _DTB = velvatixContext.CurrentBECode
+                _SITE = velvatixContext.MySite
+                _listKind = "All"
                 Dim filter As String = String.Empty
 
                 If Permission.isPermited("velvatix.BO.SMS.SMSSetup.CanReadOtherUserSMS") Then
@@ -103,8 +110,10 @@ Namespace SMS
             Return _list
         End Function
         Public Shared Function GetSMSOInfoList_Sent() As SMSOInfoList
-            If _list Is Nothing Or Not _DTB = velvatixContext.CurrentBECode Then
+            If _list Is Nothing Or Not _DTB = velvatixContext.CurrentBECode Or Not _listKind = "Sent" Then
                 _DTB = velvatixContext.CurrentBECode
+                _SITE = velvatixContext.MySite
+                _listKind = "Sent"
                 Dim filter As String = String.Empty
 
                 If Permission.isPermited("velvatix.BO.SMS.SMSSetup.CanReadOtherUserSMS") Then
@@ -208,8 +217,9 @@ Namespace SMS
             ' The dictionary is reused only while it exists and the business unit has not changed.
             ' Otherwise it is rebuilt from whatever list the pending getter returns, which may be
             ' a cached "all" or "sent" list.
-            If Not _SMSODic Is Nothing AndAlso _DTB = velvatixContext.CurrentBECode Then Return _SMSODic
+            If Not _SMSODic Is Nothing AndAlso _DicDTB = velvatixContext.CurrentBECode Then Return _SMSODic
             Dim _list As SMSOInfoList = GetSMSOInfoList()
+            _DicDTB = _DTB
             _SMSODic = New Dictionary(Of String, SMSOInfo)
             For Each item As SMSOInfo In _list
                 ' Keys are each item's Code. Lookups convert the message number with CStr, so Code
