@@ -65,6 +65,25 @@ Public Class MessagingTests
     End Sub
 
     <Fact>
+    Public Sub SmsSendOnAModemNotConnectedFailsAndLeavesTheMessageUnsent()
+        TestSession.LogIn()
+        Dim profile = SMD.NewSMD("S3")
+        profile.MobileNo = "=0901234569"
+        profile.Save()
+        SMDInfoList.GetSMDInfo("S3").Run(Nothing, Selection("body", "not yet"))
+        Dim sms = SMSO.GetSMSO(Count("SELECT MAX(MSG_ID) FROM velvatix_SMSOUTDEM WHERE MSG_TYPE='S3'"))
+        Dim setup = SMSSetup.GetSMSSettup
+        Dim wasLong = setup.LongSMS
+        setup.LongSMS = False
+        Try
+            Assert.Throws(Of Csla.Validation.ValidationException)(Sub() sms.Send(New GsmComm.GsmCommunication.GsmCommMain("COM1", 9600, 2000), True))
+        Finally
+            setup.LongSMS = wasLong
+        End Try
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM velvatix_SMSOUTDEM WHERE MSG_TYPE='S3' AND MSG_STATUS='Sent'"))
+    End Sub
+
+    <Fact>
     Public Sub DocumentLinkIsSavedAndListed()
         TestSession.LogIn()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "velvatix-dol-" & Guid.NewGuid.ToString("N") & ".txt")

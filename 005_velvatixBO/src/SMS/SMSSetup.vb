@@ -436,20 +436,22 @@ Public Class SMSSetup
     End Function
 
     ''' <summary>
-    ''' Returns True whenever no exception escapes, including when nothing was sent.
+    ''' Returns True whenever no exception escapes.
     ''' </summary>
     Public Function SendSMS(ComPort As GsmCommMain, CellPhone As String, message As String) As Boolean
         If LongSMS Then
             Dim pdus As OutgoingSmsPdu() = CreateConcatMessage(message, CellPhone, Context.velvatixContext.DebugMode)
-            ' When building the parts fails or yields no parts, nothing is sent.
+            ' When building the parts fails or yields no parts, nothing is sent and an error is raised.
             If pdus IsNot Nothing Then
                 If velvatixContext.DebugMode Then
                     ' In debug mode the parts are sent one at a time with progress logging.
-                    ' SendMultiple logs exceptions and does not rethrow them.
+                    ' SendMultiple logs exceptions and rethrows them.
                     SendMultiple(ComPort, pdus)
                 Else
                     ComPort.SendMessages(pdus)
                 End If
+            Else
+                BusinessRuleStop("Message parts could not be created")
             End If
         Else
             ' Only this branch checks for an empty number or message.
@@ -467,9 +469,11 @@ Public Class SMSSetup
             End If
 
 
-            ' If the modem is not connected, the message is skipped without an error.
+            ' If the modem is not connected, an error is raised and nothing is sent.
             If ComPort.IsConnected Then
                 ComPort.SendMessage(pdu)
+            Else
+                BusinessRuleStop("Modem is not connected")
             End If
         End If
         Return True
@@ -520,6 +524,7 @@ Public Class SMSSetup
             TextLogger.Debug("Sent {0} message. Done", pdus.Count)
         Catch ex As Exception
             TextLogger.Log(ex)
+            Throw
         End Try
     End Sub
 
