@@ -223,9 +223,9 @@ Public Class SOBD
     New CommonRules.RegExRuleArgs("FromDate", "^[0-9]{1,2}[\-,\/,\.][0-9]{1,2}[\-,\/,\.][0-9]{2,4}$|^[\+,-][0-9]+$|^T$|^\s*$"))
     ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, _
     New CommonRules.RegExRuleArgs("ToDate", "^[0-9]{1,2}[\-,\/,\.][0-9]{1,2}[\-,\/,\.][0-9]{2,4}$|^[\+,-][0-9]+$|^T$|^\s*$"))
-    ' Accepts one digit, that digit preceded by ones, or 20. So 7, 17 and 20 pass, and 21 fails.
+    ' Accepts one digit, that digit preceded by a single one, or 20. So 7, 17 and 20 pass, and 21 fails.
     ValidationRules.AddRule(AddressOf CommonRules.RegExMatch, _
-    New CommonRules.RegExRuleArgs("TotalColumn", "^[1]*[0-9]$|^20$"))
+    New CommonRules.RegExRuleArgs("TotalColumn", "^1?[0-9]$|^20$"))
 
   End Sub
 
