@@ -1070,6 +1070,8 @@ Namespace SQLBuilder
                     _toReturn = _QD.Save().Clone
                 Catch ex As Exception
                     TextLogger.Log(ex)
+                    _toReturn = QD.NewQD("TSH_" & Context.velvatixContext.CurrentUserCode)
+                    _toReturn.AnalQ0 = "TSH"
                 End Try
 
             End If
