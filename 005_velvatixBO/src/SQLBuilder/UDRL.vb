@@ -71,6 +71,7 @@ Public Class UDRL
             Return _dataColumn
         End Get
         Set(value As String)
+            CanWriteProperty("DataColumn", True)
             If value Is Nothing Then value = String.Empty
             If Not _dataColumn.Equals(value) Then
                 _dataColumn = value
