@@ -231,6 +231,7 @@ Namespace SQLBuilder
             ' is set before the fetch because DataPortal_Fetch filters by it.
             If _list Is Nothing Or Not _DTB = Helper.Context.velvatixContext.CurrentBECode Then
                 _DTB = Helper.Context.velvatixContext.CurrentBECode
+                _udrlDic = Nothing
                 _list = DataPortal.Fetch(Of UDRLInfoList)(New FilterCriteria())
             End If
             Return _list
