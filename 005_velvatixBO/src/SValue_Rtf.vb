@@ -21,10 +21,10 @@ Public Class SValue_rtf
                     If parameters.Length = 4 Then
                         ' Both separators go to placeholders first so the two replacements don't
                         ' overwrite each other, e.g. 1,234.50 with ' ' and ',' gives 1 234,50.
-                        sValue = sValue.Replace(".", "d")
-                        sValue = sValue.Replace(",", "t")
-                        sValue = sValue.Replace("d", parameters(3).Value)
-                        sValue = sValue.Replace("t", parameters(2).Value)
+                        sValue = sValue.Replace(".", ChrW(1))
+                        sValue = sValue.Replace(",", ChrW(2))
+                        sValue = sValue.Replace(ChrW(1), parameters(3).Value)
+                        sValue = sValue.Replace(ChrW(2), parameters(2).Value)
                     ElseIf parameters.Length = 3 Then
                         sValue = sValue.Replace(",", parameters(2).Value)
                     End If
