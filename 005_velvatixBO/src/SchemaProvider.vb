@@ -559,13 +559,13 @@ Friend Class SchemaProvider
                 Return result
 
             ' Besides its fields, this root records the namespace LA, the class LI, the table
-            ' velvatix_RFMSC, the sub-table code PLI and a Merge2Table flag of N.
+            ' velvatix_RFMSC, the sub-table code PLI and a merge2Table flag of N.
             Case "LI", "SCHEMALI", ToClassSchemaName(GetType(velvatix.BO.LA.LI))
                 result = New XElement("LI")
                 result.Add(New XAttribute(NAME_SPACE, "LA"))
                 result.Add(New XAttribute(CLASS_NAME, "LI"))
                 result.Add(New XAttribute(DBTABLE, "velvatix_RFMSC"))
-                result.Add(New XAttribute("Merge2Table", "N"))
+                result.Add(New XAttribute(MERGE2_TABLE, "N"))
                 result.Add(New XAttribute(SUB_TABLE_CODE, "PLI"))
 
                 With result
