@@ -537,7 +537,7 @@ Public Class TT_VELSARIA
             End If
 
             Dim tmp_T As String = flt.FilterTo
-            If tmp_F.MatchesRegExp("^'", True) AndAlso Not tmp_F.MatchesRegExp("\'\!\${0,1}[A-Za-z]{1,3}\${0,1}[0-9]{1,5}$", True) Then
+            If tmp_T.MatchesRegExp("^'", True) AndAlso Not tmp_T.MatchesRegExp("\'\!\${0,1}[A-Za-z]{1,3}\${0,1}[0-9]{1,5}$", True) Then
             ElseIf flt.FilterTo.MatchesRegExp("<#.+>", True) Then
                 _write_params.Add(flt.FilterTo)
                 tmp_T = "{P}" & _write_params.Count
