@@ -102,7 +102,7 @@ Public Class TBC
         End Get
         Set(ByVal value As Boolean)
             ' Setting the current value again raises no change.
-            If (_isPk = "Y") = value Then Exit Property
+            If _isPk.Equals("Y", StringComparison.OrdinalIgnoreCase) = value Then Exit Property
             If value Then
                 _isPk = "Y"
             Else
@@ -122,7 +122,7 @@ Public Class TBC
         End Get
         Set(ByVal value As Boolean)
             ' Setting the current value again raises no change.
-            If (_autoPk = "Y") = value Then Exit Property
+            If _autoPk.Equals("Y", StringComparison.OrdinalIgnoreCase) = value Then Exit Property
             If value Then
                 _autoPk = "Y"
             Else
@@ -444,7 +444,7 @@ Public Class TBC
     End Function
 
     Function myFullName() As String Implements IGenPartObject.myFullName
-        Return GetType(TBD).ToString
+        Return GetType(TBC).ToString
     End Function
 
     Function myName() As String Implements IGenPartObject.myName
