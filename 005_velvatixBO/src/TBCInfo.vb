@@ -256,6 +256,7 @@ Public Class TBCInfoList
     Inherits Csla.ReadOnlyListBase(Of TBCInfoList, TBCInfo)
     Private Shared _list As TBCInfoList
     Private Shared _tbcDic As Dictionary(Of String, TBCInfo)
+    Private Shared _tbcDicList As TBCInfoList
 
     Private Shared _DTB As String = String.Empty
     Private Shared _lockObj As New Object()
@@ -309,6 +310,7 @@ Public Class TBCInfoList
     ''' </summary>
     Private Sub New()
         'require use of factory method 
+        If _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode() Then InvalidateCache()
         _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode()
     End Sub
 
@@ -416,15 +418,17 @@ Public Class TBCInfoList
     End Sub
 
     Private Shared Function GetTBCDic() As Dictionary(Of String, TBCInfo)
-        ' The dictionary is rebuilt on the same entity check as the list, so it never serves
-        ' another entity's columns.
-        If _tbcDic Is Nothing OrElse _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode() Then
+        ' The dictionary is rebuilt whenever the list it was built from is replaced, so it never
+        ' serves another entity's columns.
+        Dim list As TBCInfoList = GetTBCInfoList()
+        If _tbcDic Is Nothing OrElse _tbcDicList IsNot list Then
             _tbcDic = New Dictionary(Of String, TBCInfo)
-            For Each info As TBCInfo In GetTBCInfoList()
-                ' The key is the column name alone. Two tables with the same column name make Add
-                ' throw.
-                _tbcDic.Add(info.Code, info)
+            For Each info As TBCInfo In list
+                ' The key is the column name alone. When two tables share a column name, the first
+                ' one read is kept.
+                If Not _tbcDic.ContainsKey(info.Code) Then _tbcDic.Add(info.Code, info)
             Next
+            _tbcDicList = list
         End If
         Return _tbcDic
     End Function
