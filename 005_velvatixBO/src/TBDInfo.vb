@@ -430,7 +430,8 @@ END
 
        Dim colName = ls(0).ColName
        Dim sIncrement = ls(0).Size
-       If String.IsNullOrEmpty(_start) Then _start = GetCurrentMaxId(colName, sIncrement)
+       Dim startFromMax As Boolean = String.IsNullOrEmpty(_start)
+       If startFromMax Then _start = GetCurrentMaxId(colName, sIncrement)
        ' For example, a start of "41" with a column Size of 4 becomes "0041".
        Dim current = _start.PadLeft(ls(0).Size, "0"c)
 
@@ -438,7 +439,8 @@ END
            If Not CanUpdate Then
 
                ' In insert-only mode every row is renumbered, and the first row receives the
-               ' padded start value itself.
+               ' padded start value itself when one was given.
+               If startFromMax Then current = StrUtilities.GuessNextString(current)
                For Each row As DataRow In pTable.Rows
                    row(colName) = current
                    current = StrUtilities.GuessNextString(current)
