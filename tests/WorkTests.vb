@@ -64,6 +64,26 @@ Public Class WorkTests
     End Sub
 
     <Fact>
+    Public Sub TransferMappingTakesAPostingLedgerOfItsSourceEntity()
+        TestSession.LogIn()
+        Dim b = LA.BD.NewBD("E")
+        b.Descriptn = "Budget E"
+        b.Save()
+        Try
+            Dim tmd = TM.TMD.NewBO("WKTMD5")
+            tmd.QdId = "WKQ5"
+            tmd.SourceDTB = "DEM"
+            tmd.PostingLedger = "E"
+            Assert.True(tmd.IsValid)
+            tmd.PostingLedger = "Q"
+            Assert.False(tmd.IsValid)
+        Finally
+            TestDb.Run("DELETE FROM SSRFMSC WHERE SUN_DB = 'DEM' AND SUN_TB = 'BUD' AND KEY_FIELDS = 'E'")
+            LA.BDInfoList.InvalidateCache()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TransferRatioIsSavedAndShownOnItsScreen()
         TestSession.LogIn()
         Dim tmr = TM.TMR.NewBO("WKTMR1")

@@ -268,8 +268,8 @@ Namespace TM
             Else
                 Dim tInfo As BDInfoList = BDInfoList.GetBDInfoListOfEntity(root._sourceDTB)
                 Dim ledgers = From info In tInfo Select info.Code
-                If ledgers.Contains(root._sourceLDG) Then Return True
-                e.Description = String.Format("Business Entity {0} doesn't have budget ledger {1}", root._sourceDTB, root._sourceLDG)
+                If ledgers.Contains(v) Then Return True
+                e.Description = String.Format("Business Entity {0} doesn't have budget ledger {1}", root._sourceDTB, v)
                 Return False
             End If
 
@@ -603,9 +603,9 @@ Namespace TM
 
         Public Function MyQD() As QD
             Try
-                ' The loaded QD is cached and reused while its own QdId is non-empty. A failed
-                ' load returns Nothing and leaves nothing cached.
-                If _qd Is Nothing OrElse String.IsNullOrEmpty(_qd.QdId) Then _qd = QD.GetQD(_qdId)
+                ' The loaded QD is cached and reused while its own QdId is non-empty and matches
+                ' QdId. A failed load returns Nothing and leaves nothing cached.
+                If _qd Is Nothing OrElse String.IsNullOrEmpty(_qd.QdId) OrElse _qd.QdId <> _qdId Then _qd = QD.GetQD(_qdId)
             Catch ex As Exception
                 _qd = Nothing
             End Try

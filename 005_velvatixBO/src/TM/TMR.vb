@@ -901,12 +901,12 @@ Public Class TMR
 #Region "QD related code "
     Private _qd As QD = Nothing
     ''' <summary>
-    ''' The found QD is cached and fetched again only while nothing is cached or the cached one has
-    ''' an empty QdId.
+    ''' The found QD is cached and fetched again while nothing is cached, the cached one has an
+    ''' empty QdId or its QdId differs from QdId.
     ''' </summary>
     Public Function MyQD() As QD
         Try
-            If _qd Is Nothing OrElse String.IsNullOrEmpty(_qd.QdId) Then
+            If _qd Is Nothing OrElse String.IsNullOrEmpty(_qd.QdId) OrElse _qd.QdId <> _qdId Then
                 ' Get new one only if not have been search before
                 _qd = QD.GetQD(_qdId)
             End If
