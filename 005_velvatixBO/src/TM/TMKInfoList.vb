@@ -90,9 +90,9 @@ Namespace TM
 
     Public Shared Function GetTMKInfoList() As TMKInfoList
 
-      ' Only the business entity code is compared here, so the list is fetched again when that
-      ' code differs from the one stored for the cached list.
-      If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
+      ' The business entity code and the site are compared here, so the list is fetched again
+      ' when either differs from the one stored for the cached list.
+      If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode OrElse _list._SITE <> velvatixContext.MySite Then
         ' The new code is stored before the fetch so the next call finds the cache current.
         _DTB = velvatixContext.CurrentBECode
         _list = DataPortal.Fetch(Of TMKInfoList)(New FilterCriteria())
