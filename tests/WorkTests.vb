@@ -44,6 +44,15 @@ Public Class WorkTests
     End Sub
 
     <Fact>
+    Public Sub TransferMappingLineKeepsItsVoucherNumber()
+        TestSession.LogIn()
+        Dim line = TM.TML.NewBO("WKTMD4:01")
+        line.VchrNum = "[VCHR_NUM]"
+        line.Save()
+        Assert.Equal("[VCHR_NUM]", TM.TML.GetBO("WKTMD4:01").VchrNum)
+    End Sub
+
+    <Fact>
     Public Sub TransferMappingRefusesATakenCodeAReversedPeriodRangeOrAnUnknownLedger()
         TestSession.LogIn()
         Dim tmd = TM.TMD.NewBO("WKTMD2")

@@ -1082,7 +1082,8 @@ Namespace TM
                         ' Fields are read by element name, so the order here need not match
                         ' DataPortal_Insert, but every name must. An absent element yields Nothing
                         ' and its .Trim throws. The catch then leaves that field and every later
-                        ' one at its default, while the earlier ones stay loaded.
+                        ' one at its default, while the earlier ones stay loaded. _vchrNum, which
+                        ' older rows lack, reads as empty.
                         Dim srXElm As XElement = XElement.Parse(sPsmpData)
                                 ' Values are trimmed on read but written untrimmed, so leading or
                                 ' trailing spaces set through a property do not survive a save and
@@ -1141,6 +1142,7 @@ Namespace TM
                                 _docNumber2 = srXElm.<_docNumber2>.Value.Trim
                                 _docNumber3 = srXElm.<_docNumber3>.Value.Trim
                                 _docNumber4 = srXElm.<_docNumber4>.Value.Trim
+                                _vchrNum = If(srXElm.<_vchrNum>.Value, String.Empty).Trim
                     Catch ex As Exception
                     End Try
                     Exit For
@@ -1209,6 +1211,7 @@ Namespace TM
                 _tmlXML.Add(New XElement("_docNumber3", _docNumber3))
                 _tmlXML.Add(New XElement("_docNumPref4", _docNumPref4))
                 _tmlXML.Add(New XElement("_docNumber4", _docNumber4))
+                _tmlXML.Add(New XElement("_vchrNum", _vchrNum))
                 ' The whole line goes to the table as this single XML string, alongside the
                 ' combined key string.
                 _xmlData = _tmlXML.ToString
