@@ -133,9 +133,9 @@ Public Class TPLInfo
         ' A key takes part only when its description is filled, the same gate Keys uses, so the
         ' joined parts line up with the Keys names.
         If (Not String.IsNullOrEmpty(_descKey1)) Then
-            ' This overwrites _key1 in place, so later calls see the substituted text rather than
-            ' the placeholders.
-            _key1 = ReplacePresetPattern(_key1)
+            ' The substituted text goes into a local copy, so the cached _key1 keeps its
+            ' placeholders for later calls.
+            Dim _key1 As String = ReplacePresetPattern(Me._key1)
 
             ''replace the preset pattern with real value
             If (_key1.MatchesRegExp("\{0\:[0]+\}", True)) Then
@@ -147,7 +147,7 @@ Public Class TPLInfo
         End If
         If (Not String.IsNullOrEmpty(_descKey2)) Then
             ''replace the preset pattern with real value
-            _key2 = ReplacePresetPattern(_key2)
+            Dim _key2 As String = ReplacePresetPattern(Me._key2)
             If (_key2.MatchesRegExp("\{0\:[0]+\}", True)) Then
                 ''check whether formatting support '0' 
                 _keys.Add(String.Format(_key2, CurrentNo + 1))
@@ -158,7 +158,7 @@ Public Class TPLInfo
 
 
         If (Not String.IsNullOrEmpty(_descKey3)) Then
-            _key3 = ReplacePresetPattern(_key3)
+            Dim _key3 As String = ReplacePresetPattern(Me._key3)
             ''replace the preset pattern with real value
             If (_key3.MatchesRegExp("\{0\:[0]+\}", True)) Then
                 ''check whether formatting support '0' 
@@ -322,7 +322,7 @@ Public Class TPLInfo
         _tplId = BusinessRules.ClassSchema(Of TPL).GetSubData("_tplId", _row.KEY_FIELDS).Trim
         _currentNo = _row.LOOKUP.Trim
         Dim _psmdata As String = _row.PSM_DATA.Trim
-        ' A PSM_DATA parse failure is swallowed, which leaves every key empty, so Keys is empty
+        ' A PSM_DATA parse failure is logged, not thrown, which leaves every key empty, so Keys is empty
         ' and GetNextID returns "".
         Try
             Dim _psmXMl As XElement = XElement.Parse(_psmdata)
@@ -335,7 +335,7 @@ Public Class TPLInfo
             _descKey3 = Helper.StrUtilities.DNz(_psmXMl...<_descKey3>.Value, String.Empty).Trim
             _sampleData = Helper.StrUtilities.DNz(_psmXMl...<_sampleData>.Value, String.Empty).Trim
         Catch ex As Exception
-
+            TextLogger.Log(ex)
         End Try
 
     End Sub
