@@ -65,10 +65,9 @@ Public Class TPLInfoList
     Private Shared _lockObj As New Object
 
     ''' <summary>
-    ''' Every new instance overwrites the shared _DTB with the current company code.
+    ''' New instances leave the shared _DTB alone; the fetch paths set it inside the lock.
     ''' </summary>
     Private Sub New()
-        _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
     End Sub
 
     ''' <summary>
@@ -142,6 +141,7 @@ Public Class TPLInfoList
         'this will return a TPL List of the same content type
         Dim ret As New TPLInfoList
         SyncLock _lockObj
+            If _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode Then _list = Nothing
             _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
             Dim crit As TPLInfoList.FilterCriteria = New FilterCriteria
             crit._ObjectType = pType
@@ -156,14 +156,16 @@ Public Class TPLInfoList
     ''' The list is refetched when it is missing or the company code has changed.
     ''' </summary>
     Public Shared Function GetTPLInfoList() As TPLInfoList
-        If (_list Is Nothing OrElse _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode) Then
+        Dim result As TPLInfoList = _list
+        If (result Is Nothing OrElse _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode) Then
             SyncLock _lockObj
                 _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode
                 ' _DTB must be set before the fetch because DataPortal_Fetch reads it.
-                _list = Csla.DataPortal.Fetch(Of TPLInfoList)(New FilterCriteria)
+                result = Csla.DataPortal.Fetch(Of TPLInfoList)(New FilterCriteria)
+                _list = result
             End SyncLock
         End If
-        Return _list
+        Return result
     End Function
 
     ''' <summary>
