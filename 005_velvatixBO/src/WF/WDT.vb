@@ -1131,11 +1131,11 @@ Public Class WDT
         Dim tX As String, pskey As String
         pskey = dr.GetString("KEY_FIELDS").TrimEnd
         ' Decompression sits outside the Try, so a corrupt PSM_DATA value propagates to the
-        ' caller. Only XML parsing and field assignment failures are logged and swallowed.
+        ' caller. XML parsing and field assignment failures are logged and then rethrown.
         tX = Compressor.Decompress(dr.GetString("PSM_DATA").TrimEnd)
         Try
-            ' If parsing fails, the exception is only logged and Fetch still calls MarkOld. The
-            ' object then comes back as an existing record with empty keys and fields.
+            ' If parsing fails, the exception is logged and rethrown, so Fetch does not reach
+            ' MarkOld and no half-loaded record is returned.
             Dim xl As XElement = XElement.Parse(tX)
             ' The keys are read back from KEY_FIELDS, not from the XML. The XML payload never
             ' carries _wfCode or _wfStep.
@@ -1206,6 +1206,7 @@ Public Class WDT
 
         Catch ex As Exception
             TextLogger.Log(ex)
+            Throw
 
         End Try
     End Sub
