@@ -969,7 +969,7 @@ Namespace WF
                     ' cung khong return Walidation message thi khong co routing step nao dat ket qua hop le --> treat nhu error
                 Next
 
-                If String.IsNullOrEmpty(_nextTaskStepCode) Then
+                If Not String.IsNullOrEmpty(_nextTaskStepCode) Then
                     TextLogger.Debug("Route form {0}, task#{1} from step {2}_{3} to the next step: {4}", _
                                       task.WorkflowItem, task.TaskId, task.WfCode, task.WfStep, _nextTaskStepCode)
                 End If
