@@ -23,13 +23,13 @@ Namespace WF
         End Sub
 
         Public Shared Function GetWDTInfoList() As WDTInfoList
-            If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
-                SyncLock _lockObj
+            SyncLock _lockObj
+                If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
                     _DTB = velvatixContext.CurrentBECode
                     _list = DataPortal.Fetch(Of WDTInfoList)(New FilterCriteria)
-                End SyncLock
-            End If
-            Return _list
+                End If
+                Return _list
+            End SyncLock
         End Function
 
         ''' <summary>The steps of one workflow, in step order.</summary>

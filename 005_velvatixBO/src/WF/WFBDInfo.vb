@@ -30,16 +30,16 @@ Public Class WFBDInfo
     Public Shared Function GetWFBDInfo() As WFBDInfo
         ' Cache hit only when an instance exists and it was loaded for the current business entity
         ' code. Switching entity forces a reload.
-        If (Not _info Is Nothing) AndAlso (_DTB.Equals(velvatix.Helper.Context.velvatixContext.CurrentBECode)) Then
-        Else
-            SyncLock (_lockObj)
+        SyncLock (_lockObj)
+            If (Not _info Is Nothing) AndAlso (_DTB.Equals(velvatix.Helper.Context.velvatixContext.CurrentBECode)) Then
+            Else
                 ' Must be set before the fetch, because DataPortal_Fetch reads this shared field
                 ' as the @DTB parameter. A null entity code becomes an empty string.
                 _DTB = DNz(velvatix.Helper.Context.velvatixContext.CurrentBECode, String.Empty)
                 _info = DataPortal.Fetch(Of WFBDInfo)(New Criteria())
-            End SyncLock
-        End If
-        Return _info
+            End If
+            Return _info
+        End SyncLock
     End Function
 #End Region
 
