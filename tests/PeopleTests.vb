@@ -55,6 +55,15 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub WorkflowItemsAreExportedByTheirNumberRange()
+        TestSession.LogIn()
+        Dim row = "INSERT INTO velvatix_WF_ITMDEM (WIT_ID, OBJ_TYPE, OBJ_KEY, OBJ_DATA, SUBMIT_BY_EMPL, SUBMIT_DATE, WIT_STATUS, LINK_REF, TASK) VALUES ({0}, 'T2', 'K{0}', '', 'DEMO', 20240101, '', '', '')"
+        TestDb.Run("DELETE FROM velvatix_WF_ITMDEM WHERE WIT_ID IN (9, 10);" & String.Format(row, 9) & ";" & String.Format(row, 10))
+        WF.WFIInfoList.InvalidateCache()
+        Assert.Equal(2, WF.WFIInfoList.TransferOut("9", "10", IO.Path.GetTempFileName()))
+    End Sub
+
+    <Fact>
     Public Sub TakenCodesAndUnknownReferencesAreRefused()
         TestSession.LogIn()
         NewEmployee("T2E04")

@@ -774,8 +774,8 @@ End Class 'WFIInfo
         Dim MyObjectAdapter As New Csla.Data.ObjectAdapter
 
         For Each Mine In GetWFIInfoList()
-            ' Codes compare as text: with From 1 and To 2, code 10 is included and code 3 is not.
-            If Mine.Code >= Code_From AndAlso Mine.Code <= Code_To Then
+            ' Ids compare as numbers: with From 1 and To 10, code 3 is included and code 20 is not.
+            If Mine.WitId >= Code_From.ToInteger AndAlso Mine.WitId <= Code_To.ToInteger Then
                 ' Each selected item is fetched in full, so ObjData is exported too.
                 MyObjectAdapter.Fill(MyData, WFI.GetBO(Mine.ToString))
             End If
@@ -838,6 +838,7 @@ End Class 'WFIInfo
         ' Refetches when nothing is cached or the BE code has changed since the last fetch.
         If _list Is Nothing Or Not (_DTB = Context.velvatixContext.CurrentBECode) Then
             _DTB = Context.velvatixContext.CurrentBECode
+            _wfiDic = Nothing
             _list = Csla.DataPortal.Fetch(Of WFIInfoList)(New FilterCriteria())
         End If
         Return _list
@@ -919,9 +920,10 @@ End Class 'WFIInfo
     ''' Add throw.
     ''' </summary>
     Private Shared Function GetWFIDic() As Dictionary(Of String, WFIInfo)
+        Dim list As WFIInfoList = GetWFIInfoList()
         If _wfiDic Is Nothing OrElse Not (_DTB = Context.velvatixContext.CurrentBECode) Then
             _wfiDic = New Dictionary(Of String, WFIInfo)
-            For Each info As WFIInfo In GetWFIInfoList()
+            For Each info As WFIInfo In list
                 _wfiDic.Add(info.Code, info)
             Next
         End If

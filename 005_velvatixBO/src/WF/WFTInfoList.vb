@@ -23,7 +23,7 @@ Public Class WFTInfoList
     Dim myDT As New DataTable(GetType(WFT).ToString)
     Dim oa As New Csla.Data.ObjectAdapter
     For Each oItem As WFTInfo In WFTInfoList.GetWFTInfoList
-      If oItem.Code >= Code_From AndAlso oItem.Code <= Code_To Then
+      If oItem.TaskId >= Code_From.ToInteger AndAlso oItem.TaskId <= Code_To.ToInteger Then
         oa.Fill(myDT, WFT.GetBO(oItem.ToString))
       End If
     Next
