@@ -55,6 +55,25 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub ApprovedWorkflowTaskCountsAsApproved()
+        TestSession.LogIn()
+        NewEmployee("T2E06")
+        Dim whd = WF.WHD.NewWHD("T2WF6")
+        whd.Descriptn = "Purchase request"
+        whd.Save()
+        Dim task = WF.WFT.NewWFT(0)
+        task.WfCode = "T2WF6"
+        task.WfStep = "S1"
+        task.AssignedTo = "T2E06"
+        task.Descriptn = "Approve purchase T2"
+        task.TaskDate = Today.ToSunDate
+        task.TaskStatus = "PENDING"
+        task = task.Save()
+        task.Approve("ok")
+        Assert.True(task.IsApproved)
+    End Sub
+
+    <Fact>
     Public Sub WorkflowItemsAreExportedByTheirNumberRange()
         TestSession.LogIn()
         Dim row = "INSERT INTO velvatix_WF_ITMDEM (WIT_ID, OBJ_TYPE, OBJ_KEY, OBJ_DATA, SUBMIT_BY_EMPL, SUBMIT_DATE, WIT_STATUS, LINK_REF, TASK) VALUES ({0}, 'T2', 'K{0}', '', 'DEMO', 20240101, '', '', '')"

@@ -700,7 +700,7 @@ Public Class WFT
         ' ENTRY_TIME is the insert time as HHmmss. For example, 9:05:07 gives "090507", which an
         ' int column holds as 90507. Updates resend the loaded value, so the entry time never
         ' changes after insert.
-        cm.Parameters.AddWithValue("@ENTRY_TIME", String.Format("{0:00}{1:00}{2:00}", DateAndTime.Now.Hour, DateAndTime.Now.Minute, DateAndTime.Now.Second))
+        cm.Parameters.AddWithValue("@ENTRY_TIME", String.Format("{0:HHmmss}", DateAndTime.Now))
     End Sub
 
     Private Sub AddUpdateParameters(ByVal cm As SqlCommand)
@@ -958,7 +958,7 @@ Public Class WFT
 
     Public ReadOnly Property IsApproved As Boolean
         Get
-            Return _taskStatus.MatchesRegExp("APPROVED|RELEASED", True)
+            Return _taskStatus.MatchesRegExp("APPROVED|RELEASED?", True)
         End Get
     End Property
     Public ReadOnly Property IsRejected As Boolean
