@@ -123,7 +123,7 @@ Public Class WFTInfoList
 
 #Region " Data Access "
   Public Shared Function CountMyPendingTask(ByVal theDB As String, ByVal locs As String) As Integer
-    If Not String.IsNullOrEmpty(theDB) AndAlso theDB <> "***" Then Return 0
+    If String.IsNullOrEmpty(theDB) OrElse theDB = "***" Then Return 0
     Dim mySQL As String = <script>
                              SELECT COUNT(*) FROM velvatix_WF_TSK<%= theDB %> WHERE WLO_ID IN (<%= locs %>) AND TASK_STATUS IN ('START','PENDING')
                          </script>.Value
