@@ -588,6 +588,7 @@ Public Class WHDInfoList
         If _list Is Nothing Or Not _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode() Then
             _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode()
             _list = DataPortal.Fetch(Of WHDInfoList)(New FilterCriteria())
+            _whdDic = Nothing
         End If
         Return _list
     End Function
@@ -674,9 +675,10 @@ Public Class WHDInfoList
     Private Shared Function GetWHDDic() As Dictionary(Of String, WHDInfo)
         ' Rebuilt under the same conditions as the list cache. Dictionary.Add throws if two loaded
         ' rows share the same trimmed code.
+        Dim list As WHDInfoList = GetWHDInfoList()
         If _whdDic Is Nothing OrElse Not _DTB = velvatix.Helper.Context.velvatixContext.CurrentBECode() Then
             _whdDic = New Dictionary(Of String, WHDInfo)
-            For Each itm As WHDInfo In GetWHDInfoList()
+            For Each itm As WHDInfo In list
                 _whdDic.Add(itm.Code, itm)
             Next
         End If
