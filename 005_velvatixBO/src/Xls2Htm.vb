@@ -13,13 +13,13 @@ Public Class Xls2Htm
               Return String.Empty
           End If
           Dim curSheet As Integer = _xls.ActiveSheet
-          Dim form As New FlexCelHtmlExport(_xls, True)
+          'skicka med theRange till filnamn
+          Dim exportFile As String = FlexcelRepository.GetReportHtmFileNameWithTimeStamp(_templateID & theRange)
+          Using form As New FlexCelHtmlExport(_xls, True)
           form.AllowOverwritingFiles = True
           form.IgnoreSharingViolations = True
           form.HtmlVersion = THtmlVersion.Html_5
           form.EmbedImages = True
-          'skicka med theRange till filnamn
-          Dim exportFile As String = FlexcelRepository.GetReportHtmFileNameWithTimeStamp(_templateID & theRange)
           If Not String.IsNullOrEmpty(theRange) AndAlso _xls.GetNames.Contains(theRange) Then
               Dim tnr As TXlsNamedRange = _xls.GetNamedRange(theRange, 0)
               _xls.ActiveSheet = tnr.SheetIndex
@@ -31,6 +31,7 @@ Public Class Xls2Htm
           Else
               form.Export(exportFile, FlexcelRepository.GetReportImageFolder)
           End If
+          End Using
           _xls.ActiveSheet = curSheet
           Dim ret As String = My.Computer.FileSystem.ReadAllText(exportFile)
           My.Computer.FileSystem.DeleteFile(exportFile)
