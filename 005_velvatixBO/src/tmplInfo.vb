@@ -166,7 +166,7 @@ Public Class TMPLInfo
             ' The columns are read by position: 0 KEY_FIELDS, 1 LOOKUP, 2 UPDATED, in the order of
             ' the SELECT.
             _info._LookUp = SmartDate.Parse(_row(2).ToString).ToString("yyyy-MM-dd")
-            _info._Description = SmartTime.Parse(_row(1).ToString).ToString("hh:mm:ss")
+            _info._Description = SmartTime.Parse(_row(1).ToString).ToString("HH:mm:ss")
             _retlist.Add(_info)
         Next
         Return _retlist
@@ -236,7 +236,8 @@ Public Class TMPLInfoList
 
     Private Sub New()
         ' _DTB is shared, so creating a list also changes which entity the cache is considered
-        ' loaded for.
+        ' loaded for; a cache held for another entity is dropped first.
+        If _DTB <> velvatixContext.CurrentBECode Then InvalidateCache()
         _DTB = velvatixContext.CurrentBECode
         ' require use of factory methods
     End Sub
@@ -259,6 +260,7 @@ Public Class TMPLInfoList
         ' the fetch because DataPortal_Fetch filters on it.
         If _list Is Nothing Or _DTB <> velvatixContext.CurrentBECode Then
             _DTB = velvatixContext.CurrentBECode
+            _tmplDic = Nothing
             _list = DataPortal.Fetch(Of TMPLInfoList)(New FilterCriteria())
         End If
         Return _list
@@ -278,7 +280,7 @@ Public Class TMPLInfoList
     ''' spaces will not match. A miss returns False and sets RetInfo to a placeholder.
     ''' </summary>
     Public Shared Function ContainsCode(ByVal pTemplateCode As String, Optional ByRef RetInfo As TMPLInfo = Nothing) As Boolean
-        RetInfo = TMPLInfo.EmptyTMPLInfo(pTemplateCode)
+        RetInfo = TMPLInfo.EmptyTMPLInfo(pTemplateCode:=pTemplateCode)
         If GetTMPLDic.ContainsKey(pTemplateCode) Then
             RetInfo = GetTMPLDic(pTemplateCode)
             Return True
@@ -345,9 +347,10 @@ Public Class TMPLInfoList
 
         ' Dictionary.Add throws on a repeated key, so template codes must be unique within an
         ' entity.
+        Dim _current As TMPLInfoList = GetTMPLInfoList()
         If _tmplDic Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
             _tmplDic = New Dictionary(Of String, TMPLInfo)
-            For Each info As TMPLInfo In GetTMPLInfoList()
+            For Each info As TMPLInfo In _current
                 _tmplDic.Add(info.Code, info)
             Next
         End If
