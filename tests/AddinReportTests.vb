@@ -70,6 +70,7 @@ Public Class AddinReportTests
         Template(host, file, "RT", 3)
         Assert.Empty(Answering(Sub() Assert.True(host.Click("Submit Template"))))
         Dim stored = New velvatix.BO.FlexcelRepository().LoadTemplate("Budget")
+        Assert.Equal("Report", stored.SheetName) ' stored on the sheet it was saved on, not <#Config>
         stored.ActiveSheetByName = "<#Config>"
         Assert.Equal(3, CInt(stored.GetCellValue(2, 2)))
         Dim local = velvatix.BO.FlexcelRepository.GetTemplateName("Budget")

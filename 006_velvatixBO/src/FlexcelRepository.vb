@@ -171,6 +171,7 @@ Public Class FlexcelRepository
             Dim sheet As Int32 = pXls.ActiveSheet
             pXls.ActiveSheetByName = "<#Config>"
             Dim Version = StrUtilities.DNz(pXls.GetCellValue(2, 2), 0).ToInteger
+            pXls.ActiveSheet = sheet
             Return Version
         Catch ex As Exception
             Return 0
@@ -183,9 +184,10 @@ Public Class FlexcelRepository
             pXls.ActiveSheetByName = "<#Config>"
             ' Row 2, column 3 is cell C2.
             Dim VersionNotes = StrUtilities.DNz(pXls.GetCellValue(2, 3), String.Empty)
+            pXls.ActiveSheet = sheet
             Return VersionNotes
         Catch ex As Exception
-            Return 0
+            Return String.Empty
         End Try
     End Function
     Private Shared Function GetCurrentTemplateVersion(ByVal _templateName As String) As Int32
@@ -219,7 +221,7 @@ Public Class FlexcelRepository
         If My.Computer.FileSystem.FileExists(FileName) Then
             Dim _xls As New XlsFile(False)
             _xls.Open(FileName)
-            Dim ShortFileName = velvatix.Helper.StrUtilities.ShortFileName(FileName, True)
+            Dim ShortFileName = Regex.Replace(velvatix.Helper.StrUtilities.ShortFileName(FileName, True), "\.template", String.Empty, RegexOptions.IgnoreCase)
             Dim NewVersion As Int32 = ReadVersionFromTemplateFile(_xls)
             Dim OldVersion As Int32 = GetCurrentTemplateVersion(ShortFileName)
             If NewVersion = 0 Then
@@ -231,6 +233,8 @@ Public Class FlexcelRepository
                 _fileDate = d.ToSunDate
                 _fileTime = String.Format("{0:HHmmss}", d)
                 SaveTemplate(_xls, StrUtilities.ShortFileName(FileName, True))
+                _fileDate = String.Empty
+                _fileTime = String.Empty
             End If
         Else
             ExceptionThower.BusinessRuleStop(SatResourceProxy.ResStr("File {0} doesn't exists"), FileName)
@@ -281,6 +285,7 @@ Public Class FlexcelRepository
         Dim _xls As XlsFile = Nothing
 
         Dim Z As String = F.LoadFromRepository(key, False)
+        If String.IsNullOrEmpty(Z) Then Return Nothing
 
         Using ms As New MemoryStream(System.Convert.FromBase64String(velvatix.Helper.Compressor.Decompress(Z)))
             _xls = New XlsFile(True)
