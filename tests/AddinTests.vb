@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports ExcelHost
 Imports Xunit
 
-''' <summary>The add-in (004 SoldeLio) started in its host stand-in as Excel starts it.</summary>
+''' <summary>The add-in (SoldeLio) started in its host stand-in as Excel starts it.</summary>
 Public Class AddinTests
 
     ''' <summary>

@@ -6,7 +6,7 @@ Imports velvatix.BO
 Imports Xunit
 
 ''' <summary>
-''' What a user does inside the Analyser family of dialogs (001): the Analyser opened by the add-in's
+''' What a user does inside the Analyser family of dialogs (VELSARIA): the Analyser opened by the add-in's
 ''' Analyse on a TT_VELSARIA_EB cell, its toolbar, schema tree and grid context menu (cmsGridEx).
 ''' </summary>
 Public Class AnalyserTests

@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports velvatix.BO
 
 ''' <summary>
-''' The add-in's dialogs (001 VELSARIA). A modal dialog is answered (TestUI) by setting or clicking
+''' The add-in's dialogs (VELSARIA). A modal dialog is answered (TestUI) by setting or clicking
 ''' its named controls.
 ''' </summary>
 Public Class DialogTests

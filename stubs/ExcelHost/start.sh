@@ -12,5 +12,5 @@ trap 'kill $server' EXIT
 sleep 3
 export VELVATIX_CONNECTION="Data Source=127.0.0.1,$port;Initial Catalog=LANLETEC;User ID=velvatix;Password=velvatix"
 export MONO_IOMAP=all
-run=(mono stubs/ExcelHost/bin/Release/net48/ExcelHost.exe "$PWD/004_SoldeLio/src/bin/Release/net48/SoldeLio.dll" "$@")
+run=(mono stubs/ExcelHost/bin/Release/net48/ExcelHost.exe "$PWD/SoldeLio/bin/Release/net48/SoldeLio.dll" "$@")
 if [ -z "$DISPLAY" ]; then xvfb-run -a "${run[@]}"; else "${run[@]}"; fi
