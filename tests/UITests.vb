@@ -4,7 +4,7 @@ Imports velvatix.UI
 Imports Xunit
 
 ''' <summary>
-''' The selectors and UI parts as the add-in opens them (AddinModule.4–8), each modal window driven
+''' The selectors and UI parts as the add-in opens them (the AddinModule pieces in SoldeLio), each modal window driven
 ''' by a timer that finds it among the open forms, as a user would answer it.
 ''' </summary>
 Public Class UITests
