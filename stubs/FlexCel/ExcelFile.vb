@@ -223,7 +223,7 @@ Namespace FlexCel.Core
         Public Property SheetVisible As TXlsSheetVisible
             Get
                 Dim i = ActiveSheet - 1
-                Return CType(If(Wb.IsSheetVeryHidden(i), 2, If(Wb.IsSheetHidden(i), 1, 0)), TXlsSheetVisible)
+                Return CType(If(Wb.IsSheetVeryHidden(i), SheetState.VeryHidden, If(Wb.IsSheetHidden(i), SheetState.Hidden, SheetState.Visible)), TXlsSheetVisible)
             End Get
             Set(value As TXlsSheetVisible)
                 Wb.SetSheetHidden(ActiveSheet - 1, CType(CInt(value), SheetState))
