@@ -10,7 +10,7 @@ Partial Friend Class Engine
         If _cols.TryGetValue(table, d) Then Return d
         d = New Dictionary(Of String, SqlType)(StringComparer.OrdinalIgnoreCase)
         Using c = Conn.CreateCommand()
-            c.CommandText = "PRAGMA table_info(" & Q(table) & ")"
+            c.CommandText = "PRAGMA table_info(" & QuoteName(table) & ")"
             Using r = c.ExecuteReader()
                 While r.Read() : d(r.GetString(1)) = If(SqlType.Parse(r.GetString(2)), SqlType.Parse("nvarchar(max)")) : End While
             End Using
@@ -43,19 +43,19 @@ Partial Friend Class Engine
         For Each kv In Columns(table)
             Select Case kv.Value.Name
                 Case "char", "nchar", "datetime", "smalldatetime", "date", "datetime2", "decimal", "numeric", "money", "smallmoney", "bit"
-                    sets.Add($"{Q(kv.Key)} = ss_cast({Q(kv.Key)}, {Lit(kv.Value.Decl())})")
-                Case "timestamp" : sets.Add($"{Q(kv.Key)} = ss_rowversion()")
+                    sets.Add($"{QuoteName(kv.Key)} = ss_cast({QuoteName(kv.Key)}, {Lit(kv.Value.Decl())})")
+                Case "timestamp" : sets.Add($"{QuoteName(kv.Key)} = ss_rowversion()")
             End Select
         Next
-        X($"DROP TRIGGER IF EXISTS {Q("ss_i_" & table)}; DROP TRIGGER IF EXISTS {Q("ss_u_" & table)}")
+        Exec($"DROP TRIGGER IF EXISTS {QuoteName("ss_i_" & table)}; DROP TRIGGER IF EXISTS {QuoteName("ss_u_" & table)}")
         Dim ident = IdentityCol(table), ins As New List(Of String)(sets), body = ""
         If ident IsNot Nothing Then
-            Dim nc = "NEW." & Q(ident)
+            Dim nc = "NEW." & QuoteName(ident)
             body = $"UPDATE {idt} SET last = CASE WHEN {nc} IS NULL THEN last + incr ELSE max(last, {nc}) END WHERE tbl = {tn}; "
-            ins.Insert(0, $"{Q(ident)} = coalesce({nc}, (SELECT last FROM {idt} WHERE tbl = {tn}))")
+            ins.Insert(0, $"{QuoteName(ident)} = coalesce({nc}, (SELECT last FROM {idt} WHERE tbl = {tn}))")
         End If
-        If ins.Count > 0 Then X($"CREATE {tmp}TRIGGER {Q("ss_i_" & table)} AFTER INSERT ON {Q(table)} BEGIN {body}UPDATE {Q(table)} SET {String.Join(", ", ins)} WHERE rowid = NEW.rowid; END")
-        If sets.Count > 0 Then X($"CREATE {tmp}TRIGGER {Q("ss_u_" & table)} AFTER UPDATE ON {Q(table)} BEGIN UPDATE {Q(table)} SET {String.Join(", ", sets)} WHERE rowid = NEW.rowid; END")
+        If ins.Count > 0 Then Exec($"CREATE {tmp}TRIGGER {QuoteName("ss_i_" & table)} AFTER INSERT ON {QuoteName(table)} BEGIN {body}UPDATE {QuoteName(table)} SET {String.Join(", ", ins)} WHERE rowid = NEW.rowid; END")
+        If sets.Count > 0 Then Exec($"CREATE {tmp}TRIGGER {QuoteName("ss_u_" & table)} AFTER UPDATE ON {QuoteName(table)} BEGIN UPDATE {QuoteName(table)} SET {String.Join(", ", sets)} WHERE rowid = NEW.rowid; END")
     End Sub
 
     Private Sub Ddl(t As List(Of Tok))
@@ -68,17 +68,17 @@ Partial Friend Class Engine
                 Dim ix = ReadName(t, i)
                 i += 1
                 Dim tb = ReadName(t, i)
-                X($"CREATE {If(t(1).IsW("UNIQUE"), "UNIQUE ", "")}INDEX {Q(tb & "_" & ix)} ON {Q(tb)} ({ColList(t, i)})")
+                Exec($"CREATE {If(t(1).IsW("UNIQUE"), "UNIQUE ", "")}INDEX {QuoteName(tb & "_" & ix)} ON {QuoteName(tb)} ({ColList(t, i)})")
             Case "ALTER TABLE"
                 Dim tb = ReadName(t, i)
                 If t(i).IsW("ADD") Then
                     For Each p In Split(t, i + 1, t.Count)
                         If p(0).IsW("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK") Then Throw New SqlError(50000, "The stand-in cannot add constraints to an existing table; declare them in CREATE TABLE.")
-                        X($"ALTER TABLE {Q(tb)} ADD COLUMN {ColumnDef(p, Nothing, 0, 0, New List(Of String))}")
+                        Exec($"ALTER TABLE {QuoteName(tb)} ADD COLUMN {ColumnDef(p, Nothing, 0, 0, New List(Of String))}")
                     Next
                 ElseIf t(i).IsW("DROP") Then
                     For Each p In Split(t, If(t(i + 1).IsW("COLUMN"), i + 2, i + 1), t.Count)
-                        X($"ALTER TABLE {Q(tb)} DROP COLUMN {Q(p(0).S)}")
+                        Exec($"ALTER TABLE {QuoteName(tb)} DROP COLUMN {QuoteName(p(0).Text)}")
                     Next
                 Else
                     Throw New SqlError(50000, "The stand-in only runs ALTER TABLE ... ADD / DROP COLUMN.")
@@ -89,34 +89,34 @@ Partial Friend Class Engine
                 If ifx Then i += 2
                 For Each p In Split(t, i, t.Count)
                     Dim k = 0, tb = ReadName(p, k)
-                    X($"DROP TABLE {If(ifx, "IF EXISTS ", "")}{Q(tb)}")
-                    X($"DELETE FROM {IdentTable(tb)} WHERE tbl = @p0", tb)
+                    Exec($"DROP TABLE {If(ifx, "IF EXISTS ", "")}{QuoteName(tb)}")
+                    Exec($"DELETE FROM {IdentTable(tb)} WHERE tbl = @p0", tb)
                 Next
             Case "DROP PROC", "DROP PROCEDURE"
                 Dim ifx = t(i).IsW("IF")
                 If ifx Then i += 2
                 For Each p In Split(t, i, t.Count)
                     Dim k = 0, pn = ReadName(p, k)
-                    If X("DELETE FROM ss_procs WHERE name = @p0", pn) = 0 AndAlso Not ifx Then Throw New SqlError(3701, $"Cannot drop the procedure '{pn}', because it does not exist or you do not have permission.")
-                    X("DELETE FROM ss_procparams WHERE proc = @p0", pn)
+                    If Exec("DELETE FROM ss_procs WHERE name = @p0", pn) = 0 AndAlso Not ifx Then Throw New SqlError(3701, $"Cannot drop the procedure '{pn}', because it does not exist or you do not have permission.")
+                    Exec("DELETE FROM ss_procparams WHERE proc = @p0", pn)
                 Next
             Case "DROP INDEX"
                 Dim ix = ReadName(t, i), tb = ""
-                If i < t.Count AndAlso t(i).IsW("ON") Then i += 1 : tb = ReadName(t, i) Else tb = t(i - 3).S
-                X($"DROP INDEX {Q(tb & "_" & ix)}")
+                If i < t.Count AndAlso t(i).IsW("ON") Then i += 1 : tb = ReadName(t, i) Else tb = t(i - 3).Text
+                Exec($"DROP INDEX {QuoteName(tb & "_" & ix)}")
             Case "TRUNCATE TABLE"
                 Dim tb = ReadName(t, i)
-                X($"DELETE FROM {Q(tb)}")
-                X($"UPDATE {IdentTable(tb)} SET last = seed - incr WHERE tbl = @p0", tb)
+                Exec($"DELETE FROM {QuoteName(tb)}")
+                Exec($"UPDATE {IdentTable(tb)} SET last = seed - incr WHERE tbl = @p0", tb)
             Case Else
-                Throw New SqlError(50000, $"The stand-in does not run {t(0).S} {t(1).S}.")
+                Throw New SqlError(50000, $"The stand-in does not run {t(0).Text} {t(1).Text}.")
         End Select
         _cols.Clear()
     End Sub
 
     ''' <summary>The column names of "(a ASC, [b] DESC)" at i, quoted for SQLite.</summary>
     Private Shared Function ColList(t As List(Of Tok), i As Integer) As String
-        Return String.Join(", ", t.GetRange(i + 1, Close(t, i) - i - 1).Where(Function(x) x.IsName AndAlso Not x.IsW("ASC", "DESC")).Select(Function(x) Q(x.S)))
+        Return String.Join(", ", t.GetRange(i + 1, Close(t, i) - i - 1).Where(Function(x) x.IsName AndAlso Not x.IsW("ASC", "DESC")).Select(Function(x) QuoteName(x.Text)))
     End Function
 
     Private Sub CreateTable(t As List(Of Tok))
@@ -131,8 +131,8 @@ Partial Friend Class Engine
             End If
         Next
         defs.InsertRange(0, cols)
-        X($"CREATE {If(name.StartsWith("#"), "TEMP ", "")}TABLE {Q(name)} ({String.Join(", ", defs)})")
-        If ident IsNot Nothing Then X($"INSERT OR REPLACE INTO {IdentTable(name)} VALUES (@p0, @p1, @p2, @p3, @p4)", name, ident, seed, incr, seed - incr)
+        Exec($"CREATE {If(name.StartsWith("#"), "TEMP ", "")}TABLE {QuoteName(name)} ({String.Join(", ", defs)})")
+        If ident IsNot Nothing Then Exec($"INSERT OR REPLACE INTO {IdentTable(name)} VALUES (@p0, @p1, @p2, @p3, @p4)", name, ident, seed, incr, seed - incr)
         BuildTriggers(name)
     End Sub
 
@@ -141,11 +141,11 @@ Partial Friend Class Engine
     Private Function ColumnDef(p As List(Of Tok), ByRef ident As String, ByRef seed As Long, ByRef incr As Long, tableDefs As List(Of String)) As String
         Dim j = 2
         If j < p.Count AndAlso p(j).IsSym("(") Then j = Close(p, j) + 1
-        Dim sb As New StringBuilder(Q(p(0).S) & " " & ColDecl(SqlType.Parse(TypeText(p, 1, j)))), notNull = False, isIdent = False
+        Dim sb As New StringBuilder(QuoteName(p(0).Text) & " " & ColDecl(SqlType.Parse(TypeText(p, 1, j)))), notNull = False, isIdent = False
         While j < p.Count
             Dim k = p(j)
             If k.IsW("IDENTITY") Then
-                isIdent = True : ident = p(0).S
+                isIdent = True : ident = p(0).Text
                 If j + 1 < p.Count AndAlso p(j + 1).IsSym("(") Then
                     Dim a = Split(p, j + 2, Close(p, j + 1))
                     seed = ToLng(Literal(a(0).Last(), a(0)(0).IsSym("-"))) : incr = ToLng(Literal(a(1).Last(), a(1)(0).IsSym("-")))

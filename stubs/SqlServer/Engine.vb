@@ -50,7 +50,7 @@ Partial Friend Class Engine
     Friend Sub New(dbFile As String)
         Conn = New SqliteConnection("Data Source=" & dbFile & ";Version=3")
         Conn.Open()
-        X("PRAGMA busy_timeout=30000;" &
+        Exec("PRAGMA busy_timeout=30000;" &
           "CREATE TEMP TABLE ss_tidentity(tbl TEXT PRIMARY KEY COLLATE NOCASE, col TEXT, seed INTEGER, incr INTEGER, last INTEGER);" &
           "CREATE TEMP VIEW sysobjects AS SELECT m.rowid AS id, m.name COLLATE ss_ci AS name, CASE m.type WHEN 'table' THEN 'U' ELSE 'V' END AS type, " &
           "(SELECT count(*) FROM ss_identity i WHERE i.tbl = m.name) AS hasident FROM main.sqlite_master m WHERE m.type IN ('table', 'view') AND m.name NOT GLOB 'ss_*' AND m.name NOT GLOB 'sqlite_*' " &
@@ -85,7 +85,7 @@ Partial Friend Class Engine
 
 #Region "SQLite access"
     ''' <summary>Runs SQL with positional parameters @p0, @p1, ...; returns the changed row count.</summary>
-    Friend Function X(sql As String, ParamArray ps As Object()) As Integer
+    Friend Function Exec(sql As String, ParamArray ps As Object()) As Integer
         Using c = Conn.CreateCommand()
             c.CommandText = sql
             For k = 0 To ps.Length - 1 : c.Parameters.Add(New SqliteParameter("@p" & k, ps(k))) : Next
@@ -121,8 +121,8 @@ Partial Friend Class Engine
 
     ''' <summary>The value of a T-SQL expression.</summary>
     Private Function Eval(expr As List(Of Tok)) As Object
-        If expr.Count = 1 AndAlso expr(0).K <> TK.Var AndAlso expr(0).K <> TK.Name AndAlso Not (expr(0).K = TK.Word AndAlso Not expr(0).IsW("NULL")) Then Return Literal(expr(0))
-        Dim t As New List(Of Tok) From {W("SELECT")}
+        If expr.Count = 1 AndAlso expr(0).Kind <> TK.Var AndAlso expr(0).Kind <> TK.Name AndAlso Not (expr(0).Kind = TK.Word AndAlso Not expr(0).IsW("NULL")) Then Return Literal(expr(0))
+        Dim t As New List(Of Tok) From {WordTok("SELECT")}
         t.AddRange(expr)
         Dim used As New HashSet(Of String), sql = Rewriter.Sql(t, Me, used)
         Using c = Cmd(sql, used), r = c.ExecuteReader()
@@ -131,9 +131,9 @@ Partial Friend Class Engine
     End Function
 
     Private Function Truth(cond As List(Of Tok)) As Boolean
-        Dim t As New List(Of Tok) From {W("CASE"), W("WHEN")}
+        Dim t As New List(Of Tok) From {WordTok("CASE"), WordTok("WHEN")}
         t.AddRange(cond)
-        t.AddRange({W("THEN"), New Tok With {.K = TK.Num, .S = "1"}, W("ELSE"), New Tok With {.K = TK.Num, .S = "0"}, W("END")})
+        t.AddRange({WordTok("THEN"), New Tok With {.Kind = TK.Num, .Text = "1"}, WordTok("ELSE"), New Tok With {.Kind = TK.Num, .Text = "0"}, WordTok("END")})
         Return ToLng(Eval(t)) = 1
     End Function
 #End Region
@@ -160,22 +160,22 @@ Partial Friend Class Engine
             Dim j = If(p(1).IsW("AS"), 2, 1), eq = p.FindIndex(Function(x) x.IsSym("="))
             If p(j).IsW("TABLE", "CURSOR") Then Throw New SqlError(50000, "The stand-in has no table variables or cursors.")
             Dim v As New SqlVar With {.Type = SqlType.Parse(TypeText(p, j, If(eq < 0, p.Count, eq)))}
-            _vars(p(0).S) = v
+            _vars(p(0).Text) = v
             If eq > 0 Then v.Value = Coerce(Eval(p.GetRange(eq + 1, p.Count - eq - 1)), v.Type)
         Next
     End Sub
 
     Private Sub SetStmt(t As List(Of Tok))
-        If t(1).K = TK.Word Then
+        If t(1).Kind = TK.Word Then
             If t(1).IsW("NOCOUNT") Then NoCount = t(2).IsW("ON")
             Return
         End If
         Dim expr = t.GetRange(3, t.Count - 3)
-        If t(2).S <> "=" Then
-            expr.Insert(0, Sy("(")) : expr.Add(Sy(")"))
-            expr.InsertRange(0, {t(1), Sy(t(2).S.Substring(0, 1))})
+        If t(2).Text <> "=" Then
+            expr.Insert(0, SymTok("(")) : expr.Add(SymTok(")"))
+            expr.InsertRange(0, {t(1), SymTok(t(2).Text.Substring(0, 1))})
         End If
-        Assign(t(1).S, Eval(expr))
+        Assign(t(1).Text, Eval(expr))
     End Sub
 #End Region
 
@@ -272,7 +272,7 @@ Partial Friend Class Engine
         _rowCount = n
         If first = "INSERT" AndAlso n > 0 Then
             Dim k = If(t(1).IsW("INTO"), 2, 1), tbl = ReadName(t, k), col = IdentityCol(tbl)
-            If col IsNot Nothing Then _ident = Scalar($"SELECT {Q(col)} FROM {Q(tbl)} WHERE rowid = last_insert_rowid()")
+            If col IsNot Nothing Then _ident = Scalar($"SELECT {QuoteName(col)} FROM {QuoteName(tbl)} WHERE rowid = last_insert_rowid()")
         End If
         Done(If(first = "INSERT", &HC3, If(first = "DELETE", &HC4, &HC5)), n)
     End Sub
@@ -337,12 +337,12 @@ Partial Friend Class Engine
         Using c = Cmd(sql, rw.Used), r = c.ExecuteReader()
             For i = 0 To r.FieldCount - 1
                 Dim ty = ResultType(r.GetDataTypeName(i), If(s.Star, Nothing, s.Items(i)), rw, New List(Of Object()), i)
-                defs.Add(Q(r.GetName(i)) & " " & ColDecl(ty))
+                defs.Add(QuoteName(r.GetName(i)) & " " & ColDecl(ty))
             Next
         End Using
-        X($"CREATE {If(target.StartsWith("#"), "TEMP ", "")}TABLE {Q(target)} ({String.Join(", ", defs)})")
+        Exec($"CREATE {If(target.StartsWith("#"), "TEMP ", "")}TABLE {QuoteName(target)} ({String.Join(", ", defs)})")
         BuildTriggers(target)
-        Using c = Cmd($"INSERT INTO {Q(target)} {sql}", rw.Used)
+        Using c = Cmd($"INSERT INTO {QuoteName(target)} {sql}", rw.Used)
             _rowCount = c.ExecuteNonQuery()
         End Using
         Done(&HC3, _rowCount)
@@ -352,7 +352,7 @@ Partial Friend Class Engine
 #Region "EXEC, procedures, RPC"
     Private Sub ExecStmt(t As List(Of Tok))
         Dim i = 1, ret As String = Nothing
-        If t(i).K = TK.Var AndAlso t(i + 1).IsSym("=") Then ret = t(i).S : i += 2
+        If t(i).Kind = TK.Var AndAlso t(i + 1).IsSym("=") Then ret = t(i).Text : i += 2
         If t(i).IsSym("(") Then
             Dim text = ToStr(Eval(t.GetRange(i + 1, Close(t, i) - i - 1))), saved = _vars
             _vars = New Dictionary(Of String, SqlVar)(StringComparer.OrdinalIgnoreCase)
@@ -366,13 +366,13 @@ Partial Friend Class Engine
         Dim name = ReadName(t, i), args As New List(Of Arg)
         For Each p In Split(t, i, t.Count)
             Dim a As New Arg, j = 0, e = p.Count
-            If p.Count > 2 AndAlso p(0).K = TK.Var AndAlso p(1).IsSym("=") Then a.Name = p(0).S : j = 2
+            If p.Count > 2 AndAlso p(0).Kind = TK.Var AndAlso p(1).IsSym("=") Then a.Name = p(0).Text : j = 2
             If p(e - 1).IsW("OUTPUT", "OUT") Then a.Output = True : e -= 1
             Dim v = p.GetRange(j, e - j)
             If v.Count = 1 AndAlso v(0).IsW("DEFAULT") Then
                 a.IsDefault = True
-            ElseIf v.Count = 1 AndAlso v(0).K = TK.Var AndAlso Not v(0).S.StartsWith("@@") Then
-                a.Target = v(0).S : a.Value = GetVar(v(0).S).Value
+            ElseIf v.Count = 1 AndAlso v(0).Kind = TK.Var AndAlso Not v(0).Text.StartsWith("@@") Then
+                a.Target = v(0).Text : a.Value = GetVar(v(0).Text).Value
             Else
                 a.Value = Eval(v)
             End If
@@ -476,8 +476,8 @@ Partial Friend Class Engine
     Private Shared Function ParseParams(t As List(Of Tok), ByRef i As Integer) As List(Of ProcParam)
         Dim l As New List(Of ProcParam), paren = i < t.Count AndAlso t(i).IsSym("(")
         If paren Then i += 1
-        While i < t.Count AndAlso t(i).K = TK.Var
-            Dim p As New ProcParam With {.Name = t(i).S}
+        While i < t.Count AndAlso t(i).Kind = TK.Var
+            Dim p As New ProcParam With {.Name = t(i).Text}
             i += 1
             If t(i).IsW("AS") Then i += 1
             Dim st = i
@@ -505,11 +505,11 @@ Partial Friend Class Engine
         If Not alter AndAlso ToLng(Scalar("SELECT count(*) FROM ss_procs WHERE name = @p0", name)) > 0 Then
             Throw New SqlError(2714, $"There is already an object named '{name}' in the database.")
         End If
-        X("INSERT OR REPLACE INTO ss_procs(name, body) VALUES (@p0, @p1)", name, text)
-        X("DELETE FROM ss_procparams WHERE proc = @p0", name)
+        Exec("INSERT OR REPLACE INTO ss_procs(name, body) VALUES (@p0, @p1)", name, text)
+        Exec("DELETE FROM ss_procparams WHERE proc = @p0", name)
         For k = 0 To p.Params.Count - 1
             Dim pp = p.Params(k)
-            X("INSERT INTO ss_procparams VALUES (@p0, @p1, @p2, @p3, @p4, @p5)", name, k + 1, pp.Name, If(pp.Output, "INOUT", "IN"), pp.Type.Name,
+            Exec("INSERT INTO ss_procparams VALUES (@p0, @p1, @p2, @p3, @p4, @p5)", name, k + 1, pp.Name, If(pp.Output, "INOUT", "IN"), pp.Type.Name,
               If(pp.Type.IsText AndAlso pp.Type.Len <> 0, CObj(pp.Type.Len), DBNull.Value))
         Next
     End Sub
@@ -518,7 +518,7 @@ Partial Friend Class Engine
 #Region "Transactions"
     Private Sub BeginTran()
         If _tranCount = 0 Then
-            X("BEGIN IMMEDIATE")
+            Exec("BEGIN IMMEDIATE")
             _tranId = BitConverter.GetBytes(Interlocked.Increment(_nextTran))
             Out.Env(8, TdsOut.BBytes(_tranId), {0})
         End If
@@ -528,13 +528,13 @@ Partial Friend Class Engine
     Private Sub CommitTran()
         If _tranCount = 0 Then Throw New SqlError(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         _tranCount -= 1
-        If _tranCount = 0 Then X("COMMIT") : Out.Env(9, {0}, TdsOut.BBytes(_tranId))
+        If _tranCount = 0 Then Exec("COMMIT") : Out.Env(9, {0}, TdsOut.BBytes(_tranId))
     End Sub
 
     Private Sub RollbackTran()
         If _tranCount = 0 Then Throw New SqlError(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         _tranCount = 0
-        X("ROLLBACK")
+        Exec("ROLLBACK")
         Out.Env(10, {0}, TdsOut.BBytes(_tranId))
     End Sub
 
@@ -556,7 +556,7 @@ Partial Friend Class Engine
 
     ''' <summary>A pooled connection taken again: its transaction (unless kept), temporary tables and settings go.</summary>
     Friend Sub Reset(keepTran As Boolean)
-        If _tranCount > 0 AndAlso Not keepTran Then _tranCount = 0 : X("ROLLBACK")
+        If _tranCount > 0 AndAlso Not keepTran Then _tranCount = 0 : Exec("ROLLBACK")
         Dim temps As New List(Of String)
         Using c = Conn.CreateCommand()
             c.CommandText = "SELECT name FROM temp.sqlite_master WHERE type = 'table' AND name NOT GLOB 'ss_*'"
@@ -564,8 +564,8 @@ Partial Friend Class Engine
                 While r.Read() : temps.Add(r.GetString(0)) : End While
             End Using
         End Using
-        For Each n In temps : X("DROP TABLE temp." & Q(n)) : Next
-        X("DELETE FROM ss_tidentity")
+        For Each n In temps : Exec("DROP TABLE temp." & QuoteName(n)) : Next
+        Exec("DELETE FROM ss_tidentity")
         _vars.Clear() : _cols.Clear()
         NoCount = False : _ident = DBNull.Value
         Out.Env(18, {0}, {0})

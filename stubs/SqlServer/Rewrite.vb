@@ -36,16 +36,16 @@ Friend Class SelInfo
     Private Sub Add(x As List(Of Tok))
         Dim n = x.Count, al As String = Nothing
         If n = 0 Then Return
-        If n > 2 AndAlso x(1).IsSym("=") AndAlso x(0).K = TK.Var Then
-            Vars.Add(x(0).S) : x = x.GetRange(2, n - 2)
-        ElseIf n > 2 AndAlso x(1).IsSym("=") AndAlso (x(0).IsName OrElse x(0).K = TK.Str) Then
-            al = x(0).S : x = x.GetRange(2, n - 2)
+        If n > 2 AndAlso x(1).IsSym("=") AndAlso x(0).Kind = TK.Var Then
+            Vars.Add(x(0).Text) : x = x.GetRange(2, n - 2)
+        ElseIf n > 2 AndAlso x(1).IsSym("=") AndAlso (x(0).IsName OrElse x(0).Kind = TK.Str) Then
+            al = x(0).Text : x = x.GetRange(2, n - 2)
         ElseIf n > 2 AndAlso x(n - 2).IsW("AS") Then
-            al = x(n - 1).S : x = x.GetRange(0, n - 2)
-        ElseIf n > 1 AndAlso (x(n - 1).K = TK.Name OrElse x(n - 1).K = TK.Str OrElse (x(n - 1).K = TK.Word AndAlso Not x(n - 1).IsW("END", "NULL"))) AndAlso Not (x(n - 2).K = TK.Sym AndAlso x(n - 2).S <> ")") Then
-            al = x(n - 1).S : x = x.GetRange(0, n - 1)
+            al = x(n - 1).Text : x = x.GetRange(0, n - 2)
+        ElseIf n > 1 AndAlso (x(n - 1).Kind = TK.Name OrElse x(n - 1).Kind = TK.Str OrElse (x(n - 1).Kind = TK.Word AndAlso Not x(n - 1).IsW("END", "NULL"))) AndAlso Not (x(n - 2).Kind = TK.Sym AndAlso x(n - 2).Text <> ")") Then
+            al = x(n - 1).Text : x = x.GetRange(0, n - 1)
         End If
-        If al Is Nothing AndAlso x.Count = 3 AndAlso x(0).IsSym("(") AndAlso x(1).IsName AndAlso x(2).IsSym(")") Then al = x(1).S
+        If al Is Nothing AndAlso x.Count = 3 AndAlso x(0).IsSym("(") AndAlso x(1).IsName AndAlso x(2).IsSym(")") Then al = x(1).Text
         Dim last = x(x.Count - 1)
         If last.IsSym("*") Then Star = True
         Dim isCol = last.IsName AndAlso Not last.IsW("NULL")
@@ -59,9 +59,9 @@ Friend Class SelInfo
     Friend Function Build() As List(Of Tok)
         Dim r As New List(Of Tok)(Head)
         For k = 0 To Items.Count - 1
-            If k > 0 Then r.Add(Sy(","))
+            If k > 0 Then r.Add(SymTok(","))
             r.AddRange(Items(k))
-            If Aliases(k) IsNot Nothing Then r.Add(W("AS")) : r.Add(New Tok With {.K = TK.Name, .S = Aliases(k)})
+            If Aliases(k) IsNot Nothing Then r.Add(WordTok("AS")) : r.Add(New Tok With {.Kind = TK.Name, .Text = Aliases(k)})
         Next
         r.AddRange(Tail)
         Return r
@@ -100,8 +100,8 @@ Friend Class Rewriter
         Dim limit As String = Nothing, i = a
         While i < b
             Dim t = _t(i), nx = If(i + 1 < b, _t(i + 1), New Tok())
-            If t.IsName AndAlso nx.IsSym(".") AndAlso t.S.Equals("dbo", StringComparison.OrdinalIgnoreCase) Then i += 2 : Continue While
-            Select Case t.K
+            If t.IsName AndAlso nx.IsSym(".") AndAlso t.Text.Equals("dbo", StringComparison.OrdinalIgnoreCase) Then i += 2 : Continue While
+            Select Case t.Kind
                 Case TK.Word
                     Dim u = t.Up()
                     If nx.IsSym("(") Then
@@ -121,26 +121,26 @@ Friend Class Rewriter
                         Case "COLLATE" : sb.Append(" COLLATE ss_ci") : i += 1
                         Case "CURRENT_TIMESTAMP" : sb.Append(" ss_getdate()")
                         Case "INFORMATION_SCHEMA"
-                            sb.Append(" ").Append(Q("ss_is_" & _t(i + 2).S)) : i += 2
-                        Case Else : sb.Append(" ").Append(If(t.S.StartsWith("#"), Q(t.S), t.S))
+                            sb.Append(" ").Append(QuoteName("ss_is_" & _t(i + 2).Text)) : i += 2
+                        Case Else : sb.Append(" ").Append(If(t.Text.StartsWith("#"), QuoteName(t.Text), t.Text))
                     End Select
-                Case TK.Name : sb.Append(" ").Append(Q(t.S))
-                Case TK.Str : sb.Append(" ").Append(Lit(t.S))
+                Case TK.Name : sb.Append(" ").Append(QuoteName(t.Text))
+                Case TK.Str : sb.Append(" ").Append(Lit(t.Text))
                 Case TK.Num
-                    If t.S.Length > 1 AndAlso (t.S(1) = "x"c OrElse t.S(1) = "X"c) Then
-                        Dim h = t.S.Substring(2)
+                    If t.Text.Length > 1 AndAlso (t.Text(1) = "x"c OrElse t.Text(1) = "X"c) Then
+                        Dim h = t.Text.Substring(2)
                         sb.Append(" X'").Append(If(h.Length Mod 2 = 1, "0", "")).Append(h).Append("'")
                     Else
-                        sb.Append(" ").Append(t.S)
+                        sb.Append(" ").Append(t.Text)
                     End If
-                Case TK.Var : sb.Append(" ").Append(VarSql(t.S))
+                Case TK.Var : sb.Append(" ").Append(VarSql(t.Text))
                 Case TK.Sym
-                    If t.S = "(" Then
+                    If t.Text = "(" Then
                         Dim c = Close(_t, i)
                         sb.Append(" (") : Range(i + 1, c, sb) : sb.Append(" )")
                         i = c + 1 : Continue While
                     End If
-                    sb.Append(" ").Append(If(t.S = "+" AndAlso IsConcat(i, a, b), "||", If(t.S = "!<", ">=", If(t.S = "!>", "<=", t.S))))
+                    sb.Append(" ").Append(If(t.Text = "+" AndAlso IsConcat(i, a, b), "||", If(t.Text = "!<", ">=", If(t.Text = "!>", "<=", t.Text))))
             End Select
             i += 1
         End While
@@ -176,7 +176,7 @@ Friend Class Rewriter
                 sb.Append(" (SELECT id FROM sysobjects WHERE name = ss_objname(") : Range(o + 1, c, sb) : sb.Append("))")
             Case "OBJECTPROPERTY"
                 Dim cond As String = Nothing
-                Select Case _t(args(1).Item1).S.ToLowerInvariant()
+                Select Case _t(args(1).Item1).Text.ToLowerInvariant()
                     Case "isprocedure" : cond = "type = 'P'"
                     Case "isusertable" : cond = "type = 'U'"
                     Case "tablehasidentity" : cond = "hasident > 0"
@@ -217,20 +217,20 @@ Friend Class Rewriter
     ''' character column or variable.</summary>
     Private Function IsConcat(i As Integer, a As Integer, b As Integer) As Boolean
         If i - 1 < a OrElse i + 1 >= b Then Return False
-        If _t(i - 1).K = TK.Sym AndAlso _t(i - 1).S <> ")" Then Return False
+        If _t(i - 1).Kind = TK.Sym AndAlso _t(i - 1).Text <> ")" Then Return False
         Return Stringy(i - 1, True) OrElse Stringy(i + 1, False)
     End Function
 
     Private Function Stringy(j As Integer, left As Boolean) As Boolean
         Dim t = _t(j)
-        Select Case t.K
+        Select Case t.Kind
             Case TK.Str : Return True
             Case TK.Num : Return False
             Case TK.Var
-                Dim vt = _e.VarType(t.S)
+                Dim vt = _e.VarType(t.Text)
                 Return vt IsNot Nothing AndAlso vt.IsText
             Case TK.Sym
-                If left AndAlso t.S = ")" Then
+                If left AndAlso t.Text = ")" Then
                     Dim o = j, d = 0
                     Do
                         If _t(o).IsSym(")") Then d += 1
@@ -238,16 +238,16 @@ Friend Class Rewriter
                         If d = 0 Then Exit Do
                         o -= 1
                     Loop
-                    If o > 0 AndAlso _t(o - 1).K = TK.Word Then Return FnText(_t(o - 1).Up(), o)
+                    If o > 0 AndAlso _t(o - 1).Kind = TK.Word Then Return FnText(_t(o - 1).Up(), o)
                     Return Stringy(o + 1, False)
                 End If
-                Return Not left AndAlso t.S = "(" AndAlso Stringy(j + 1, False)
+                Return Not left AndAlso t.Text = "(" AndAlso Stringy(j + 1, False)
         End Select
-        If Not left AndAlso t.K = TK.Word AndAlso j + 1 < _t.Count AndAlso _t(j + 1).IsSym("(") Then Return FnText(t.Up(), j + 1)
+        If Not left AndAlso t.Kind = TK.Word AndAlso j + 1 < _t.Count AndAlso _t(j + 1).IsSym("(") Then Return FnText(t.Up(), j + 1)
         If Not left Then
             While j + 2 < _t.Count AndAlso _t(j + 1).IsSym(".") AndAlso _t(j + 2).IsName : j += 2 : End While
         End If
-        Dim ct = ColType(_t(j).S)
+        Dim ct = ColType(_t(j).Text)
         Return ct IsNot Nothing AndAlso ct.IsText
     End Function
 
@@ -285,9 +285,9 @@ Friend Class Rewriter
         For j = a + 1 To b - 1
             If x(j).IsSym("(") Then d += 1
             If x(j).IsSym(")") Then d -= 1
-            If d = 0 AndAlso Not t.IsW("CASE") AndAlso x(j).K = TK.Sym AndAlso x(j).S.Length = 1 AndAlso "+-*/%".Contains(x(j).S) AndAlso (x(j - 1).K <> TK.Sym OrElse x(j - 1).S = ")") Then
+            If d = 0 AndAlso Not t.IsW("CASE") AndAlso x(j).Kind = TK.Sym AndAlso x(j).Text.Length = 1 AndAlso "+-*/%".Contains(x(j).Text) AndAlso (x(j - 1).Kind <> TK.Sym OrElse x(j - 1).Text = ")") Then
                 Dim l = Infer(x, a, j), r = Infer(x, j + 1, b)
-                If x(j).S = "+" AndAlso ((l IsNot Nothing AndAlso l.IsText) OrElse (r IsNot Nothing AndAlso r.IsText)) Then Return SqlType.Parse("nvarchar(max)")
+                If x(j).Text = "+" AndAlso ((l IsNot Nothing AndAlso l.IsText) OrElse (r IsNot Nothing AndAlso r.IsText)) Then Return SqlType.Parse("nvarchar(max)")
                 If l Is Nothing OrElse r Is Nothing Then Return If(l, r)
                 For Each k In {"float", "real"}
                     If l.Name = k OrElse r.Name = k Then Return SqlType.Parse("float")
@@ -296,18 +296,18 @@ Friend Class Rewriter
                 Return If(l.Name = "bigint" OrElse r.Name = "bigint", l, SqlType.Parse("int"))
             End If
         Next
-        Select Case t.K
+        Select Case t.Kind
             Case TK.Num
-                If t.S.Contains(".") Then Return SqlType.Parse($"numeric({Math.Max(t.S.Length - 1, 1)},{t.S.Length - t.S.IndexOf("."c) - 1})")
+                If t.Text.Contains(".") Then Return SqlType.Parse($"numeric({Math.Max(t.Text.Length - 1, 1)},{t.Text.Length - t.Text.IndexOf("."c) - 1})")
                 Dim n As Long
-                Return SqlType.Parse(If(Long.TryParse(t.S, n) AndAlso (n > Integer.MaxValue), "bigint", If(t.S.Contains("x") OrElse t.S.Contains("X"), "varbinary(max)", "int")))
+                Return SqlType.Parse(If(Long.TryParse(t.Text, n) AndAlso (n > Integer.MaxValue), "bigint", If(t.Text.Contains("x") OrElse t.Text.Contains("X"), "varbinary(max)", "int")))
             Case TK.Str : Return SqlType.Parse("nvarchar(max)")
             Case TK.Var
-                Select Case t.S.ToUpperInvariant()
+                Select Case t.Text.ToUpperInvariant()
                     Case "@@ROWCOUNT" : Return SqlType.Parse("int")
                     Case "@@IDENTITY" : Return SqlType.Parse("numeric(38,0)")
                 End Select
-                Return _e.VarType(t.S)
+                Return _e.VarType(t.Text)
         End Select
         If t.IsW("CASE") Then
             Dim j = a + 1
@@ -325,7 +325,7 @@ Friend Class Rewriter
             End While
             Return Infer(x, j + 1, e)
         End If
-        If t.K = TK.Word AndAlso a + 1 < b AndAlso x(a + 1).IsSym("(") Then
+        If t.Kind = TK.Word AndAlso a + 1 < b AndAlso x(a + 1).IsSym("(") Then
             Dim c = Close(x, a + 1), inner = Function() Infer(x, a + 2, c)
             Select Case t.Up()
                 Case "COUNT", "LEN", "OBJECT_ID", "OBJECTPROPERTY" : Return SqlType.Parse("int")
@@ -359,7 +359,7 @@ Friend Class Rewriter
             End Select
             Return If(TextFns.Contains(t.Up()), SqlType.Parse("nvarchar(max)"), Nothing)
         End If
-        If t.IsName AndAlso Not t.IsW("NULL") AndAlso (b - a) Mod 2 = 1 Then Return ColType(x(b - 1).S)
+        If t.IsName AndAlso Not t.IsW("NULL") AndAlso (b - a) Mod 2 = 1 Then Return ColType(x(b - 1).Text)
         Return Nothing
     End Function
 
@@ -393,7 +393,7 @@ Friend Class Rewriter
                 Dim st = i2 : ReadName(t, i2) : src.AddRange(t.GetRange(st, i2 - st))
             End If
             If i2 < whereAt AndAlso t(i2).IsW("AS") Then i2 += 1
-            If i2 < whereAt AndAlso t(i2).IsName AndAlso Not t(i2).IsW("ON", "INNER", "LEFT", "RIGHT", "FULL", "OUTER", "CROSS", "JOIN") Then al = t(i2).S : i2 += 1
+            If i2 < whereAt AndAlso t(i2).IsName AndAlso Not t(i2).IsW("ON", "INNER", "LEFT", "RIGHT", "FULL", "OUTER", "CROSS", "JOIN") Then al = t(i2).Text : i2 += 1
             If i2 < whereAt AndAlso t(i2).IsW("ON") Then
                 i2 += 1
                 d = 0
@@ -406,10 +406,10 @@ Friend Class Rewriter
             items.Add(Tuple.Create(jn, src, al, cond))
         End While
         Dim k = items.FindIndex(Function(x) String.Equals(x.Item3, target, StringComparison.OrdinalIgnoreCase) AndAlso x.Item2(0).IsName)
-        If k < 0 Then k = items.FindIndex(Function(x) String.Equals(x.Item2.Last().S, target, StringComparison.OrdinalIgnoreCase) AndAlso x.Item2(0).IsName)
+        If k < 0 Then k = items.FindIndex(Function(x) String.Equals(x.Item2.Last().Text, target, StringComparison.OrdinalIgnoreCase) AndAlso x.Item2(0).IsName)
         If k < 0 Then Return t
         Dim r As New List(Of Tok) From {t(0)}
-        r.AddRange(items(k).Item2) : r.Add(W("AS")) : r.Add(New Tok With {.K = TK.Name, .S = If(items(k).Item3, target)}) : r.Add(t(setAt))
+        r.AddRange(items(k).Item2) : r.Add(WordTok("AS")) : r.Add(New Tok With {.Kind = TK.Name, .Text = If(items(k).Item3, target)}) : r.Add(t(setAt))
         Dim itemStart = True
         For i = setAt + 1 To fromAt - 1
             If itemStart AndAlso i + 3 < fromAt AndAlso t(i).IsName AndAlso t(i + 1).IsSym(".") AndAlso t(i + 2).IsName AndAlso t(i + 3).IsSym("=") Then i += 2
@@ -423,15 +423,15 @@ Friend Class Rewriter
             items(1).Item1.Clear() : items(1).Item4.Clear()
         End If
         items.RemoveAt(k)
-        If items.Count > 0 Then r.Add(W("FROM"))
+        If items.Count > 0 Then r.Add(WordTok("FROM"))
         For Each it In items
             r.AddRange(it.Item1) : r.AddRange(it.Item2)
-            If it.Item3 IsNot Nothing Then r.Add(New Tok With {.K = TK.Name, .S = it.Item3})
-            If it.Item4.Count > 0 Then r.Add(W("ON")) : r.AddRange(it.Item4)
+            If it.Item3 IsNot Nothing Then r.Add(New Tok With {.Kind = TK.Name, .Text = it.Item3})
+            If it.Item4.Count > 0 Then r.Add(WordTok("ON")) : r.AddRange(it.Item4)
         Next
         If whereAt < t.Count Then conds.Add(t.GetRange(whereAt + 1, t.Count - whereAt - 1))
         For c = 0 To conds.Count - 1
-            r.Add(W(If(c = 0, "WHERE", "AND"))) : r.Add(Sy("(")) : r.AddRange(conds(c)) : r.Add(Sy(")"))
+            r.Add(WordTok(If(c = 0, "WHERE", "AND"))) : r.Add(SymTok("(")) : r.AddRange(conds(c)) : r.Add(SymTok(")"))
         Next
         Return r
     End Function

@@ -28,7 +28,7 @@ Friend Module SqliteFns
         Protected MustOverride Function Calc(args As Object()) As Object
     End Class
 
-    Private Function S(v As Object) As String
+    Private Function StrOrNull(v As Object) As String
         Return If(IsNull(v), Nothing, ToStr(v))
     End Function
 
@@ -45,9 +45,9 @@ Friend Module SqliteFns
     Public Class LikeFn : Inherits Fn
         Private Shared ReadOnly Cache As New Dictionary(Of String, Regex)
         Protected Overrides Function Calc(args As Object()) As Object
-            Dim p = S(args(0)), v = S(args(1))
+            Dim p = StrOrNull(args(0)), v = StrOrNull(args(1))
             If p Is Nothing OrElse v Is Nothing Then Return DBNull.Value
-            Dim esc = If(args.Length > 2, S(args(2)), Nothing), key = p & ChrW(0) & esc, rx As Regex = Nothing
+            Dim esc = If(args.Length > 2, StrOrNull(args(2)), Nothing), key = p & ChrW(0) & esc, rx As Regex = Nothing
             SyncLock Cache
                 If Not Cache.TryGetValue(key, rx) Then
                     If Cache.Count > 500 Then Cache.Clear()
@@ -98,7 +98,7 @@ Friend Module SqliteFns
     <SqliteFunction(Name:="ss_len", Arguments:=1)>
     Public Class LenFn : Inherits Fn
         Protected Overrides Function Calc(args As Object()) As Object
-            Return If(IsNull(args(0)), DBNull.Value, CObj(CLng(S(args(0)).TrimEnd(" "c).Length)))
+            Return If(IsNull(args(0)), DBNull.Value, CObj(CLng(StrOrNull(args(0)).TrimEnd(" "c).Length)))
         End Function
     End Class
 
@@ -106,7 +106,7 @@ Friend Module SqliteFns
     Public Class LeftFn : Inherits Fn
         Protected Overrides Function Calc(args As Object()) As Object
             If IsNull(args(0)) OrElse IsNull(args(1)) Then Return DBNull.Value
-            Dim v = S(args(0)), n = CInt(Math.Max(0, ToLng(args(1))))
+            Dim v = StrOrNull(args(0)), n = CInt(Math.Max(0, ToLng(args(1))))
             Return If(n >= v.Length, v, v.Substring(0, n))
         End Function
     End Class
@@ -115,7 +115,7 @@ Friend Module SqliteFns
     Public Class RightFn : Inherits Fn
         Protected Overrides Function Calc(args As Object()) As Object
             If IsNull(args(0)) OrElse IsNull(args(1)) Then Return DBNull.Value
-            Dim v = S(args(0)), n = CInt(Math.Max(0, ToLng(args(1))))
+            Dim v = StrOrNull(args(0)), n = CInt(Math.Max(0, ToLng(args(1))))
             Return If(n >= v.Length, v, v.Substring(v.Length - n))
         End Function
     End Class
@@ -123,14 +123,14 @@ Friend Module SqliteFns
     <SqliteFunction(Name:="upper", Arguments:=1)>
     Public Class UpperFn : Inherits Fn
         Protected Overrides Function Calc(args As Object()) As Object
-            Return If(IsNull(args(0)), DBNull.Value, CObj(S(args(0)).ToUpperInvariant()))
+            Return If(IsNull(args(0)), DBNull.Value, CObj(StrOrNull(args(0)).ToUpperInvariant()))
         End Function
     End Class
 
     <SqliteFunction(Name:="lower", Arguments:=1)>
     Public Class LowerFn : Inherits Fn
         Protected Overrides Function Calc(args As Object()) As Object
-            Return If(IsNull(args(0)), DBNull.Value, CObj(S(args(0)).ToLowerInvariant()))
+            Return If(IsNull(args(0)), DBNull.Value, CObj(StrOrNull(args(0)).ToLowerInvariant()))
         End Function
     End Class
 
@@ -146,7 +146,7 @@ Friend Module SqliteFns
     Public Class ObjNameFn : Inherits Fn
         Protected Overrides Function Calc(args As Object()) As Object
             If IsNull(args(0)) Then Return DBNull.Value
-            Dim n = S(args(0)).Trim()
+            Dim n = StrOrNull(args(0)).Trim()
             Dim parts = Regex.Matches(n, "\[((?:[^\]]|\]\])*)\]|""([^""]*)""|([^.\[\]""]+)")
             Dim last = parts(parts.Count - 1)
             Return If(last.Groups(1).Success, last.Groups(1).Value.Replace("]]", "]"), If(last.Groups(2).Success, last.Groups(2).Value, last.Groups(3).Value.Trim()))

@@ -11,27 +11,27 @@ Friend Enum TK
 End Enum
 
 Friend Class Tok
-    Public K As TK
-    Public S As String
+    Public Kind As TK
+    Public Text As String
     Public N As Boolean
     Public Pos As Integer
 
     Public Function Up() As String
-        Return If(K = TK.Word, S.ToUpperInvariant(), "")
+        Return If(Kind = TK.Word, Text.ToUpperInvariant(), "")
     End Function
 
     Public Function IsW(ParamArray words As String()) As Boolean
-        Return K = TK.Word AndAlso words.Contains(S.ToUpperInvariant())
+        Return Kind = TK.Word AndAlso words.Contains(Text.ToUpperInvariant())
     End Function
 
     Public Function IsSym(sym As String) As Boolean
-        Return K = TK.Sym AndAlso S = sym
+        Return Kind = TK.Sym AndAlso Text = sym
     End Function
 
     ''' <summary>A word or a [bracketed]/"quoted" name.</summary>
     Public ReadOnly Property IsName As Boolean
         Get
-            Return K = TK.Word OrElse K = TK.Name
+            Return Kind = TK.Word OrElse Kind = TK.Name
         End Get
     End Property
 
@@ -61,11 +61,11 @@ Friend Class Tok
                     sb.Append(s(i)) : i += 1
                 End While
                 i += 1
-                t.K = If(c = "'"c, TK.Str, TK.Name) : t.S = sb.ToString()
+                t.Kind = If(c = "'"c, TK.Str, TK.Name) : t.Text = sb.ToString()
             ElseIf c = "@"c OrElse Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c Then
                 Dim j = i + 1
                 While j < n AndAlso (Char.IsLetterOrDigit(s(j)) OrElse "_@#$".IndexOf(s(j)) >= 0) : j += 1 : End While
-                t.K = If(c = "@"c, TK.Var, TK.Word) : t.S = s.Substring(i, j - i) : i = j
+                t.Kind = If(c = "@"c, TK.Var, TK.Word) : t.Text = s.Substring(i, j - i) : i = j
             ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < n AndAlso Char.IsDigit(s(i + 1))) Then
                 Dim j = i + 1
                 If c = "0"c AndAlso j < n AndAlso (s(j) = "x"c OrElse s(j) = "X"c) Then
@@ -76,12 +76,12 @@ Friend Class Tok
                         j += If(s(j) = "e"c OrElse s(j) = "E"c, 2, 1)
                     End While
                 End If
-                t.K = TK.Num : t.S = s.Substring(i, j - i) : i = j
+                t.Kind = TK.Num : t.Text = s.Substring(i, j - i) : i = j
             Else
                 Dim two = If(i + 1 < n, s.Substring(i, 2), "")
-                t.K = TK.Sym
-                t.S = If({"<=", ">=", "<>", "!=", "!<", "!>", "+=", "-=", "*=", "/="}.Contains(two), two, c.ToString())
-                i += t.S.Length
+                t.Kind = TK.Sym
+                t.Text = If({"<=", ">=", "<>", "!=", "!<", "!>", "+=", "-=", "*=", "/="}.Contains(two), two, c.ToString())
+                i += t.Text.Length
             End If
             l.Add(t)
         End While
@@ -146,7 +146,7 @@ Friend Class Parser
                     Return New Stmt With {.Kind = u & "PROC", .Text = _src.Substring(t.Pos)}
                 End If
         End Select
-        If Not Starts.Contains(u) OrElse u = "ELSE" OrElse u = "END" Then Throw New SqlError(102, $"Incorrect syntax near '{t.S}'.")
+        If Not Starts.Contains(u) OrElse u = "ELSE" OrElse u = "END" Then Throw New SqlError(102, $"Incorrect syntax near '{t.Text}'.")
         Return Simple(u)
     End Function
 
@@ -160,11 +160,11 @@ Friend Class Parser
         Dim depth = 0, cases = 0, sawSet = False, sawBody = False
         While j < _t.Count
             Dim t = _t(j)
-            If t.K = TK.Sym Then
-                If t.S = "(" Then depth += 1
-                If t.S = ")" Then depth -= 1
-                If depth < 0 OrElse (t.S = ";" AndAlso depth = 0) Then Return j
-            ElseIf t.K = TK.Word AndAlso depth = 0 Then
+            If t.Kind = TK.Sym Then
+                If t.Text = "(" Then depth += 1
+                If t.Text = ")" Then depth -= 1
+                If depth < 0 OrElse (t.Text = ";" AndAlso depth = 0) Then Return j
+            ElseIf t.Kind = TK.Word AndAlso depth = 0 Then
                 Dim u = t.Up(), prev = If(j > 0, _t(j - 1), New Tok())
                 If u = "CASE" Then
                     cases += 1
@@ -214,7 +214,7 @@ Friend Module TokUtil
         Dim sb As New Text.StringBuilder()
         For j = a To b - 1
             If j > a AndAlso t(j).IsName AndAlso t(j - 1).IsName Then sb.Append(" ")
-            sb.Append(t(j).S)
+            sb.Append(t(j).Text)
         Next
         Return sb.ToString()
     End Function
@@ -223,14 +223,14 @@ Friend Module TokUtil
     Friend Function ReadName(t As List(Of Tok), ByRef i As Integer) As String
         Dim n As String = Nothing
         While i < t.Count AndAlso t(i).IsName
-            n = t(i).S : i += 1
+            n = t(i).Text : i += 1
             If i < t.Count AndAlso t(i).IsSym(".") Then i += 1 Else Exit While
         End While
         If n Is Nothing Then Throw New SqlError(102, "Incorrect syntax: object name expected.")
         Return n
     End Function
 
-    Friend Function Q(name As String) As String
+    Friend Function QuoteName(name As String) As String
         Return """" & name.Replace("""", """""") & """"
     End Function
 
@@ -238,23 +238,23 @@ Friend Module TokUtil
         Return "'" & s.Replace("'", "''") & "'"
     End Function
 
-    Friend Function W(s As String) As Tok
-        Return New Tok With {.K = TK.Word, .S = s}
+    Friend Function WordTok(s As String) As Tok
+        Return New Tok With {.Kind = TK.Word, .Text = s}
     End Function
 
-    Friend Function Sy(s As String) As Tok
-        Return New Tok With {.K = TK.Sym, .S = s}
+    Friend Function SymTok(s As String) As Tok
+        Return New Tok With {.Kind = TK.Sym, .Text = s}
     End Function
 
     ''' <summary>The value of a literal token (number, string, NULL or bare word).</summary>
     Friend Function Literal(t As Tok, Optional negative As Boolean = False) As Object
-        Select Case t.K
+        Select Case t.Kind
             Case TK.Num
                 Dim l As Long
-                If Long.TryParse(t.S, Globalization.NumberStyles.Integer, Inv, l) Then Return If(negative, -l, l)
-                Return If(negative, -1, 1) * Double.Parse(t.S, Inv)
-            Case TK.Str : Return t.S
+                If Long.TryParse(t.Text, Globalization.NumberStyles.Integer, Inv, l) Then Return If(negative, -l, l)
+                Return If(negative, -1, 1) * Double.Parse(t.Text, Inv)
+            Case TK.Str : Return t.Text
         End Select
-        Return If(t.IsW("NULL"), CObj(DBNull.Value), t.S)
+        Return If(t.IsW("NULL"), CObj(DBNull.Value), t.Text)
     End Function
 End Module
