@@ -135,13 +135,13 @@ Public Class CellInfo
             Select Case _cellDataType
                 Case CellDataType.SDate
                     If TypeOf _value Is Double Then
-                        Return DirectCast(Date.FromOADate(_value), Date).ToSunDate
+                        Return Date.FromOADate(_value).ToSunDate
                     Else
                         Return CStr(_value)
                     End If
                 Case CellDataType.SPeriod
                     If TypeOf _value Is Double Then
-                        Return DirectCast(Date.FromOADate(_value), Date).ToSunPeriod
+                        Return Date.FromOADate(_value).ToSunPeriod
                     Else
                         Return CStr(_value)
                     End If
@@ -149,7 +149,7 @@ Public Class CellInfo
                     ' A double holds an OLE Automation date here. Only the time part is shown:
                     ' 0.75 gives "180000" and 0.5 gives "120000".
                     If TypeOf _value Is Double Then
-                        Return String.Format("{0:HHmmss}", DirectCast(Date.FromOADate(_value), Date))
+                        Return String.Format("{0:HHmmss}", Date.FromOADate(_value))
                     Else
                         Return CStr(_value)
                     End If
@@ -971,7 +971,7 @@ Public Class CellInfo
         ' A double bound is an OLE Automation time turned into an HHmmss integer: 0.75 becomes
         ' 180000. The input is compared as a SmartTime DB value.
         If TypeOf firstObj Is Double Then
-            firstVal = String.Format("{0:HHmmss}", DirectCast(Date.FromOADate(firstObj), Date)).ToInteger
+            firstVal = String.Format("{0:HHmmss}", Date.FromOADate(firstObj)).ToInteger
         Else
             firstVal = New SmartTime(firstObj.ToString).DBValue
         End If
@@ -980,7 +980,7 @@ Public Class CellInfo
             Dim secondObj = _Xls.RecalcExpression(_validationInfo.SecondFormula)
 
             If TypeOf firstObj Is Double Then
-                secondVal = String.Format("{0:HHmmss}", DirectCast(Date.FromOADate(secondObj), Date)).ToInteger
+                secondVal = String.Format("{0:HHmmss}", Date.FromOADate(secondObj)).ToInteger
             Else
                 secondVal = New SmartTime(secondObj.ToString).DBValue
             End If

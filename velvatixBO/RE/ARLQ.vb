@@ -517,7 +517,7 @@ Partial Public Class ARLQ
                 ' The effect is looked up from the old and new codes joined, old first, with "_"
                 ' standing for a missing code. The lookup runs before _allocation is overwritten,
                 ' so it still sees the old code.
-                Me._AllocationChangeType = DirectCast(NVL_AM_Combination.AM_ChangeEffect(StrUtilities.Nz(_allocation, "_") & StrUtilities.Nz(value, "_")), AMPairEffect)
+                Me._AllocationChangeType = NVL_AM_Combination.AM_ChangeEffect(StrUtilities.Nz(_allocation, "_") & StrUtilities.Nz(value, "_"))
                 Select Case _AllocationChangeType
                     Case AMPairEffect.DeniedChange
                         Throw New Exception(String.Format(SatResourceProxy.ResStr("AM_PAIR_IS_NOT_ALLOWED"), StrUtilities.Nz(_allocation, "_"), StrUtilities.Nz(value, "_")))
