@@ -955,7 +955,7 @@ Namespace FA
         End Function
 
         Public Shadows Function myFullName() As String Implements velvatix.Helper.IGenPartObject.myFullName
-            Return GetType(ART).ToString.ToString
+            Return GetType(ART).ToString
         End Function
 
         Public Shadows Function myName() As String Implements velvatix.Helper.IGenPartObject.myName

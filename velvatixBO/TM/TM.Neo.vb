@@ -124,8 +124,8 @@ Namespace TM
 
     Public Overrides Function Save() As TMK
       ' A clean or invalid object is returned as is, with no error raised.
-      If Not IsDirty Then Return DirectCast(Me, TMK)
-      If Not IsSavable Then Return DirectCast(Me, TMK)
+      If Not IsDirty Then Return Me
+      If Not IsSavable Then Return Me
 
       ApplyEdit()
       ' The cached list is cleared before saving so Exists does not report old state.
