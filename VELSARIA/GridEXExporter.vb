@@ -565,7 +565,7 @@ Public Class GridEXExporter
     ''' </summary>
     Private Shared Function ExtractColorString(ByVal c As System.Drawing.Color) As String
         If c.ToArgb = "0" Then Return "#FFFFFF"
-        Return "#" + Hex(c.R).ToString.PadLeft(2, "0") + Hex(c.G).ToString.PadLeft(2, "0") + Hex(c.B).ToString.PadLeft(2, "0")
+        Return "#" + Hex(c.R).PadLeft(2, "0") + Hex(c.G).PadLeft(2, "0") + Hex(c.B).PadLeft(2, "0")
     End Function
 
     ''' <summary>

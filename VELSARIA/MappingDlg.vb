@@ -81,8 +81,8 @@ Public Class MappingDlg
         Dim absoluteRowStatus As String = "\$[A-Za-z]{1,3}[0-9]{1,5}"
         ' Only the first letter run and the first digit run are kept, so the result is rebuilt
         ' from the first cell found.
-        Dim colLabel As String = Regex.Match(cellAddress, "[A-Za-z]{1,3}").Value.ToString
-        Dim rowNumber As String = Regex.Match(cellAddress, "[0-9]{1,5}").Value.ToString
+        Dim colLabel As String = Regex.Match(cellAddress, "[A-Za-z]{1,3}").Value
+        Dim rowNumber As String = Regex.Match(cellAddress, "[0-9]{1,5}").Value
         ' Checks run in this order so each form moves to the next: B7 -> $B$7 -> B$7 -> $B7 -> B7.
         ' The fully absolute test must come before the column test, because "$B$7" also contains
         ' "B$7".

@@ -87,13 +87,13 @@ Namespace Global.VELSARIA
         ' Relies on the header that Header writes, which begins "0,2," followed by the database
         ' code.
         Dim strRegexDTB = "(?<=0\,2\,)[^\,]+"
-        Return Regex.Match(_formula, strRegexDTB).Value.ToString
+        Return Regex.Match(_formula, strRegexDTB).Value
     End Function
     Private Function GetLedgerCode() As String
         ' Accepts both slash forms of the ledger key, although Header always writes the backslash
         ' form.
         Dim strRegexLDG = "(?<=F\=)[^\,]+(?=\,K\=\/LA\/Ledger)|(?<=F\=)[^\,]+(?=\,K\=\\LA\\Ledger)"
-        Return Regex.Match(_formula, strRegexLDG).Value.ToString
+        Return Regex.Match(_formula, strRegexLDG).Value
     End Function
     Private Sub ParseQD(ByVal pFormula As String)
         Dim _bo As New velvatix.BO.SQLBuilder.XLF2QD(pFormula)

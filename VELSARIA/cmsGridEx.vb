@@ -344,7 +344,7 @@ Public Class cmsGridEx
 
             ' Takes the dot-separated segment that ends in InfoList or Infolist as the title key,
             ' so "A.B.CustomerInfoList" gives "Customer".
-            strower = System.Text.RegularExpressions.Regex.Match(key, "(?<=[\.]|^)[^\.]*(?=Info[l,L]ist)").Value.ToString
+            strower = System.Text.RegularExpressions.Regex.Match(key, "(?<=[\.]|^)[^\.]*(?=Info[l,L]ist)").Value
 
             strower = SatResourceProxy.ResStr(strower)
             exporter = New GridEXExporter(strower, "", _gridEx1)
@@ -598,7 +598,7 @@ Public Class cmsGridEx
 
                         itmUdrl = New ToolStripMenuItem With _
                             {.Text = String.Format("{0}:{1}", udrl.Description, _
-                            StrUtilities.DNz(dataRowValue, String.Empty).ToString.Trim), _
+                            StrUtilities.DNz(dataRowValue, String.Empty).Trim), _
                             .Name = udrl.Udrl}
 
                         itmUdrl.Image = img
@@ -641,7 +641,7 @@ Public Class cmsGridEx
                     ' Only trailing spaces are trimmed here, while the menu label trims both ends,
                     ' so a leading space stays in the filter value. P1 is the parameter name
                     ' handed to DecorateFilters.
-                    paras.Add("P1", StrUtilities.DNz(dataRowValue, String.Empty).ToString.TrimEnd)
+                    paras.Add("P1", StrUtilities.DNz(dataRowValue, String.Empty).TrimEnd)
 
                     ' Tạo QD từ QDC có them decorate filter hoặc replacement.
                     Dim qdnew = QD.GetQD(udrl.QdId)
