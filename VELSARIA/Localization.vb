@@ -51,7 +51,7 @@ Public Module Localization
             Then itm.Image = SatResourceProxy.ResImg(RemovePrefix(itm.Name), Nothing)
         End If
         If TypeOf (itm) Is ToolStripMenuItem AndAlso CType(CType(itm, ToolStripMenuItem).DropDownItems, Object) IsNot Nothing Then
-            For Each it As ToolStripItem In CType(CType(itm, ToolStripMenuItem).DropDownItems, ToolStripItemCollection)
+            For Each it As ToolStripItem In CType(itm, ToolStripMenuItem).DropDownItems
                 LocalizeMenuItem(it)
             Next
         End If
