@@ -103,7 +103,7 @@ Partial Public Class AddinModule
         "'End Function" & vbLf &
         "                                       ")
             ' xe.Value returns the added text unchanged, and it becomes the new module's code.
-            .AddFromString(xe.Value.ToString)
+            .AddFromString(xe.Value)
         End With
     End Sub
 

@@ -521,7 +521,7 @@ Partial Public Class AddinModule
                     ' Address carries no sheet name, so the same cells on another sheet count as
                     ' unchanged. An unchanged name is left alone. If the user cancels, the old
                     ' definition stays.
-                    If n.RefersToRange.Address.ToString <> _ExcelRange.Address.ToString Then
+                    If n.RefersToRange.Address <> _ExcelRange.Address Then
                         If ConfirmDialog.Confirm(SatResourceProxy.ResStr("The name range {0} already exists. Delete it and define a new one?"), pName) = Windows.Forms.DialogResult.OK Then
                             n.Delete()
                             _ExcelRange.Name = pName

@@ -45,7 +45,7 @@ Partial Public Class AddinModule
     Sub New()
         InitializeComponent()
         velvatixPrincipal.Logout()
-        Dim culture As String = VELSARIA.SettingsProvider._DefaultLanguage.ToString()
+        Dim culture As String = VELSARIA.SettingsProvider._DefaultLanguage
 
         Select Case culture
             Case "VI", "vi"
@@ -89,7 +89,7 @@ Partial Public Class AddinModule
 
                 tmpStr = "DefaultDB:" & Context.velvatixContext.CurrentUserCode()
                 If REP.DataExists(tmpStr) Then
-                    dtbId = CStr(REP.LoadFromRepository(tmpStr, False))
+                    dtbId = REP.LoadFromRepository(tmpStr, False)
                     ' Only the repository path records the choice in _SoldeLioDefaultDTB.
                     velvatix.BO.SettingsProvider._SoldeLioDefaultDTB = dtbId
                 Else
@@ -131,7 +131,7 @@ Partial Public Class AddinModule
             ' Without a "DefaultLDG:<user>" entry, the ledger is left as is.
             tmpStr = "DefaultLDG:" & Context.velvatixContext.CurrentUserCode()
             If REP.DataExists(tmpStr) Then
-                Dim ledgerId = CStr(REP.LoadFromRepository(tmpStr, False))
+                Dim ledgerId = REP.LoadFromRepository(tmpStr, False)
                 velvatix.BO.LA.BD.SwitchLedger(ledgerId)
                 SendMsg(String.Format("Current Business Unit - Ledger is : {0}-{1}", Context.velvatixContext.CurrentBECode(), Context.velvatixContext.CurrentLDG()))
             End If
