@@ -50,7 +50,7 @@ Partial Public Class AddinModule
             Dim r As Excel.Range = ExcelApp.Range(myTT_VELSARIA.MyCellAddress())
             ' The warning does not stop the write: the tag goes into the cell whatever the user
             ' answers.
-            If DirectCast(r.Worksheet, Excel.Worksheet).Name <> SatResourceProxy.ResStr("<#Config>") OrElse r.Column <> 2 Then
+            If r.Worksheet.Name <> SatResourceProxy.ResStr("<#Config>") OrElse r.Column <> 2 Then
                 ConfirmDialog.Confirm(SatResourceProxy.ResStr("User Table Tag is supposed to insert to column B of the <#Config> sheet."))
             End If
             r.Value = myTT_VELSARIA.CreateUserTableTag()
@@ -67,7 +67,7 @@ Partial Public Class AddinModule
         If TypeOf (pTT_VELSARIA) Is TT_VELSARIA Then
             Dim myTT_VELSARIA As TT_VELSARIA = DirectCast(pTT_VELSARIA, TT_VELSARIA)
             Dim r As Excel.Range = ExcelApp.Range(myTT_VELSARIA.MyCellAddress())
-            If DirectCast(r.Worksheet, Excel.Worksheet).Name <> SatResourceProxy.ResStr("<#Config>") OrElse r.Column <> 2 Then
+            If r.Worksheet.Name <> SatResourceProxy.ResStr("<#Config>") OrElse r.Column <> 2 Then
                 ConfirmDialog.Confirm(SatResourceProxy.ResStr("User Table Tag is supposed to insert to column B of the <#Config> sheet."))
             End If
             r.Value = String.Format("USER TABLE({0})", myTT_VELSARIA.CreateQDXML())

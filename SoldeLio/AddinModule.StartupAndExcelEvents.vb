@@ -439,7 +439,7 @@ Partial Public Class AddinModule
                     End If
                 Next
             End If
-        ElseIf v.Value IsNot Nothing AndAlso v.Value.ToString.MatchesRegExp("^RELATIONSHIP", True) AndAlso CType(v.Worksheet, Excel.Worksheet).Name.Equals("<#Config>", StringComparison.OrdinalIgnoreCase) AndAlso v.Column = 1 Then
+        ElseIf v.Value IsNot Nothing AndAlso v.Value.ToString.MatchesRegExp("^RELATIONSHIP", True) AndAlso v.Worksheet.Name.Equals("<#Config>", StringComparison.OrdinalIgnoreCase) AndAlso v.Column = 1 Then
             e.Cancel = True
 
             Dim wSheet As Excel.Worksheet = GetConfigSheet()
@@ -487,7 +487,7 @@ Partial Public Class AddinModule
             ' The "->" test matters because the dialog writes plain "RELATIONSHIP" back into this
             ' cell. That write raises SheetChange again, and without the test the dialog would
             ' reopen.
-            If r.Value.ToString.MatchesRegExp("^RELATIONSHIP", True) AndAlso r.Value.ToString.Contains("->") AndAlso CType(r.Worksheet, Excel.Worksheet).Name.Equals("<#Config>", StringComparison.OrdinalIgnoreCase) AndAlso r.Column = 1 Then
+            If r.Value.ToString.MatchesRegExp("^RELATIONSHIP", True) AndAlso r.Value.ToString.Contains("->") AndAlso r.Worksheet.Name.Equals("<#Config>", StringComparison.OrdinalIgnoreCase) AndAlso r.Column = 1 Then
                 Dim userTables As Generic.Dictionary(Of String, Generic.List(Of String)) = GetUserTablesDic()
                 Using dlg As VELSARIA.RelationshipDlg = New VELSARIA.RelationshipDlg
                     dlg._userTables = userTables
@@ -511,7 +511,7 @@ Partial Public Class AddinModule
                     End If
                 End Using
 
-            ElseIf r.Value.ToString = "DISTINCT(field1; field2)" AndAlso CType(r.Worksheet, Excel.Worksheet).Name.Equals("<#Config>", StringComparison.OrdinalIgnoreCase) AndAlso _
+            ElseIf r.Value.ToString = "DISTINCT(field1; field2)" AndAlso r.Worksheet.Name.Equals("<#Config>", StringComparison.OrdinalIgnoreCase) AndAlso _
             (r.Column() = 1 OrElse r.Column() = 2 OrElse r.Column() = 3) Then
                 Dim tableName As String = ValueSelector.SelectValue(GetUserTableInfoList, SatResourceProxy.ResStr("Select User Table"), String.Empty, Nothing, "")
                 If String.IsNullOrEmpty(tableName) Then Exit Sub

@@ -88,7 +88,7 @@ Partial Public Class AddinModule
                 str1 = Regex.Replace(str1, "<#", "&lt;#")
                 str1 = Regex.Replace(str1, "<<", "&lt;&lt;")
                 Dim xel As XElement = XElement.Parse(str1)
-                Dim tt_velsaria As New TT_VELSARIA(xel, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(xel, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
 
@@ -98,14 +98,14 @@ Partial Public Class AddinModule
                 Dim str As String = Regex.Replace(TargetCell.Comment.Text(), "<#", "&lt;#")
                 str = Regex.Replace(str, "<<", "&lt;&lt;")
                 Dim xel As XElement = XElement.Parse(str)
-                Dim tt_velsaria As New TT_VELSARIA(xel, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(xel, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
 
                 F._ExcelNames = AddressOf GetNames
                 F.ShowFormula(tt)
             Else
-                Dim tt_velsaria As New TT_VELSARIA(String.Empty, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(String.Empty, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
 
@@ -130,21 +130,21 @@ Partial Public Class AddinModule
             ' "<#TT_VELSARIA_EB" value, then a USER TABLE(" value. Any other cell opens an empty
             ' definition for this address.
             If TargetCell.FormulaLocal().ToString.Contains("TT_VELSARIA_EB") Then
-                Dim tt_velsaria As New TT_VELSARIA(TargetCell.FormulaLocal().ToString(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(TargetCell.FormulaLocal().ToString(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
 
                 F._ExcelNames = AddressOf GetNames
                 F.ShowFormula(tt)
             ElseIf Not (TargetCell.Comment Is Nothing) AndAlso TargetCell.Comment.Text().Contains("TT_VELSARIA_EB") Then
-                Dim tt_velsaria As New TT_VELSARIA(TargetCell.Comment.Text(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(TargetCell.Comment.Text(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
 
                 F._ExcelNames = AddressOf GetNames
                 F.ShowFormula(tt)
             ElseIf Not (TargetCell.Value Is Nothing) AndAlso TargetCell.Value.ToString.Contains("<#TT_VELSARIA_EB") Then
-                Dim tt_velsaria As New TT_VELSARIA(TargetCell.Value.ToString(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(TargetCell.Value.ToString(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
 
@@ -156,14 +156,14 @@ Partial Public Class AddinModule
                 ' USER TABLE("x";"y") becomes <#TT_VELSARIA_EB("x";"y")>. The prefix is matched without
                 ' regard to case.
                 Dim str3 As String = String.Format("<#TT_VELSARIA_EB{0}>", Regex.Replace(str1, "^USER TABLE", String.Empty, RegexOptions.IgnoreCase))
-                Dim tt_velsaria As New TT_VELSARIA(str3, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(str3, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
 
                 F._ExcelNames = AddressOf GetNames
                 F.ShowFormula(tt)
             Else
-                Dim tt_velsaria As New TT_VELSARIA(String.Empty, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(String.Empty, TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
 
@@ -190,7 +190,7 @@ Partial Public Class AddinModule
                 ' The activity is logged with the English Formula text, while the analyser is
                 ' given FormulaLocal.
                 velvatix.BO.PS.UTR.WriteActivityEvent(CurrentUserCode, String.Concat("Run Excel Analyse:", TargetCell.Formula.ToString), "", "")
-                Dim tt_velsaria As New TT_VELSARIA(TargetCell.FormulaLocal().ToString(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(TargetCell.FormulaLocal().ToString(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
                 Dim frm As Analyser = Analyser.GetAnalyser(tt, True)
@@ -199,7 +199,7 @@ Partial Public Class AddinModule
                 frm.Show()
             ElseIf Not (TargetCell.Comment Is Nothing) AndAlso TargetCell.Comment.Text().Contains("TT_VELSARIA_EB") Then
                 velvatix.BO.PS.UTR.WriteActivityEvent(CurrentUserCode, String.Concat("Run Excel Analyse:", TargetCell.Comment.Text), "", "")
-                Dim tt_velsaria As New TT_VELSARIA(TargetCell.Comment.Text(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), CType(TargetCell.Worksheet, Excel.Worksheet).Name)
+                Dim tt_velsaria As New TT_VELSARIA(TargetCell.Comment.Text(), TargetCell.Address(, , Excel.XlReferenceStyle.xlA1), TargetCell.Worksheet.Name)
                 tt_velsaria._IsCellAddress = AddressOf IsCellRange
                 Dim tt As TT_VELSARIA = tt_velsaria
                 Dim frm As Analyser = Analyser.GetAnalyser(tt, True)
@@ -260,7 +260,7 @@ Partial Public Class AddinModule
         ' Without an open workbook the command still runs, but with no ActiveBook or ActiveSheet
         ' parameters.
         If Not ExcelApp.ActiveWorkbook Is Nothing Then
-            dicParameters.Add("ActiveBook", CType(ExcelApp.ActiveWorkbook, Excel.Workbook).Name)
+            dicParameters.Add("ActiveBook", ExcelApp.ActiveWorkbook.Name)
             dicParameters.Add("ActiveSheet", CType(ExcelApp.ActiveSheet, Excel.Worksheet).Name)
         End If
         Dim lstData As New List(Of DataTable)
@@ -382,7 +382,7 @@ Partial Public Class AddinModule
                 TargetCell.Comment.Text(tt_velsaria1.CreateFormular)
             End If
             ExcelApp.ScreenUpdating = True
-            CType(TargetCell.Worksheet, Excel.Worksheet).Activate()
+            TargetCell.Worksheet.Activate()
             ExcelApp.Cursor = Excel.XlMousePointer.xlDefault
         End If
     End Sub
@@ -406,7 +406,7 @@ Partial Public Class AddinModule
                 Else
                     TargetCell.FormulaLocal = str
                 End If
-                CType(TargetCell.Worksheet, Excel.Worksheet).Activate()
+                TargetCell.Worksheet.Activate()
                 TargetCell.Select()
             Catch ex As Exception
                 ' When Excel rejects the formula, it is kept as text with a leading apostrophe, so
@@ -430,7 +430,7 @@ Partial Public Class AddinModule
             TargetCell.AddComment()
             TargetCell.Comment.Visible = False
             TargetCell.Comment.Text(strComment)
-            CType(TargetCell.Worksheet, Excel.Worksheet).Activate()
+            TargetCell.Worksheet.Activate()
         End If
 
     End Sub

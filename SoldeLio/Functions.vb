@@ -118,7 +118,7 @@ Public Class Functions
             ' Caller is a Range only when the function is evaluated from a cell; otherwise the
             ' cast throws and the message below becomes the result.
             Dim c As Excel.Range = DirectCast(Me.ExcelApp.Caller, Excel.Range)
-            Dim myVELSARIA As New VELSARIA.TT_VELSARIA(c.FormulaLocal.ToString(), c.Address(ReferenceStyle:=Excel.XlReferenceStyle.xlA1), DirectCast(c.Worksheet, Excel.Worksheet).Name)
+            Dim myVELSARIA As New VELSARIA.TT_VELSARIA(c.FormulaLocal.ToString(), c.Address(ReferenceStyle:=Excel.XlReferenceStyle.xlA1), c.Worksheet.Name)
             myVELSARIA._IsCellAddress = New VELSARIA.Delegation.IsCellAddress(AddressOf IsCellRange)
             Dim dtb As DataTable = myVELSARIA.Extract()
             If dtb IsNot Nothing Then
