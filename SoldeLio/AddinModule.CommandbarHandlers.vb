@@ -419,7 +419,7 @@ Partial Public Class AddinModule
 
         For Each kv In linksWS
             Dim name = kv.Key
-            Dim key As New SimpleInfo With {._Code = name, ._LookUp = StrUtilities.Nz(GetAConfigCell(linksWS.Item(name), 2, Nothing), String.Empty), ._Description = StrUtilities.Nz(GetAConfigCell(linksWS.Item(name), 5, Nothing), String.Empty)}
+            Dim key As New SimpleInfo With {._Code = name, ._LookUp = StrUtilities.Nz(GetAConfigCell(linksWS.Item(name), UserTableCol_Content, Nothing), String.Empty), ._Description = StrUtilities.Nz(GetAConfigCell(linksWS.Item(name), UserTableCol_Desc, Nothing), String.Empty)}
             If userTables.ContainsKey(key) = False Then
                 userTables.Add(key, GetUserTableColumms(name, linksWS))
             End If

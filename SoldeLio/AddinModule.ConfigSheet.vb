@@ -50,7 +50,7 @@ Partial Public Class AddinModule
             Dim r As Excel.Range = ExcelApp.Range(myTT_VELSARIA.MyCellAddress())
             ' The warning does not stop the write: the tag goes into the cell whatever the user
             ' answers.
-            If r.Worksheet.Name <> SatResourceProxy.ResStr("<#Config>") OrElse r.Column <> 2 Then
+            If r.Worksheet.Name <> SatResourceProxy.ResStr("<#Config>") OrElse r.Column <> UserTableCol_Content Then
                 ConfirmDialog.Confirm(SatResourceProxy.ResStr("User Table Tag is supposed to insert to column B of the <#Config> sheet."))
             End If
             r.Value = myTT_VELSARIA.CreateUserTableTag()
@@ -67,7 +67,7 @@ Partial Public Class AddinModule
         If TypeOf (pTT_VELSARIA) Is TT_VELSARIA Then
             Dim myTT_VELSARIA As TT_VELSARIA = DirectCast(pTT_VELSARIA, TT_VELSARIA)
             Dim r As Excel.Range = ExcelApp.Range(myTT_VELSARIA.MyCellAddress())
-            If r.Worksheet.Name <> SatResourceProxy.ResStr("<#Config>") OrElse r.Column <> 2 Then
+            If r.Worksheet.Name <> SatResourceProxy.ResStr("<#Config>") OrElse r.Column <> UserTableCol_Content Then
                 ConfirmDialog.Confirm(SatResourceProxy.ResStr("User Table Tag is supposed to insert to column B of the <#Config> sheet."))
             End If
             r.Value = String.Format("USER TABLE({0})", myTT_VELSARIA.CreateQDXML())
@@ -247,7 +247,7 @@ Partial Public Class AddinModule
         ' Scans the <#Config> sheet from startRow. A row is a user table if column B starts with
         ' "User Table" or column C is a DISTINCT(...) expression.
         For i As Int32 = startRow To s.UsedRange.Row + s.UsedRange.Rows.Count - 1
-            utb = GetAConfigCell(i, 2, s)
+            utb = GetAConfigCell(i, UserTableCol_Content, s)
             If Not String.IsNullOrEmpty(utb) Then
                 Dim isUniString As Boolean = False
                 Dim smartExp As String = GetAConfigCell(i, 3, s)
@@ -255,7 +255,7 @@ Partial Public Class AddinModule
                     isUniString = True
                 End If
                 If isUniString OrElse utb.MatchesRegExp("^User Table", True) Then
-                    Dim UserTableVar As String = GetAConfigCell(i, 1, s)
+                    Dim UserTableVar As String = GetAConfigCell(i, UserTableCol_Name, s)
                     ' The key is the name in column A and the value is its row number. The first
                     ' row with a given name wins and later duplicates are ignored.
                     If Not String.IsNullOrEmpty(UserTableVar) AndAlso Not ret.ContainsKey(UserTableVar) Then
@@ -275,7 +275,7 @@ Partial Public Class AddinModule
         Dim s As Excel.Worksheet = GetConfigSheet()
         If s Is Nothing Then Return ret
         For Each kvp In GetUserTables()
-            ret.Add(New BO.SimpleInfo With {._Code = kvp.Key, ._Description = GetAConfigCell(kvp.Value, 2, s)})
+            ret.Add(New BO.SimpleInfo With {._Code = kvp.Key, ._Description = GetAConfigCell(kvp.Value, UserTableCol_Content, s)})
         Next
         Return ret
     End Function
@@ -302,7 +302,7 @@ Partial Public Class AddinModule
 
         Dim s As Excel.Worksheet = GetConfigSheet()
         If s Is Nothing Then Return ret
-        Dim sourceCode As String = GetAConfigCell(utbl(tablename), 2, s)
+        Dim sourceCode As String = GetAConfigCell(utbl(tablename), UserTableCol_Content, s)
         ' Takes the text after "user table(" up to the first ")", ignoring case, so "USER
         ' TABLE(<QD ...>)" as written by CreateUserTableXML yields the QD xml. A source containing
         ' ")" is cut at that point.
