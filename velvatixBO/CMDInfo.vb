@@ -696,7 +696,7 @@ Public Class CMDInfo
   Public Function CanExecute() As Boolean
     ' Only status 0 may run. "C" (check later) hides the command just like "S". The user must
     ' also have access to the command's access group.
-    If Me.Status <> 0 OrElse Not velvatix.UsrMan.DAG.CanAccess(Me.Dag) Then Return False
+    If Me.Status <> DBStatus.Active OrElse Not velvatix.UsrMan.DAG.CanAccess(Me.Dag) Then Return False
     Return True
   End Function
 

@@ -123,9 +123,9 @@ Partial Public Class NonUIActionRunner
             Dim data As DataTable = velvatixArgs.BO
             Dim Info As CMDInfo = Nothing
             If CMDInfoList.ContainsCode(cmdid, Info) Then
-                If Info.Status = 1 Then
+                If Info.Status = DBStatus.Closed Then
                     Alert(velvatixCmdArgs.NewTextAlert("Selected Command is closed"))
-                ElseIf Info.Status = 2 Then
+                ElseIf Info.Status = DBStatus.Suspended Then
                     Alert(velvatixCmdArgs.NewTextAlert("Selected command is suspended"))
                 Else
                     RunUserDefinedCommand(Info, velvatixArgs.GetNonEmptyDictionary, data)
@@ -673,7 +673,7 @@ Partial Public Class NonUIActionRunner
     End Sub
 
     Private Shared Sub LaunchOne(ByVal Info As CMDInfo, ByRef params As Dictionary(Of String, String), ByVal data As DataTable)
-        If Info.Status <> 0 Then Exit Sub
+        If Info.Status <> DBStatus.Active Then Exit Sub
         Dim cmd As String = Info.MyCommand
         If cmd.MatchesRegExp("^Update$|^Amend$", True) Then
             UpdateObjectsWithoutTemplate(Info, params)

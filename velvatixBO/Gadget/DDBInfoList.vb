@@ -97,7 +97,7 @@ Namespace Gadget
             Return Info
         End Function
         Public Shared Function GetActiveDDBInfoList() As List(Of DDBInfo)
-            Dim Info = From pGadget In GetDDBInfoList Where pGadget.Status = 0
+            Dim Info = From pGadget In GetDDBInfoList Where pGadget.Status = DBStatus.Active
             Dim mylist As List(Of DDBInfo) = Info.ToList
             Return mylist
         End Function

@@ -853,10 +853,10 @@ Namespace Mail
         ''' is saved and logged to MailLog.
         ''' </summary>
         Public Function Run(thelist As IEnumerable(Of Receipient), Optional Preview As Boolean = False) As List(Of String)
-            If Status = 1 Then
+            If Status = DBStatus.Closed Then
                 ExceptionThower.BusinessRuleStop("Mailing Profile {0} has been closed", Code)
             End If
-            If Status = 2 Then
+            If Status = DBStatus.Suspended Then
                 ExceptionThower.BusinessRuleStop("Mailing Profile {0} has been suspended", Code)
             End If
             Dim result As New List(Of String)
@@ -1111,10 +1111,10 @@ Namespace Mail
         ''' MailData, when given, is bound to the template as its data table.
         ''' </summary>
         Public Function Run(Params As Dictionary(Of String, String), MailData As DataTable) As String
-            If Status = 1 Then
+            If Status = DBStatus.Closed Then
                 ExceptionThower.BusinessRuleStop("Mailing Profile {0} has been closed", Code)
             End If
-            If Status = 2 Then
+            If Status = DBStatus.Suspended Then
                 ExceptionThower.BusinessRuleStop("Mailing Profile {0} has been suspended", Code)
             End If
             If String.IsNullOrEmpty(_code) Then
@@ -1147,10 +1147,10 @@ Namespace Mail
             Return Result
         End Function
         Public Function Run() As List(Of String)
-            If Status = 1 Then
+            If Status = DBStatus.Closed Then
                 ExceptionThower.BusinessRuleStop("Mailing Profile {0} has been closed", Code)
             End If
-            If Status = 2 Then
+            If Status = DBStatus.Suspended Then
                 ExceptionThower.BusinessRuleStop("Mailing Profile {0} has been suspended", Code)
             End If
 
