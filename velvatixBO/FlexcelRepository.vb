@@ -450,36 +450,36 @@ Public Class FlexcelRepository
         Return ReportName
     End Function
     Public Shared Function GetReportFolder() As String
-        Dim Stobe As String
-        Stobe = FileRepository.UserFolder
-        Stobe = My.Computer.FileSystem.CombinePath(Stobe, _reportFolder)
+        Dim folder As String
+        folder = FileRepository.UserFolder
+        folder = My.Computer.FileSystem.CombinePath(folder, _reportFolder)
         ' A creation failure is logged, flushed and rethrown, so callers get no path.
-        If My.Computer.FileSystem.DirectoryExists(Stobe) = False Then
+        If My.Computer.FileSystem.DirectoryExists(folder) = False Then
             Try
-                TextLogger.Log("Attempt to create folder {0}", Stobe)
-                My.Computer.FileSystem.CreateDirectory(Stobe)
+                TextLogger.Log("Attempt to create folder {0}", folder)
+                My.Computer.FileSystem.CreateDirectory(folder)
             Catch ex As Exception
                 TextLogger.Log(ex)
                 TextLogger.Flush()
                 Throw
             End Try
         End If
-        Return Stobe
+        Return folder
     End Function
     Public Shared Function GetReportImageFolder() As String
-        Dim pStobe As String = GetReportFolder()
-        Dim Stobe As String = My.Computer.FileSystem.CombinePath(pStobe, "Images")
-        If My.Computer.FileSystem.DirectoryExists(Stobe) = False Then
+        Dim reportFolder As String = GetReportFolder()
+        Dim imageFolder As String = My.Computer.FileSystem.CombinePath(reportFolder, "Images")
+        If My.Computer.FileSystem.DirectoryExists(imageFolder) = False Then
             Try
-                TextLogger.Log("Attemp to create folder {0}", Stobe)
-                My.Computer.FileSystem.CreateDirectory(Stobe)
+                TextLogger.Log("Attemp to create folder {0}", imageFolder)
+                My.Computer.FileSystem.CreateDirectory(imageFolder)
             Catch ex As Exception
                 TextLogger.Log(ex)
                 TextLogger.Flush()
                 Throw
             End Try
         End If
-        Return Stobe
+        Return imageFolder
 
     End Function
 

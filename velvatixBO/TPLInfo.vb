@@ -243,7 +243,7 @@ Public Class TPLInfo
 
     Public Function CompareTo(ByVal IDObject As Object) As Integer Implements IComparable.CompareTo
         Dim _code As Integer
-        Dim _nance As String
+        Dim _idPart As String
 
         Dim _idStr As String = IDObject.ToString
         ' IDObject must render as "type:id". The first match is the text before the first colon
@@ -253,7 +253,7 @@ Public Class TPLInfo
         ' An empty type counts as 0 and is compared as an integer, while the id part is compared
         ' as a string.
         _code = CInt(Helper.StrUtilities.Nz(_matches(0).Value.Trim, CStr(0)))
-        _nance = _matches(1).Value.Trim()
+        _idPart = _matches(1).Value.Trim()
 
 
         If CInt(Helper.StrUtilities.Nz(_tplType.Trim, CStr(0))) < _code Then
@@ -261,9 +261,9 @@ Public Class TPLInfo
         ElseIf CInt(Helper.StrUtilities.Nz(_tplType.Trim, CStr(0))) > _code Then
             Return 1
         Else
-            If _tplId.Trim < _nance Then
+            If _tplId.Trim < _idPart Then
                 Return -1
-            ElseIf _tplId.Trim > _nance Then
+            ElseIf _tplId.Trim > _idPart Then
                 Return 1
             Else
                 Return 0

@@ -18,8 +18,8 @@ Public Class ToBase36_Imp
             End If
             ' A null argument becomes 0 before conversion.
             Dim iNumber As Int32 = DNz(parameters(0), 0).ToInteger
-            Dim sSSS = Base36.NumberToBase36(iNumber)
-            Return sSSS
+            Dim converted = Base36.NumberToBase36(iNumber)
+            Return converted
 
         Catch ex As Exception
             ' Conversion errors are returned as text in the cell, not raised.
@@ -54,11 +54,11 @@ Public Class ToBase36
 
             Dim ToBaseImp As New ToBase36_Imp()
 
-            Dim sSSS = ToBaseImp.Evaluate(sObj.ToArray)
+            Dim converted = ToBaseImp.Evaluate(sObj.ToArray)
 
             ' The result may be the usage or error text from ToBase36_Imp rather than a base-36
             ' string.
-            Return sSSS
+            Return converted
 
         Catch ex As Exception
             TextLogger.Log(ex)

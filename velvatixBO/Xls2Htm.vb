@@ -56,14 +56,14 @@ Public Class Xls2Htm
                   exp.PrintRangeRight = tnr.Right
                   exp.HtmlVersion = THtmlVersion.Html_5
                   exp.EmbedImages = True
-                  Dim ussr As String = FlexcelRepository.GetReportHtmFileNameWithTimeStamp(String.Format("{0}_{1}", _templateID, theRange))
+                  Dim htmFile As String = FlexcelRepository.GetReportHtmFileNameWithTimeStamp(String.Format("{0}_{1}", _templateID, theRange))
                   exp.PartialExportAdd(pes, _templateID, Nothing, False)
 
-                  Using tw As IO.TextWriter = New IO.StreamWriter(ussr)
+                  Using tw As IO.TextWriter = New IO.StreamWriter(htmFile)
                       pes.SaveBody(tw, 1, Nothing)
                   End Using
-                  ret = My.Computer.FileSystem.ReadAllText(ussr)
-                  My.Computer.FileSystem.DeleteFile(ussr)
+                  ret = My.Computer.FileSystem.ReadAllText(htmFile)
+                  My.Computer.FileSystem.DeleteFile(htmFile)
               End Using
               _xls.ActiveSheet = curSheet
           End If

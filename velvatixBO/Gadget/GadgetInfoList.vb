@@ -59,10 +59,10 @@ Public Class GadgetInfoList
         Script.Add(If(pGadgetid, String.Empty).Replace("'", "''"))
         Script.Add("' ")
         ' Value joins all the added text nodes into one statement string.
-        Dim SQLTroll As String = Script.Value.Trim
+        Dim deleteSql As String = Script.Value.Trim
         Dim result As Integer
         ALOG.Log("Dashboard", pGadgetid, "Delete gadget", "Delete")
-        result = SQLCommander.RunInsertUpdate(SQLTroll, "", 0)
+        result = SQLCommander.RunInsertUpdate(deleteSql, "", 0)
         Return result
     End Function
     Public Shared Function GetDescription(ByVal pGadgetid As String) As String

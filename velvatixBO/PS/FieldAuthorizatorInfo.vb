@@ -108,9 +108,9 @@ Public Class FieldAuthorizatorInfo
             If String.IsNullOrEmpty(rawData) Then Return
             Dim root As XElement = XElement.Parse(rawData)
             Dim vKey As String, vValue As String
-            For Each _aa As XElement In root...<fa>
-                vKey = Helper.DNz(_aa.@k, String.Empty)
-                vValue = Helper.DNz(_aa.@v, String.Empty)
+            For Each faElement As XElement In root...<fa>
+                vKey = Helper.DNz(faElement.@k, String.Empty)
+                vValue = Helper.DNz(faElement.@v, String.Empty)
                 ' Entries with an empty key are skipped. For duplicate keys the first one wins.
                 If Not String.IsNullOrEmpty(vKey) AndAlso Not pDic.ContainsKey(vKey) Then
                     pDic.Add(vKey, vValue)

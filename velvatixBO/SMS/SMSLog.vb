@@ -17,11 +17,11 @@ Namespace SMS
     ''' ignored, so this compares against "A01" and "55".
     ''' </summary>
     Public Function CompareTo(ByVal IDObject As Object) As Integer Implements IComparable.CompareTo
-        Dim sXX As String = IDObject.ToString
+        Dim idText As String = IDObject.ToString
 
-        Dim sIDXX As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(sXX, "(?<=[\:])[^\:]*|^[^\:]*")
-        Dim sxID As String = sIDXX(0).Value.Trim
-        Dim sxCode As String = sIDXX(1).Value.Trim
+        Dim idParts As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(idText, "(?<=[\:])[^\:]*|^[^\:]*")
+        Dim sxID As String = idParts(0).Value.Trim
+        Dim sxCode As String = idParts(1).Value.Trim
 
         ' Orders by SMS code first, then by keys, using VB string comparison on the trimmed
         ' values.
@@ -447,9 +447,9 @@ Namespace SMS
     ''' ID must be in "code:keys" form with at least one colon; see CompareTo.
     ''' </summary>
     Public Shared Function Exists(ByVal ID As String) As Boolean
-        Dim sIDXX As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(ID, "(?<=[\:])[^\:]*|^[^\:]*")
-        Dim sxID As String = sIDXX(0).Value.Trim
-        Dim sxCode As String = sIDXX(1).Value.Trim
+        Dim idParts As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(ID, "(?<=[\:])[^\:]*|^[^\:]*")
+        Dim sxID As String = idParts(0).Value.Trim
+        Dim sxCode As String = idParts(1).Value.Trim
         Return SMSLog.KeyDuplicated(sxID, sxCode)
     End Function
     ''' <summary>

@@ -13,11 +13,11 @@ Namespace SMS
     ''' and the comparison is by code, then keys.
     ''' </summary>
     Public Function CompareTo(ByVal IDObject As Object) As Integer Implements System.IComparable.CompareTo
-        Dim sXX As String = IDObject.ToString
+        Dim idText As String = IDObject.ToString
 
-        Dim sIDXX As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(sXX, "(?<=[\:])[^\:]*|^[^\:]*")
-        Dim sxID As String = sIDXX(0).Value.Trim
-        Dim sxCode As String = sIDXX(1).Value.Trim
+        Dim idParts As System.Text.RegularExpressions.MatchCollection = System.Text.RegularExpressions.Regex.Matches(idText, "(?<=[\:])[^\:]*|^[^\:]*")
+        Dim sxID As String = idParts(0).Value.Trim
+        Dim sxCode As String = idParts(1).Value.Trim
 
         If _smsCode.Trim < sxID Then
             Return -1

@@ -376,12 +376,12 @@ Public Class SOBD
     ' A row matches when both the database and key columns equal the entity code and the table is
     ' BD2.
     Using _ctx = ContextManager(Of REF_DATADataContext).GetDataContext()
-      Dim _naar = From _row In _ctx.DataContext.velvatix_RFMSCs _
+      Dim _matchingRows = From _row In _ctx.DataContext.velvatix_RFMSCs _
                       Where _row.VELVATIX_DB = _DTB And _
                             _row.KEY_FIELDS = _DTB And _
                             _row.VELVATIX_TB = SUNTB
       ' Only the first matching row is read. With no row, every field keeps its empty default.
-      For Each _r In _naar
+      For Each _r In _matchingRows
         _data = _r.PSM_DATA.TrimEnd()
         _currentPeriod.Text = ClassSchema(Of SOBD).GetSubData("_currentPeriod", _data).Trim
         _maxPeriod = ClassSchema(Of SOBD).GetSubData("_maxPeriod", _data).Trim

@@ -960,18 +960,18 @@ Public Class WDT
     Protected Overrides Sub AddBusinessRules()
         AddSharedCommonRules()
 
-        Dim _ua As ClassField
-        For Each _ua In ClassSchema(Of WDT)._fieldList
-            If _ua.Required Then
-                ValidationRules.AddRule(New Validation.RuleHandler(AddressOf Csla.Validation.CommonRules.StringRequired), _ua.FieldName, 0)
+        Dim fieldDef As ClassField
+        For Each fieldDef In ClassSchema(Of WDT)._fieldList
+            If fieldDef.Required Then
+                ValidationRules.AddRule(New Validation.RuleHandler(AddressOf Csla.Validation.CommonRules.StringRequired), fieldDef.FieldName, 0)
             End If
-            If Not String.IsNullOrEmpty(_ua.RegexPattern) Then
-                ValidationRules.AddRule(New Validation.RuleHandler(AddressOf Csla.Validation.CommonRules.RegExMatch), New Csla.Validation.CommonRules.RegExRuleArgs(_ua.FieldName, _ua.RegexPattern), 1)
+            If Not String.IsNullOrEmpty(fieldDef.RegexPattern) Then
+                ValidationRules.AddRule(New Validation.RuleHandler(AddressOf Csla.Validation.CommonRules.RegExMatch), New Csla.Validation.CommonRules.RegExRuleArgs(fieldDef.FieldName, fieldDef.RegexPattern), 1)
             End If
 
             Dim info As CATMAPInfo = Nothing
-            If CATMAPInfoList.ContainsCode(_ua, info) Then
-                ValidationRules.AddRule(New Validation.RuleHandler(AddressOf LKUInfoList.ContainsLiveCode), _ua.FieldName, 2)
+            If CATMAPInfoList.ContainsCode(fieldDef, info) Then
+                ValidationRules.AddRule(New Validation.RuleHandler(AddressOf LKUInfoList.ContainsLiveCode), fieldDef.FieldName, 2)
             End If
 
         Next
