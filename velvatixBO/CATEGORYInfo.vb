@@ -184,7 +184,7 @@ Public Class CATEGORYInfo : Inherits ReadOnlyBase(Of CATEGORYInfo) : Implements 
     With info
       ._lookupCategory = pCategory
     End With
-    Return CType(info, CATEGORYInfo)
+    Return info
 
   End Function
   Private Sub New(ByVal _CATEGORY As velvatix_RFMSC)
@@ -375,7 +375,7 @@ Public Class CATEGORYInfoList : Inherits ReadOnlyListBase(Of CATEGORYInfoList, C
     For Each info As CATEGORYInfo In (From e In _
                                     GetCATEGORYInfoList() _
                                     Where Not e.NonValidated).ToList
-      list.Add(CType(info, CATEGORYInfo))
+      list.Add(info)
     Next
     list.RaiseListChangedEvents = True
     list.IsReadOnly = True

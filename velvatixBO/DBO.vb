@@ -125,7 +125,7 @@ Partial Public Class DBO
             Dim xmlDBO_ = XElement.Parse(My.Resources.Required_Reference_DBO)
             Dim objects_ = From del In xmlDBO_.Descendants("DBO") _
                            Where CStr(del.Attribute("name")) = dbon _
-                           Select New DBOInfo() With {.DBOName = CStr(del.Attribute("name")), .InstallScript = CStr(del.<Install>.Value)}
+                           Select New DBOInfo() With {.DBOName = CStr(del.Attribute("name")), .InstallScript = del.<Install>.Value}
             For Each obj In objects_
                 AllNeededDBOInstallation.Add(obj)
             Next
@@ -311,7 +311,7 @@ select ORDINAL_POSITION,PARAMETER_NAME , PARAMETER_MODE, DATA_TYPE, CHARACTER_MA
 WHERE [SPECIFIC_NAME] = '{@StoredProcedureName}' 
 ORDER BY ORDINAL_POSITION 
                                 </Script>.Value)
-        Dim strScript = CStr(tmp.Value).Trim
+        Dim strScript = tmp.Value.Trim
         ' SPECIFIC_NAME holds no schema, so pass the bare procedure name.
         strScript = strScript.Replace("{@StoredProcedureName}", StoredProcedureName.Replace("'", "''"))
         Dim dt = SQLCommander.Extract(strScript, "", 0)

@@ -350,14 +350,14 @@ Imports System.ComponentModel
                 Dim CodeListSupportsStatus As Boolean = False
                 ' Only the first element decides whether items carry a status, so the source is
                 ' assumed to hold one item type. An empty source ends as "doesn't contain".
-                For Each o In DirectCast(src, System.Collections.IEnumerable)
+                For Each o In src
                     If TypeOf (o) Is IInfoStatus Then
                         CodeListSupportsStatus = True
                     End If
                     Exit For
                 Next
 
-                For Each iinf In DirectCast(src, System.Collections.IEnumerable)
+                For Each iinf In src
                     If CodeListSupportsStatus Then
                         ' Codes are compared exactly and case-sensitively; the entered value has
                         ' only trailing spaces removed.
@@ -377,7 +377,7 @@ Imports System.ComponentModel
                         If DirectCast(iinf, IInfo).Code.Equals(pCode) Then Return True
                     End If
                 Next
-                e.Description = String.Format(velvatix.Helper.ResStr("The list '{0}' doesn't contains value '{1}'"), CStr(strCategory), pCode)
+                e.Description = String.Format(velvatix.Helper.ResStr("The list '{0}' doesn't contains value '{1}'"), strCategory, pCode)
                 Return False
             End If
         End If
@@ -465,14 +465,14 @@ Imports System.ComponentModel
                 If src Is Nothing Then Return True
 
                 Dim CodeListSupportsStatus As Boolean = False
-                For Each o In DirectCast(src, System.Collections.IEnumerable)
+                For Each o In src
                     If TypeOf (o) Is IInfoStatus Then
                         CodeListSupportsStatus = True
                     End If
                     Exit For
                 Next
 
-                For Each iinf In DirectCast(src, System.Collections.IEnumerable)
+                For Each iinf In src
                     If CodeListSupportsStatus Then
                         If CType(iinf, IInfo).Code.Equals(pCode) Then
                             Select Case CType(iinf, IInfoStatus).Status
@@ -491,7 +491,7 @@ Imports System.ComponentModel
 
                     End If
                 Next
-                e.Description = String.Format(velvatix.Helper.ResStr("The list '{0}' doesn't contains value '{1}'"), CStr(strCategory), pCode)
+                e.Description = String.Format(velvatix.Helper.ResStr("The list '{0}' doesn't contains value '{1}'"), strCategory, pCode)
                 Return False
 
             End If

@@ -741,7 +741,7 @@ Partial Public Class NonUIActionRunner
                 dt.Columns.Add(dc)
             Else
                 Dim dc As New DataColumn(kv.Key, GetType(String))
-                dc.DefaultValue = CType(kv.Value, String)
+                dc.DefaultValue = kv.Value
                 dt.Columns.Add(dc)
             End If
         Next

@@ -29,7 +29,7 @@ Namespace BarCode
                 Dim Item As BRC = Me(i)
                 If Item.IsSavable Then
                     ' A Save that throws ends the loop; records saved before it stay saved.
-                    Me(i) = DirectCast(Item.Save(), BRC)
+                    Me(i) = Item.Save()
                     PostRevision = PostRevision + 1
                 End If
             Next

@@ -295,7 +295,7 @@ Namespace DM
         ''' a new key. A Nothing id throws.
         ''' </summary>
         Public Shared Function NewBO(ByVal ID As String) As Scanner
-            Dim sID As String = CType(ID, String)
+            Dim sID As String = ID
             Return NewScanner(sID.Trim)
         End Function
 
@@ -304,7 +304,7 @@ Namespace DM
         End Function
 
         Public Shared Function GetBO(ByVal ID As String) As Scanner
-            Dim sID As String = CType(ID, String)
+            Dim sID As String = ID
             Return GetScanner(sID.Trim)
         End Function
 
@@ -518,7 +518,7 @@ Namespace DM
             If String.IsNullOrEmpty(mysdata) Then
                 ' When the entity has no profile yet, the first code is "00001": the number 1
                 ' zero-padded to five digits.
-                mysdata = $"{CInt(1):00000}"
+                mysdata = $"{1:00000}"
             Else
                 mysdata = StrUtilities.GuessNextString(mysdata)
             End If

@@ -557,7 +557,7 @@ Public Class WFT
         clon.ApplyEdit()
         ' Rules are checked again because the copied state was validated under the old identity.
         clon.ValidationRules.CheckRules()
-        Return CType(clon, WFT)
+        Return clon
     End Function
 
 #End Region
