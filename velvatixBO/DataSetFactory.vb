@@ -317,15 +317,15 @@ Partial Public Class DataSetFactory
                    <s><![CDATA[
 SELECT 
 PERIOD, JRNAL_NO,TREFERENCE,ACCNT_CODE,AMOUNT,OTHER_AMT,D_C,HOLD_REF 
-FROM SA]]></s>.Value.ToString & _
+FROM SA]]></s>.Value & _
                                    velvatix.Helper.Context.velvatixContext.CurrentLDG.Replace("A", "L") & _
                                    "FLDG" & _
                                    velvatix.Helper.Context.velvatixContext.CurrentBECode & _
                                    <s><![CDATA[ 
-                         WHERE [JRNAL_NO] IN (]]></s>.Value.ToString & JNos &
-                                    <s><![CDATA[) AND NOT [ACCNT_CODE] IN(]]></s>.Value.ToString & CodesStr &
+                         WHERE [JRNAL_NO] IN (]]></s>.Value & JNos &
+                                    <s><![CDATA[) AND NOT [ACCNT_CODE] IN(]]></s>.Value & CodesStr &
                                     <s><![CDATA[)
-                      ]]></s>.Value.ToString)
+                      ]]></s>.Value)
         Dim paramStr As String = xml.Value
         ' Rows come back as ALVAS lines and are merged by ShrinkList. A counterpart account on
         ' several journal lines with the same key is therefore matched once, with its summed

@@ -303,7 +303,7 @@ Public Module XlsExtensions
 						If nr.SheetIndex <= 0 Then
 							dict.Add(nr.Name, nr.RangeFormula)
 						Else
-							dict.Add(nr.Name, StrUtilities.DNz(pXls.ReadCell(nr.SheetIndex, nr.Left, nr.Top), String.Empty).ToString())
+							dict.Add(nr.Name, StrUtilities.DNz(pXls.ReadCell(nr.SheetIndex, nr.Left, nr.Top), String.Empty))
 						End If
 					End If
 				End If

@@ -511,8 +511,8 @@ Partial Public Class FlexelReporter
                 If tmpDataTable.TableName.Leaf = "Parameters" Then
                     For Each dr As DataRow In tmpDataTable.Rows
                         Dim _itemCode As String = dr("MyCode").ToString
-                        Dim _itemFrom As String = StrUtilities.DNz(dr("FilterFrom"), String.Empty).ToString()
-                        Dim _itemTo As String = StrUtilities.DNz(dr("FilterTo"), String.Empty).ToString()
+                        Dim _itemFrom As String = StrUtilities.DNz(dr("FilterFrom"), String.Empty)
+                        Dim _itemTo As String = StrUtilities.DNz(dr("FilterTo"), String.Empty)
                         If _names.Contains(_itemCode) Then
                             Dim maxName As String = (From c As String In _names Where c.StartsWith(_itemCode) Order By c Descending Take 1).First()
                             _itemCode = StrUtilities.GuessNextString(maxName)
@@ -1238,7 +1238,7 @@ Partial Public Class FlexelReporter
         Dim pCode As String = splitedData(0)
         Dim qdBuilder As New XLF2QD(pCode)
         For idx As Integer = 2 To splitedData.Count - 1
-            Dim dataString As String = splitedData(idx).ToString
+            Dim dataString As String = splitedData(idx)
             If String.IsNullOrEmpty(dataString) OrElse String.IsNullOrEmpty(dataString.Trim) Then
                 dataString = "!"
             End If
@@ -1254,7 +1254,7 @@ Partial Public Class FlexelReporter
         Dim splitedData As String() = Split(tag, ";")
         If splitedData.Count <= 2 Then Return listOfParams.ToArray
         For idx As Integer = 2 To splitedData.Count - 1
-            Dim dataString As String = splitedData(idx).ToString
+            Dim dataString As String = splitedData(idx)
             If String.IsNullOrEmpty(dataString) OrElse String.IsNullOrEmpty(dataString.Trim) Then
                 dataString = "!"
             End If
@@ -1752,7 +1752,7 @@ Partial Public Class FlexelReporter
             Else
                 Dim tmpDataset As DataTable = tagQD.Extract("", "")
                 If PS.QDAuthorizatorInfo.AuthorizationRequired Then
-                    Dim schemaId As String = Regex.Match(linkSourceCode, "(?<=0\,2\,[^\,]+\,)[_A-Z0-9]{1,}").Value.ToString.Trim
+                    Dim schemaId As String = Regex.Match(linkSourceCode, "(?<=0\,2\,[^\,]+\,)[_A-Z0-9]{1,}").Value.Trim
                     PS.QDAuthorizatorInfo.ApplyAuthorizationAfterExtract(schemaId, tmpDataset)
                 End If
                 tmpDataset.CaseSensitive = True
@@ -1788,8 +1788,8 @@ Partial Public Class FlexelReporter
         Dim empCode As String = String.Empty
         Dim period As String = "T"
         If params.Count = 3 Then
-            empCode = params(1).ToString()
-            period = SmartPeriod.StringToPeriod(params(2).ToString()).toSunPeriod
+            empCode = params(1)
+            period = SmartPeriod.StringToPeriod(params(2)).toSunPeriod
         Else
             ExceptionThower.BusinessRuleStop("Timesheet syntax : User table(TSM;E0001;2011-012). E0001 can be multiple employees like <<E0001|E0002 ...")
         End If
@@ -1805,8 +1805,8 @@ Partial Public Class FlexelReporter
         Dim empCode As String = String.Empty
         Dim period As String = "T"
         If params.Count = 3 Then
-            empCode = params(1).ToString
-            period = SmartPeriod.StringToPeriod(params(2).ToString).toSunPeriod
+            empCode = params(1)
+            period = SmartPeriod.StringToPeriod(params(2)).toSunPeriod
         Else
             ExceptionThower.BusinessRuleStop("Timesheet approval syntax : User table(TSA;E0001;2011-012). E0001 can be multiple employees like <<E0001|E0002 ...")
         End If
@@ -1922,7 +1922,7 @@ Partial Public Class FlexelReporter
         Dim rutung As String = String.Empty
         Dim returnDatatable As DataTable
         If params.Count = 2 Then
-            rutung = params(1).ToString()
+            rutung = params(1)
             rutung = rutung.Replace("<<", String.Empty)
             returnDatatable = CTRInfoList.CreatePaymentPlan(rutung.Split(","c, "|"c))
             returnDatatable.TableName = TableName

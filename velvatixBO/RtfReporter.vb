@@ -184,8 +184,8 @@ Partial Public Class RtfReporter
             If DT.TableName.Leaf() = "Parameters" Then
                 For Each param As DataRow In DT.Rows
                     Dim bkmark = param("MyCode").ToString
-                    Dim strf = DNz(param("FilterFrom"), String.Empty).ToString
-                    Dim strt = DNz(param("FilterTo"), String.Empty).ToString
+                    Dim strf = DNz(param("FilterFrom"), String.Empty)
+                    Dim strt = DNz(param("FilterTo"), String.Empty)
 
                     If bkmarks.Contains(bkmark) Then
                         ' When a code repeats, the next name is guessed from the greatest earlier

@@ -27,7 +27,7 @@ Public Class SimpleInfoLists
         Dim _resultStr As String = repos.LoadFromRepository(SimpleLookUpID, False)
         If Not String.IsNullOrEmpty(_resultStr) Then
             Try
-                Dim xele As XElement = XElement.Parse(_resultStr.ToString)
+                Dim xele As XElement = XElement.Parse(_resultStr)
                 ' Descendants returns every nested element, not only direct children, and each
                 ' one becomes an entry. An element without Code, LookUp or Desc gets Nothing
                 ' for that field.

@@ -459,7 +459,7 @@ Namespace DM
                                       <_suspend><%= _suspend %></_suspend>
                                   </>.ToString
 
-            cm.Parameters.AddWithValue("@PSM_DATA", Compressor.Compress(cData.ToString))
+            cm.Parameters.AddWithValue("@PSM_DATA", Compressor.Compress(cData))
 
         End Sub
 

@@ -336,7 +336,7 @@ Namespace TM
             WHERE DTB='<%= velvatixContext.CurrentBECode %>' AND 
                   SITE='<%= velvatixContext.MySite %>' AND 
                   EXT_DATA_TYPE = N'<%= SqlText(pExtDataType) %>'
-                  AND KEYS='<%= SqlText(keys) %>' </Script>.Value.ToString
+                  AND KEYS='<%= SqlText(keys) %>' </Script>.Value
       SQLCommander.RunInsertUpdate(CommandString, "", 0)
     End Sub
 
