@@ -334,18 +334,18 @@ Namespace CO
             ' Schema-driven rules come after the shared rules: required checks at priority 0,
             ' pattern checks at 1 and live lookup codes at 2. A field failing an earlier check
             ' skips the later ones under the default short-circuit.
-            For Each abf As BusinessRules.ClassField In ClassSchema(Of ALD)._fieldList
-                If abf.Required Then
+            For Each fld As BusinessRules.ClassField In ClassSchema(Of ALD)._fieldList
+                If fld.Required Then
                     ValidationRules.AddRule( _
-                    AddressOf Csla.Validation.CommonRules.StringRequired, abf.FieldName, 0)
+                    AddressOf Csla.Validation.CommonRules.StringRequired, fld.FieldName, 0)
                 End If
-                If Not String.IsNullOrEmpty(abf.RegexPattern) Then
+                If Not String.IsNullOrEmpty(fld.RegexPattern) Then
                     ValidationRules.AddRule( _
                     AddressOf Csla.Validation.CommonRules.RegExMatch, _
-                    New Csla.Validation.CommonRules.RegExRuleArgs(abf.FieldName, abf.RegexPattern), 1)
+                    New Csla.Validation.CommonRules.RegExRuleArgs(fld.FieldName, fld.RegexPattern), 1)
                 End If
 
-                If CATMAPInfoList.ContainsCode(abf.FieldName) Then ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, abf.FieldName, 2)
+                If CATMAPInfoList.ContainsCode(fld.FieldName) Then ValidationRules.AddRule(AddressOf LKUInfoList.ContainsLiveCode, fld.FieldName, 2)
 
             Next
             MyBase.AddBusinessRules()

@@ -500,12 +500,12 @@ Namespace CO
     ''' </summary>
     Public Shared Function ContainsCode(ByVal pAlrCode As String, Optional ByRef RetInfo As ALRInfo = Nothing) As Boolean
 
-        Dim bsc As String = pAlrCode
-        Dim _key As ALRInfo = ALRInfo.EmptyALRInfo(bsc)
+        Dim searchCode As String = pAlrCode
+        Dim _key As ALRInfo = ALRInfo.EmptyALRInfo(searchCode)
 
         ' CompareTo works on the argument's trimmed ToString, so a plain code string can be
         ' matched against each entry.
-        Dim _result = From info In GetALRInfoList Where info.CompareTo(bsc) = 0
+        Dim _result = From info In GetALRInfoList Where info.CompareTo(searchCode) = 0
 
         For Each Item As ALRInfo In _result
             RetInfo = Item

@@ -638,10 +638,10 @@ Public Class ALS
     ''' would be applied in turn, and the last one wins.
     ''' </summary>
     Private Overloads Sub DataPortal_Fetch(ByVal criteria As Criteria)
-        Dim bse As Criteria = criteria
+        Dim crit As Criteria = criteria
         Using Ctx As ContextManager(Of REF_DATADataContext) = ContextManager(Of REF_DATADataContext).GetDataContext
             Dim result = From x As velvatix_RFMSC In Ctx.DataContext.velvatix_RFMSCs _
-                Where x.VELVATIX_DB = _DTB AndAlso x.VELVATIX_TB = zv AndAlso x.KEY_FIELDS = bse._alsCode
+                Where x.VELVATIX_DB = _DTB AndAlso x.VELVATIX_TB = zv AndAlso x.KEY_FIELDS = crit._alsCode
             For Each pls As velvatix_RFMSC In result
 
                 ' KEY_FIELDS is trimmed, so a padded stored key still compares equal to trimmed
@@ -776,9 +776,9 @@ Public Class ALS
     ''' Every matching row is removed, and no match leaves the table unchanged.
     ''' </summary>
     Private Overloads Sub DataPortal_Delete(ByVal criteria As Criteria)
-        Dim bsf As Criteria = criteria
+        Dim crit As Criteria = criteria
         Using Ctx As ContextManager(Of REF_DATADataContext) = ContextManager(Of REF_DATADataContext).GetDataContext
-            Dim result = From x As velvatix_RFMSC In Ctx.DataContext.velvatix_RFMSCs Where x.VELVATIX_DB = _DTB AndAlso x.VELVATIX_TB = zv AndAlso x.KEY_FIELDS = bsf._alsCode
+            Dim result = From x As velvatix_RFMSC In Ctx.DataContext.velvatix_RFMSCs Where x.VELVATIX_DB = _DTB AndAlso x.VELVATIX_TB = zv AndAlso x.KEY_FIELDS = crit._alsCode
 
             Ctx.DataContext.velvatix_RFMSCs.DeleteAllOnSubmit(result)
             Ctx.DataContext.SubmitChanges()

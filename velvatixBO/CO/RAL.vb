@@ -361,19 +361,19 @@ Namespace CO
 #Region "Business Method"
         Public Function GetTheDirectPostingProfiles() As List(Of String)
             ' Works on a clone, so defaulting SequenceTo does not change this object.
-            Dim bsu As RAL_Batch = Me.Clone()
+            Dim batch As RAL_Batch = Me.Clone()
             Dim result As New List(Of String)
-            If String.IsNullOrEmpty(bsu.SequenceTo) Then
-                bsu.SequenceTo = bsu.SequenceFrom
+            If String.IsNullOrEmpty(batch.SequenceTo) Then
+                batch.SequenceTo = batch.SequenceFrom
             End If
             ' Only definitions that hold, post or rough-post are listed. An empty SequenceFrom
             ' lists all of them.
-            For Each dsi As ALDInfo In (From info As ALDInfo In ALDInfoList.GetALDInfoList() Where info.AldCode.Equals(bsu._ALD) AndAlso _
+            For Each dsi As ALDInfo In (From info As ALDInfo In ALDInfoList.GetALDInfoList() Where info.AldCode.Equals(batch._ALD) AndAlso _
                  (info.Hold OrElse info.Post OrElse info.Rough) Select info).ToList()
-                If String.IsNullOrEmpty(bsu.SequenceFrom) Then
+                If String.IsNullOrEmpty(batch.SequenceFrom) Then
                     result.Add(dsi.ToString & "-" & dsi.Description)
                 Else
-                    If (dsi.Sequence >= bsu.SequenceFrom AndAlso dsi.Sequence <= bsu.SequenceTo) Then
+                    If (dsi.Sequence >= batch.SequenceFrom AndAlso dsi.Sequence <= batch.SequenceTo) Then
                         result.Add(dsi.ToString & "-" & dsi.Description)
                     End If
                 End If
@@ -383,23 +383,23 @@ Namespace CO
 
         Public Sub BuildJI(ByRef pJI As JI, ByVal isTest As Boolean)
             Dim lstRAL As New List(Of RAL)
-            Dim bsu As RAL_Batch = Me.Clone()
+            Dim batch As RAL_Batch = Me.Clone()
             If Not Me.IsValid Then
                 ExceptionThower.BusinessRuleStop("Please select a valid Allocation Profile")
                 Exit Sub
             End If
             ' An empty SequenceTo narrows the range to the single sequence SequenceFrom.
-            If String.IsNullOrEmpty(bsu.SequenceTo) Then
-                bsu.SequenceTo = bsu.SequenceFrom
+            If String.IsNullOrEmpty(batch.SequenceTo) Then
+                batch.SequenceTo = batch.SequenceFrom
             End If
-            If String.IsNullOrEmpty(bsu.SequenceFrom) Then
-                For Each dsi As ALDSequenceInfo In ALDInfoList.GetALDSequenceByCode(bsu.ALD)
+            If String.IsNullOrEmpty(batch.SequenceFrom) Then
+                For Each dsi As ALDSequenceInfo In ALDInfoList.GetALDSequenceByCode(batch.ALD)
                     Dim r As New RAL(dsi.ToString, isTest)
                     lstRAL.Add(r)
                 Next
             Else
-                For Each dsi As ALDSequenceInfo In ALDInfoList.GetALDSequenceByCode(bsu.ALD)
-                    If (dsi.Code >= bsu.SequenceFrom AndAlso dsi.Code <= bsu.SequenceTo) Then
+                For Each dsi As ALDSequenceInfo In ALDInfoList.GetALDSequenceByCode(batch.ALD)
+                    If (dsi.Code >= batch.SequenceFrom AndAlso dsi.Code <= batch.SequenceTo) Then
                         Dim r As New RAL(dsi.ToString, isTest)
                         lstRAL.Add(r)
                     End If
@@ -412,8 +412,8 @@ Namespace CO
             ' Every RAL is built before the first one runs. They share pJI, so lines from
             ' allocations that keep their journal build up in one journal.
             For Each allocation As RAL In lstRAL
-                allocation.PeriodFrom = bsu.PeriodFrom
-                allocation.PeriodTo = bsu.PeriodTo
+                allocation.PeriodFrom = batch.PeriodFrom
+                allocation.PeriodTo = batch.PeriodTo
                 allocation.Run(pJI, Me._transDate.DBValue.ToString())
             Next
         End Sub
