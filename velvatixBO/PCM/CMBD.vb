@@ -386,27 +386,27 @@ Namespace PCM
                         ' A parse failure is logged and swallowed, so a fetch never fails on bad
                         ' stored text. Because parsing comes before any assignment, a failed parse
                         ' leaves all settings empty.
-                        Dim XXX As XElement = XElement.Parse(CStr(_data))
+                        Dim xe As XElement = XElement.Parse(CStr(_data))
                         ' The @ axis gives Nothing for a missing attribute, and DNz gets
                         ' String.Empty as its fallback before Trim. The attribute names must match
                         ' the ones DataPortal_Insert writes.
-                        _budgetQD = DNz(XXX.@_budgetQD, String.Empty).Trim
-                        _budgetSum = DNz(XXX.@_budgetSum, String.Empty).Trim
-                        _efcQD = DNz(XXX.@_efcQD, String.Empty).Trim
-                        _efcSum = DNz(XXX.@_efcSum, String.Empty).Trim
-                        _forecastQD = DNz(XXX.@_forecastQD, String.Empty).Trim
-                        _forecastSum = DNz(XXX.@_forecastSum, String.Empty).Trim
-                        _commitmentQD = DNz(XXX.@_commitmentQD, String.Empty).Trim
-                        _commitmentSum = DNz(XXX.@_commitmentSum, String.Empty).Trim
-                        _vowdQD = DNz(XXX.@_vowdQD, String.Empty).Trim
-                        _vowdSum = DNz(XXX.@_vowdSum, String.Empty).Trim
-                        _orderRef = DNz(XXX.@_orderRef, String.Empty).Trim
-                        _paymentQD = DNz(XXX.@_paymentQD, String.Empty).Trim
-                        _paymentSum = DNz(XXX.@_paymentSum, String.Empty).Trim
-                        _paidQD = DNz(XXX.@_paidQD, String.Empty).Trim
-                        _paidSum = DNz(XXX.@_paidSum, String.Empty).Trim
-                        _parameter = DNz(XXX.@_parameter, String.Empty).Trim
-                        _bILevel = DNz(XXX.@_bILevel, String.Empty).Trim
+                        _budgetQD = DNz(xe.@_budgetQD, String.Empty).Trim
+                        _budgetSum = DNz(xe.@_budgetSum, String.Empty).Trim
+                        _efcQD = DNz(xe.@_efcQD, String.Empty).Trim
+                        _efcSum = DNz(xe.@_efcSum, String.Empty).Trim
+                        _forecastQD = DNz(xe.@_forecastQD, String.Empty).Trim
+                        _forecastSum = DNz(xe.@_forecastSum, String.Empty).Trim
+                        _commitmentQD = DNz(xe.@_commitmentQD, String.Empty).Trim
+                        _commitmentSum = DNz(xe.@_commitmentSum, String.Empty).Trim
+                        _vowdQD = DNz(xe.@_vowdQD, String.Empty).Trim
+                        _vowdSum = DNz(xe.@_vowdSum, String.Empty).Trim
+                        _orderRef = DNz(xe.@_orderRef, String.Empty).Trim
+                        _paymentQD = DNz(xe.@_paymentQD, String.Empty).Trim
+                        _paymentSum = DNz(xe.@_paymentSum, String.Empty).Trim
+                        _paidQD = DNz(xe.@_paidQD, String.Empty).Trim
+                        _paidSum = DNz(xe.@_paidSum, String.Empty).Trim
+                        _parameter = DNz(xe.@_parameter, String.Empty).Trim
+                        _bILevel = DNz(xe.@_bILevel, String.Empty).Trim
                     Catch Ex As Exception
                         TextLogger.Log(Ex)
                     End Try
@@ -420,7 +420,7 @@ Namespace PCM
                     ' Each attribute is named after its field, and DataPortal_Fetch reads it back
                     ' by that name. Renaming an attribute on only one side loses that setting on
                     ' the next fetch.
-                    Dim XXX As XElement = <dt
+                    Dim xe As XElement = <dt
                                               _budgetQD=<%= _budgetQD.Trim %>
                                               _budgetSum=<%= _budgetSum.Trim %>
                                               _efcQD=<%= _efcQD.Trim %>
@@ -439,7 +439,7 @@ Namespace PCM
                                               _parameter=<%= _parameter.Trim %>
                                               _bILevel=<%= _bILevel.Trim %>/>
                     ' The XML text is kept in _data and passed as the stored value.
-                    ._data = XXX.ToString
+                    ._data = xe.ToString
                     ' DataPortal_Update also calls this, so a first save and every later save send
                     ' the same call for the same business unit, table code and key.
                     ctx.DataContext.velvatix_RFMSC_InsertUpdate(_DTB, ZPL, thekey, String.Empty, Today.ToSunDate, CStr(_data))

@@ -487,24 +487,24 @@ Public Class CMBDInfo
                     ' A parse error is logged. Fields assigned before the error keep their new
                     ' values, and the rest keep their old ones.
                     Try
-                        Dim lsap0 As XElement = XElement.Parse(x)
+                        Dim xe As XElement = XElement.Parse(x)
                         ' A missing attribute becomes an empty string.
-                        _budgetQD = DNz(lsap0.@_budgetQD, String.Empty).Trim
-                        _BudgetSum = DNz(lsap0.@_budgetSum, String.Empty).Trim
-                        _efcQD = DNz(lsap0.@_efcQD, String.Empty).Trim
-                        _efcSum = DNz(lsap0.@_efcSum, String.Empty).Trim
-                        _forecastQD = DNz(lsap0.@_forecastQD, String.Empty).Trim
-                        _forecastSum = DNz(lsap0.@_forecastSum, String.Empty).Trim
-                        _commitmentQD = DNz(lsap0.@_commitmentQD, String.Empty).Trim
-                        _commitmentSum = DNz(lsap0.@_commitmentSum, String.Empty).Trim
-                        _vowdQD = DNz(lsap0.@_vowdQD, String.Empty).Trim
-                        _vowdSum = DNz(lsap0.@_vowdSum, String.Empty).Trim
-                        _paymentQD = DNz(lsap0.@_paymentQD, String.Empty).Trim
-                        _paymentSum = DNz(lsap0.@_paymentSum, String.Empty).Trim
-                        _paidQD = DNz(lsap0.@_paidQD, String.Empty).Trim
-                        _paidSum = DNz(lsap0.@_paidSum, String.Empty).Trim
-                        _parameter = DNz(lsap0.@_parameter, String.Empty).Trim
-                        _bILevel = DNz(lsap0.@_bILevel, String.Empty).Trim
+                        _budgetQD = DNz(xe.@_budgetQD, String.Empty).Trim
+                        _BudgetSum = DNz(xe.@_budgetSum, String.Empty).Trim
+                        _efcQD = DNz(xe.@_efcQD, String.Empty).Trim
+                        _efcSum = DNz(xe.@_efcSum, String.Empty).Trim
+                        _forecastQD = DNz(xe.@_forecastQD, String.Empty).Trim
+                        _forecastSum = DNz(xe.@_forecastSum, String.Empty).Trim
+                        _commitmentQD = DNz(xe.@_commitmentQD, String.Empty).Trim
+                        _commitmentSum = DNz(xe.@_commitmentSum, String.Empty).Trim
+                        _vowdQD = DNz(xe.@_vowdQD, String.Empty).Trim
+                        _vowdSum = DNz(xe.@_vowdSum, String.Empty).Trim
+                        _paymentQD = DNz(xe.@_paymentQD, String.Empty).Trim
+                        _paymentSum = DNz(xe.@_paymentSum, String.Empty).Trim
+                        _paidQD = DNz(xe.@_paidQD, String.Empty).Trim
+                        _paidSum = DNz(xe.@_paidSum, String.Empty).Trim
+                        _parameter = DNz(xe.@_parameter, String.Empty).Trim
+                        _bILevel = DNz(xe.@_bILevel, String.Empty).Trim
                     Catch ex As Exception
                         TextLogger.Log(ex)
                     End Try

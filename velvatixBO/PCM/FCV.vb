@@ -553,9 +553,9 @@ Namespace PCM
         ' Absolute values are summed so that opposite signs cannot cancel out. For example, amount
         ' 100 and foreign amount -100 give 200 and pass, while all zero fails. The phasing amount
         ' counts too, so a header row with only a phasing amount is valid.
-        Dim duParn As Decimal = Math.Abs(felm._amount.Float) + Math.Abs(felm._transAmount.Float) + Math.Abs(felm._phasingAmt.Float)
-        duParn += Math.Abs(felm._value1.Float) + Math.Abs(felm._value2.Float) + Math.Abs(felm._value3.Float) + Math.Abs(felm._value4.Float) + Math.Abs(felm._value5.Float)
-        If duParn = 0 Then
+        Dim absTotal As Decimal = Math.Abs(felm._amount.Float) + Math.Abs(felm._transAmount.Float) + Math.Abs(felm._phasingAmt.Float)
+        absTotal += Math.Abs(felm._value1.Float) + Math.Abs(felm._value2.Float) + Math.Abs(felm._value3.Float) + Math.Abs(felm._value4.Float) + Math.Abs(felm._value5.Float)
+        If absTotal = 0 Then
             e.Description = SatResourceProxy.ResStr("You must enter value to atleast one of value boxes.")
             Return False
         End If
@@ -644,7 +644,7 @@ Namespace PCM
 
     Public Shared Function GetFCV(ByVal pId As String) As FCV
         Dim item As FCV = DataPortal.Fetch(Of FCV)(New Criteria(pId))
-        Dim qw As WBIInfo = item.GetWbsInfo
+        Dim wbsInfo As WBIInfo = item.GetWbsInfo
         ' The budget code is not read from the table, so it is always derived from the WBS info
         ' after a fetch.
         item._budgetCode = item.GetWbsInfo.WbsCode
@@ -669,8 +669,8 @@ Namespace PCM
     ''' </summary>
     Private Sub Convert_WBI_BudgetCode()
         If Not String.IsNullOrEmpty(_wbsId) Then
-            Dim qa As WBIInfo = GetWbsInfo()
-            _budgetCode = qa.WbsCode
+            Dim wbsInfo As WBIInfo = GetWbsInfo()
+            _budgetCode = wbsInfo.WbsCode
         ElseIf Not String.IsNullOrEmpty(_budgetCode) Then
             If WBIInfoList.GetWBICodeDic.ContainsKey(_budgetCode) Then
                 _wbsId = WBIInfoList.GetWBICodeDic.Item(_budgetCode).WbsId

@@ -64,10 +64,10 @@ Namespace PCM
 		Public Shared Function GetMyReportDataset() As List(Of DataTable)
 			' Forces a fresh read so the report reflects the current database.
 			InvalidateCache()
-			Dim bels As List(Of MSTInfo) = velvatix.BO.PCM.MSTInfoList.GetMSTInfoList().ToList
+			Dim infos As List(Of MSTInfo) = velvatix.BO.PCM.MSTInfoList.GetMSTInfoList().ToList
 			Dim shredder As New ObjectShredder(Of MSTInfo)
 			Dim result As New List(Of DataTable)
-			result.Add(shredder.Shred(bels, Nothing, LoadOption.OverwriteChanges))
+			result.Add(shredder.Shred(infos, Nothing, LoadOption.OverwriteChanges))
 			Return result
 		End Function
 

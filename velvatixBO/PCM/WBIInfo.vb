@@ -320,11 +320,11 @@ Namespace PCM
         ''' IsBdgItem is False.
         ''' </summary>
         Friend Shared Function EmptyWBIInfo(Optional ByVal pWbsId As String = "") As WBIInfo
-            Dim card As New WBIInfo
-            With card
+            Dim info As New WBIInfo
+            With info
                 ._wbsId = pWbsId
             End With
-            Return card
+            Return info
         End Function
 
         Private Sub New(ByVal dr As Csla.Data.SafeDataReader)

@@ -743,11 +743,11 @@ Namespace PCM
 
             ' The search loads the cached list if needed and scans it in full on every call.
             Dim sLookup As BIVInfo = BIVInfo.EmptyBIVInfo(pId)
-            Dim ldi As BIVInfo = GetBIVInfoList.Where(Function(info) info.CompareTo(pId) = 0).FirstOrDefault()
-            If ldi Is Nothing Then
+            Dim found As BIVInfo = GetBIVInfoList.Where(Function(info) info.CompareTo(pId) = 0).FirstOrDefault()
+            If found Is Nothing Then
                 RetInfo = sLookup : Return False
             Else
-                RetInfo = ldi : Return True
+                RetInfo = found : Return True
             End If
         End Function
 
@@ -792,8 +792,8 @@ Namespace PCM
                         Next
                         Using dr As New SafeDataReader(cm.ExecuteReader)
                             While dr.Read
-                                Dim nCo As BIVInfo = BIVInfo.GetBIVInfo(dr)
-                                Me.Add(nCo)
+                                Dim info As BIVInfo = BIVInfo.GetBIVInfo(dr)
+                                Me.Add(info)
                             End While
                         End Using
                     End Using
@@ -809,8 +809,8 @@ Namespace PCM
                         cm.Parameters.AddWithValue("@SITE", If(_SITE, String.Empty))
                         Using dr As New SafeDataReader(cm.ExecuteReader)
                             While dr.Read
-                                Dim nCo As BIVInfo = BIVInfo.GetBIVInfo(dr)
-                                Me.Add(nCo)
+                                Dim info As BIVInfo = BIVInfo.GetBIVInfo(dr)
+                                Me.Add(info)
                             End While
                         End Using
                     End Using
