@@ -158,11 +158,11 @@ Namespace EAM
 		''' defaults to an empty string.
 		''' </summary>
 		Friend Shared Function EmptyCRFInfo(Optional ByVal pLaborCode As String = "") As CRFInfo
-			Dim cbo As New CRFInfo
-			With cbo
+			Dim info As New CRFInfo
+			With info
 				._laborCode = pLaborCode
 			End With
-			Return cbo
+			Return info
 		End Function
 	End Class
 #End Region

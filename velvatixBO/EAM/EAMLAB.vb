@@ -255,7 +255,7 @@ Public Class EAMLAB
     End Function
 
     Public Function CompareTo(ByVal IDObject As Object) As Integer Implements System.IComparable.CompareTo
-        Dim XX As String = IDObject.ToString()
+        Dim otherId As String = IDObject.ToString()
         Return 0
     End Function
 

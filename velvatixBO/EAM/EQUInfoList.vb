@@ -127,9 +127,9 @@ Namespace EAM
                 ' than the one loaded. The fetch then returns just the rows stamped after
                 ' _currentRowStamp and advances it.
                 If IsRowVersionLater(_latestRowStamp, _currentRowStamp) Then
-                    Dim obsel As EQUInfoList = Csla.DataPortal.Fetch(Of EQUInfoList)(New FilterCriteria())
+                    Dim fetched As EQUInfoList = Csla.DataPortal.Fetch(Of EQUInfoList)(New FilterCriteria())
                     Dim modifiedList As New List(Of EQUInfo)
-                    For Each item As EQUInfo In obsel
+                    For Each item As EQUInfo In fetched
                         ' Each changed row's old instance is found through _equDic, or by a full
                         ' scan when the dictionary is absent. Removing it from _equDic here lets
                         ' the fresh instance take its key below.
@@ -149,7 +149,7 @@ Namespace EAM
                         _list.Remove(item)
                     Next
 
-                    For Each item As EQUInfo In obsel
+                    For Each item As EQUInfo In fetched
                         _list.Add(item)
                         If _equDic IsNot Nothing AndAlso Not _equDic.ContainsKey(item.EquNo) Then
                             _equDic.Add(item.EquNo, item)

@@ -1133,9 +1133,9 @@ Partial Public Class PM
     ''' gives an empty list.
     ''' </summary>
     Public Shared Function GetMyChildrenPM(ByVal pPmNum As String) As List(Of PMInfo)
-        Dim bup As String = pPmNum
-        If String.IsNullOrEmpty(bup) Then Return New List(Of PMInfo)
-        Return PMInfoList.GetPMInfoList.Where(Function(info) info.ParentPmNum = bup).ToList
+        Dim parentKey As String = pPmNum
+        If String.IsNullOrEmpty(parentKey) Then Return New List(Of PMInfo)
+        Return PMInfoList.GetPMInfoList.Where(Function(info) info.ParentPmNum = parentKey).ToList
     End Function
 
     ''' <summary>
