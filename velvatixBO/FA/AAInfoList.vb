@@ -125,8 +125,8 @@ Public Class AAInfoList
                                    Where info.SUN_TB = STR_FAA AndAlso info.SUN_DB = _DTB
 
                 For Each sun As SSRFMSC In sun_db
-                    Dim yy = AAInfo.GetAAInfo(sun)
-                    Add(yy)
+                    Dim entry = AAInfo.GetAAInfo(sun)
+                    Add(entry)
                 Next
 
             End With

@@ -1141,8 +1141,8 @@ Namespace HR
             ' returned.
             If Not UsrMan.Permission.isPermited(String.Format("{0}.ViewOtherEmployee", Me.GetType.ToClassSchemaName)) Then
                 Dim infoList As New List(Of EMPInfo)
-                Dim ks As EMPInfo = EMPInfoList.GetEMPInfo(velvatix.Helper.Context.velvatixContext.EmplCode)
-                infoList.Add(ks)
+                Dim ownInfo As EMPInfo = EMPInfoList.GetEMPInfo(velvatix.Helper.Context.velvatixContext.EmplCode)
+                infoList.Add(ownInfo)
                 Return infoList
             Else
                 Return EMPInfoList.GetEMPInfoList
