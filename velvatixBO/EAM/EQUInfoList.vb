@@ -252,7 +252,7 @@ Namespace EAM
             If ContainsCode(value, xInfo) Then
                 Return True
             Else
-                e.Description = String.Format(SatResourceProxy.ResStr("NOSUCHITEM"), SatResourceProxy.ResStr("EQU"), CStr(value))
+                e.Description = String.Format(SatResourceProxy.ResStr("NOSUCHITEM"), SatResourceProxy.ResStr("EQU"), value)
                 Return False
             End If
 

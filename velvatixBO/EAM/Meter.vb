@@ -715,7 +715,7 @@ Partial Public Class Meter
     End Function
     Public Shared Function KeyDuplicated(ByVal pLineNo As Integer) As Boolean
         Dim selectStr As String = <SqlText>SELECT COUNT(*) FROM velvatix_EAM_METER<%= velvatixContext.CurrentBECode %> WHERE LINE_NO = <%= pLineNo %></SqlText>.Value.Trim()
-        Return CBool(SQLCommander.GetScalarInteger(selectStr, "") > 0)
+        Return SQLCommander.GetScalarInteger(selectStr, "") > 0
     End Function
 #End Region 'KeyDuplicated
 

@@ -1072,7 +1072,7 @@ Partial Public Class PM
     Public Shared Function KeyDuplicated(ByVal pPmNum As String) As Boolean
         Dim sSQL As String
         sSQL = New XElement("SqlText", "SELECT COUNT(*) FROM velvatix_EAM_PM WHERE DTB='", If(Context.velvatixContext.CurrentBECode(), String.Empty).Replace("'", "''"), "' AND PM_NUM = '", If(pPmNum, String.Empty).Replace("'", "''"), "'").Value().Trim
-        Return CType(SQLCommander.GetScalarInteger(sSQL, ""), Integer) > 0
+        Return SQLCommander.GetScalarInteger(sSQL, "") > 0
     End Function
 
     Public Function CloneBO(ByVal newId As String) As Object Implements velvatix.Helper.IGenPartObject.CloneBO

@@ -708,7 +708,7 @@ Partial Public Class WAT
 
     Private Sub AddInsertParameters(ByVal cm As SqlCommand)
         With cm
-            .Parameters.AddWithValue("@LINE_NO", CType(_lineNo, Int32))
+            .Parameters.AddWithValue("@LINE_NO", _lineNo)
             .Parameters.AddWithValue("@WO_NUM", _woNum.Trim)
             .Parameters.AddWithValue("@TASK_NUM", _taskNum.Trim)
             .Parameters.AddWithValue("@TOOL_NO", _toolNo.Trim)

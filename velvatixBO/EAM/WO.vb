@@ -2140,7 +2140,7 @@ Namespace EAM
             Dim qrystr As String = <SQLText>SELECT COUNT(*) FROM velvatix_EAM_WO<%= velvatixContext.CurrentBECode %> WHERE WO_NUM ='<%= Replace(pWoNum, "'", "''") %>'</SQLText>.Value.Trim
             ' Any count above zero means the number is taken; the header and its task rows all
             ' count.
-            Return CBool(SQLCommander.GetScalarInteger(qrystr, "") > 0)
+            Return SQLCommander.GetScalarInteger(qrystr, "") > 0
         End Function
 
 #End Region
@@ -2388,7 +2388,7 @@ Namespace EAM
             qrystr = <Script>UPDATE <%= Tbl %> SET STATUS='DONE', ACT_FINISH='<%= strComplDate %>' WHERE [WO_NUM]='<%= Replace(OrderNumber, "'", "''") %>' AND [TASK_NUM] = '' AND NOT (STATUS='DONE' OR STATUS='CANCEL')</Script>.Value
 
             ' True only when at least one row was changed.
-            Return CBool(SQLCommander.RunInsertUpdate(qrystr, "", 0) > 0)
+            Return SQLCommander.RunInsertUpdate(qrystr, "", 0) > 0
 
         End Function
 

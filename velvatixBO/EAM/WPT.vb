@@ -468,7 +468,7 @@ Partial Public Class WPT
 
     Public Function CloneWPT(ByVal ID As String) As WPT
         Dim brandNew As WPT = Clone()
-        Dim cID As String = CStr(ID.Trim)
+        Dim cID As String = ID.Trim
         ' if key is identity and has to be unique, then
         brandNew._lineNo = cID
         ' do whatever necessary to validate the ID for clone (except for duplicate key validation)
