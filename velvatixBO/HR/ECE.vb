@@ -1096,7 +1096,7 @@ Namespace HR
 
             ' DataPortal_Create is RunLocal, so after the duplicate check nothing more touches the
             ' database until Save.
-            Return DirectCast(DataPortal.Create(Of ECE)(New Criteria(pCtrNo)), ECE)
+            Return DataPortal.Create(Of ECE)(New Criteria(pCtrNo))
         End Function
 
         Public Shared Function NewBO(ByVal ID As String) As ECE
@@ -1110,7 +1110,7 @@ Namespace HR
 #Region "Getter"
         Public Shared Function GetECE(ByVal pCtrNo As String) As ECE
             ' Fetch always returns an object, including when no row exists (see DataPortal_Fetch).
-            Return DirectCast(DataPortal.Fetch(Of ECE)(New Criteria(pCtrNo)), ECE)
+            Return DataPortal.Fetch(Of ECE)(New Criteria(pCtrNo))
         End Function
 
         Public Shared Function GetBO(ByVal ID As String) As ECE

@@ -84,7 +84,7 @@ Namespace HR
             ' 10 starts on day 10 of period 03.
             If HRBDInfo.GetHRBDInfo.TsStartDate > 15 Then
                 Dim tmpPeriod As SmartPeriod = New SmartPeriod(pPeriod).PeriodSpan(-1)
-                newList._startDate.Text = String.Format("{0:0000}-{1:00}-{2:00}", tmpPeriod.Year, tmpPeriod.Period, Math.Min(CInt(HRBDInfo.GetHRBDInfo.TsStartDate), Date.DaysInMonth(CInt(tmpPeriod.Year), CInt(tmpPeriod.Period))))
+                newList._startDate.Text = String.Format("{0:0000}-{1:00}-{2:00}", tmpPeriod.Year, tmpPeriod.Period, Math.Min(HRBDInfo.GetHRBDInfo.TsStartDate, Date.DaysInMonth(tmpPeriod.Year, tmpPeriod.Period)))
             Else
                 newList._startDate.Text = String.Format("{0:0000}-{1:00}-{2:00}", newList._period.Year, newList._period.Period, HRBDInfo.GetHRBDInfo.TsStartDate)
             End If

@@ -51,7 +51,7 @@ Namespace HR
         End Class
 
         Public Function IsLocked() As Boolean
-            Return CStr(_isLocked).MatchesRegExp("Y", True)
+            Return _isLocked.MatchesRegExp("Y", True)
         End Function
 
         Private _emplCode As String = String.Empty
