@@ -668,7 +668,7 @@ Namespace PB
 
       For Each tInfo As IBInfo In IBInfoList.GetIBInfoList
         If tInfo.ToString = Key Then
-          GetPhysicalQtyByKey = CDec(GetPhysicalQtyByKey + tInfo.Physical)
+          GetPhysicalQtyByKey = GetPhysicalQtyByKey + tInfo.Physical
         End If
       Next
 

@@ -318,7 +318,7 @@ Public Class CMBDInfo
                     TextLogger.Log("Query {0} setup is not correct for Cost Management Module", qd.QdId)
                 End If
             Catch ex As Exception
-                TextLogger.Log("Error get value dictionary {0}", CStr(selector.ToString))
+                TextLogger.Log("Error get value dictionary {0}", selector.ToString)
                 TextLogger.Log(ex)
             End Try
             Return res
@@ -335,7 +335,7 @@ Public Class CMBDInfo
                 Dim SQL As String = qd.BuildSQL("", "")
                 res = SQLCommander.GetScalarDecimal(SQL, qd.MyDedicatedConStr)
             Catch ex As Exception
-                TextLogger.Log("Error get value dictionary {0}", CStr(selector.ToString))
+                TextLogger.Log("Error get value dictionary {0}", selector.ToString)
                 TextLogger.Log(ex)
             End Try
             Return res

@@ -782,7 +782,7 @@ Namespace PCM
             _amount.Text = dr.GetDecimal("AMOUNT")
             _transAmount.Text = dr.GetDecimal("TRANS_AMOUNT")
             _convCode = dr.GetString("CONV_CODE").Trim
-            _convRate = CType(dr.GetDecimal("CONV_RATE"), Decimal)
+            _convRate = dr.GetDecimal("CONV_RATE")
             _value1.Text = dr.GetDecimal("VALUE_1")
             _value2.Text = dr.GetDecimal("VALUE_2")
             _value3.Text = dr.GetDecimal("VALUE_3")
