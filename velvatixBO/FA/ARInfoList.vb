@@ -125,7 +125,7 @@ Namespace FA
             Dim pList As ARInfoList = GetARInfoList()
 
             Dim strSQL As String
-            strSQL = <Script>SELECT DISTINCT ASSET_CODE FROM SA<%= velvatixContext.CurrentLDG.Replace("A", "L") %>FLDG<%= _DTB %> ORDER BY ASSET_CODE</Script>.Value.ToString
+            strSQL = <Script>SELECT DISTINCT ASSET_CODE FROM SA<%= velvatixContext.CurrentLDG.Replace("A", "L") %>FLDG<%= _DTB %> ORDER BY ASSET_CODE</Script>.Value
 
             Dim pDataTable As DataTable = SQLCommander.Extract(strSQL, "", 0)
             Dim dic As New Dictionary(Of String, Integer)

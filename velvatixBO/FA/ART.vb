@@ -542,7 +542,7 @@ Namespace FA
             Dim strid As String
 
             strid = IDObject.ToString
-            Dim strid1 As String = strid.ToString.Trim
+            Dim strid1 As String = strid.Trim
             If _assetTemplate.Trim < strid1 Then
                 Return -1
             ElseIf _assetTemplate.Trim > strid1 Then
@@ -637,7 +637,7 @@ Namespace FA
         Public Shared Function NewBO(ID As String) As ART
             Dim strid As String
             strid = ID.ToString
-            Dim strid1 As String = strid.ToString.Trim
+            Dim strid1 As String = strid.Trim
             Return NewART(strid1)
         End Function
 
@@ -648,7 +648,7 @@ Namespace FA
         Public Shared Function GetBO(ID As String) As ART
             Dim strid As String
             strid = ID.ToString
-            Dim strid1 As String = strid.ToString.Trim
+            Dim strid1 As String = strid.Trim
             Return GetART(strid1)
         End Function
 
@@ -685,7 +685,7 @@ Namespace FA
         ''' </summary>
         Public Function CloneART(ByVal ID As String) As ART
             Dim obj As ART = Me.Clone()
-            Dim strNewID As String = ID.ToString.Trim()
+            Dim strNewID As String = ID.Trim()
             obj._assetTemplate = strNewID
             obj.MarkNew()
             obj.ValidationRules.CheckRules()

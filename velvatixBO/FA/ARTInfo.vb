@@ -216,7 +216,7 @@ Namespace FA
             ' A Nothing argument throws here. Both sides are trimmed so that padding in stored or
             ' typed codes does not affect equality.
             Dim otherId = IDObject.ToString()
-            Dim paraStr As String = otherId.ToString.Trim
+            Dim paraStr As String = otherId.Trim
             If _assetTemplate.Trim() < paraStr Then
                 Return -1
             Else
