@@ -87,7 +87,7 @@ Namespace EAM
             Dim list = GetEQUInfoList()
             ' The work-order table name is suffixed with the current entity code. Trimmed
             ' equipment numbers are collected into a lookup set.
-            Dim sqlText = <Script>SELECT DISTINCT EQU_NO FROM velvatix_EAM_WO<%= _DTB %> ORDER BY EQU_NO</Script>.Value.ToString
+            Dim sqlText = <Script>SELECT DISTINCT EQU_NO FROM velvatix_EAM_WO<%= _DTB %> ORDER BY EQU_NO</Script>.Value
             Dim dt As DataTable = velvatix.Helper.SQLCommander.Extract(sqlText, "", 0)
             Dim dic As New Dictionary(Of String, Integer)
             For Each row As DataRow In dt.Rows

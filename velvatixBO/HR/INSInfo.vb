@@ -521,7 +521,7 @@ Namespace HR
                     cn.Open()
                     Using cm As SqlCommand = cn.CreateSQLCommand()
                         cm.CommandText = New XElement("Script", _
-                                                    "SELECT * FROM velvatix_HR_EMPL_INS WHERE DTB=@DTB").Value.ToString.Trim
+                                                    "SELECT * FROM velvatix_HR_EMPL_INS WHERE DTB=@DTB").Value.Trim
                         ' Only rows of the current business unit are loaded.
                         cm.Parameters.AddWithValue("@DTB", _DTB)
 

@@ -543,8 +543,8 @@ Namespace PB
         If tTable.Rows.Count = 0 Then
           tAverageCost = 0
         Else
-          tValue = CDec(StrUtilities.DNz(tTable.Rows.Item(0)("M_VALUE"), 0).ToString).RoundBV
-          tQty = CDec(StrUtilities.DNz(tTable.Rows.Item(0)("QTY"), 0).ToString).RoundBV
+          tValue = CDec(StrUtilities.DNz(tTable.Rows.Item(0)("M_VALUE"), 0)).RoundBV
+          tQty = CDec(StrUtilities.DNz(tTable.Rows.Item(0)("QTY"), 0)).RoundBV
 
           ' With a zero net quantity, AveCost is left as the recalculation reset it.
           If tQty = 0 Then

@@ -685,8 +685,8 @@ Public Class IRInfo
             Else
                 ' A null sum falls back to "0" before it goes through CDec and RoundBV, so both
                 ' totals are rounded before the division.
-                _SumLatValue = RoundBV(CDec(StrUtilities.DNz(oDT.Rows(0).Item("M_VALUE"), CStr(0)).ToString()))
-                _SumQty = (RoundBV(CDec(StrUtilities.DNz(oDT.Rows(0).Item("QTY"), CStr(0)).ToString())))
+                _SumLatValue = RoundBV(CDec(StrUtilities.DNz(oDT.Rows(0).Item("M_VALUE"), CStr(0))))
+                _SumQty = (RoundBV(CDec(StrUtilities.DNz(oDT.Rows(0).Item("QTY"), CStr(0)))))
                 ' A zero total quantity leaves the method before IR is loaded, so the stored
                 ' average cost stays as it was and nothing is saved. This check also keeps the
                 ' division below from dividing by zero.

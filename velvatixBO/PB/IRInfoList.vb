@@ -94,7 +94,7 @@ Public Class IRInfoList
         ' The company code is appended to the movement table name.
         x.Add(_DTB)
         x.Add(" ORDER BY ITEM_CODE")
-        Dim str As String = x.Value.ToString
+        Dim str As String = x.Value
 
         Dim dtX As DataTable = SQLCommander.Extract(str, "", 0)
         Dim TempDic As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)
