@@ -232,7 +232,7 @@ Namespace FA
         ''' Upper bound on the length of a generated asset code. It also caps the prefix length
         ''' compared in GetNextAssetCode.
         ''' </summary>
-        Friend Const MaxLenOfAssetcode = 10 'SCR 9118
+        Friend Const MaxLenOfAssetcode = 10
 
         ''' <summary>
         ''' Always returns the asset template. This is valid for the interface IInfo.
@@ -269,9 +269,6 @@ Namespace FA
         ''' stored in the current business entity. Nothing is written or reserved here.
         ''' </summary>
         Public Function GetNextAssetCode() As String
-            '- SCR 2099
-            '- SCN 2673
-
             Dim assetPrefix As String = String.Empty
             Dim lActualSeq As Integer
             Dim seqPart As String
@@ -287,7 +284,7 @@ Namespace FA
                 ' Number of leading characters matched against the prefix and digits. A prefix of
                 ' 3 plus 4 digits gives 7, and a prefix of 8 plus 4 digits gives 12, which is
                 ' capped to 10.
-                Dim lNewLen As Integer = Math.Min(Len(assetPrefix) + lActualSeq, MaxLenOfAssetcode) 'SCR #7237 - Take the formula "GetprefixLen()+lActualSeq" to min MaxLenOfAssetcode.
+                Dim lNewLen As Integer = Math.Min(Len(assetPrefix) + lActualSeq, MaxLenOfAssetcode)
                 ' One "[0-9]" per sequence digit, so a width of 4 gives "[0-9][0-9][0-9][0-9]" for
                 ' the SQL LIKE.
                 Dim strWildcard As String = "".PadRight(lActualSeq, "X"c).Replace("X", "[0-9]")
@@ -312,7 +309,7 @@ Namespace FA
                     Dim rawCodeSeq As String = Regex.Replace(rawCode, "^" & assetPrefix, String.Empty)
                     ' The digits are turned into a number before adding one, so leading zeros drop
                     ' and the format item pads them again: "0041" becomes 42.
-                    Dim lNewSeq As Decimal = StrUtilities.Nz(Regex.Match(rawCodeSeq, "[0-9]+").Value, 0).ToDecimal() + 1 'SCR #7237 - The rawCodeSeq must be convert to a number.
+                    Dim lNewSeq As Decimal = StrUtilities.Nz(Regex.Match(rawCodeSeq, "[0-9]+").Value, 0).ToDecimal() + 1
                     ' The stored pattern is itself the format string: String.Format("ABC{0:0000}",
                     ' 42) gives "ABC0042".
                     NextassetCode = String.Format(_assetCode, lNewSeq)
