@@ -1062,7 +1062,7 @@ Public Class AR
             Dim dispattern As String = Regex.Replace(_assetTemplate, "{|}|0\:", String.Empty).Trim
             ' Capped at 10 because asset codes are limited to 10 characters by the AssetCode
             ' length rule. For the example it is 2 + 5 = 7.
-            Dim sqlLen As Integer = Math.Min(Len(dp) + scLen, 10)
+            Dim sqlLen As Integer = Math.Min(Len(dp) + scLen, ARTInfo.MaxLenOfAssetcode)
             ' There is one "[0-9]" class per sequence digit, so with dp the LIKE pattern for the
             ' example is "AB[0-9][0-9][0-9][0-9][0-9]".
             Dim mtc As String = "".PadRight(scLen, "X"c).Replace("X", "[0-9]")
