@@ -364,8 +364,8 @@ Namespace FA
         ''' </summary>
         Private Sub New(ByVal _ART As velvatix_RFMSC)
             _assetTemplate = _ART.KEY_FIELDS.TrimEnd()
-            _lookup = _ART.LOOKUP.TrimEnd() 'SCR# 3854
-            _updated = _ART.UPDATED.TrimEnd() 'SCR# 3854
+            _lookup = _ART.LOOKUP.TrimEnd()
+            _updated = _ART.UPDATED.TrimEnd()
             Try
                 Dim aXMLTrn As XElement = XElement.Parse(_ART.PSM_DATA.TrimEnd())
                 _assetCode = StrUtilities.Nz(aXMLTrn.@_assetCode, String.Empty).TrimEnd
