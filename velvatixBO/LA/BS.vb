@@ -94,7 +94,7 @@ Public Class BS : Inherits Csla.BusinessBase(Of BS)
             If Value Is Nothing Then Value = String.Empty
             ' Null is turned into an empty string first, so Equals is never compared against
             ' Nothing. _budgetType starts as "S" and is never null.
-            If _budgetType.Equals(CType(Value, String)) = False Then
+            If _budgetType.Equals(Value) = False Then
                 _budgetType = Value
                 PropertyHasChanged("BudgetType")
             End If

@@ -352,7 +352,7 @@ Partial Public Class CV
         End Get
         Set(ByVal Value As String)
             Dim mySF As New SmartFloat(Value)
-            If Not _euroRate.Equals(CDec(mySF.Float)) Then
+            If Not _euroRate.Equals(mySF.Float) Then
                 _euroRate = mySF.Float
                 PropertyHasChanged("ReportingRate")
             End If

@@ -198,7 +198,7 @@ GROUP BY JRNAL_NO, PERIOD,  JRNAL_TYPE, JRNAL_SRCE,TREFERENCE,IN_USE_FLAG,HOLD_O
                 </Script>
                 ' The script is an XML literal, so its SQL cannot contain a raw < or &, and .Value
                 ' returns the text with the embedded expressions filled in.
-                vCmdText = CStr(vScript.Value)
+                vCmdText = vScript.Value
                 cm.CommandText = vCmdText.Trim
             Else
 
@@ -222,7 +222,7 @@ FROM
     <%= criteria._sqlWhereText %>                                                
 GROUP BY LA.JRNAL_NO, LA.PERIOD,  LA.JRNAL_TYPE, LA.JRNAL_SRCE,LA.TREFERENCE,LA.IN_USE_FLAG,LA.HOLD_OP_ID
                 </Script>
-                vCmdText = CStr(vScript.Value)
+                vCmdText = vScript.Value
                 cm.CommandText = vCmdText.Trim
             End If
 
@@ -287,7 +287,7 @@ GROUP BY LA.JRNAL_NO, LA.PERIOD,  LA.JRNAL_TYPE, LA.JRNAL_SRCE,LA.TREFERENCE,LA.
                                       UPDATE  <%= vTableName %> SET [ALLOC_IN_PROGRESS] = '', [IN_USE_FLAG] = '',   HOLD_OP_ID = '' 
 WHERE [HOLD_OP_ID] = '<%= Context.velvatixContext.CurrentUserCode.Replace("'", "''") %>'
                                   </Script>
-        SQLCommander.RunInsertUpdate(CStr(vScript.Value), "", 0)
+        SQLCommander.RunInsertUpdate(vScript.Value, "", 0)
     End Sub
 
 
@@ -298,7 +298,7 @@ WHERE [HOLD_OP_ID] = '<%= Context.velvatixContext.CurrentUserCode.Replace("'", "
         UPDATE  <%= vTableName %> SET [ALLOC_IN_PROGRESS] = '',[IN_USE_FLAG] = '',  HOLD_OP_ID = '' 
         WHERE ([HOLD_OP_ID] = '<%= If(UserID Is Nothing, UserID, UserID.Replace("'", "''")) %>') AND ([ALLOC_IN_PROGRESS] = 'Y' OR [IN_USE_FLAG] = 'Y')
                           </Script>
-        SQLCommander.RunInsertUpdate(CStr(vScript.Value), "", 0)
+        SQLCommander.RunInsertUpdate(vScript.Value, "", 0)
 
     End Sub
 

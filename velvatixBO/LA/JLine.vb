@@ -1115,7 +1115,7 @@ Public Class JLine
             _holdOpId = String.Empty
             _inUseFlag = String.Empty
             _allocInProgress = String.Empty
-            _postingDate = CInt(Today.ToSunDate)
+            _postingDate = Today.ToSunDate
         End If
         Dim user As String = Context.velvatixContext.CurrentUserCode
         Using cm As SqlCommand = cn.CreateSQLCommand

@@ -45,9 +45,9 @@ Namespace LA
                         Case AMPairEffect.Accumulate
                             ' Parent must be an LQList whose AllocBalance is a Cummulator. The
                             ' casts throw on a line that sits in no such list.
-                            CType(CType(Me.Parent, LQList).AllocBalance, Cummulator).Accumulate(Me)
+                            CType(Me.Parent, LQList).AllocBalance.Accumulate(Me)
                         Case AMPairEffect.Reduce
-                            CType(CType(Me.Parent, LQList).AllocBalance, Cummulator).Decummulate(Me)
+                            CType(Me.Parent, LQList).AllocBalance.Decummulate(Me)
                             ' Leaving an allocated state clears reference, date and period so the
                             ' old allocation's values are not written back. In allocation-mode
                             ' saves, AddInsertParameters still supplies the parent's values,
@@ -314,7 +314,7 @@ Namespace LA
         ''' </summary>
         Friend Sub TemporaryMarkAsPaid(ByVal Ref As Integer)
             _allocation = "P"
-            _allocDate = CInt(Today.ToSunDate())
+            _allocDate = Today.ToSunDate()
             _allocPeriod = J.GetAllocationPeriod
             _allocRef = Ref * -1
             Me.MarkDirty(True)
@@ -325,7 +325,7 @@ Namespace LA
         ''' </summary>
         Friend Sub TemporaryMarkAsAllocated(ByVal Ref As Integer)
             _allocation = "A"
-            _allocDate = CInt(Today.ToSunDate())
+            _allocDate = Today.ToSunDate()
             _allocPeriod = J.GetAllocationPeriod
             _allocRef = Ref * -1
             Me.MarkDirty(True)
@@ -336,7 +336,7 @@ Namespace LA
         ''' </summary>
         Friend Sub MarkAsCorrected(ByVal Ref As Integer)
             _allocation = "C"
-            _allocDate = CInt(Today.ToSunDate())
+            _allocDate = Today.ToSunDate()
             _allocPeriod = J.GetAllocationPeriod
             _allocRef = Ref * -1
             Me.MarkDirty(True)
@@ -356,7 +356,7 @@ Namespace LA
             If String.IsNullOrEmpty(PlAccount) Then velvatix.Helper.ExceptionThower.BusinessRuleStop(SatResourceProxy.ResStr("Expenses Account is not defined"))
             If span = 0 Then velvatix.Helper.ExceptionThower.BusinessRuleStop(SatResourceProxy.ResStr("Number of allocation periods is not defined"))
             ' An empty start period falls back to the current period.
-            If String.IsNullOrEmpty(pPeriod) Then pPeriod = CType(SmartPeriod.CurrentPeriod, SmartPeriod).toSunPeriod
+            If String.IsNullOrEmpty(pPeriod) Then pPeriod = SmartPeriod.CurrentPeriod.toSunPeriod
 
             Dim periods As New List(Of String)
             ' Each pass offsets a fresh period from the start by i. Period 13 is not counted, so
@@ -1683,7 +1683,7 @@ UPDATE  <%= dbSupace %> SET [IN_USE_FLAG] = 'Y',  HOLD_OP_ID = '<%= SqlText(opCo
             If _allocation = "Y" AndAlso parent._updateMode = LQList.UpdateMode.Allocation Then
                 _allocation = "A"
                 _allocRef = parent._nextAllocRef
-                _allocDate = CInt(Today.ToSunDate())
+                _allocDate = Today.ToSunDate()
                 _allocPeriod = parent._allocPeriod.DBValue
             End If
 

@@ -1036,7 +1036,7 @@ Public Class SDD : Inherits BusinessBase(Of SDD)
     End Function
 
     Public Function getBO1(ByVal id As String) As Object
-        Return SDD.GetBO(CType(id, String))
+        Return SDD.GetBO(id)
     End Function
 
     Private Function IGenPartObject_GetBO(ByVal id As String) As Object Implements IGenPartObject.GetBO

@@ -206,7 +206,7 @@ Partial Public Class SN
 
     Public Function CloneSN(ByVal code As String, ByVal ledger As String) As SN
         Dim bo As SN
-        bo = DirectCast(Me.Clone, SN)
+        bo = Me.Clone
         bo._code = code
         bo._ledger = ledger
         ' Marked new so the clone is saved as its own record under the new code and ledger, not as

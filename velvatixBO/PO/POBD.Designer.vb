@@ -172,7 +172,7 @@ Public Class POBD
         End Get
         Set(ByVal value As String)
             CanWriteProperty("NextPO", True)
-            If value Is Nothing Then value = CInt(0)
+            If value Is Nothing Then value = 0
             If Not _nextPO.Equals(CInt(value)) Then
                 _nextPO = value
                 PropertyHasChanged("NextPO")
@@ -425,7 +425,7 @@ Public Class POBD
                 _convCode = ClassSchema(Of POBD).GetSubData("_convCode", _data).Trim
                 _integerQty = ClassSchema(Of POBD).GetSubData("_integerQty", _data).Trim
                 Dim sdp As String = ClassSchema(Of POBD).GetSubData("_nextPO", _data).Trim
-                _nextPO = Nz(sdp, CInt(0))
+                _nextPO = Nz(sdp, 0)
                 _allOrderAsCommitment = ClassSchema(Of POBD).GetSubData("_allOrderAsCommitment", _data).Trim
                 _omitPO = ClassSchema(Of POBD).GetSubData("_omitPO", _data).Trim
                 _valueBalancing = ClassSchema(Of POBD).GetSubData("_valueBalancing", _data).Trim

@@ -509,7 +509,7 @@ Namespace PO
     ''' </summary>
     Public Function CloneRQD(ByVal ID As String) As RQD
         Dim BData As RQD
-        BData = CType(MyBase.Clone, RQD)
+        BData = MyBase.Clone
         Dim PK As Integer = CInt(ID.Trim())
         BData._lineNo = PK
         BData.MarkNew()

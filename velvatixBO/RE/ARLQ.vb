@@ -524,12 +524,12 @@ Partial Public Class ARLQ
                     Case AMPairEffect.CreditChange
                         ' CreditChange adds this line to the parent's allocation balance, so the
                         ' line must belong to an ARLQList here.
-                        DirectCast(DirectCast(Parent, ARLQList).AllocBalance, Cummulator).Accumulate(Me)
+                        DirectCast(Parent, ARLQList).AllocBalance.Accumulate(Me)
                     Case AMPairEffect.DebitChange
                         ' DebitChange takes the line out of the balance and clears its allocation
                         ' reference, date and period, so a deallocated line carries no allocation
                         ' data.
-                        DirectCast(DirectCast(Parent, ARLQList).AllocBalance, Cummulator).Decummulate(Me)
+                        DirectCast(Parent, ARLQList).AllocBalance.Decummulate(Me)
                         Me._allocRef = 0
                         Me._allocDate = Nothing
                         Me._allocPeriod = New SmartPeriod

@@ -178,13 +178,13 @@ Public Class SINVInfo
     Public ReadOnly Property Flag1() As Boolean
         Get
             ' Only "Y", in any case, counts as set. Empty or any other text reads as False.
-            Return CBool(_flag1.Equals("Y", StringComparison.OrdinalIgnoreCase))
+            Return _flag1.Equals("Y", StringComparison.OrdinalIgnoreCase)
         End Get
     End Property
 
     Public ReadOnly Property Flag2() As Boolean
         Get
-            Return CBool(_flag2.Equals("Y", StringComparison.OrdinalIgnoreCase))
+            Return _flag2.Equals("Y", StringComparison.OrdinalIgnoreCase)
         End Get
     End Property
 
