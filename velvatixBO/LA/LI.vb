@@ -590,7 +590,7 @@ Namespace LA
         Public Function CompareTo(ByVal IDObject As Object) As Integer _
             Implements System.IComparable.CompareTo
             Dim aID As String = IDObject.ToString
-            Dim tmp As String = aID.ToString.Trim
+            Dim tmp As String = aID.Trim
             ' Codes are compared after trimming, so trailing blanks do not change the order.
             If _liCode.Trim < tmp Then
                 Return -1
@@ -613,14 +613,14 @@ Namespace LA
         End Function
         Public Shared Function NewBO(ByVal ID As String) As LI
             ' Only the BO entry points trim the id. NewLI and GetLI use the code exactly as given.
-            Dim tmp As String = ID.ToString.Trim
+            Dim tmp As String = ID.Trim
             Return NewLI(tmp)
         End Function
         Public Shared Function GetLI(ByVal pLiCode As String) As LI
             Return DataPortal.Fetch(Of LI)(New Criteria(pLiCode))
         End Function
         Public Shared Function GetBO(ByVal ID As String) As LI
-            Dim tmp As String = ID.ToString.Trim
+            Dim tmp As String = ID.Trim
             Return GetLI(tmp)
         End Function
 
@@ -656,7 +656,7 @@ Namespace LA
         ''' </summary>
         Public Function CloneLI(ByVal ID As String) As LI
             Dim BO As LI = MyBase.Clone
-            Dim tmp As String = ID.ToString.Trim
+            Dim tmp As String = ID.Trim
             BO._liCode = tmp
             BO.MarkNew()
             BO.ApplyEdit()

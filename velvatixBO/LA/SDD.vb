@@ -387,7 +387,7 @@ Public Class SDD : Inherits BusinessBase(Of SDD)
     ''' </summary>
     Public Function CompareTo(ByVal IDObject As Object) As Integer Implements IComparable.CompareTo
         Dim strIDObject As String = IDObject.ToString() 'force to be string
-        Dim compVal As String = strIDObject.ToString.Trim
+        Dim compVal As String = strIDObject.Trim
 
         If _sdCode.Trim < compVal Then
             Return -1
@@ -710,7 +710,7 @@ Public Class SDD : Inherits BusinessBase(Of SDD)
     ''' throws.
     ''' </summary>
     Public Shared Function NewBO(ByVal ID As String) As SDD
-        Dim sdCode As String = ID.ToString.Trim()
+        Dim sdCode As String = ID.Trim()
 
         Return NewSDD(sdCode)
     End Function
@@ -724,7 +724,7 @@ Public Class SDD : Inherits BusinessBase(Of SDD)
     ''' Trims the id before fetching. GetSDD itself does not trim.
     ''' </summary>
     Public Shared Function GetBO(ByVal ID As String) As SDD
-        Dim sdCode As String = ID.ToString.Trim()
+        Dim sdCode As String = ID.Trim()
         Return GetSDD(sdCode)
     End Function
     Public Shared Sub DeleteSDD(ByVal pSdCode As String)

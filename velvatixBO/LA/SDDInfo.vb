@@ -209,7 +209,7 @@ Public Class SDDInfo
     ''' </summary>
     Public Function CompareTo(ByVal IDObject As Object) As Integer Implements IComparable.CompareTo
         Dim lsht As String = IDObject.ToString()
-        Dim rsht As String = lsht.ToString().Trim()
+        Dim rsht As String = lsht.Trim()
         If (_sdCode.Trim() < rsht) Then Return -1
         If (_sdCode.Trim() > rsht) Then Return 1
         Return 0

@@ -256,7 +256,7 @@ Public Class MDD
     ''' </summary>
     Public Function CompareTo(ByVal IDObject As Object) As Integer Implements IComparable.CompareTo
         Dim p As String = IDObject.ToString
-        Dim xc As String = p.ToString.Trim
+        Dim xc As String = p.Trim
         If Me._mddCode.Trim < xc Then Return -1
         If Me._mddCode.Trim > xc Then Return 1
         Return 0
@@ -312,7 +312,7 @@ Public Class MDD
     ''' The ID is trimmed before use. Passing Nothing throws, because a method is called on it.
     ''' </summary>
     Public Shared Function NewBO(ByVal ID As String) As MDD
-        Dim _ID As String = ID.ToString.Trim
+        Dim _ID As String = ID.Trim
         Return NewMDD(_ID)
     End Function
 
@@ -325,7 +325,7 @@ Public Class MDD
     ''' untrimmed codes passed to GetMDD may not match.
     ''' </summary>
     Public Shared Function GetBO(ByVal ID As String) As MDD
-        Dim _ID As String = ID.ToString.Trim
+        Dim _ID As String = ID.Trim
         Return GetMDD(_ID)
     End Function
 
@@ -354,7 +354,7 @@ Public Class MDD
     ''' </summary>
     Public Function CloneMDD(ByVal ID As String) As MDD
         Dim p As MDD = MyBase.Clone
-        Dim _ID As String = ID.ToString.Trim
+        Dim _ID As String = ID.Trim
 
         p._mddCode = _ID
 

@@ -101,7 +101,7 @@ Partial Public Class MLine
             If value = "." Then
                 value = DirectCast(Parent, MLines).PrevLine._itemCode
             End If
-            If Not _itemCode.ToString.Equals(value) Then
+            If Not _itemCode.Equals(value) Then
                 _itemCode = value
                 PropertyHasChanged("ItemCode")
             End If
