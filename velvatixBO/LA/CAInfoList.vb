@@ -138,7 +138,7 @@ Public Class CAInfoList
         xScript.Add(" ORDER BY ACCNT_CODE")
         ' Value joins the added text pieces in order. The table name is built from the ledger
         ' code, with "A" replaced by "L", and the company code.
-        Dim strSql As String = xScript.Value.ToString
+        Dim strSql As String = xScript.Value
         Dim dt As DataTable = SQLCommander.Extract(strSql, "", 0)
 
         Dim CADic As New Dictionary(Of String, Integer)

@@ -221,7 +221,7 @@ Public Class CVInfoList
         Using cm As SqlClient.SqlCommand = BO.DataAccess.DataPortalExtensions.CreateSQLCommand(cn)
 
             cm.CommandText = ( _
-                     <Script>SELECT * FROM [SSRFCNV] WHERE SUN_DB=@SUN_DB</Script>).Value.ToString.Trim
+                     <Script>SELECT * FROM [SSRFCNV] WHERE SUN_DB=@SUN_DB</Script>).Value.Trim
             ' Only rows of the current business entity are loaded; a null entity code matches an
             ' empty SUN_DB.
             cm.Parameters.AddWithValue("@SUN_DB", If(_DTB, String.Empty))

@@ -741,9 +741,9 @@ Namespace LA
                 Return 1
             End If
             ' RowConvDate
-            If Me._convDate.CompareTo(_convDate.ToString) = 1 Then
+            If Me._convDate.CompareTo(_convDate) = 1 Then
                 Return 1
-            ElseIf Me._convDate.CompareTo(_convDate.ToString) = -1 Then
+            ElseIf Me._convDate.CompareTo(_convDate) = -1 Then
                 Return -1
             End If
             ' FromAcct

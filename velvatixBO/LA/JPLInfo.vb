@@ -504,8 +504,8 @@ Partial Public Class JPLInfo
                         Dim MC As MatchCollection = Regex.Matches(Me.OtherAmt, "T[0-9]")
                         Dim CalStr As String = Me.OtherAmt
                         For Each m As Match In MC
-                            Dim matchValue As String = _ev.Parse(m.Value.ToString).value.ToString
-                            CalStr = CalStr.Replace(m.Value.ToString, matchValue)
+                            Dim matchValue As String = _ev.Parse(m.Value).value.ToString
+                            CalStr = CalStr.Replace(m.Value, matchValue)
                         Next
                         Dim SRCValue As String = _ev.Parse(CalStr).value.ToString
                         PercentAmt = CDec(Nz(SRCValue, 0))

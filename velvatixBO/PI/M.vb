@@ -701,7 +701,7 @@ Partial Public Class M
     End Property
 
     Protected Overrides Function GetIdValue() As Object
-        Return _batchNo.ToString
+        Return _batchNo
     End Function
 
     Private Function BrokenRulesMsg() As String

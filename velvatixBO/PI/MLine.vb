@@ -354,7 +354,7 @@ Partial Public Class MLine
             CanWriteProperty("AccntCode", True)
             If value Is Nothing Then value = String.Empty
             If value = "." Then
-                value = DirectCast(Parent, MLines).PrevLine._accntCode.ToString
+                value = DirectCast(Parent, MLines).PrevLine._accntCode
             End If
             If Not _accntCode.Equals(value) Then
                 _accntCode = value

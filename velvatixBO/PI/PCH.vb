@@ -544,7 +544,7 @@ Partial Public Class PCH
                               " 
                               WHERE [SITE]='", Context.velvatixContext.MySite, _
                             "' AND [PC_NO]=", pPcNo, " AND STATUS = '", 8, "'
-                          ").Value.ToString
+                          ").Value
 
         Dim nCount As Integer = SQLCommander.GetScalarInteger(mySql1)
         Return nCount > 0

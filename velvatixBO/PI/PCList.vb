@@ -163,7 +163,7 @@ Namespace PI
   Public Sub Close()
     Dim SQLS As String = <Script>
                               UPDATE SMPCDET<%= _DTB %> SET STATUS = '8'
-                              WHERE [SITE]='<%= _SITE %>' AND [PC_NO]=<%= _PcNo %></Script>.Value.ToString()
+                              WHERE [SITE]='<%= _SITE %>' AND [PC_NO]=<%= _PcNo %></Script>.Value
     SqlCommander.runinsertupdate(SQLS, "", 0)
   End Sub
 

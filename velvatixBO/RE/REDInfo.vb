@@ -162,7 +162,7 @@ Namespace RE
                     Dim sScript As String = _
                             <Script>SELECT MAX(PROFORMA_NO) FROM SIMFHDR<%= velvatixContext.CurrentBECode() %> 
                                       WHERE SUBSTRING([PROFORMA_NO],1,<%= ProfNoSubstringLen %>) LIKE '<%= sPrefix & PatSeq %>'
-                                  </Script>.Value.ToString
+                                  </Script>.Value
                     Dim sMostRecent As String = SQLCommander.GetScalarString(sScript, "")
                     ' 2007.02 - 00012
                     Dim sPatXSeq As String = System.Text.RegularExpressions.Regex.Replace(sMostRecent, "^" + sPrefix, String.Empty)
