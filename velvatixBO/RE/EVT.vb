@@ -25,7 +25,7 @@ Private _SITE As String = String.Empty
 ''' business-entity code. Changing it leaves the rows already stored under the old value
 ''' unreachable.
 ''' </summary>
-Private Const bgf As String = "PEV" 'Tableid du velvatix_RFMSC
+Private Const _SUNTB As String = "PEV" 'Tableid du velvatix_RFMSC
 	''' <summary>
 	''' Get the EVT's EventType.
 	''' </summary>
@@ -872,7 +872,7 @@ Private Const bgf As String = "PEV" 'Tableid du velvatix_RFMSC
             Dim found As Boolean = False
             For Each _EVT As velvatix_RFMSC In (From contact In ctx.DataContext.velvatix_RFMSCs _
                 Where contact.VELVATIX_DB = _DTB _
-                AndAlso contact.VELVATIX_TB = bgf _
+                AndAlso contact.VELVATIX_TB = _SUNTB _
                 AndAlso contact.KEY_FIELDS = criteria._eventType)
                 ' The key is trimmed on read, which is why NewBO and GetBO trim their input before
                 ' building criteria.
@@ -982,7 +982,7 @@ Private Const bgf As String = "PEV" 'Tableid du velvatix_RFMSC
             element.Add(New XAttribute("_evAnalysis9", _evAnalysis9.Trim))
             xmlStr = element.ToString
             ' Insert and update both send the complete attribute set through this one call.
-            ctx.DataContext.velvatix_RFMSC_InsertUpdate(_DTB, bgf, _eventType, String.Empty, Today.ToSunDate, xmlStr)
+            ctx.DataContext.velvatix_RFMSC_InsertUpdate(_DTB, _SUNTB, _eventType, String.Empty, Today.ToSunDate, xmlStr)
         End Using
     End Sub
 
@@ -1015,7 +1015,7 @@ Private Const bgf As String = "PEV" 'Tableid du velvatix_RFMSC
 				' Nothing values are sent as empty text, so the delete then matches only rows with
 				' an empty code or key.
 				cmd.Parameters.AddWithValue("@VELVATIX_DB", If(_DTB, String.Empty))
-				cmd.Parameters.AddWithValue("@VELVATIX_TB", bgf)
+				cmd.Parameters.AddWithValue("@VELVATIX_TB", _SUNTB)
 				cmd.Parameters.AddWithValue("@KEY_FIELDS", If(criteria._eventType, String.Empty))
 				cmd.ExecuteNonQuery()
 
@@ -1058,7 +1058,7 @@ Private Const bgf As String = "PEV" 'Tableid du velvatix_RFMSC
         Dim cmd As String = New XElement("SqlText", _
         "SELECT COUNT(*) FROM velvatix_RFMSC ", _
         " WHERE VELVATIX_DB='", velvatixContext.CurrentBECode(), _
-        "' AND VELVATIX_TB='", bgf, _
+        "' AND VELVATIX_TB='", _SUNTB, _
         "' AND KEY_FIELDS='", If(pEventType, String.Empty).Replace("'", "''"), "'").Value.Trim
 
         Return SQLCommander.GetScalarInteger(cmd, "") > 0
