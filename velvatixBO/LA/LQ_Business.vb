@@ -416,11 +416,11 @@ Namespace LA
                 End If
 
                 ' The clone goes to the expense account on this line's own side.
-                Dim bla As JILine = nSingleJILine.CloneLine()
-                bla.AccntCode = PlAccount
-                bla.Descriptn = pDesc
-                bla.ExtDesc0 = pExtDesc0
-                bla.D_C = D_C
+                Dim expenseLine As JILine = nSingleJILine.CloneLine()
+                expenseLine.AccntCode = PlAccount
+                expenseLine.Descriptn = pDesc
+                expenseLine.ExtDesc0 = pExtDesc0
+                expenseLine.D_C = D_C
 
             Next
 
@@ -578,11 +578,11 @@ SELECT COUNT(*) FROM  <%= dbSpace %> WHERE [JRNAL_NO] = <%= _jrnalNo %> AND [JRN
                                      </Script>
             Sqlz = Script.Value
             Dim heldSql As String = Sqlz
-            Dim foo As Boolean = SQLCommander.GetScalarInteger(Sqlz, "") > 0
+            Dim heldByOther As Boolean = SQLCommander.GetScalarInteger(Sqlz, "") > 0
 
             ' When another operator holds the row, the line is marked in memory as held by "N/A".
             ' Later isLocked calls on this object then report it locked, and guarded setters stop.
-            If foo Then
+            If heldByOther Then
                 _inUseFlag = "Y"
                 _holdOpId = "N/A"
                 Return False
