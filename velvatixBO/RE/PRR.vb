@@ -309,17 +309,17 @@ Public Class PRR
 
     Friend Function ToXMLRow() As XElement
 
-        Dim oXillon As New XElement("PRR")
+        Dim row As New XElement("PRR")
 
-        oXillon.Add(New XAttribute("AutoId", AutoId))
-        oXillon.Add(New XAttribute("Comments", Comments))
-        oXillon.Add(New XAttribute("Dimensions", Dimensions))
-        oXillon.Add(New XAttribute("Floor", Floor))
-        oXillon.Add(New XAttribute("PropertyId", PropertyId))
-        oXillon.Add(New XAttribute("RoomNo", RoomNo))
-        oXillon.Add(New XAttribute("RoomType", RoomType))
+        row.Add(New XAttribute("AutoId", AutoId))
+        row.Add(New XAttribute("Comments", Comments))
+        row.Add(New XAttribute("Dimensions", Dimensions))
+        row.Add(New XAttribute("Floor", Floor))
+        row.Add(New XAttribute("PropertyId", PropertyId))
+        row.Add(New XAttribute("RoomNo", RoomNo))
+        row.Add(New XAttribute("RoomType", RoomType))
 
-        Return oXillon
+        Return row
     End Function
 
 End Class
