@@ -242,9 +242,9 @@ Public Class ARJI
         Me.PrePostingTask()
 
         '' Sauvegarde de la journal
-        Dim jima = Me.Save
+        Dim saved = Me.Save
         ' The journal number is set while saving, so it is read from the object Save returns.
-        Post = jima.JrnalNo
+        Post = saved.JrnalNo
         Me.AfterPostingTask()
 
     End Function
@@ -270,8 +270,8 @@ Public Class ARJI
         ' set status
         Me._status = ARJStatus.PostRough
         ' prepare saving
-        Dim jima = Me.Save
-        PostRough = jima.JrnalNo
+        Dim saved = Me.Save
+        PostRough = saved.JrnalNo
         Me.AfterPostingTask()
     End Function
 
