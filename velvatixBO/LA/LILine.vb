@@ -1577,7 +1577,7 @@ Public Class LILine
     '9b.Base.CTOR.vm
     Private Sub DataPortal_Fetch(ByVal criteria As Criteria)
 
-        Dim cos As Criteria = criteria
+        Dim crit As Criteria = criteria
 
         Using dctx = ContextManager(Of REF_DATADataContext).GetDataContext
 
@@ -1588,8 +1588,8 @@ Public Class LILine
             Dim _selectResult = From _LILine In dctx.DataContext.velvatix_RFMSCs
                  Where _LILine.VELVATIX_DB = _DTB AndAlso
                  _LILine.VELVATIX_TB = _SUNTB AndAlso
-                 _LILine.KEY_FIELDS = FitRight(cos._liCode, 5, " "c) & _
-                                      FitRight(cos._lineNo, 5, " "c)
+                 _LILine.KEY_FIELDS = FitRight(crit._liCode, 5, " "c) & _
+                                      FitRight(crit._lineNo, 5, " "c)
 
             ' If no row matches, the loop never runs and every field keeps its empty default, so
             ' IsEmpty returns True for the result. If several rows matched, the fields would end
@@ -1788,7 +1788,7 @@ Public Class LILine
 
     Private Sub DataPortal_Delete(ByVal criteria As Criteria)
 
-        Dim cot As Criteria = criteria
+        Dim crit As Criteria = criteria
 
         Using dctx = ContextManager(Of REF_DATADataContext).GetDataContext
 
@@ -1797,8 +1797,8 @@ Public Class LILine
             Where _
              _LILine.VELVATIX_DB = _DTB AndAlso _
              _LILine.VELVATIX_TB = _SUNTB AndAlso _
-            _LILine.KEY_FIELDS = FitRight(cot._liCode, 5, " "c) & _
-                                      FitRight(cot._lineNo, 5, " "c)
+            _LILine.KEY_FIELDS = FitRight(crit._liCode, 5, " "c) & _
+                                      FitRight(crit._lineNo, 5, " "c)
 
             ' When nothing matches, no row is deleted and no error is raised.
             dctx.DataContext.velvatix_RFMSCs.DeleteAllOnSubmit(filterTable)
