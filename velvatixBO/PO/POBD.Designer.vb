@@ -361,22 +361,22 @@ Public Class POBD
 
 
         PI.BDInfo.InvalidateCache()
-        Dim ugd As LA.LD
+        Dim ledgerSettings As LA.LD
         If LA.LD.Exists Then
-            ugd = LA.LD.GetLD
+            ledgerSettings = LA.LD.GetLD
         Else
-            ugd = LA.LD.NewLD
+            ledgerSettings = LA.LD.NewLD
         End If
 
-        ugd.MaxPeriod = MaxPeriod
-        ugd.CurrentPeriod = _currentPeriod.DBValue
-        ugd.FromPeriod = _fromPeriod
-        ugd.ToPeriod = _toPeriod
-        ugd.FromDate = _fromDate
-        ugd.ToDate = _toDate
+        ledgerSettings.MaxPeriod = MaxPeriod
+        ledgerSettings.CurrentPeriod = _currentPeriod.DBValue
+        ledgerSettings.FromPeriod = _fromPeriod
+        ledgerSettings.ToPeriod = _toPeriod
+        ledgerSettings.FromDate = _fromDate
+        ledgerSettings.ToDate = _toDate
         ApplicationContext.ClientContext.Item("CP") = _currentPeriod.DBValue
-        If ugd.IsDirty Then
-            ugd.Save()
+        If ledgerSettings.IsDirty Then
+            ledgerSettings.Save()
         End If
 
         ApplyEdit()
@@ -387,9 +387,9 @@ Public Class POBD
         If String.IsNullOrEmpty(newPeriod) Then Exit Sub
         If Not LA.LD.CanChangePeriod Then Throw (New System.Security.SecurityException(ResStr(STR_ChangePeriodNotAllowed)))
         Try
-            Dim um As POBD = GetBD()
-            um.CurrentPeriod = newPeriod
-            um.Save()
+            Dim bd As POBD = GetBD()
+            bd.CurrentPeriod = newPeriod
+            bd.Save()
         Catch ex As Exception
             Throw New System.Security.SecurityException(ResStr(STR_CannotChangePeriod), ex)
         End Try
