@@ -59,7 +59,7 @@ Namespace LA
             returnList.RaiseListChangedEvents = False
             returnList.IsReadOnly = False
             Dim Retrieved_Query As IEnumerable(Of LILineInfo)
-            Retrieved_Query = From Tea In GetLILineInfoList() Where Tea.LiCode.Equals(LICode) Order By Tea.LineNo
+            Retrieved_Query = From line In GetLILineInfoList() Where line.LiCode.Equals(LICode) Order By line.LineNo
 
             For Each item As LILineInfo In Retrieved_Query
                 returnList.Add(item)
