@@ -80,9 +80,9 @@ Namespace PI
   ''' Never returns Nothing; an unknown number yields an empty info built for that number.
   ''' </summary>
   Public Shared Shadows Function GetPCHInfo(ByVal pPcNo As Integer) As PCHInfo
-    Dim cppnt As PCHInfo = PCHInfo.EmptyPCHInfo(pPcNo)
-    ContainsCode(pPcNo, cppnt)
-    Return cppnt
+    Dim info As PCHInfo = PCHInfo.EmptyPCHInfo(pPcNo)
+    ContainsCode(pPcNo, info)
+    Return info
   End Function
   
   
