@@ -112,9 +112,9 @@ Public Class PHPInfoList
     End Sub
 
     Public Shared Shadows Function ContainsCode(ByVal pTransType As String, Optional ByRef RetInfo As PHPInfo = Nothing) As Boolean
-        Dim crb = pTransType
-        Dim x As PHPInfo = PHPInfo.EmptyPHPInfo(crb)
-        For Each r As PHPInfo In From info In GetPHPInfoList Where info.CompareTo(crb) = 0
+        Dim transType = pTransType
+        Dim x As PHPInfo = PHPInfo.EmptyPHPInfo(transType)
+        For Each r As PHPInfo In From info In GetPHPInfoList Where info.CompareTo(transType) = 0
             RetInfo = r
             Return True
         Next
@@ -128,14 +128,14 @@ Public Class PHPInfoList
     ''' message naming the table and the code.
     ''' </summary>
     Public Shared Shadows Function ContainsCode(ByVal Target As Object, ByVal e As Csla.Validation.RuleArgs) As Boolean
-        Dim crb = CStr(CallByName(Target, e.PropertyName, CallType.Get))
-        If String.IsNullOrEmpty(crb) Then Return True
+        Dim code = CStr(CallByName(Target, e.PropertyName, CallType.Get))
+        If String.IsNullOrEmpty(code) Then Return True
         Dim x As PHPInfo = Nothing
-        If ContainsCode(crb, x) Then
+        If ContainsCode(code, x) Then
             Return True
         Else
             e.Description = String.Format(SatResourceProxy.ResStr("NOSUCHITEM"), _
-                                        SatResourceProxy.ResStr(_SUNTB), crb)
+                                        SatResourceProxy.ResStr(_SUNTB), code)
             Return False
         End If
     End Function
