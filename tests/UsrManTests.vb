@@ -37,4 +37,11 @@ Public Class UsrManTests
         Assert.True(velvatixPrincipal.Login("OPEN", "pw"))
         velvatixPrincipal.Logout()
     End Sub
+
+    <Fact>
+    Public Sub FixedSuperUserNameAndPasswordAreRefused()
+        TestDb.EnsureStarted()
+        Assert.False(velvatixPrincipal.Login("VELVATIX", "<SUPERUSER_PASSWORD>"))
+        Assert.False(Csla.ApplicationContext.User.Identity.IsAuthenticated)
+    End Sub
 End Class

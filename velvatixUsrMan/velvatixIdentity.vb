@@ -58,28 +58,12 @@ Friend Class velvatixIdentity
 
   Public Shared Function GetIdentity(ByVal username As String, ByVal password As String) As velvatixIdentity
 
-    If username = "VELVATIX" AndAlso password = "<SUPERUSER_PASSWORD>" Then
-      If Not ExistsSuperUser() Then
-        Dim py As New velvatixIdentity()
-        py._userID = "VELVATIX"
-        py._IsAuthenticated = True
-        Return py
-      End If
-    End If
     Return Csla.DataPortal.Fetch(Of velvatixIdentity)(New Criteria(username, password))
 
   End Function
 
   Public Shared Function GetIdentityOpenLDAP(ByVal username As String, ByVal password As String, ByVal Path As String) As velvatixIdentity
 
-    If username = "VELVATIX" AndAlso password = "<SUPERUSER_PASSWORD>" Then
-      If Not ExistsSuperUser() Then
-        Dim py As New velvatixIdentity()
-        py._userID = "VELVATIX"
-        py._IsAuthenticated = True
-        Return py
-      End If
-    End If
 
     Dim result As SearchResult = Nothing
     If AuthenticateUserOpenLDAP(Path, username, password, result) Then
@@ -144,14 +128,6 @@ Friend Class velvatixIdentity
 
   Public Shared Function GetIdentityAD(ByVal username As String, ByVal password As String, ByVal domain As String, ByVal _path As String) As velvatixIdentity
 
-    If username = "VELVATIX" AndAlso password = "<SUPERUSER_PASSWORD>" Then
-      If Not ExistsSuperUser() Then
-        Dim py As New velvatixIdentity()
-        py._userID = "VELVATIX"
-        py._IsAuthenticated = True
-        Return py
-      End If
-    End If
 
     Dim result As SearchResult = Nothing
 
