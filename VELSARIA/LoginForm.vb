@@ -6,7 +6,7 @@ Public Class LoginForm
         AddHandler LoginHeader.MouseDown, AddressOf Me_MouseDown
     End Sub
 
-    Private Sub OK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OK.Enter, OK.Click
+    Private Sub OK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OK.Click
         Dim ns As System.Xml.Linq.XNamespace = GetXmlNamespace()
         Dim xmlNode As XElement
         Dim usernameNode As XElement, passwordNode As XElement

@@ -20,6 +20,25 @@ Public Class DialogTests
         Assert.Equal("Serialization Info is empty", Assert.Single(shown))
     End Sub
 
+    <Fact>
+    Public Sub LoginRunsOnTheOkClickNotWhenOkTakesFocus()
+        TestDb.EnsureStarted()
+        Answering(Sub()
+                      Using login As New VELSARIA.LoginForm
+                          login.Show()
+                          Application.DoEvents()
+                          Ctl(Of Control)(login, "UsernameTextBox").Text = "DEMO"
+                          Dim password = Ctl(Of Control)(login, "PasswordTextBox")
+                          password.Text = "wrong"
+                          Ctl(Of Button)(login, "OK").Select()
+                          Application.DoEvents()
+                          Assert.Equal("wrong", password.Text)
+                          Ctl(Of Button)(login, "OK").PerformClick()
+                          Assert.Equal("", password.Text)
+                      End Using
+                  End Sub)
+    End Sub
+
     ''' <summary>The sheet of the test: B1 holds the entity; other text is no cell.</summary>
     Private Shared Function SheetCell(address As String, ByRef value As String) As Boolean
         If address.Replace("$", "").EndsWith("B1") Then value = "DEM" : Return True
