@@ -52,6 +52,7 @@ Public Class LoginForm
     Private Sub LoginForm_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         If e.KeyCode = Keys.Enter Then
             Me.SelectNextControl(Me.ActiveControl, True, True, True, True)
+            If Me.ActiveControl Is OK Then OK.PerformClick()
         End If
     End Sub
 

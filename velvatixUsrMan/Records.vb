@@ -8,7 +8,7 @@ Imports velvatix.Helper
 ''' </summary>
 Friend Module Records
 
-    ''' <summary>The built-in administrator account (velvatixIdentity's super-user path).</summary>
+    ''' <summary>The built-in administrator account: its user id is granted every permission and data-access group.</summary>
     Friend Const SuperUser As String = "VELVATIX"
 
     ''' <summary>Runs a query on LanletecConnection, its arguments passed as @p0, @p1, ...; read gets each row.</summary>
