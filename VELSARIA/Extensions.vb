@@ -12,13 +12,13 @@ Public Module Extensions
         Dim rowCapture As String = System.Text.RegularExpressions.Regex.Match(cellColumn, "[0-9]+", System.Text.RegularExpressions.RegexOptions.RightToLeft).Value
         Return CInt(CLng(velvatix.Helper.StrUtilities.Nz(rowCapture, 0)))
     End Function
-    Public Function GetSheet(ByVal address As String) As Integer
+    Public Function GetSheet(ByVal address As String) As String
         If address.Contains("!") Then
-            ' The greedy match runs through the last "!" and keeps it.
-            Dim addressCapture As String = System.Text.RegularExpressions.Regex.Match(address, ".+(?<=!)").Value
-            Return CInt(addressCapture)
+            ' The greedy match runs up to the last "!" and leaves it out; the quotes of a quoted name are dropped.
+            Dim addressCapture As String = System.Text.RegularExpressions.Regex.Match(address, ".+(?=!)").Value
+            Return addressCapture.Trim("'"c)
         Else
-            Return 0
+            Return String.Empty
         End If
     End Function
 End Module

@@ -80,4 +80,11 @@ Public Class AddinCellTests
         Assert.Empty(ClickAnswering(host, "Define Band", "_.ignore._"))
         Assert.Equal("$F$1:$F$2", host.Application.Range("_.ignore._").Address)
     End Sub
+
+    <Fact>
+    Public Sub GetSheetGivesTheSheetNameOfAnAddress()
+        ' The address a tag gives for its cell: the quoted sheet name, "!" and the cell.
+        Assert.Equal("Budget 2025", CStr(VELSARIA.Extensions.GetSheet("'Budget 2025'!$B$5")))
+        Assert.Equal("Sheet1", CStr(VELSARIA.Extensions.GetSheet("Sheet1!A1:C3")))
+    End Sub
 End Class
