@@ -116,10 +116,12 @@ Partial Public Class AddinModule
                 Dim isEmptyRow As Boolean = True
                 For r As Int32 = firstRow + 1 To firstRow + rowCount - 1
                     Dim newRow As DataRow = ret.NewRow()
+                    isEmptyRow = True
                     For Each col As DataColumn In ret.Columns
                         Dim cell As Excel.Range = ExcelApp.Cells(r, col.Caption.ToInteger())
                         If cell IsNot Nothing Then
-                            isEmptyRow = False
+                            ' A blank cell's value is Nothing; a row is added only if some cell holds a value.
+                            If cell.Value IsNot Nothing Then isEmptyRow = False
                             ' Type names such as System.Double or System.DateTime pick the parser,
                             ' so numbers and dates are re-parsed from the cell text instead of
                             ' copied.
