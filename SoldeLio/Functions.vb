@@ -195,9 +195,9 @@ Public Class Functions
             Dim myColCount As Integer, myRowCount = dt.Rows.Count
             myColCount = dt.Columns.Count
             Dim c As Integer, r As Integer
-            ' VB array bounds are upper indexes, so the array is (rows + 2) by (cols + 1). With 3
-            ' rows and 2 columns at A1 it is 5 by 3.
-            Dim datArr(myRowCount + 1, myColCount) As Object
+            ' VB array bounds are upper indexes, so the array is (rows + 1) by cols. With 3
+            ' rows and 2 columns at A1 it is 4 by 2.
+            Dim datArr(myRowCount, myColCount - 1) As Object
 
             'Insert Header
             If ShowHeader Then
@@ -222,8 +222,8 @@ Public Class Functions
             End If
             Dim FromCell As Excel.Range = Last
             ' The target range matches the array size exactly. With 3 rows and 2 columns at A1
-            ' this is A1:C5, so row 5 and column C receive the empty elements and are cleared.
-            Dim ToCell As Excel.Range = CType(s.Cells(Last.Row + myRowCount + 1, Last.Column + myColCount), Excel.Range)
+            ' this is A1:B4, the caption row and the data rows.
+            Dim ToCell As Excel.Range = CType(s.Cells(Last.Row + myRowCount, Last.Column + myColCount - 1), Excel.Range)
             Dim FillRange As Excel.Range = s.Range(FromCell, ToCell)
             ' One bulk assignment instead of one COM call per cell.
             FillRange.Value = datArr

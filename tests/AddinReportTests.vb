@@ -213,4 +213,19 @@ Public Class AddinReportTests
         first.Range("A1").Value = 4
         Assert.Equal("004", first.Range("B1").Value)
     End Sub
+
+    <Fact>
+    Public Sub ListLeavesTheCellsBesideAndBelowTheListAlone()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Accounts("LIST100=Listed", "LIST150=Listed too", "LIST300=Beyond")
+        Dim api = host.Application.COMAddIns.Item("SoldeLio.AddinModule").Object
+        Dim sheet = host.Application.ActiveSheet
+        sheet.Range("A5").AddComment("=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F=LIST100,T=LIST199,K=CA\ACCNT_CODE,E=,O=CA\ACCNT_CODE,E=,O=CA\ACCNT_NAME,"",A5)")
+        ' The list takes A6:B8 (captions and two rows); a note beside it and one just below it.
+        sheet.Range("C7").Value = "Beside"
+        sheet.Range("A9").Value = "Below"
+        api.List("A5")
+        Assert.Equal({"LIST150", "Listed too"}, {CStr(sheet.Range("A8").Value)?.Trim, sheet.Range("B8").Value})
+        Assert.Equal({"Beside", "Below"}, {sheet.Range("C7").Value, sheet.Range("A9").Value})
+    End Sub
 End Class
