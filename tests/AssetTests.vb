@@ -110,4 +110,24 @@ Public Class AssetTests
         Assert.Equal({"LISTED", "A1"}, {back.Status, back.Dag})
         Assert.Equal({"GYM"}, back.Features.Select(Function(f) f.FeatureId))
     End Sub
+
+    <Fact>
+    Public Sub AssetNumberedFromATemplateIsUpdatedWhenSavedAgain()
+        TestSession.LogIn()
+        TestDb.Accounts("AT1000=Vans", "AT2000=Depreciation")
+        Dim art = FA.ART.NewART("ATV")
+        art.AssetCode = "AT{00000}"
+        art.Name = "Vans"
+        art.BsAc = "AT1000"
+        art.PlAc = "AT2000"
+        art.Save()
+        FA.ARTInfoList.InvalidateCache()
+        Dim a = FA.AR.NewAR(FA.ARTInfoList.GetARTInfo("ATV"))
+        a.Name = "Van"
+        a = a.Save()
+        a.Name = "Blue van"
+        a.Save()
+        Dim rows = SQLCommander.Extract("SELECT ASSET_CODE, NAME FROM SSRFFVR WHERE ASSET_CODE LIKE 'AT%'", "", 0).Rows.Cast(Of DataRow)
+        Assert.Equal({"AT00001 Blue van"}, rows.Select(Function(r) CStr(r(0)).Trim & " " & CStr(r(1)).Trim))
+    End Sub
 End Class

@@ -1040,6 +1040,8 @@ Public Class AR
         Using ctx As ConnectionManager = ConnectionManager.GetManager
             DetermineAutoCode(ctx.Connection)
             ExecuteInsert(ctx.Connection)
+            ' The code is now taken, so later saves update this asset instead of numbering a new one.
+            _assetTemplate = Nothing
         End Using
     End Sub
     Private Sub DetermineAutoCode(ByVal cn As System.Data.SqlClient.SqlConnection)
@@ -1048,8 +1050,7 @@ Public Class AR
             ' other asset keeps the code it was given.
             If String.IsNullOrEmpty(_assetTemplate) Then Return
             ' Templates store the placeholder as "{00000}". This turns it into the format item
-            ' "{0:00000}" so String.Format below zero-pads the sequence. The replacement is
-            ' idempotent, so running it again on a later save leaves the template as it is.
+            ' "{0:00000}" so String.Format below zero-pads the sequence.
             _assetTemplate = _assetTemplate.Replace("{00", "{0:00")    'It shouldn't be that hard!
 
             ' The prefix is everything before the last "{", and the digit count comes from the
@@ -1155,8 +1156,8 @@ Public Class AR
 
     ' called to update changed object in the database
     Protected Overrides Sub DataPortal_Update()
-        ' Updates reuse the insert path, including template numbering. The stored procedure
-        ' receives every column and must handle both a new and an existing key.
+        ' Updates reuse the insert path. Template numbering has already run on the first insert.
+        ' The stored procedure receives every column and must handle both a new and an existing key.
         DataPortal_Insert()
     End Sub
 
