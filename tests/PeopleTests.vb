@@ -114,6 +114,18 @@ Public Class PeopleTests
         Assert.True(HR.INSInfoList.ContainsCode(CStr(ins.LineNo)))
     End Sub
 
+    <Fact>
+    Public Sub EmployeeOfAnUnreachableAccessGroupIsNotHandedOut()
+        TestSession.LogIn()
+        TestDb.Run("IF OBJECT_ID('velvatix_DAOG') IS NULL CREATE TABLE velvatix_DAOG (DAG nvarchar(20), OG nvarchar(20))")
+        Dim emp = HR.EMP.NewEMP("T2E07")
+        emp.LastName = "Hidden"
+        emp.DataAccessGroup = "T2NODAG"
+        emp.Save()
+        HR.EMPInfoList.InvalidateCache()
+        Assert.Equal("", HR.EMPInfoList.GetEMPInfo("T2E07").LastName)
+    End Sub
+
     Private Shared Sub NewEmployee(code As String)
         Dim emp = HR.EMP.NewEMP(code)
         emp.LastName = code

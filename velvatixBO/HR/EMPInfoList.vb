@@ -75,7 +75,7 @@ Namespace HR
         End Sub
         Public Shared Function GetEMPInfo(ByVal pEmpCode As String) As EMPInfo
             Dim RetInfo As EMPInfo = EMPInfo.EmptyEMPInfo("")
-            ContainsCode(pEmpCode, RetInfo)
+            If Not ContainsCode(pEmpCode, RetInfo) Then RetInfo = EMPInfo.EmptyEMPInfo("")
             Return RetInfo
         End Function
         Public Shared Function GetDescription(ByVal pEmpCode As String) As String
