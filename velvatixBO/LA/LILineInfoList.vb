@@ -50,6 +50,8 @@ Namespace LA
         ''' list. The code match uses String.Equals, which is ordinal and case-sensitive.
         ''' </summary>
         Friend Shared Function Get_LI_Set_ByCode(ByVal LICode As String) As LILineInfoList
+            ' The check comes before New because the constructor sets _DTB to the current code.
+            If _DTB <> velvatix.Helper.Context.velvatixContext.CurrentBECode() Then InvalidateCache()
             Dim returnList As New LILineInfoList
             If String.IsNullOrEmpty(LICode) Then
                 Return returnList
