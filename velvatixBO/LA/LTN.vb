@@ -87,7 +87,7 @@ Namespace LA
         ''' together.
         ''' </summary>
         Private _mergeInterface As String
-        Private _lockObj As Object = New Object
+        Private Shared _lockObj As Object = New Object
         ''' <summary>
         ''' Cached converter for _convCode; see CurrencyConverter.
         ''' </summary>
@@ -985,24 +985,26 @@ Namespace LA
 
             Using cn As ConnectionManager = ConnectionManager.GetManager
 
+                ' The shared lock is held until the row is written, so inserts in this process
+                ' take ids one at a time. It does not reach other processes.
                 SyncLock _lockObj
                     ' The id is assigned before the parameters are built because
                     ' AddInsertParameters sends _lineId as @LINE_ID.
                     _lineId = GetNextID(cn.Connection)
-                End SyncLock
 
-                Using cm As SqlCommand = cn.Connection.CreateSQLCommand
-                    cm.CommandType = CommandType.StoredProcedure
-                    cm.CommandText = <Script>velvatix_LTN<%= _DTB %>_InsertUpdate</Script>
-                    ' Both stamps must be set before AddInsertParameters, which packs _entryBy
-                    ' into INTERFACED and sends _extDate5. Update does not restamp them, so the
-                    ' user and date of the first insert persist. A clone takes the current user
-                    ' and today on its own insert.
-                    _entryBy = Context.velvatixContext.CurrentUserCode
-                    _extDate5.Text = ToSunDate(Today)
-                    AddInsertParameters(cm)
-                    cm.ExecuteNonQuery()
-                End Using
+                    Using cm As SqlCommand = cn.Connection.CreateSQLCommand
+                        cm.CommandType = CommandType.StoredProcedure
+                        cm.CommandText = <Script>velvatix_LTN<%= _DTB %>_InsertUpdate</Script>
+                        ' Both stamps must be set before AddInsertParameters, which packs _entryBy
+                        ' into INTERFACED and sends _extDate5. Update does not restamp them, so the
+                        ' user and date of the first insert persist. A clone takes the current user
+                        ' and today on its own insert.
+                        _entryBy = Context.velvatixContext.CurrentUserCode
+                        _extDate5.Text = ToSunDate(Today)
+                        AddInsertParameters(cm)
+                        cm.ExecuteNonQuery()
+                    End Using
+                End SyncLock
             End Using
 
         End Sub
