@@ -65,6 +65,21 @@ Public Class MessagingTests
     End Sub
 
     <Fact>
+    Public Sub MailApproveMarksOnlyThisSitesMessageAndTheObject()
+        TestSession.LogIn()
+        Dim msg = MSGO.NewMSGO(0)
+        msg.MsgType = "E2"
+        msg.Title = "Approve me"
+        msg.Receipient = "bob@example.com"
+        msg = msg.Save()
+        TestDb.Run(String.Format("INSERT INTO velvatix_MSGOUTDEM (SITE, MSG_ID, MSG_TYPE, MSG_STATUS) VALUES ('ZZ', {0}, 'E2', 'Pending')", msg.MsgId))
+        msg.Approve("it's ok")
+        Assert.Equal("Approved", msg.MsgStatus)
+        Assert.Equal("it's ok", msg.Notes)
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM velvatix_MSGOUTDEM WHERE SITE='ZZ' AND MSG_STATUS='Approved'"))
+    End Sub
+
+    <Fact>
     Public Sub SmsSendOnAModemNotConnectedFailsAndLeavesTheMessageUnsent()
         TestSession.LogIn()
         Dim profile = SMD.NewSMD("S3")

@@ -529,12 +529,16 @@ Public Class MSGO
         ' The notes go inside an N'...' literal in the SQL text. They are fitted to 100 characters
         ' and trailing spaces are trimmed, and quotes are doubled only afterwards, so the doubling
         ' can push the text past 100 characters.
-        notes = StrUtilities.FitRight(notes, 100, " "c).TrimEnd.Replace("'", "''")
+        notes = StrUtilities.FitRight(notes, 100, " "c).TrimEnd
         Dim cmd = <Script>
                       UPDATE velvatix_MSGOUT<%= Context.velvatixContext.CurrentBECode %> 
-                      SET MSG_STATUS='Approved', NOTES=N'<%= notes %>',APPR_BY='<%= Context.velvatixContext.CurrentUserCode %>',APPR_DATE=getdate() WHERE MSG_ID=<%= MsgId %>
+                      SET MSG_STATUS='Approved', NOTES=N'<%= notes.Replace("'", "''") %>',APPR_BY='<%= Context.velvatixContext.CurrentUserCode %>',APPR_DATE=getdate() WHERE SITE='<%= _SITE.Replace("'", "''") %>' AND MSG_ID=<%= MsgId %>
                   </Script>.Value.Trim
         SQLCommander.RunInsertUpdate(cmd, "", 0)
+        _msgStatus = "Approved"
+        _notes = notes
+        _apprBy = Context.velvatixContext.CurrentUserCode
+        _apprDate = Now
     End Sub
 
     Sub Send(Optional ByVal UnApprovalSend As Boolean = False)
