@@ -189,4 +189,25 @@ Public Class SupplyTests
         Assert.Equal(50D, CDec(t.Percentage))
         Assert.Equal({"", "", "", "", ""}, {t.FixedDueDate, t.RoundingDate1, t.RoundingDate2, t.RoundingDate3, t.RoundingDate4})
     End Sub
+
+    <Fact>
+    Public Sub ItemListBuiltByQueryAfterACompanySwitchDoesNotKeepTheOldCompanysCache()
+        TestSession.LogIn()
+        Dim item = Key("I")
+        TestDb.Run(String.Format("INSERT INTO SSRFITM (SUN_DB, ITEM_CODE, DESCRIPTN, UNIT_STOCK, UNIT_SALE) VALUES ('DEM', '{0}', 'Bolt', 'EA', 'EA')", item))
+        PB.IRInfoList.InvalidateCache()
+        Assert.True(PB.IRInfoList.ContainsCode(item))
+        Dim q = SQLBuilder.QD.NewQD(Key("IRQ"))
+        q.AnalQ0 = "IR"
+        q.AddSelectedField("IR\*")
+        q.AddSelectedField(New SQLBuilder.Field(String.Empty, "LONG_DESCRIPTN") With {.Expression = "''"})
+        Csla.ApplicationContext.ClientContext("DTB") = "IRX"
+        Try
+            PB.IRInfoList.GetIRInfoListByQD(q)
+            Assert.False(PB.IRInfoList.ContainsCode(item))
+        Finally
+            Csla.ApplicationContext.ClientContext("DTB") = "DEM"
+            PB.IRInfoList.InvalidateCache()
+        End Try
+    End Sub
 End Class

@@ -62,7 +62,8 @@ Public Class IRInfoList
 
     Private Sub New()
         ' Every fetch creates a new instance, so _DTB holds the current company before
-        ' ExecuteFetch binds it to @DTB.
+        ' ExecuteFetch binds it to @DTB. A company switch clears the cached list first.
+        If _DTB <> velvatixContext.CurrentBECode Then InvalidateCache()
         _DTB = velvatixContext.CurrentBECode
     End Sub
 
