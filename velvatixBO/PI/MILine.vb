@@ -1503,6 +1503,8 @@ Namespace PI
             cm.CommandType = CommandType.StoredProcedure
             If parent.ImportDestination = MIDest.Hold Then
                 cm.CommandText = String.Format("velvatix_{0}MOH_InsertUpdate", parent._DTB)
+            Else
+                cm.CommandText = String.Format("velvatix_{0}MOV_Update", parent._DTB)
             End If
             AddInsertParameters(cm, parent)
             cm.ExecuteNonQuery()
@@ -1512,6 +1514,8 @@ Namespace PI
             cm1.CommandType = CommandType.StoredProcedure
             If parent.ImportDestination = MIDest.Hold Then
                 cm1.CommandText = String.Format("velvatix_{0}MOH_EXT_InsertUpdate", parent._DTB)
+            Else
+                cm1.CommandText = String.Format("velvatix_{0}MOV1_EXT_InsertUpdate", parent._DTB)
             End If
             AddInsertParameters_EXT(cm1)
             cm1.ExecuteNonQuery()
