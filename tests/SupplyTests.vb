@@ -210,4 +210,16 @@ Public Class SupplyTests
             PB.IRInfoList.InvalidateCache()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ExportedMovementImportsBackWithItsDate()
+        TestSession.LogIn()
+        Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), ref = Key("REF")
+        StockSetup(mtype, loc, item)
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "velvatix-mov-" & Guid.NewGuid.ToString("N") & ".xml")
+        NewReceipt(mtype, ref, item, loc, "3").Export(file)
+        Dim back = PI.M.Import(file)
+        IO.File.Delete(file)
+        Assert.Equal(New Helper.SmartDate("2025-01-15").DBValue, back.Mlines(0).SDate().DBValue)
+    End Sub
 End Class

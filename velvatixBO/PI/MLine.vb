@@ -1576,7 +1576,7 @@ Partial Public Class MLine
         _mvmntRef = StrUtilities.Nz(dr.GetAttribute("MvmntRef"), String.Empty).Trim
         _location = StrUtilities.Nz(dr.GetAttribute("Location"), String.Empty).Trim
         _itemCode = StrUtilities.Nz(dr.GetAttribute("ItemCode"), String.Empty).Trim
-        _mvmntDate.Text = StrUtilities.Nz(dr.GetAttribute("MvmnDate"), String.Empty).Trim
+        _mvmntDate.Text = StrUtilities.Nz(dr.GetAttribute("MvmntDate"), String.Empty).Trim
         _recptRef = StrUtilities.Nz(dr.GetAttribute("RecptRef"), String.Empty).Trim
         ' A missing quantity reads as 0, and other missing attributes read as empty.
         _quantity.Text = StrUtilities.Nz(dr.GetAttribute("Quantity"), "0").Trim
