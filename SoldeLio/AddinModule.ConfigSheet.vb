@@ -427,7 +427,7 @@ Partial Public Class AddinModule
                     UserVar = s.Cells(UserVarCell.Row, UserVarCol)
                     If UserVar IsNot Nothing Then
                         If UserVar.Value IsNot Nothing Then
-                            If Not ret.ContainsKey(UserVar.Value.ToString()) Then
+                            If Not ret.ContainsKey(UserVar.Value.ToString.Trim()) Then
                                 ' The name is stored trimmed, mapped to its row so the content in
                                 ' column N can be read from that row.
                                 ret.Add(UserVar.Value.ToString.Trim(), UserVarCell.Row)

@@ -82,6 +82,22 @@ Public Class AddinCellTests
     End Sub
 
     <Fact>
+    Public Sub DoubleClickOnAVariableGoesToItsFirstConfigRow()
+        Dim host = AddinTests.StartLoggedIn()
+        Dim book = host.Application.ActiveWorkbook, data = book.Worksheets(1)
+        Dim config = book.Worksheets.Add(After:=data)
+        config.Name = "<#Config>"
+        ' The variable Title is listed twice in column M, the second time with spaces around it.
+        config.Range("M10").Value = "Title"
+        config.Range("M11").Value = " Title "
+        data.Range("A1").Value = "<#Title>"
+        data.Activate()
+        Assert.True(host.DoubleClick("A1"))
+        Dim cell = host.Application.ActiveCell
+        Assert.Equal({"<#Config>", "$M$10"}, {cell.Worksheet.Name, cell.Address})
+    End Sub
+
+    <Fact>
     Public Sub GetSheetGivesTheSheetNameOfAnAddress()
         ' The address a tag gives for its cell: the quoted sheet name, "!" and the cell.
         Assert.Equal("Budget 2025", CStr(VELSARIA.Extensions.GetSheet("'Budget 2025'!$B$5")))
