@@ -554,7 +554,7 @@ Partial Public Class AddinModule
                     If DesignVar IsNot Nothing Then
                         If DesignVar.Value IsNot Nothing Then
                             DesignVarContent = s.Cells(UserVarCell.Row, DesignTimeVarCol_Content)
-                            If Not ret.ContainsKey(DesignVar.Value.ToString()) Then
+                            If Not ret.ContainsKey(DesignVar.Value.ToString.Trim()) Then
                                 ' Values are stored as text, empty when the value cell is blank.
                                 ' The first row with a given name wins.
                                 ret.Add(DesignVar.Value.ToString.Trim(), StrUtilities.DNz(DesignVarContent.Value, String.Empty))

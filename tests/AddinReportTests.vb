@@ -63,6 +63,18 @@ Public Class AddinReportTests
     End Sub
 
     <Fact>
+    Public Sub RunTakesTheFirstRowOfAVariableListedTwice()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Accounts("RT100=First")
+        Template(host, Path.Combine(Folder("runtwice"), "Titled.template.xls"), "RT", 1)
+        host.Application.Range("Report!A1").Value = "<#Title>"
+        ' Title again on the next row, with spaces around the name.
+        host.Application.Range("'<#Config>'!P10:Q11").Value = {{"Title", "Accounts"}, {" Title ", "Other"}}
+        Assert.Empty(Answering(Sub() Assert.True(host.Click("Run"))))
+        Assert.Equal("Accounts", host.Application.ActiveWorkbook.Worksheets(1).Range("A1").Value)
+    End Sub
+
+    <Fact>
     Public Sub SubmitTemplateStoresAVersionAboveTheLastAndCopiesItToTheTemplateFolder()
         Dim host = AddinTests.StartLoggedIn()
         TestSession.Grant("velvatix.BO.SQLBuilder.QD.SubmitTemplate")
