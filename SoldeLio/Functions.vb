@@ -121,7 +121,7 @@ Public Class Functions
             Dim myVELSARIA As New VELSARIA.TT_VELSARIA(c.FormulaLocal.ToString(), c.Address(ReferenceStyle:=Excel.XlReferenceStyle.xlA1), c.Worksheet.Name)
             myVELSARIA._IsCellAddress = New VELSARIA.Delegation.IsCellAddress(AddressOf IsCellRange)
             Dim dtb As DataTable = myVELSARIA.Extract()
-            If dtb IsNot Nothing Then
+            If dtb IsNot Nothing AndAlso dtb.Rows.Count > 0 Then
                 ' One row returns its first cell. Several rows in a single column return the
                 ' distinct, trimmed, non-empty values joined by "||", for example "A||B||C". Any
                 ' other shape returns only the first cell of the first row.

@@ -34,6 +34,14 @@ Public Class AddinDataTests
     End Sub
 
     <Fact>
+    Public Sub FormulaWithNoMatchingRowsGivesAnEmptyCell()
+        Dim host = AddinTests.StartLoggedIn()
+        TestDb.Accounts("NM-100=Cash")
+        host.Edit("C4", "=TT_VELSARIA_EB(""0,2,DEM,CA,V=4,F=A,K=\LA\Ledger,F=NM-900,T=NM-999,K=ACCNT_CODE,E=,O=ACCNT_NAME,"",$C$4)")
+        Assert.Equal("", host.Application.Range("C4").Value)
+    End Sub
+
+    <Fact>
     Public Sub AnalyseShowsTheRowsBehindTheCell()
         Dim host = AddinTests.StartLoggedIn()
         TestDb.Accounts("AN-100=Cash", "AN-200=Bank", "AN-300=Stock")
