@@ -170,11 +170,8 @@ Public Class Functions
             Else
                 For row = 0 To myRowCount - 1
                     For col = 0 To myColCount - 1
-                        ' Without a header, data still starts one row below FillAddress and cell
-                        ' (0,0) of the table is not written.
-                        If Not (row = 0 AndAlso col = 0) Then
-                            s.Cells(Last.Row + 1 + row, Last.Column + col).Value = dt.Rows(row).Item(col).ToString()
-                        End If
+                        ' Without a header, data still starts one row below FillAddress.
+                        s.Cells(Last.Row + 1 + row, Last.Column + col).Value = dt.Rows(row).Item(col).ToString()
                     Next
                 Next
             End If
@@ -214,9 +211,7 @@ Public Class Functions
                     For c = 0 To myColCount - 1
                         ' Row 0 of the array stays empty when there is no header, so the data
                         ' keeps the same offset either way.
-                        If Not (r = 0 AndAlso c = 0) Then
-                            datArr(1 + r, c) = dt.Rows(r).Item(c)
-                        End If
+                        datArr(1 + r, c) = dt.Rows(r).Item(c)
                     Next
                 Next
             End If

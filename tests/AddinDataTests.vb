@@ -42,6 +42,18 @@ Public Class AddinDataTests
     End Sub
 
     <Fact>
+    Public Sub FillDataTableWithoutHeaderWritesEveryValue()
+        Dim host = AddinTests.StartLoggedIn()
+        Dim dt As New DataTable
+        dt.Columns.Add("Code") : dt.Columns.Add("Name")
+        dt.Rows.Add("FD-100", "Cash") : dt.Rows.Add("FD-200", "Bank")
+        Dim sheet = host.Application.ActiveSheet
+        GetType(SoldeLio.Functions).GetMethod("FillDataTable", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {dt, sheet, "A1", False})
+        ' Data keeps its place one row below the address, as with the header.
+        Assert.Equal({"FD-100", "Cash", "FD-200", "Bank"}, {sheet.Range("A2").Value, sheet.Range("B2").Value, sheet.Range("A3").Value, sheet.Range("B3").Value})
+    End Sub
+
+    <Fact>
     Public Sub AnalyseShowsTheRowsBehindTheCell()
         Dim host = AddinTests.StartLoggedIn()
         TestDb.Accounts("AN-100=Cash", "AN-200=Bank", "AN-300=Stock")
