@@ -177,6 +177,45 @@ Public Class WorkTests
     End Sub
 
     <Fact>
+    Public Sub WorkOrderSaveKeepsItsMovementChangesOrSavesNothing()
+        TestSession.LogIn()
+        Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), wn = Key("WKWO")
+        Dim md = PI.MD.NewMD(mtype)
+        md.Descriptn = "Receipt " & mtype
+        md.Rit = "R"
+        md.Save()
+        Dim lo = PB.LO.NewLO(loc)
+        lo.Descriptn = "Store " & loc
+        lo.Save()
+        TestDb.Run(String.Format("INSERT INTO SSRFITM (SUN_DB, ITEM_CODE, DESCRIPTN, UNIT_STOCK, UNIT_SALE) VALUES ('DEM', '{0}', 'Seal', 'EA', 'EA')", item))
+        PB.IRInfoList.InvalidateCache()
+        Dim wo = EAM.WO.NewWO(wn)
+        wo.Descriptn = "Pump"
+        wo.Save()
+        Dim m = PI.M.NewM()
+        m.MvmntType = mtype
+        m.Period = "001/2025"
+        m.MvmntDate = "2025-01-15"
+        m.MvmntRef = Key("WKREF")
+        Dim line = m.Mlines.AddNew()
+        line.ItemCode = item
+        line.Location = loc
+        line.Quantity = "4"
+        line.WorkOrd = wn
+        m.Post()
+        Dim back = EAM.WO.GetWO(wn)
+        back.Descriptn = "Pump seal"
+        back.Save()
+        back = EAM.WO.GetWO(wn)
+        back.WAMs(0).Quantity = "6"
+        back.Descriptn = "Pump flange"
+        ' Either the whole save goes through, movement included, or it fails and the header stays.
+        Dim failed = Record.Exception(Sub() back.Save()) IsNot Nothing
+        Dim saved = EAM.WO.GetWO(wn)
+        Assert.Equal(If(failed, {"Pump seal", "4"}, {"Pump flange", "6"}), {saved.Descriptn, CStr(CInt(saved.WAMs(0).Quantity))})
+    End Sub
+
+    <Fact>
     Public Sub DashboardLinkOpensItsDashboardWithTheLinkParameters()
         Dim host = AddinTests.StartLoggedIn()
         Dim ddb = Gadget.DDB.NewDDB("")

@@ -1719,13 +1719,14 @@ Namespace EAM
             'Refresh the catched collection
             WOInfoList.InvalidateCache()
             Try
-                ' Movements are saved before the header. A failure here is only logged, so the
-                ' header and children are still saved even when the movements were not.
-                If WAMs.Count > 0 Then
+                ' Movements are saved before the header, and only when changed. A failure is
+                ' logged and rethrown, so the header and children are not saved without them.
+                If WAMs.IsDirty Then
                     _wams = WAMs.Save
                 End If
             Catch ex As Exception
                 TextLogger.Log(ex)
+                Throw
             End Try
             ' Summing up Cost Before Save
             SumUpCostToWOHeader()
