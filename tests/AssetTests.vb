@@ -112,6 +112,13 @@ Public Class AssetTests
     End Sub
 
     <Fact>
+    Public Sub FeatureAddedToAPropertyTakesItsPropertyIdAndNoFeatureId()
+        TestSession.LogIn()
+        Dim ft = RE.PRO.NewPRO("T3PR01").Features.AddNew()
+        Assert.Equal({"T3PR01", ""}, {ft.PropertyId, ft.FeatureId})
+    End Sub
+
+    <Fact>
     Public Sub AssetNumberedFromATemplateIsUpdatedWhenSavedAgain()
         TestSession.LogIn()
         TestDb.Accounts("AT1000=Vans", "AT2000=Depreciation")

@@ -17,7 +17,8 @@ Namespace RE
         Friend _parent As PRO = Nothing
         Protected Overrides Function AddNewCore() As Object
             If _parent IsNot Nothing Then
-                Dim LA As PRF = PRF.NewPRF(_parent.PropertyId)
+                Dim LA As PRF = PRF.NewPRF(String.Empty)
+                LA._propertyId = _parent.PropertyId
                 ' New lines go through AddNewLine, which ignores Nothing.
                 AddNewLine(LA)
                 Return LA
