@@ -119,6 +119,25 @@ Public Class AssetTests
     End Sub
 
     <Fact>
+    Public Sub ImagesSavedAtTheSameTimeTakeDifferentIds()
+        TestSession.LogIn()
+        Dim pro = RE.PRO.NewPRO("T3PR02")
+        pro.Caption = "Flat 3"
+        pro.Save()
+        Dim gate As New Threading.Barrier(8)
+        Dim saves = Enumerable.Range(1, 8).Select(Function(i) Threading.Tasks.Task.Factory.StartNew(
+            Sub()
+                Dim img = RE.PRI.NewPRI()
+                img.PropertyId = "T3PR02"
+                img.Notes = "view " & i
+                gate.SignalAndWait()
+                img.Save()
+            End Sub, Threading.Tasks.TaskCreationOptions.LongRunning)).ToArray()
+        Threading.Tasks.Task.WaitAll(saves)
+        Assert.Equal(8, SQLCommander.GetScalarInteger("SELECT COUNT(*) FROM velvatix_REM_PROPERTY_IMAGES WHERE PROPERTY_ID='T3PR02'", ""))
+    End Sub
+
+    <Fact>
     Public Sub AssetNumberedFromATemplateIsUpdatedWhenSavedAgain()
         TestSession.LogIn()
         TestDb.Accounts("AT1000=Vans", "AT2000=Depreciation")

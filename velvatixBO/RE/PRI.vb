@@ -24,6 +24,7 @@ Namespace RE
 
         Private _DTB As String = String.Empty
         Private _SITE As String = String.Empty
+        Private Shared _lockObj As Object = New Object
 
 #Region " Properties "
 
@@ -225,28 +226,31 @@ Namespace RE
             ' for ID generation
             PRIInfoList.InvalidateCache()
 
-            ' Zero or Integer.MinValue means no ID has been assigned yet. New, cloned and imported
-            ' records arrive here with one of these values.
-            If (Me._imageId = 0) OrElse (Me._imageId = Integer.MinValue) Then
-                Dim Script = New XElement(XName.Get("Script", ""))
-                Script.Add("SELECT MAX(IMAGE_ID) FROM velvatix_REM_PROPERTY_IMAGES " & vbLf & "                               WHERE DTB='")
-                ' Single quotes are doubled so the value stays inside the SQL literal. O'Neil
-                ' becomes O''Neil.
-                Script.Add(If(_DTB, String.Empty).Replace("'", "''"))
-                Script.Add("' AND SITE='")
-                Script.Add(If(_SITE, String.Empty).Replace("'", "''"))
-                Script.Add("' ")
-                ' Value joins the added text pieces into one SQL string.
-                Dim Sql As String = Script.Value
+            ' The shared lock is held until the row is written, so saves in this process
+            ' take ids one at a time. It does not reach other processes.
+            SyncLock _lockObj
+                ' Zero or Integer.MinValue means no ID has been assigned yet. New, cloned and imported
+                ' records arrive here with one of these values.
+                If (Me._imageId = 0) OrElse (Me._imageId = Integer.MinValue) Then
+                    Dim Script = New XElement(XName.Get("Script", ""))
+                    Script.Add("SELECT MAX(IMAGE_ID) FROM velvatix_REM_PROPERTY_IMAGES " & vbLf & "                               WHERE DTB='")
+                    ' Single quotes are doubled so the value stays inside the SQL literal. O'Neil
+                    ' becomes O''Neil.
+                    Script.Add(If(_DTB, String.Empty).Replace("'", "''"))
+                    Script.Add("' AND SITE='")
+                    Script.Add(If(_SITE, String.Empty).Replace("'", "''"))
+                    Script.Add("' ")
+                    ' Value joins the added text pieces into one SQL string.
+                    Dim Sql As String = Script.Value
 
-                ' The new ID is one more than the highest ID for this company and site. If the
-                ' highest is 41, the record is saved as 42. Two saves running at the same time can
-                ' read the same maximum.
-                _imageId = SQLCommander.GetScalarInteger(Sql, "") + 1
+                    ' The new ID is one more than the highest ID for this company and site. If the
+                    ' highest is 41, the record is saved as 42.
+                    _imageId = SQLCommander.GetScalarInteger(Sql, "") + 1
 
-            End If
+                End If
 
-            Return MyBase.Save()
+                Return MyBase.Save()
+            End SyncLock
 
         End Function
 
