@@ -138,6 +138,26 @@ Public Class AssetTests
     End Sub
 
     <Fact>
+    Public Sub EditedRoomsAndEventsOfAPropertyKeepTheirRows()
+        TestSession.LogIn()
+        Dim pro = RE.PRO.NewPRO("T3PR03")
+        pro.Caption = "Flat 4"
+        pro.Rooms.AddNew().Comments = "north"
+        pro.Events.AddNew().Subject = "viewing"
+        pro.Save()
+        ' A room keyed by another runtime's string hash.
+        TestDb.Run("UPDATE velvatix_REM_PROPERTY_ROOMS SET AUTO_ID = 7 WHERE PROPERTY_ID = 'T3PR03'")
+        Dim back = RE.PRO.GetPRO("T3PR03")
+        back.Rooms(0).Comments = "south"
+        back.Events(0).EventNo = 2
+        back.Save()
+        Dim rooms = SQLCommander.Extract("SELECT AUTO_ID, COMMENTS FROM velvatix_REM_PROPERTY_ROOMS WHERE PROPERTY_ID = 'T3PR03'", "", 0).Rows.Cast(Of DataRow)
+        Assert.Equal({"7 south"}, rooms.Select(Function(r) r(0) & " " & CStr(r(1)).Trim))
+        Dim events = SQLCommander.Extract("SELECT EVENT_NO FROM velvatix_REM_PROPERTY_EVENT WHERE PROPERTY_ID = 'T3PR03'", "", 0).Rows.Cast(Of DataRow)
+        Assert.Equal({2}, events.Select(Function(r) CInt(r(0))))
+    End Sub
+
+    <Fact>
     Public Sub AssetNumberedFromATemplateIsUpdatedWhenSavedAgain()
         TestSession.LogIn()
         TestDb.Accounts("AT1000=Vans", "AT2000=Depreciation")

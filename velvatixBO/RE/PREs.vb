@@ -108,8 +108,8 @@ Public Class PREs
                 ' The property id is copied again from the parent, so a changed parent key reaches
                 ' every event.
                 item.PropertyId = parent.PropertyId
-                ' The id is the hash of "property.event.type", e.g. "P001.3.NotSpecified". It is
-                ' recomputed on every save, follows any change to those parts and can be negative.
+                ' The id is the hash of "property.event.type", e.g. "P001.3.NotSpecified", and can
+                ' be negative.
                 item._autoId = String.Format("{0}.{1}.{2}", _
                                                  item.PropertyId, _
                                                  item.EventNo, _
@@ -117,10 +117,13 @@ Public Class PREs
                 item.Insert(cn)
             Else
                 item.PropertyId = parent.PropertyId
-                item._autoId = String.Format("{0}.{1}.{2}", _
-                                                 item.PropertyId, _
-                                                 item.EventNo, _
-                                                 item.EventType).GetHashCode
+                ' Existing events keep the id they were loaded with; it is only derived when missing.
+                If item._autoId = 0 Then
+                    item._autoId = String.Format("{0}.{1}.{2}", _
+                                                     item.PropertyId, _
+                                                     item.EventNo, _
+                                                     item.EventType).GetHashCode
+                End If
                 item.Update(cn)
             End If
         Next

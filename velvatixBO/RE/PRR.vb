@@ -408,7 +408,7 @@ Public Class PRRs
 
         For Each _item As PRR In Me
             ' Each room takes the parent's current PropertyId before its key is derived, so
-            ' PROPERTY_ID and AutoId follow the parent.
+            ' PROPERTY_ID and a new room's AutoId follow the parent.
             _item._propertyId = parent.PropertyId
             If _item.IsNew Then
                 ' A new room's AutoId is the string hash of "PropertyId.RoomNo", e.g. "P1.3" for
@@ -417,9 +417,12 @@ Public Class PRRs
                 _item._autoId = String.Format("{0}.{1}", _item.PropertyId, _item.RoomNo).GetHashCode
                 _item.Insert(cn)
             Else
-                ' Existing rooms get their key re-derived the same way. Renumbering a room or
-                ' moving it to another property changes its AutoId before it is saved.
-                _item._autoId = String.Format("{0}.{1}", _item.PropertyId, _item.RoomNo).GetHashCode
+                ' Existing rooms keep the AutoId they were loaded with, so renumbering a room or
+                ' moving it to another property does not change the key sent. It is only derived
+                ' when missing.
+                If _item._autoId = 0 Then
+                    _item._autoId = String.Format("{0}.{1}", _item.PropertyId, _item.RoomNo).GetHashCode
+                End If
                 _item.Update(cn)
             End If
         Next
