@@ -158,6 +158,20 @@ Public Class AssetTests
     End Sub
 
     <Fact>
+    Public Sub NewRoomDoesNotOverwriteAStoredRoomHoldingTheSameHash()
+        TestSession.LogIn()
+        ' Room 9 of T3PR05, stored by a runtime whose string hash of "T3PR05.9" is this one's of "T3PR04.1".
+        TestDb.Run(String.Format("INSERT INTO velvatix_REM_PROPERTY_ROOMS (DTB, SITE, AUTO_ID, PROPERTY_ID, ROOM_NO, COMMENTS) VALUES ('{0}', '{1}', {2}, 'T3PR05', 9, 'attic')",
+                                 Context.velvatixContext.CurrentBECode, Context.velvatixContext.MySite, "T3PR04.1".GetHashCode))
+        Dim pro = RE.PRO.NewPRO("T3PR04")
+        pro.Caption = "Flat 5"
+        pro.Rooms.AddNew().Comments = "hall"
+        pro.Save()
+        Dim rooms = SQLCommander.Extract("SELECT PROPERTY_ID, ROOM_NO, COMMENTS FROM velvatix_REM_PROPERTY_ROOMS WHERE PROPERTY_ID IN ('T3PR04', 'T3PR05') ORDER BY PROPERTY_ID", "", 0).Rows.Cast(Of DataRow)
+        Assert.Equal({"T3PR04 1 hall", "T3PR05 9 attic"}, rooms.Select(Function(r) String.Format("{0} {1} {2}", CStr(r(0)).Trim, r(1), CStr(r(2)).Trim)))
+    End Sub
+
+    <Fact>
     Public Sub AssetNumberedFromATemplateIsUpdatedWhenSavedAgain()
         TestSession.LogIn()
         TestDb.Accounts("AT1000=Vans", "AT2000=Depreciation")

@@ -415,6 +415,21 @@ Public Class PRRs
                 ' room 3 of property "P1". Changing either value therefore changes the key that is
                 ' sent to the procedure.
                 _item._autoId = String.Format("{0}.{1}", _item.PropertyId, _item.RoomNo).GetHashCode
+                ' A hash that a stored room of another property or room number already holds is
+                ' stepped past, so the insert-or-update procedure never overwrites that room. The
+                ' stored row of this same room keeps its key, so a re-import updates it in place.
+                Using cm As SqlCommand = cn.CreateSQLCommand()
+                    cm.CommandText = "SELECT COUNT(*) FROM velvatix_REM_PROPERTY_ROOMS WHERE DTB=@DTB AND SITE=@SITE AND AUTO_ID=@AUTO_ID AND NOT (PROPERTY_ID=@PROPERTY_ID AND ROOM_NO=@ROOM_NO)"
+                    cm.Parameters.AddWithValue("@DTB", parent.DTB)
+                    cm.Parameters.AddWithValue("@SITE", parent.SITE)
+                    cm.Parameters.AddWithValue("@PROPERTY_ID", _item.PropertyId.Trim())
+                    cm.Parameters.AddWithValue("@ROOM_NO", _item.RoomNo)
+                    cm.Parameters.AddWithValue("@AUTO_ID", _item._autoId)
+                    While CInt(cm.ExecuteScalar()) > 0
+                        _item._autoId += 1
+                        cm.Parameters("@AUTO_ID").Value = _item._autoId
+                    End While
+                End Using
                 _item.Insert(cn)
             Else
                 ' Existing rooms keep the AutoId they were loaded with, so renumbering a room or
