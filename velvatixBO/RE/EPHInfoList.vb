@@ -438,7 +438,7 @@ Public Class EPHInfoList
 
     Public Shared Function ContainsCode(ByVal pEphCode As String, ByVal pEphSub As String, Optional ByRef RetInfo As EPHInfo = Nothing) As Boolean
         Dim _Info = EPHInfo.EmptyEPHInfo(pEphCode, pEphSub)
-        Dim _result = GetEPHInfoList.Where(Function(info) info.Code.TrimEnd = pEphCode.TrimEnd AndAlso info.EphSub.TrimEnd = pEphSub.TrimEnd)
+        Dim _result = GetEPHInfoList.Where(Function(info) info.EphCode.TrimEnd = pEphCode.TrimEnd AndAlso info.EphSub.TrimEnd = pEphSub.TrimEnd)
 
         For Each item As EPHInfo In _result
             RetInfo = item
