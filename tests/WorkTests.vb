@@ -254,4 +254,16 @@ Public Class WorkTests
         looped.ParentDbl = ""
         Assert.True(looped.IsValid)
     End Sub
+
+    <Fact>
+    Public Sub ClosedDashboardLinkIsReadClosedAndNotFoundByItsText()
+        TestSession.LogIn()
+        Dim link = Gadget.DBL.NewBO("")
+        link.Descriptn = "Closed WK"
+        link.LinkText = "WKCLOSED"
+        link.Close = True
+        link = link.Save()
+        Assert.True(Gadget.DBLInfoList.GetDBLInfo(link.DblId).Close)
+        Assert.False(Gadget.DBLInfoList.HavingLink("WKCLOSED"))
+    End Sub
 End Class

@@ -284,6 +284,7 @@ Namespace Gadget
                 _hide = DNz(_xml.<_hide>.Value, String.Empty)
                 _color = DNz(_xml.<_color>.Value, String.Empty)
                 _updatedBy = DNz(_xml.<_updatedBy>.Value, String.Empty)
+                _close = DNz(_xml.<_close>.Value, String.Empty)
             Catch ex As Exception
 
             End Try
