@@ -212,6 +212,23 @@ Public Class SupplyTests
     End Sub
 
     <Fact>
+    Public Sub ItemListReloadedAfterACompanySwitchDoesNotKeepTheOldCompanysCodes()
+        TestSession.LogIn()
+        Dim item = Key("I")
+        TestDb.Run(String.Format("INSERT INTO SSRFITM (SUN_DB, ITEM_CODE, DESCRIPTN, UNIT_STOCK, UNIT_SALE) VALUES ('DEM', '{0}', 'Bolt', 'EA', 'EA')", item))
+        PB.IRInfoList.InvalidateCache()
+        Assert.True(PB.IRInfoList.ContainsCode(item))
+        Csla.ApplicationContext.ClientContext("DTB") = "IRX"
+        Try
+            PB.IRInfoList.GetIRInfoList()
+            Assert.False(PB.IRInfoList.ContainsCode(item))
+        Finally
+            Csla.ApplicationContext.ClientContext("DTB") = "DEM"
+            PB.IRInfoList.InvalidateCache()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ExportedMovementImportsBackWithItsDate()
         TestSession.LogIn()
         Dim mtype = Key("R"), loc = Key("L"), item = Key("I"), ref = Key("REF")

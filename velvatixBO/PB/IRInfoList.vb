@@ -127,6 +127,7 @@ Public Class IRInfoList
         If _list Is Nothing OrElse _DTB <> velvatixContext.CurrentBECode Then
             SyncLock _lockObj
                 _DTB = velvatixContext.CurrentBECode
+                _irDic = Nothing
                 _list = DataPortal.Fetch(Of IRInfoList)( _
                     New FilterCriteria(String.Empty))
             End SyncLock
