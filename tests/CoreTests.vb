@@ -58,4 +58,20 @@ Public Class CoreTests
         IO.File.Delete(file)
         Assert.Equal("20200102102030", repo.GetTimeStamp(IO.Path.GetFileName(file)).Trim)
     End Sub
+
+    <Fact>
+    Public Sub WordTemplateOfAnotherEntityIsUploadedStampedReadAndDeletedInThatEntity()
+        TestSession.LogIn()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "T" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".rtf")
+        IO.File.WriteAllText(file, "{\rtf1 other}")
+        IO.File.SetLastWriteTime(file, New Date(2021, 3, 4, 5, 6, 7))
+        Dim key = IO.Path.GetFileName(file)
+        Dim repo As New RtfRepository With {.ProductCode = "OTH"}
+        repo.UploadFile(file)
+        IO.File.Delete(file)
+        Assert.Equal("{\rtf1 other}", Compressor.Decompress(repo.LoadFromRepository(key)))
+        Assert.Equal("20210304050607", repo.GetTimeStamp(key).Trim)
+        repo.DeleteTemplate(key)
+        Assert.False(repo.DataExists(key))
+    End Sub
 End Class

@@ -102,8 +102,7 @@ Public Class RFMSCRepository
     End Sub
 
     ''' <summary>
-    ''' Inserts the row, or updates it if it exists, keyed on entity, table and key. Unlike the
-    ''' reads, it uses the entity code current at call time, not ProductCode.
+    ''' Inserts the row, or updates it if it exists, keyed on entity (ProductCode), table and key.
     ''' </summary>
     Public Sub SaveToRepositoryWithLookup(ByVal Key As String, ByVal value As String, _
             Optional ByVal Encrypt As Boolean = False, _
@@ -116,13 +115,13 @@ Public Class RFMSCRepository
         ' The N prefix keeps PSM_DATA a Unicode literal. UPDATED holds the ToSunDate form of
         ' today.
         SaveValueSQL = New XElement(xn, _
-        "", vbLf, "IF EXISTS(SELECT [VELVATIX_DB], [VELVATIX_TB], [KEY_FIELDS] FROM [dbo].[velvatix_RFMSC] WHERE [VELVATIX_DB] = '", Context.velvatixContext.CurrentBECode(), "' AND [VELVATIX_TB] = '", TBL, "' AND [KEY_FIELDS] = '", SqlText(Key), "')", _
+        "", vbLf, "IF EXISTS(SELECT [VELVATIX_DB], [VELVATIX_TB], [KEY_FIELDS] FROM [dbo].[velvatix_RFMSC] WHERE [VELVATIX_DB] = '", _DTB, "' AND [VELVATIX_TB] = '", TBL, "' AND [KEY_FIELDS] = '", SqlText(Key), "')", _
         vbLf, "BEGIN", vbLf, vbTab, "UPDATE [dbo].[velvatix_RFMSC] SET", vbLf, _
         "        [LOOKUP]='", SqlText(Lookup), "',", vbLf, _
         vbTab, vbTab, "[UPDATED] = '", Today.ToSunDate, "',", vbLf, _
         vbTab, vbTab, "[PSM_DATA] = N'", SqlText(value), "'", vbLf, _
         vbTab, "WHERE", vbLf, _
-        vbTab, vbTab, "[VELVATIX_DB] = '", Context.velvatixContext.CurrentBECode(), "'", vbLf, _
+        vbTab, vbTab, "[VELVATIX_DB] = '", _DTB, "'", vbLf, _
         vbTab, vbTab, "AND [VELVATIX_TB] = '", TBL, "'", vbLf, _
         vbTab, vbTab, "AND [KEY_FIELDS] = '", SqlText(Key), "'", vbLf, _
         "END", vbLf, _
@@ -136,7 +135,7 @@ Public Class RFMSCRepository
         vbTab, vbTab, "[UPDATED],", vbLf, _
         vbTab, vbTab, "[PSM_DATA]", vbLf, _
         vbTab, ") VALUES (", vbLf, _
-        vbTab, vbTab, "'", Context.velvatixContext.CurrentBECode(), "',", vbLf, _
+        vbTab, vbTab, "'", _DTB, "',", vbLf, _
         vbTab, "    '", TBL, "',", vbLf, _
         vbTab, vbTab, "'", SqlText(Key), "',", vbLf, _
         vbTab, vbTab, "'", SqlText(Lookup), "',", vbLf, _
@@ -180,7 +179,6 @@ End Class
 Public Class RtfRepository
     Inherits RFMSCRepository
 
-    Private _DTB As String = String.Empty
     Private _fileDate As String = String.Empty
     Private _fileTime As String = String.Empty
     Private _backup As Boolean = False
