@@ -74,4 +74,10 @@ Public Class CoreTests
         repo.DeleteTemplate(key)
         Assert.False(repo.DataExists(key))
     End Sub
+
+    <Fact>
+    Public Sub LookupListBuiltFromXmlKeepsItsLookUpValues()
+        Dim list = SimpleInfoLists.BuildFromXML(<lu><row Code="01" LookUp="Ledger" Description="Journal"/></lu>)
+        Assert.Equal({"01", "Ledger", "Journal"}, {list(0).Code, list(0).LookUp, list(0).Description})
+    End Sub
 End Class

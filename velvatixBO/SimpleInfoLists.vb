@@ -111,7 +111,7 @@ Public Class SimpleInfoLists
         Try
             Dim data = From node As XElement In xele.Descendants _
                        Select New SimpleInfo With {._Code = DNz(node.@Code, String.Empty), _
-                                                ._LookUp = DNz(node.@Lookup, String.Empty), _
+                                                ._LookUp = DNz(node.@LookUp, String.Empty), _
                                                 ._Description = DNz(node.@Description, String.Empty)}
             list = data.ToList
         Catch ex As Exception
