@@ -239,4 +239,12 @@ Public Class SupplyTests
         IO.File.Delete(file)
         Assert.Equal(New Helper.SmartDate("2025-01-15").DBValue, back.Mlines(0).SDate().DBValue)
     End Sub
+
+    <Fact>
+    Public Sub InvalidValueFormulaOfAMovementLineIsReportedNotTakenAsZero()
+        TestSession.LogIn()
+        Dim line = PI.M.NewM().Mlines.AddNew()
+        Assert.Equal(6D, PI.ICContext.getValue("2*3", line))
+        Assert.ThrowsAny(Of Exception)(Function() PI.ICContext.getValue("2*(", line))
+    End Sub
 End Class

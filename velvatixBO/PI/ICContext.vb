@@ -22,9 +22,8 @@ Namespace PI
 
             Catch ex As Exception
 
-                ' Any parse or evaluation failure yields 0, so callers cannot tell a failure from
-                ' a real zero result.
-                getValue = 0
+                ' A parse or evaluation failure reaches the caller, which shows or stops on it.
+                Throw
 
             Finally
                 _ev.RemoveEnvironmentFunctions(line)
