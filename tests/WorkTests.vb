@@ -213,6 +213,11 @@ Public Class WorkTests
         Dim failed = Record.Exception(Sub() back.Save()) IsNot Nothing
         Dim saved = EAM.WO.GetWO(wn)
         Assert.Equal(If(failed, {"Pump seal", "4"}, {"Pump flange", "6"}), {saved.Descriptn, CStr(CInt(saved.WAMs(0).Quantity))})
+        ' The movement list read for the order saves in the entity it was read in.
+        Dim moves = PI.IAList.GetIAListByWorkOrd(wn)
+        moves(0).Quantity = "7"
+        moves.Save()
+        Assert.Equal(7, CInt(PI.IAList.GetIAListByWorkOrd(wn)(0).Quantity))
     End Sub
 
     <Fact>

@@ -20,7 +20,7 @@ Public Class IAList
     ''' Database code this list was created for. Save refuses to post when it differs from the
     ''' current database code.
     ''' </summary>
-    Public _DTB As String
+    Public _DTB As String = Context.velvatixContext.CurrentBECode
 #End Region
 
     Friend Sub AddNewLine(ByVal line As IA)
