@@ -121,6 +121,7 @@ Public Class AssetTests
     <Fact>
     Public Sub ImagesSavedAtTheSameTimeTakeDifferentIds()
         TestSession.LogIn()
+        TestDb.Run("IF OBJECT_ID('velvatix_DAOG') IS NULL CREATE TABLE velvatix_DAOG (DAG nvarchar(20), OG nvarchar(20))")
         Dim pro = RE.PRO.NewPRO("T3PR02")
         pro.Caption = "Flat 3"
         pro.Save()
