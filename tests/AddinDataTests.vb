@@ -69,29 +69,12 @@ Public Class AddinDataTests
 
     <Fact>
     Public Sub SendMailQueuesAMessagePerSelectedRow()
-        Dim host = AddinTests.StartLoggedIn()
-        TestDb.Run(String.Format("DELETE FROM velvatix_RFMSC WHERE VELVATIX_DB = 'DEM' AND VELVATIX_TB = 'MCT' AND KEY_FIELDS = 'TSM';" &
-                                 "INSERT INTO velvatix_RFMSC (VELVATIX_DB, VELVATIX_TB, KEY_FIELDS, LOOKUP, UPDATED, PSM_DATA) VALUES ('DEM', 'MCT', 'TSM', '', '20250101', '{0}')",
-                                 Compressor.Compress("<p>Amount due {P1}</p>")))
-        Mail.MCTInfoList.InvalidateCache()
-        If Not Mail.MCDInfoList.ContainsCode("SM") Then
-            Dim profile = Mail.MCD.NewMCD("SM")
-            profile.Descriptn = "Statement"
-            profile.Template = "TSM"
-            profile.Email = "EMAIL"
-            profile.P1 = "AMOUNT"
-            profile.Save()
-        End If
-        TestDb.Run("DELETE FROM velvatix_MSGOUTDEM WHERE MSG_TYPE = 'SM'")
-        host.Edit("A1", "EMAIL") : host.Edit("B1", "AMOUNT")
-        host.Edit("A2", "ann@example.com") : host.Edit("B2", "42")
+        Dim host = StartStatementMail()
         host.Edit("A3", "bob@example.com") : host.Edit("B3", "7")
         host.SelectRange("A1:B3")
         Dim said = Answering(Sub(f) Pick(f, "SM"), Sub() Assert.True(host.Click("Send Mail")))
         Assert.Equal({"Mail:StatementMail:Statement"}, said)
-        Dim queued = From r In SQLCommander.Extract("SELECT MSG_ID FROM velvatix_MSGOUTDEM WHERE MSG_TYPE = 'SM' ORDER BY MSG_ID").Rows.Cast(Of DataRow)
-                     Let m = Mail.MSGO.GetMSGO(CInt(r(0))) Select m.Receipient & ":" & m.Body
-        Assert.Equal({"ann@example.com:<p>Amount due 42</p>", "bob@example.com:<p>Amount due 7</p>"}, queued.ToArray)
+        AssertStatementMailsQueued()
     End Sub
 
     <Fact>
@@ -106,6 +89,16 @@ Public Class AddinDataTests
 
     <Fact>
     Public Sub SendMailSkipsBlankRowsOfTheSelection()
+        Dim host = StartStatementMail()
+        ' Row 3 is blank, and so is row 5 at the end of the selection.
+        host.Edit("A4", "bob@example.com") : host.Edit("B4", "7")
+        host.SelectRange("A1:B5")
+        Answering(Sub(f) Pick(f, "SM"), Sub() Assert.True(host.Click("Send Mail")))
+        AssertStatementMailsQueued()
+    End Sub
+
+    ' A logged-in sheet with the statement mail profile SM, its header row and Ann's row, and no SM mail queued.
+    Private Shared Function StartStatementMail() As ExcelHost.Host
         Dim host = AddinTests.StartLoggedIn()
         TestDb.Run(String.Format("DELETE FROM velvatix_RFMSC WHERE VELVATIX_DB = 'DEM' AND VELVATIX_TB = 'MCT' AND KEY_FIELDS = 'TSM';" &
                                  "INSERT INTO velvatix_RFMSC (VELVATIX_DB, VELVATIX_TB, KEY_FIELDS, LOOKUP, UPDATED, PSM_DATA) VALUES ('DEM', 'MCT', 'TSM', '', '20250101', '{0}')",
@@ -122,10 +115,10 @@ Public Class AddinDataTests
         TestDb.Run("DELETE FROM velvatix_MSGOUTDEM WHERE MSG_TYPE = 'SM'")
         host.Edit("A1", "EMAIL") : host.Edit("B1", "AMOUNT")
         host.Edit("A2", "ann@example.com") : host.Edit("B2", "42")
-        ' Row 3 is blank, and so is row 5 at the end of the selection.
-        host.Edit("A4", "bob@example.com") : host.Edit("B4", "7")
-        host.SelectRange("A1:B5")
-        Answering(Sub(f) Pick(f, "SM"), Sub() Assert.True(host.Click("Send Mail")))
+        Return host
+    End Function
+
+    Private Shared Sub AssertStatementMailsQueued()
         Dim queued = From r In SQLCommander.Extract("SELECT MSG_ID FROM velvatix_MSGOUTDEM WHERE MSG_TYPE = 'SM' ORDER BY MSG_ID").Rows.Cast(Of DataRow)
                      Let m = Mail.MSGO.GetMSGO(CInt(r(0))) Select m.Receipient & ":" & m.Body
         Assert.Equal({"ann@example.com:<p>Amount due 42</p>", "bob@example.com:<p>Amount due 7</p>"}, queued.ToArray)

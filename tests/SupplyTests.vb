@@ -192,27 +192,22 @@ Public Class SupplyTests
 
     <Fact>
     Public Sub ItemListBuiltByQueryAfterACompanySwitchDoesNotKeepTheOldCompanysCache()
-        TestSession.LogIn()
-        Dim item = Key("I")
-        TestDb.Run(String.Format("INSERT INTO SSRFITM (SUN_DB, ITEM_CODE, DESCRIPTN, UNIT_STOCK, UNIT_SALE) VALUES ('DEM', '{0}', 'Bolt', 'EA', 'EA')", item))
-        PB.IRInfoList.InvalidateCache()
-        Assert.True(PB.IRInfoList.ContainsCode(item))
-        Dim q = SQLBuilder.QD.NewQD(Key("IRQ"))
-        q.AnalQ0 = "IR"
-        q.AddSelectedField("IR\*")
-        q.AddSelectedField(New SQLBuilder.Field(String.Empty, "LONG_DESCRIPTN") With {.Expression = "''"})
-        Csla.ApplicationContext.ClientContext("DTB") = "IRX"
-        Try
-            PB.IRInfoList.GetIRInfoListByQD(q)
-            Assert.False(PB.IRInfoList.ContainsCode(item))
-        Finally
-            Csla.ApplicationContext.ClientContext("DTB") = "DEM"
-            PB.IRInfoList.InvalidateCache()
-        End Try
+        AssertCompanySwitchDropsTheOldItems(Sub()
+                                                Dim q = SQLBuilder.QD.NewQD(Key("IRQ"))
+                                                q.AnalQ0 = "IR"
+                                                q.AddSelectedField("IR\*")
+                                                q.AddSelectedField(New SQLBuilder.Field(String.Empty, "LONG_DESCRIPTN") With {.Expression = "''"})
+                                                PB.IRInfoList.GetIRInfoListByQD(q)
+                                            End Sub)
     End Sub
 
     <Fact>
     Public Sub ItemListReloadedAfterACompanySwitchDoesNotKeepTheOldCompanysCodes()
+        AssertCompanySwitchDropsTheOldItems(Sub() PB.IRInfoList.GetIRInfoList())
+    End Sub
+
+    ' An item of DEM is found; after switching to company IRX and reloading the list, it is not.
+    Private Shared Sub AssertCompanySwitchDropsTheOldItems(reload As Action)
         TestSession.LogIn()
         Dim item = Key("I")
         TestDb.Run(String.Format("INSERT INTO SSRFITM (SUN_DB, ITEM_CODE, DESCRIPTN, UNIT_STOCK, UNIT_SALE) VALUES ('DEM', '{0}', 'Bolt', 'EA', 'EA')", item))
@@ -220,7 +215,7 @@ Public Class SupplyTests
         Assert.True(PB.IRInfoList.ContainsCode(item))
         Csla.ApplicationContext.ClientContext("DTB") = "IRX"
         Try
-            PB.IRInfoList.GetIRInfoList()
+            reload()
             Assert.False(PB.IRInfoList.ContainsCode(item))
         Finally
             Csla.ApplicationContext.ClientContext("DTB") = "DEM"
