@@ -271,4 +271,11 @@ Public Class WorkTests
         Assert.True(Gadget.DBLInfoList.GetDBLInfo(link.DblId).Close)
         Assert.False(Gadget.DBLInfoList.HavingLink("WKCLOSED"))
     End Sub
+
+    <Fact>
+    Public Sub PlanMaterialLineMadeAsAChildKeepsTheLineNumberItIsGiven()
+        TestSession.LogIn()
+        Dim line = DirectCast(GetType(EAM.WPM).GetMethod("NewChildWPM", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {"7"}), EAM.WPM)
+        Assert.Equal("7", line.LineNo)
+    End Sub
 End Class

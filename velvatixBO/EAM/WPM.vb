@@ -655,6 +655,7 @@ Partial Public Class WPM
 
     Friend Shared Function NewChildWPM(Optional ByVal pLineNo As String = "0") As WPM
         Dim result = New WPM
+        result._lineNo = pLineNo.ToInteger
 
         ' As a child, the object is saved through its parent's connection by Insert, Update and
         ' DeleteSelf, not through DataPortal.

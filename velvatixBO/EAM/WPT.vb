@@ -486,7 +486,7 @@ Partial Public Class WPT
 
     Friend Shared Function NewChildWPT(Optional pLineNo As String = "0") As WPT
         Dim child As New WPT()
-        ' The pLineNo argument is not read, so the child keeps the default line number.
+        child._lineNo = pLineNo.ToInteger
         child.MarkAsChild()
         Return child
     End Function
