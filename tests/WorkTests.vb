@@ -278,4 +278,28 @@ Public Class WorkTests
         Dim line = DirectCast(GetType(EAM.WPM).GetMethod("NewChildWPM", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {"7"}), EAM.WPM)
         Assert.Equal("7", line.LineNo)
     End Sub
+
+    <Fact>
+    Public Sub LabourListedWithItsStoreLocationRefusesAnUnknownLocationCode()
+        TestSession.LogIn()
+        Dim asm = GetType(EAM.LBO).Assembly
+        Dim fieldType = asm.GetType("velvatix.BO.BusinessRules.ClassField")
+        Dim schema = asm.GetType("velvatix.BO.BusinessRules.ClassSchema`1").MakeGenericType(GetType(EAM.LBO)).GetField("_fieldList")
+        Dim listed = DirectCast(Activator.CreateInstance(GetType(List(Of )).MakeGenericType(fieldType)), IList)
+        For Each name In {"WorkLoc", "StoreLoc"}
+            listed.Add(Activator.CreateInstance(fieldType, New XElement("field", New XAttribute("id", name))))
+        Next
+        Dim kept = schema.GetValue(Nothing)
+        Dim labour = EAM.LBO.BlankLBO()
+        Try
+            schema.SetValue(Nothing, Activator.CreateInstance(GetType(ObjectModel.ReadOnlyCollection(Of )).MakeGenericType(fieldType), listed))
+            GetType(EAM.LBO).GetMethod("AddBusinessRules", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(labour, Nothing)
+        Finally
+            schema.SetValue(Nothing, kept)
+        End Try
+        labour.StoreLoc = "WKNOSUCH"
+        Assert.False(labour.IsValid)
+        labour.StoreLoc = ""
+        Assert.True(labour.IsValid)
+    End Sub
 End Class

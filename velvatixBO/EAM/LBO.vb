@@ -484,9 +484,9 @@ Namespace EAM
                     ValidationRules.AddRule(AddressOf HR.EMPInfoList.ContainsLiveCode, B.FieldName, 2)
                 ElseIf B.FieldName = "Vendor" Then
                     ValidationRules.AddRule(AddressOf LA.CLInfoList.ContainsCode, B.FieldName, 2)
-                ElseIf B.FieldName = "WorkLocation" Then
+                ElseIf B.FieldName = "WorkLoc" Then
                     ValidationRules.AddRule(AddressOf HR.WLOInfoList.ContainsCode, B.FieldName, 2)
-                ElseIf B.FieldName = "StoreLocation" Then
+                ElseIf B.FieldName = "StoreLoc" Then
                     ValidationRules.AddRule(AddressOf LOCInfoList.ContainsCode, B.FieldName, 2)
                 ElseIf B.FieldName = "ContactCode" Then
                     ValidationRules.AddRule(AddressOf LA.CNTInfoList.ContainsCode, B.FieldName, 2)
