@@ -13,7 +13,7 @@ Partial Public Class ARJLine
         _allocPeriod = New SmartPeriod
         _SITE = String.Empty : _clientId = String.Empty : _agentId = String.Empty
         _propertyId = String.Empty : _contractId = String.Empty : _profInvNo = String.Empty
-        _invoiceNo = String.Empty : _accntCode = String.Empty : _dC = String.Empty
+        _invoiceNo = String.Empty : _cleardown = String.Empty : _accntCode = String.Empty : _dC = String.Empty
         _allocation = String.Empty : _jrnalType = String.Empty : _jrnalSrce = String.Empty
         _treference = String.Empty : _descriptn = String.Empty : _assetInd = String.Empty
         _assetCode = String.Empty : _assetSub = String.Empty : _convCode = String.Empty
