@@ -173,6 +173,22 @@ Public Class AssetTests
     End Sub
 
     <Fact>
+    Public Sub NewFeaturesKeepTheStoredKeyOfTheSameFeatureAndOverwriteNoOtherFeature()
+        TestSession.LogIn()
+        ' Sauna of T3PR07, stored by a runtime whose string hash of it is this one's of T3PR06's pool,
+        ' and the gym of T3PR06, stored by a runtime that hashed it to 11.
+        TestDb.Run(String.Format("INSERT INTO velvatix_REM_PROPERTY_FEATURES (DTB, SITE, AUTO_ID, PROPERTY_ID, FEATURE_ID, FEATURE_TYPE, DESCRIPTN) VALUES ('{0}', '{1}', {2}, 'T3PR07', 'SAUNA', '0', ''), ('{0}', '{1}', 11, 'T3PR06', 'GYM', '0', '')",
+                                 Context.velvatixContext.CurrentBECode, Context.velvatixContext.MySite, String.Format("{0}.{1}.{2}", "T3PR06", "POOL", RE.FeatureType.Feature).GetHashCode))
+        Dim pro = RE.PRO.NewPRO("T3PR06")
+        pro.Caption = "Flat 6"
+        pro.Features.AddNew().FeatureId = "POOL"
+        pro.Features.AddNew().FeatureId = "GYM"
+        pro.Save()
+        Dim features = SQLCommander.Extract("SELECT PROPERTY_ID, FEATURE_ID FROM velvatix_REM_PROPERTY_FEATURES WHERE PROPERTY_ID IN ('T3PR06', 'T3PR07') ORDER BY PROPERTY_ID, FEATURE_ID", "", 0).Rows.Cast(Of DataRow)
+        Assert.Equal({"T3PR06 GYM", "T3PR06 POOL", "T3PR07 SAUNA"}, features.Select(Function(r) CStr(r(0)).Trim & " " & CStr(r(1)).Trim))
+    End Sub
+
+    <Fact>
     Public Sub AssetNumberedFromATemplateIsUpdatedWhenSavedAgain()
         TestSession.LogIn()
         TestDb.Accounts("AT1000=Vans", "AT2000=Depreciation")

@@ -91,6 +91,29 @@ Namespace RE
                     ' AutoId is the hash of text such as "P100.POOL.<type name>". {2} formats the
                     ' enum by name, so equal property, feature and type give equal AutoIds.
                     item._autoId = String.Format("{0}.{1}.{2}", item.PropertyId, item.FeatureId, item.FeatureType).GetHashCode
+                    ' A stored row of this same feature keeps its key, even when another runtime
+                    ' hashed it differently, so saving it again updates that row. A hash that a
+                    ' stored row of another feature already holds is stepped past, so the
+                    ' insert-or-update procedure never overwrites that feature.
+                    Using cm As SqlCommand = cn.CreateSQLCommand()
+                        cm.CommandText = "SELECT MIN(AUTO_ID) FROM velvatix_REM_PROPERTY_FEATURES WHERE DTB=@DTB AND SITE=@SITE AND PROPERTY_ID=@PROPERTY_ID AND FEATURE_ID=@FEATURE_ID AND FEATURE_TYPE=@FEATURE_TYPE"
+                        cm.Parameters.AddWithValue("@DTB", parent.DTB)
+                        cm.Parameters.AddWithValue("@SITE", parent.SITE)
+                        cm.Parameters.AddWithValue("@PROPERTY_ID", item.PropertyId.Trim())
+                        cm.Parameters.AddWithValue("@FEATURE_ID", item.FeatureId.Trim())
+                        cm.Parameters.AddWithValue("@FEATURE_TYPE", item.FeatureType)
+                        Dim storedId As Object = cm.ExecuteScalar()
+                        If storedId IsNot Nothing AndAlso Not IsDBNull(storedId) Then
+                            item._autoId = CInt(storedId)
+                        Else
+                            cm.CommandText = "SELECT COUNT(*) FROM velvatix_REM_PROPERTY_FEATURES WHERE DTB=@DTB AND SITE=@SITE AND AUTO_ID=@AUTO_ID"
+                            cm.Parameters.AddWithValue("@AUTO_ID", item._autoId)
+                            While CInt(cm.ExecuteScalar()) > 0
+                                item._autoId += 1
+                                cm.Parameters("@AUTO_ID").Value = item._autoId
+                            End While
+                        End If
+                    End Using
                     item.Insert(cn)
                 Else
                     ' Existing lines keep the AutoId they were loaded with, so editing FeatureId or
