@@ -691,6 +691,14 @@ Partial Public Class CTR
         Return False
     End Function
 
+    ''' <summary>
+    ''' An empty currency passes; any other must be a known currency code.
+    ''' </summary>
+    Private Shared Function ConvCodeValidator(ByVal Target As Object, ByVal e As Csla.Validation.RuleArgs) As Boolean
+        If String.IsNullOrEmpty(CType(Target, CTR).ConvCode) Then Return True
+        Return LA.CNInfoList.ContainsCode(Target, e)
+    End Function
+
     Private Sub AddSharedCommonRules()
     End Sub
 
@@ -731,7 +739,7 @@ Partial Public Class CTR
                         ' check.
                         Me.ValidationRules.AddRule(AddressOf UnOccupiedPropertyValidator, "PropertyId", 1)
                     Case "ConvCode"
-                        Me.ValidationRules.AddRule(AddressOf PROInfoList.ContainsCode, "ConvCode", 0)
+                        Me.ValidationRules.AddRule(AddressOf ConvCodeValidator, "ConvCode", 0)
                 End Select
             End If
         Next
