@@ -189,6 +189,32 @@ Public Class AssetTests
     End Sub
 
     <Fact>
+    Public Sub ReceivableJournalsSavedAtTheSameTimeTakeDifferentNumbers()
+        TestSession.LogIn()
+        TestDb.Run("INSERT INTO SSRFADB (SUN_DB, ADB_CODE, LOOKUP) VALUES ('DEM', 'T3ARC', 'Client three')")
+        LA.CLInfoList.InvalidateCache()
+        RE.JD.NewJD("T3J").Save()
+        RE.JDInfoList.InvalidateCache()
+        Dim gate As New Threading.Barrier(8)
+        Dim saves = Enumerable.Range(1, 8).Select(Function(i) Threading.Tasks.Task.Factory.StartNew(
+            Sub()
+                Dim arj = RE.ARJ.NewARJ("T3J")
+                arj.ClientId = "T3ARC"
+                arj.Treference = "T3ARJ"
+                arj.Period = "2025001"
+                arj.TransDate = "20250115"
+                Dim line = arj.Lines.AddNew()
+                line.AccntCode = "1210"
+                line.D_C = "D"
+                line.Amount = CStr(i)
+                gate.SignalAndWait()
+                arj.Save()
+            End Sub, Threading.Tasks.TaskCreationOptions.LongRunning)).ToArray()
+        Threading.Tasks.Task.WaitAll(saves)
+        Assert.Equal(8, SQLCommander.GetScalarInteger("SELECT COUNT(DISTINCT JRNAL_NO) FROM velvatix_ARLDGDEM WHERE TREFERENCE = 'T3ARJ'", ""))
+    End Sub
+
+    <Fact>
     Public Sub AssetNumberedFromATemplateIsUpdatedWhenSavedAgain()
         TestSession.LogIn()
         TestDb.Accounts("AT1000=Vans", "AT2000=Depreciation")

@@ -849,16 +849,25 @@ Public Class ARJ
         _lines = ARJLines.GetARJLines(dr, Me)
     End Sub
 
+    ''' <summary>
+    ''' Held by every save that numbers receivable journals (ARJ, ARJI, ARLQList) from reading the
+    ''' highest journal number until the journal is written, so saves in this process take numbers
+    ''' one at a time. It does not reach other processes.
+    ''' </summary>
+    Friend Shared _jrnalNoLock As Object = New Object
+
     Protected Overrides Sub DataPortal_Insert()
-        Using LocalContext As ConnectionManager = ConnectionManager.GetManager()
-            Using cmd As SqlClient.SqlCommand = DataPortalExtensions.CreateSQLCommand(LocalContext.Connection)
-                ' The number must be assigned before the lines are written, because the lines get
-                ' this object and are saved after it.
-                GetJournalNumber(LocalContext.Connection)
-                UpdateLastJournalNum(LocalContext.Connection)
-                UpdateChildren(LocalContext.Connection)
+        SyncLock _jrnalNoLock
+            Using LocalContext As ConnectionManager = ConnectionManager.GetManager()
+                Using cmd As SqlClient.SqlCommand = DataPortalExtensions.CreateSQLCommand(LocalContext.Connection)
+                    ' The number must be assigned before the lines are written, because the lines get
+                    ' this object and are saved after it.
+                    GetJournalNumber(LocalContext.Connection)
+                    UpdateLastJournalNum(LocalContext.Connection)
+                    UpdateChildren(LocalContext.Connection)
+                End Using
             End Using
-        End Using
+        End SyncLock
     End Sub
 
     Private Sub GetJournalNumber(ByVal cn As SqlClient.SqlConnection)

@@ -483,19 +483,22 @@ Public Class ARJI
         ' List events are suspended while lines are written.
         RaiseListChangedEvents = False
         ' loop through each new or changed object and call its Update() method
-        Using cn As New SqlConnection(Database.LanletecConnection)
-            cn.Open()
-            ' The journal number is computed and stored before the line inserts, so every line is
-            ' written with it.
-            Me.GetJournalNumber(cn)
-            Me.UpdateLastJournalNum(cn)
-            ARJLines.StartInsertUpdate(cn, _DTB)
-            For Each dr As ARJILine In Me
-                dr.ExecuteInsert(cn, Me)
-                dr.ExecuteInsert_Ext(cn, Me)
-            Next
-            ARJLines.CommitInsertUpdate(cn, _DTB)
-        End Using
+        ' The journal numbering lock is held until the lines are written (see ARJ).
+        SyncLock ARJ._jrnalNoLock
+            Using cn As New SqlConnection(Database.LanletecConnection)
+                cn.Open()
+                ' The journal number is computed and stored before the line inserts, so every line is
+                ' written with it.
+                Me.GetJournalNumber(cn)
+                Me.UpdateLastJournalNum(cn)
+                ARJLines.StartInsertUpdate(cn, _DTB)
+                For Each dr As ARJILine In Me
+                    dr.ExecuteInsert(cn, Me)
+                    dr.ExecuteInsert_Ext(cn, Me)
+                Next
+                ARJLines.CommitInsertUpdate(cn, _DTB)
+            End Using
+        End SyncLock
         RaiseListChangedEvents = True
 
     End Sub

@@ -393,18 +393,21 @@ GROUP BY HOLD_OP_ID
                         line.Update(cn, Me)
                     End If
                 Next
-                If newTransactions.Count > 0 Then
-                    GetJournalNumber(cn)
-                    UpdateLastJournalNum(cn)
+                ' The journal numbering lock is held until the lines are written (see ARJ).
+                SyncLock ARJ._jrnalNoLock
+                    If newTransactions.Count > 0 Then
+                        GetJournalNumber(cn)
+                        UpdateLastJournalNum(cn)
 
-                    For i As Integer = 0 To newTransactions.Count - 1
-                        newTransactions(i)._jrnalNo = _newJrnalNo
-                        newTransactions(i)._jrnalLine = i + 1
-                        newTransactions(i).Insert(cn, Me)
-                    Next
-                End If
+                        For i As Integer = 0 To newTransactions.Count - 1
+                            newTransactions(i)._jrnalNo = _newJrnalNo
+                            newTransactions(i)._jrnalLine = i + 1
+                            newTransactions(i).Insert(cn, Me)
+                        Next
+                    End If
 
-                ARJLines.CommitInsertUpdate(cn, _DTB)
+                    ARJLines.CommitInsertUpdate(cn, _DTB)
+                End SyncLock
 
             End Using
 
