@@ -115,6 +115,19 @@ Public Class PeopleTests
     End Sub
 
     <Fact>
+    Public Sub CloningACandidateOntoATakenCodeIsRefusedAndKeepsThatCandidate()
+        TestSession.LogIn()
+        Dim first = HR.CDD.NewCDD("T2C08")
+        first.LastName = "First"
+        first.Save()
+        Dim second = HR.CDD.NewCDD("T2C09")
+        second.LastName = "Second"
+        second = second.Save()
+        Assert.Throws(Of Security.SecurityException)(Function() second.CloneCDD("T2C08").Save())
+        Assert.Equal("First", HR.CDD.GetCDD("T2C08").LastName)
+    End Sub
+
+    <Fact>
     Public Sub EmployeeOfAnUnreachableAccessGroupIsNotHandedOut()
         TestSession.LogIn()
         TestDb.Run("IF OBJECT_ID('velvatix_DAOG') IS NULL CREATE TABLE velvatix_DAOG (DAG nvarchar(20), OG nvarchar(20))")

@@ -918,7 +918,8 @@ Public Class CDD
         ' The copy carries every field, including _DTB and EmplCode.
         Dim newplan As CDD = Clone()
         Dim pId As String = ID.Trim()
-        ' Unlike NewCDD, the new key is not checked against existing rows here.
+        ' As in NewCDD, a key that already has a row is refused, since saving the clone would write over it.
+        If KeyDuplicated(pId) Then Throw New Security.SecurityException(String.Format(SatResourceProxy.ResStr("NOACCESS"), SatResourceProxy.ResStr("CDD")))
         newplan._cddCode = pId
         ' Tags goes through its property, so it needs write permission and raises a change. _hired
         ' and _notes are cleared directly.
