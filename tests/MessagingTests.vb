@@ -10,6 +10,35 @@ Public Class MessagingTests
         Return SQLCommander.GetScalarInteger(sql)
     End Function
 
+    ''' <summary>Plays an SMTP server for one connection on the listener, answering the end of the
+    ''' message after the delay given.</summary>
+    Private Shared Sub AcceptOneMail(server As Net.Sockets.TcpListener, delayMs As Integer)
+        Using client = server.AcceptTcpClient()
+            client.ReceiveTimeout = 10000
+            Dim stream = client.GetStream()
+            Dim reader As New IO.StreamReader(stream, Text.Encoding.ASCII)
+            Dim writer As New IO.StreamWriter(stream, Text.Encoding.ASCII) With {.NewLine = vbCrLf, .AutoFlush = True}
+            writer.WriteLine("220 test")
+            Do
+                Dim line = reader.ReadLine()
+                If line Is Nothing Then Exit Do
+                If line.StartsWith("DATA", StringComparison.OrdinalIgnoreCase) Then
+                    writer.WriteLine("354 go on")
+                    Do
+                        line = reader.ReadLine()
+                    Loop Until line Is Nothing OrElse line = "."
+                    Threading.Thread.Sleep(delayMs)
+                    writer.WriteLine("250 accepted")
+                ElseIf line.StartsWith("QUIT", StringComparison.OrdinalIgnoreCase) Then
+                    writer.WriteLine("221 bye")
+                    Exit Do
+                Else
+                    writer.WriteLine("250 ok")
+                End If
+            Loop
+        End Using
+    End Sub
+
     ''' <summary>A one-row selection, as the add-in's Send Mail / Send SMS jobs take it from the sheet.</summary>
     Private Shared Function Selection(column As String, value As String) As DataTable
         Dim t As New DataTable()
@@ -35,6 +64,40 @@ Public Class MessagingTests
         Dim msg = MSGO.GetMSGO(Count("SELECT MAX(MSG_ID) FROM velvatix_MSGOUTDEM WHERE MSG_TYPE='E1'"))
         Assert.Equal("ann@example.com", msg.Receipient)
         Assert.Equal("<p>Dear ann@example.com, amount 42</p>", msg.Body)
+    End Sub
+
+    <Fact>
+    Public Sub MailProfileSendingImmediatelyHasItsMessageSentWhenRunReturns()
+        TestSession.LogIn()
+        Dim server As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        server.Start()
+        ' The server takes a moment to accept the message, as a real one may.
+        Dim smtp = Threading.Tasks.Task.Run(Sub() AcceptOneMail(server, 500))
+        Try
+            Dim setup = MailSetup.GetMailSetup
+            setup.SenderEmail = "erp@example.com"
+            setup.SMTP.Host = "127.0.0.1"
+            setup.SMTP.Port = DirectCast(server.LocalEndpoint, Net.IPEndPoint).Port
+            setup.Save()
+            TestDb.Run(String.Format("INSERT INTO velvatix_RFMSC (VELVATIX_DB, VELVATIX_TB, KEY_FIELDS, LOOKUP, UPDATED, PSM_DATA) VALUES ('DEM', 'MCT', 'T3', '', '20250101', '{0}')",
+                                     Compressor.Compress("<p>Paid {P1}</p>")))
+            MCTInfoList.InvalidateCache()
+            Dim profile = MCD.NewMCD("E3")
+            profile.Descriptn = "Receipt"
+            profile.Template = "T3"
+            profile.Email = "=carl@example.com"
+            profile.P1 = "AMOUNT"
+            profile.Target = "S"
+            profile.NoApproval = True
+            profile.Save()
+            Dim sheet = Selection("AMOUNT", "9")
+            Assert.Equal("Mail:Receipt", MCDInfoList.GetMCDInfo("E3").Run(sheet.Rows(0).DataRow2Dic(Nothing), sheet))
+            Dim rows = SQLCommander.Extract("SELECT MSG_STATUS FROM velvatix_MSGOUTDEM WHERE MSG_TYPE='E3'").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)).Trim)
+            Assert.Equal({"Sent"}, rows.ToArray)
+        Finally
+            smtp.Wait(10000)
+            server.Stop()
+        End Try
     End Sub
 
     <Fact>

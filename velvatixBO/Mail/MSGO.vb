@@ -618,13 +618,15 @@ Public Class MSGO
             TextLogger.Log(ex)
         End Try
 
-        ' The SMTP send runs on a separate thread, so Send returns before delivery is known. The
-        ' caller sees no status change until that thread saves.
+        ' The SMTP send runs on a separate thread, and Send waits for it, so a sent message is
+        ' already marked and saved when Send returns, and the caller's next edit or save does not
+        ' race that thread.
         Dim _Mail As New ParameterizedThreadStart(AddressOf SendMail)
         Dim mailThread As New Thread(_Mail)
         ' The anonymous object reaches SendMail typed as Object. Its members are read there by
         ' late binding, so the member names msg, mail and dtb must match on both sides.
         mailThread.Start(New With {.msg = msg, .mail = mail, .dtb = _DTB})
+        mailThread.Join()
 
     End Sub
 
