@@ -634,7 +634,13 @@ Public Class MSGO
         Dim msg As Helper.Mail.RxMailMessage = message.msg
         Dim _mail As MailSetup = message.mail
         Dim dtb As String = message.dtb
-        Send(msg, _mail, dtb)
+        ' A failure is logged here, since an exception left on this thread would end the process.
+        Try
+            Send(msg, _mail, dtb)
+        Catch ex As Exception
+            TextLogger.Log("send mail failed")
+            TextLogger.Log(ex)
+        End Try
     End Sub
 
     ''' <summary>
