@@ -206,6 +206,24 @@ Public Class SupplyTests
         AssertCompanySwitchDropsTheOldItems(Sub() PB.IRInfoList.GetIRInfoList())
     End Sub
 
+    <Fact>
+    Public Sub ItemsWithMovementAfterACompanySwitchAreReadFromTheNewCompanysMovementTable()
+        TestSession.LogIn()
+        Dim item = Key("I")
+        TestDb.Run("IF OBJECT_ID('SMMFMOVDEM') IS NULL CREATE TABLE SMMFMOVDEM (ITEM_CODE nvarchar(15))")
+        TestDb.Run("IF OBJECT_ID('SMMFMOVIRX') IS NULL CREATE TABLE SMMFMOVIRX (ITEM_CODE nvarchar(15))")
+        TestDb.Run(String.Format("INSERT INTO SSRFITM (SUN_DB, ITEM_CODE, DESCRIPTN, UNIT_STOCK, UNIT_SALE) VALUES ('IRX', '{0}', 'Bolt', 'EA', 'EA');INSERT INTO SMMFMOVIRX (ITEM_CODE) VALUES ('{0}')", item))
+        PB.IRInfoList.InvalidateCache()
+        PB.IRInfoList.GetIRInfoList()
+        Csla.ApplicationContext.ClientContext("DTB") = "IRX"
+        Try
+            Assert.Equal({item}, PB.IRInfoList.GetIRWithMov().Select(Function(i) i.ItemCode))
+        Finally
+            Csla.ApplicationContext.ClientContext("DTB") = "DEM"
+            PB.IRInfoList.InvalidateCache()
+        End Try
+    End Sub
+
     ' An item of DEM is found; after switching to company IRX and reloading the list, it is not.
     Private Shared Sub AssertCompanySwitchDropsTheOldItems(reload As Action)
         TestSession.LogIn()

@@ -88,6 +88,7 @@ Public Class IRInfoList
         ' Runs before _DTB is used, so the table name below matches the current company.
         If _DTB <> velvatixContext.CurrentBECode Then
             InvalidateCache()
+            _DTB = velvatixContext.CurrentBECode
         End If
 
         Dim x As XElement = <Script/>
