@@ -217,9 +217,8 @@ Public Class NCInfoList
     Private Shared _DTB As String = String.Empty
     Private Shared _lockObj As Object = New Object() 'create an object for locking
     Private Sub New()
-        ' This writes the shared _DTB, so every new list, including the filtered copies built by
-        ' the factories, records the current business entity.
-        _DTB = Context.velvatixContext.CurrentBECode
+        ' The shared _DTB is written only under the lock in GetNCInfoList_Full, together with the
+        ' list it was loaded for.
     End Sub
 
 #End Region
@@ -250,8 +249,8 @@ Public Class NCInfoList
         '' create an instance of the NCInfoList and re load the list again
         '' prevent the list.empty or null
         If _list Is Nothing OrElse _DTB <> Context.velvatixContext.CurrentBECode Then
-            ' _DTB is set before the fetch because DataPortal_Fetch reads it as the SUN_DB
-            ' parameter.
+            ' _DTB records the business entity of the list; DataPortal_Fetch binds the caller's
+            ' current entity as the SUN_DB parameter.
             SyncLock (_lockObj)
                 _DTB = Context.velvatixContext.CurrentBECode
                 ' An empty FilterCriteria loads every category for the current business entity.
@@ -406,14 +405,14 @@ Public Class NCInfoList
                                                    "SELECT * FROM SSRFANV WHERE ", _
                                                    "SUN_DB=@SUN_DB ORDER BY CATEGORY,CODE" _
                                                    ).Value.Trim
-                    cm.Parameters.AddWithValue("@SUN_DB", _DTB)
+                    cm.Parameters.AddWithValue("@SUN_DB", Context.velvatixContext.CurrentBECode)
                 Else
                     cm.CommandText = New XElement(Parent.GetName("Script"), _
                                                    "SELECT * FROM SSRFANV WHERE ", _
                                                    "SUN_DB=@SUN_DB AND ", _
                                                    "CATEGORY=@CATEGORY ORDER BY CATEGORY,CODE" _
                                                    ).Value.Trim
-                    cm.Parameters.AddWithValue("@SUN_DB", _DTB)
+                    cm.Parameters.AddWithValue("@SUN_DB", Context.velvatixContext.CurrentBECode)
                     cm.Parameters.AddWithValue("@CATEGORY", criteria._Category)
                 End If
 
