@@ -179,6 +179,27 @@ Public Class SupplyTests
     End Sub
 
     <Fact>
+    Public Sub NewForecastLineIsSavedUnderTheCurrentEntityAndSite()
+        TestSession.LogIn()
+        Dim wbsId = Key("W"), code = Key("FC")
+        Dim wbi = PCM.WBI.NewWBI(wbsId)
+        wbi.WbsCode = code
+        wbi.WbsName = "Forecast works"
+        wbi.IsBdgItem = True
+        wbi.Save()
+        Dim fcv = PCM.FCV.NewForecastValue(wbsId)
+        fcv.ReferenceNo = "F-" & code
+        fcv.Descriptn = "Forecast"
+        fcv.Period = "001/2025"
+        fcv.EffectiveDate = "2025-01-15"
+        fcv.Amount = "700"
+        Dim saved = fcv.Save()
+        Dim back = PCM.FCV.GetFCV(CStr(saved.Id))
+        Assert.Equal("F-" & code, back.ReferenceNo)
+        Assert.Equal(700D, CDec(back.Amount))
+    End Sub
+
+    <Fact>
     Public Sub PaymentTermsLineWithoutRoundingDatesIsSavedAndReadBack()
         TestSession.LogIn()
         Dim code = Key("MS")

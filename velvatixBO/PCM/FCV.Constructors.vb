@@ -4,9 +4,9 @@ Namespace PCM
 
 Partial Public Class FCV
 
-    ''' <summary>A blank forecast line; DTB and SITE stay unset until it is fetched.</summary>
+    ''' <summary>A blank forecast line of the current business entity and site.</summary>
     Private Sub New()
-        _wbsId = String.Empty : _budgetCode = String.Empty : _referenceNo = String.Empty
+        _DTB = Helper.Context.velvatixContext.CurrentBECode : _SITE = Helper.Context.velvatixContext.MySite : _wbsId = String.Empty : _budgetCode = String.Empty : _referenceNo = String.Empty
         _descriptn = String.Empty : _apprStatus = String.Empty : _apprNotes = String.Empty : _apprBy = String.Empty : _convCode = String.Empty
         _analB0 = String.Empty : _analB1 = String.Empty : _analB2 = String.Empty : _analB3 = String.Empty : _analB4 = String.Empty
         _analB5 = String.Empty : _analB6 = String.Empty : _analB7 = String.Empty : _analB8 = String.Empty : _analB9 = String.Empty

@@ -767,8 +767,8 @@ Namespace PCM
         Using cn As ConnectionManager = ConnectionManager.GetManager
             Using cm As SqlClient.SqlCommand = cn.Connection.CreateSQLCommand
                 cm.CommandText = "SELECT * FROM velvatix_WBI_FORECAST WHERE DTB=@DTB AND SITE=@SITE AND REC_TYPE=@REC_TYPE AND ID=@ID"
-                ' DTB and SITE are unset on an object that was never fetched. The current
-                ' context's BE code and site are used instead.
+                ' A new object takes DTB and SITE from the context when it is made. Should either
+                ' be missing, the current context's BE code and site are used instead.
                 cm.Parameters.AddWithValue("@DTB", If(_DTB, If(Context.velvatixContext.CurrentBECode, String.Empty)))
                 cm.Parameters.AddWithValue("@SITE", If(_SITE, If(Context.velvatixContext.MySite, String.Empty)))
                 cm.Parameters.AddWithValue("@REC_TYPE", _REC_TYPE)
