@@ -125,16 +125,12 @@ Public Class AssetTests
         Dim pro = RE.PRO.NewPRO("T3PR02")
         pro.Caption = "Flat 3"
         pro.Save()
-        Dim gate As New Threading.Barrier(8)
-        Dim saves = Enumerable.Range(1, 8).Select(Function(i) Threading.Tasks.Task.Factory.StartNew(
-            Sub()
-                Dim img = RE.PRI.NewPRI()
-                img.PropertyId = "T3PR02"
-                img.Notes = "view " & i
-                gate.SignalAndWait()
-                img.Save()
-            End Sub, Threading.Tasks.TaskCreationOptions.LongRunning)).ToArray()
-        Threading.Tasks.Task.WaitAll(saves)
+        SaveEightAtOnce(Function(i)
+                            Dim img = RE.PRI.NewPRI()
+                            img.PropertyId = "T3PR02"
+                            img.Notes = "view " & i
+                            Return Sub() img.Save()
+                        End Function)
         Assert.Equal(8, SQLCommander.GetScalarInteger("SELECT COUNT(*) FROM velvatix_REM_PROPERTY_IMAGES WHERE PROPERTY_ID='T3PR02'", ""))
     End Sub
 
@@ -195,22 +191,18 @@ Public Class AssetTests
         LA.CLInfoList.InvalidateCache()
         RE.JD.NewJD("T3J").Save()
         RE.JDInfoList.InvalidateCache()
-        Dim gate As New Threading.Barrier(8)
-        Dim saves = Enumerable.Range(1, 8).Select(Function(i) Threading.Tasks.Task.Factory.StartNew(
-            Sub()
-                Dim arj = RE.ARJ.NewARJ("T3J")
-                arj.ClientId = "T3ARC"
-                arj.Treference = "T3ARJ"
-                arj.Period = "2025001"
-                arj.TransDate = "20250115"
-                Dim line = arj.Lines.AddNew()
-                line.AccntCode = "1210"
-                line.D_C = "D"
-                line.Amount = CStr(i)
-                gate.SignalAndWait()
-                arj.Save()
-            End Sub, Threading.Tasks.TaskCreationOptions.LongRunning)).ToArray()
-        Threading.Tasks.Task.WaitAll(saves)
+        SaveEightAtOnce(Function(i)
+                            Dim arj = RE.ARJ.NewARJ("T3J")
+                            arj.ClientId = "T3ARC"
+                            arj.Treference = "T3ARJ"
+                            arj.Period = "2025001"
+                            arj.TransDate = "20250115"
+                            Dim line = arj.Lines.AddNew()
+                            line.AccntCode = "1210"
+                            line.D_C = "D"
+                            line.Amount = CStr(i)
+                            Return Sub() arj.Save()
+                        End Function)
         Assert.Equal(8, SQLCommander.GetScalarInteger("SELECT COUNT(DISTINCT JRNAL_NO) FROM velvatix_ARLDGDEM WHERE TREFERENCE = 'T3ARJ'", ""))
     End Sub
 
@@ -233,4 +225,16 @@ Public Class AssetTests
         Dim rows = SQLCommander.Extract("SELECT ASSET_CODE, NAME FROM SSRFFVR WHERE ASSET_CODE LIKE 'AT%'", "", 0).Rows.Cast(Of DataRow)
         Assert.Equal({"AT00001 Blue van"}, rows.Select(Function(r) CStr(r(0)).Trim & " " & CStr(r(1)).Trim))
     End Sub
+
+    ''' <summary>Prepares eight saves, each on its own thread, and lets them all save at the same moment.</summary>
+    Private Shared Sub SaveEightAtOnce(ByVal prepare As Func(Of Integer, System.Action))
+        Dim gate As New Threading.Barrier(8)
+        Threading.Tasks.Task.WaitAll(Enumerable.Range(1, 8).Select(Function(i) Threading.Tasks.Task.Factory.StartNew(
+            Sub()
+                Dim save = prepare(i)
+                gate.SignalAndWait()
+                save()
+            End Sub, Threading.Tasks.TaskCreationOptions.LongRunning)).ToArray())
+    End Sub
+
 End Class
