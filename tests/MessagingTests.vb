@@ -47,17 +47,23 @@ Public Class MessagingTests
         Return t
     End Function
 
+    ''' <summary>A new mail profile on a stored template with the given body, its P1 read from the AMOUNT column.</summary>
+    Private Shared Function MailProfile(code As String, template As String, body As String) As MCD
+        TestDb.Run(String.Format("INSERT INTO velvatix_RFMSC (VELVATIX_DB, VELVATIX_TB, KEY_FIELDS, LOOKUP, UPDATED, PSM_DATA) VALUES ('DEM', 'MCT', '{0}', '', '20250101', '{1}')",
+                                 template, Compressor.Compress(body)))
+        MCTInfoList.InvalidateCache()
+        Dim profile = MCD.NewMCD(code)
+        profile.Template = template
+        profile.P1 = "AMOUNT"
+        Return profile
+    End Function
+
     <Fact>
     Public Sub MailProfileRunPutsAMessageInTheOutbox()
         TestSession.LogIn()
-        TestDb.Run(String.Format("INSERT INTO velvatix_RFMSC (VELVATIX_DB, VELVATIX_TB, KEY_FIELDS, LOOKUP, UPDATED, PSM_DATA) VALUES ('DEM', 'MCT', 'T1', '', '20250101', '{0}')",
-                                 Compressor.Compress("<p>Dear {Email}, amount {P1}</p>")))
-        MCTInfoList.InvalidateCache()
-        Dim profile = MCD.NewMCD("E1")
+        Dim profile = MailProfile("E1", "T1", "<p>Dear {Email}, amount {P1}</p>")
         profile.Descriptn = "Invoice {P1}"
-        profile.Template = "T1"
         profile.Email = "=ann@example.com"
-        profile.P1 = "AMOUNT"
         profile.Save()
         Dim sheet = Selection("AMOUNT", "42")
         Assert.Equal("Mail:Invoice 42", MCDInfoList.GetMCDInfo("E1").Run(sheet.Rows(0).DataRow2Dic(Nothing), sheet))
@@ -79,14 +85,9 @@ Public Class MessagingTests
             setup.SMTP.Host = "127.0.0.1"
             setup.SMTP.Port = DirectCast(server.LocalEndpoint, Net.IPEndPoint).Port
             setup.Save()
-            TestDb.Run(String.Format("INSERT INTO velvatix_RFMSC (VELVATIX_DB, VELVATIX_TB, KEY_FIELDS, LOOKUP, UPDATED, PSM_DATA) VALUES ('DEM', 'MCT', 'T3', '', '20250101', '{0}')",
-                                     Compressor.Compress("<p>Paid {P1}</p>")))
-            MCTInfoList.InvalidateCache()
-            Dim profile = MCD.NewMCD("E3")
+            Dim profile = MailProfile("E3", "T3", "<p>Paid {P1}</p>")
             profile.Descriptn = "Receipt"
-            profile.Template = "T3"
             profile.Email = "=carl@example.com"
-            profile.P1 = "AMOUNT"
             profile.Target = "S"
             profile.NoApproval = True
             profile.Save()
